@@ -1,0 +1,802 @@
+#Region " Imports "
+
+Imports System.IO
+Imports System.Collections.Generic
+Imports System.Text
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports System.Runtime.InteropServices
+Imports System.Threading
+Imports System.Xml
+Imports System.Resources
+Imports System.Security.Permissions
+Imports System.Xml.XPath
+Imports Microsoft.Win32
+Imports System.Xml.Schema
+#End Region 'Imports
+
+#Region " Main form code "
+
+Partial Public Class Form1 : Inherits System.Windows.Forms.Form
+
+#Region " Member Variables "
+  'Main form class member variables.
+  Private ᝢᙂ As System.Windows.Forms.ToolStripMenuItem
+  Private co As System.Windows.Forms.ToolStripProgressBar
+
+  Private ᡂᙂ As Integer
+
+  Private ᡵᙂ As Boolean
+
+#End Region 'Main form class member variables
+
+#Region " File menu event procedures: New, Open, Close, Save, Schema "
+  'This form's file menu and Treeview event procedures.
+
+  'Check for unsaved text, then reset.
+  Private Sub New_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    ' errorTrace is overwritten with the sender's text, so an error report shows the last command
+    ' run.
+    If IsNothing(sender) = False Then errorTrace = sender.ToString
+
+    'If the current file has been modified, prompt for save before closing.
+    If DataIsDirty = True AndAlso sourceRead = True Then
+      Dim response As DialogResult
+      response = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", ᡊᙂ _
+      , MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+
+      ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
+      ' before the reset below, and No discards the changes.
+      If response = DialogResult.Yes Then
+        If cv.Visible = True Then : ᡩ(Nothing, Nothing)
+        Else : ᤚ(Nothing, Nothing)
+        End If
+      ElseIf response = DialogResult.Cancel Then : Return 'Truncate execution.
+      End If 'response=yes else do nothing
+    End If 'DataIsDirty
+
+    ᡖ()
+    ᙊ()
+
+  End Sub 'New_Clicked
+
+  'Close file control only.
+  Private Sub Close_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ' This does nothing when the tree has no nodes loaded.
+    If cv.Controls.Count > 0 Then : ᡵ(Nothing, Nothing)
+    End If
+
+  End Sub 'Close_Clicked
+
+  Private Sub SelectAll_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    ' Calls made from code pass Nothing as sender and leave errorTrace unchanged.
+    If IsNothing(sender) = False AndAlso IsNothing(sender) = False Then
+      errorTrace = sender.ToString
+    End If
+
+    ' This acts only on a selected node that has a linked key of 0 or more and the LightSkyBlue
+    ' highlight.
+    If cv.Controls.Count > 0 AndAlso cv.Controls.Count > 0 AndAlso cv.SelectedNode IsNot Nothing _
+    AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
+      ᡠ(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+    End If
+
+  End Sub 'SelectAll_Clicked
+
+  Private Sub SaveAs_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If IsNothing(sender) = False AndAlso IsNothing(sender) = False Then
+      errorTrace = sender.ToString
+    End If
+
+    If cv.Controls.Count > 0 Then
+
+      Try
+        ' ᡵᙂ mirrors the check state of ᝢᙂ, which RewriteOnSave_Clicked sets, and that state picks
+        ' the save routine.
+        If ᡵᙂ = True Then
+          Me.ᡅ(Nothing, Nothing)
+        Else
+          Me.ᡄ()
+        End If
+      Catch ex As Exception
+        ' ᡪ() decides whether the failure is only shown as a message or reported through
+        ' ErrorReport followed by ᡬ().
+        If ᡪ() Then
+          Me.ᠬ(ex.Message)
+        Else
+          ᢈ(New Exception(ex.Message))
+          Dim errorDialog As New ErrorReport
+          errorDialog.ShowDialog()
+          Me.Cursor = Cursors.Default
+          ᡬ()
+
+        End If
+
+      End Try
+
+    End If
+
+  End Sub 'SaveAs_Clicked
+
+  Private Sub RewriteOnSave_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡵᙂ = ᝢᙂ.Checked
+
+  End Sub 'RewriteOnSave_Clicked
+
+
+#End Region 'File menu event handlers
+
+#Region " Edit menu event procedures "
+
+#Region " Insert "
+  Private Sub InsertSingleComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertComment", 2)
+
+  End Sub 'InsertSingleComment_Clicked
+
+  Private Sub InsertBlockComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertComment", 1)
+
+  End Sub 'InsertBlockComment_Clicked
+
+  Private Sub InsertMultipleComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertComment", 0)
+
+  End Sub 'InsertMultipleComment_Clicked
+
+#Region " Start Tag / Element """
+  Private Sub InsertOpeningElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡂᙂ = 2
+    ᡘ(Nothing, Nothing)
+
+    Me.Cursor = Cursors.Default
+
+  End Sub 'InsertOpeningElement_Clicked
+
+  Private Sub InsertSelfClosingElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡂᙂ = 1
+    ᡘ(Nothing, Nothing)
+
+    Me.Cursor = Cursors.Default
+
+  End Sub 'InsertSelfClosingElement_Clicked
+
+  Private Sub InsertClosingElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡂᙂ = 0
+    ᡘ(Nothing, Nothing)
+
+    Me.Cursor = Cursors.Default
+
+  End Sub 'InsertClosingElement_Clicked
+
+  Private Sub InsertText_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡂᙂ = 4
+    ᡘ(Nothing, Nothing)
+
+  End Sub 'InsertText_Clicked
+
+#End Region 'Start Tag
+
+  Private Sub InsertSingleCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertCDATA", 2)
+
+  End Sub 'InsertSingleCDATA_Clicked
+
+  Private Sub InsertBlockCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertCDATA", 1)
+
+  End Sub 'InsertBlockCDATA_Clicked
+
+  Private Sub InsertMultipleCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertCDATA", 0)
+
+  End Sub 'InsertMultipleCDATA_Clicked
+
+  Private Sub InsertSinglePI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertPI", 2)
+
+  End Sub 'InsertSinglePI_Clicked
+
+  Private Sub InsertBlockPI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertPI", 1)
+
+  End Sub 'InsertBlockPI_Clicked
+
+  Private Sub InsertMultiplePI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+    InsertNodeMode("InsertPI", 0)
+
+  End Sub 'InsertMultiplePI_Clicked
+
+  Private Sub InsertEntityRef_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ᡂᙂ = 7
+    Me.ᡑ()
+
+    Me.Cursor = Cursors.Default
+
+  End Sub 'InsertEntityRef_Clicked
+
+  'Inserts an empty comment, CDATA or processing instruction node in the chosen input mode.
+  Private Sub InsertNodeMode(ByVal Status As String, ByVal mode As Integer)
+    ᡂᙂ = mode
+    Dim fatal As Boolean = False
+    Try
+      Select Case Status
+        Case "InsertComment" : Me.ᡏ()
+        Case "InsertPI" : Me.gc()
+        Case "InsertCDATA" : Me.ᡒ()
+        Case Else
+      End Select
+    Catch ex As Exception
+      If ᡪ() Then
+        Me.ᠬ("Insert " & Status & ": ")
+      Else
+        ᢈ(New Exception("Insert " & Status & ":" & ex.Message))
+        Dim errorDialog As New ErrorReport
+        errorDialog.ShowDialog()
+        Me.Cursor = Cursors.Default
+        ᡬ()
+      End If
+    Finally
+      ' This block sits in Finally, so it also runs after an exception was caught above. Only fd =
+      ' -1 keeps it from marking the data dirty and adding one to both node counts.
+      If Not fd = -1 AndAlso Not fatal Then
+        DataIsDirty = True
+        totalNodeCount += 1
+        xmlNodeCount += 1
+        ᡉ(CLng(fd), 1)
+        ᢛ(True)
+        ' Index 0 is never selected and highlighted, only indexes above 0.
+        If fd >= 0 Then
+          Dim flatIndex As Integer = ᠠ(fd)
+          If flatIndex > 0 Then
+            cv.SelectedNode = DirectCast(cv.Controls(flatIndex), TalteNexTreeNode)
+            cv.SelectedNode.BackColor = Color.Cornsilk
+          End If
+
+        End If
+        ᠯ(Nothing, Nothing)
+        ' Focus goes to the third control in ផᙂ, and only when that control exists.
+        If fd >= 0 AndAlso ផᙂ.Controls.Count > 2 Then : ផᙂ.Controls(2).Focus()
+        End If
+        ' Setting fd back to -1 makes the next Finally a no-op unless an insert sets fd again.
+        ' Without it, the counts would be raised a second time.
+        fd = -1
+        fq()
+      End If
+      Me.Cursor = Cursors.Default
+    End Try
+
+  End Sub 'InsertNodeMode
+
+#End Region 'Edit menu
+
+#Region " DTD/XSD/Schema & Validation menu event procedures "
+
+  Private Sub Transform_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ' Transforming needs the whole source read into the tree and a selected node.
+    If sourceRead = False Then Return
+    If cv.SelectedNode Is Nothing Then Return
+
+    Me.ᡓ()
+
+  End Sub 'Transform_Clicked
+
+  Private Sub CreateXSDSchema_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    ' ᢄ() must run before IsTrialOver is read below.
+    If Not IsRegistered Then ᢄ() 'Recheck expiration dates.
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ' The size is shown in decimal units using integer division. 5,000,000 shows as "5 MB",
+    ' 2,500,000 as "2 MB", and 500,000 as "500 Kb".
+    If Not IsRegistered AndAlso IsTrialOver AndAlso ed > MAXBIGFILESIZE Then
+      MessageBox.Show("Not available in trial if file size exceeds " _
+      & String.Format(If(MAXBIGFILESIZE >= 1000000, "{0:N0} MB", "{0:N0} Kb") _
+      , If(MAXBIGFILESIZE >= 1000000, MAXBIGFILESIZE \ 1000000, MAXBIGFILESIZE \ 1000)) _
+      , String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Information)
+      Return
+    End If
+
+    Me.ᣳ()
+
+  End Sub 'CreateXSDSchema_Clicked
+
+  'Finds the next occurrence, or all occurrences, of the search text.
+  Private Sub FindNext_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    ' queryState is set to 1 before the guards below, so it is reset even when the method returns
+    ' early.
+    queryState = 1
+    If ᠢᙂ = True Then Return
+    If ᡃᙂ <> 2 Then Return
+
+    Me.Cursor = Cursors.WaitCursor
+
+    If textSearchString <> String.Empty Then
+
+      'Simply find the next occurrence of a text string.
+      If findAll = False Then
+
+        'Not searching past eof.
+        If currentSegment = segmentCount AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
+          MessageBox.Show("Cannot search past end of file.") : Me.Cursor = Cursors.Default : Return
+        ElseIf IsNothing(textQuery) = False AndAlso textQuery.IsEOF = True AndAlso errorGrid.Rows.Count > 1 Then
+          MessageBox.Show(textSearchString & " not found.")
+          Me.Cursor = Cursors.Default
+          Return
+        Else
+          Me.ᣥ(textSearchString, textSearchCase)
+          Me.Cursor = Cursors.Default
+          Return
+        End If
+
+        'Find all occurences of the text string.
+      ElseIf findAll = True AndAlso errorGrid.Rows.Count > 1 Then
+
+        If IsRegistered = False AndAlso IsNothing(textQuery) = False Then
+          ' The trial limit is a share of all nodes. With 10,000 nodes and a fraction of 0.25,
+          ' find-all stops once textQuery.NodeCount reaches 2,500, and the message says 25
+          ' percent. Fix truncates, so 0.333 shows as 33.
+          Dim totalNumerator As Double = totalNodeCount * maxTrialValidationFraction
+          If textQuery.NodeCount >= totalNumerator OrElse textQuery.ReaderState = ReadState.EndOfFile Then
+            ft(String.Concat("Trial version searches only the first ", CInt(Fix(maxTrialValidationFraction * 100)), " percent of the XML file."), ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Me.Cursor = Cursors.Default
+            Return
+          End If
+        End If
+
+        ' The search is complete once the reader reaches the end of file or has visited every
+        ' node.
+        If textQuery.ReaderState = ReadState.EndOfFile OrElse textQuery.NodeCount >= totalNodeCount Then
+          ft("All matches were found: double-click a hit in the list to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+          Me.Cursor = Cursors.Default
+          Return
+        End If
+
+        If findAll = True Then
+          ' The menu, toolbar and combo box are disabled while id() runs, so no other command can
+          ' start during the search. They are enabled again before queryState is checked.
+          bv.Enabled = False
+          dg.Enabled = False
+          ងᙂ.Enabled = False
+          Dim ctrList As Integer = id(ew.Count)
+          bv.Enabled = True
+          dg.Enabled = True
+          ងᙂ.Enabled = True
+
+          ' id() leaves its outcome in queryState. A value of 6 is reported as an error, 4 returns
+          ' quietly, and otherwise a positive count from id() leads to ᙲᙂ.
+          If queryState = 6 Then
+            ᢈ(New Exception("FindNext: "))
+            Dim errorDialog As New ErrorReport
+            errorDialog.ShowDialog()
+            Me.Cursor = Cursors.Default
+            Return
+          ElseIf queryState = 4 Then
+            Me.Cursor = Cursors.Default
+            Return
+          ElseIf ctrList > 0 Then
+            Me.ᙲᙂ(1, False, True)
+            Me.Cursor = Cursors.Default
+            Return
+          End If
+        End If
+      End If 'findAll
+    ElseIf String.IsNullOrEmpty(textSearchString) Then
+      ᥤ(Nothing, Nothing)
+    End If 'textSearchString
+
+    ' The progress bar is left empty with Maximum 0.
+    co.Maximum = segmentCount
+    co.Value = 0
+    co.Maximum = 0
+    co.Value = 0
+    Me.Cursor = Cursors.Default
+
+  End Sub 'FindNext_Clicked
+
+  'Infers a schema from the current XML file and saves one xsd file per namespace.
+  Private Sub SaveInferredSchema_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    If String.IsNullOrEmpty(xmlfile) Then Return
+
+    Dim basePath As String = New FileInfo(xmlfile).FullName
+    ' The extension is cut off the full path. "C:\docs\orders.xml" gives "C:\docs\orders", and the
+    ' default schema name becomes "orders.xsd".
+    basePath = basePath.Substring(0, basePath.IndexOf(New FileInfo(xmlfile).Extension))
+    Dim schemaFile As String = basePath & ".xsd"
+
+    Dim schemaDialog As New SaveFileDialog
+    schemaDialog.InitialDirectory = New FileInfo(xmlfile).DirectoryName
+    schemaDialog.FileName = New FileInfo(schemaFile).Name
+    schemaDialog.DefaultExt = ".xsd"
+    schemaDialog.CheckFileExists = False
+    schemaDialog.CheckPathExists = False
+    schemaDialog.Filter = "xsd files (*.xsd)|*.xsd|All files (*.*)|*.*"
+    schemaDialog.FilterIndex = 0
+
+    If schemaDialog.ShowDialog <> DialogResult.OK Then Return
+
+    basePath = schemaDialog.FileName
+    basePath = basePath.Substring(0, basePath.IndexOf(New FileInfo(basePath).Extension))
+    statusStrip1.Items("Schemaname").Text = "Schema "
+
+    Dim reader As XmlReader = Nothing
+    ' The set is cleared before inference. If inference fails, the check below sees Nothing and
+    ' resets the schema status.
+    schemaSet = Nothing
+    Dim inference As XmlSchemaInference
+    ' Only XmlException, XmlSchemaInferenceException and ArgumentException are caught here. Any
+    ' other exception leaves the method.
+    Try
+      reader = XmlReader.Create(xmlfile)
+      schemaSet = New XmlSchemaSet
+      inference = New XmlSchemaInference
+      schemaSet = inference.InferSchema(reader)
+    Catch ex As XmlException
+      ft("Schema not created. " & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    Catch ex As XmlSchemaInferenceException
+      ft("Schema not created. XmlSchemaInferenceException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    Catch ex As ArgumentException
+      ft("Schema not created. ArgumentException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    End Try
+
+    If schemaSet Is Nothing OrElse schemaSet.Count = 0 Then
+      statusStrip1.Items("Schemaname").Text = ""
+      xsdfile = String.Empty
+      reader.Close()
+      Return
+    End If
+
+    Dim fileList As New StringBuilder
+    Dim schemaWriter As StreamWriter = Nothing
+    Dim fileIndex As Integer = 0
+    ' One file is written per namespace. For a base of "orders", the first is orders.xsd, then
+    ' orders1.xsd, orders2.xsd and so on.
+    For Each schema As XmlSchema In schemaSet.Schemas()
+      If fileIndex = 0 Then
+        schemaFile = basePath & ".xsd"
+      Else
+        schemaFile = basePath & fileIndex.ToString & ".xsd"
+      End If
+      schemaWriter = New StreamWriter(schemaFile, False)
+      Using schemaWriter
+        schema.Write(schemaWriter)
+        schemaWriter.Close()
+        fileList.Append(Environment.NewLine & schemaFile)
+      End Using
+      fileIndex += 1
+      ' The schema whose target namespace equals the reader's NamespaceURI becomes the current
+      ' xsdfile.
+      If schema.TargetNamespace = reader.NamespaceURI Then
+        xsdfile = schemaFile
+      End If
+    Next schema
+    reader.Close()
+
+    ' If no schema matched, the name picked in the dialog is used.
+    If xsdfile = String.Empty Then
+      xsdfile = schemaDialog.FileName
+    End If
+
+    ft(schemaSet.Count.ToString & " schema sile(s) created, added to a SchemaSet and ready for validation. One for each namespace" & fileList.ToString, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+    statusStrip1.Items("Schemaname").Text = "Schema " & New FileInfo(xsdfile).Name
+    statusStrip1.Items("Schemaname").ToolTipText = "SchemaSet:" & Environment.NewLine & fileList.ToString.Trim
+
+  End Sub 'SaveInferredSchema_Clicked
+
+  Private Sub ClearSchema_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    statusStrip1.Items("Schemaname").Text = ""
+    schemaSet = Nothing
+    xsdfile = String.Empty
+    errorGrid.Rows.Clear()
+    errorGrid.Columns(0).HeaderText = "Messages"
+
+  End Sub 'ClearSchema_Clicked
+
+  'Adds a schema file to the SchemaSet, or selects a DTD file.
+  Private Sub AddSchema_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    Dim failed As Boolean = False
+    ' The Recent folder counts as having no directory, so ᠤ() is tried first and Recent is only a
+    ' fallback.
+    If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
+      recentDirectory = ᠤ()
+      If String.IsNullOrEmpty(recentDirectory) Then
+        recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
+      End If
+    End If
+
+    Dim openDialog As New OpenFileDialog
+    openDialog.InitialDirectory = recentDirectory
+    openDialog.Filter = "xsd files (*.xsd)|*.xsd|All files (*.*)|*.*"
+    openDialog.RestoreDirectory = True
+    openDialog.CheckFileExists = True
+
+    If openDialog.ShowDialog = DialogResult.OK Then
+
+      ' A DTD and a schema set are exclusive. Choosing a DTD drops every loaded schema, and
+      ' xsdfile then holds the DTD path.
+      If openDialog.FileName.ToUpper.EndsWith(".DTD") Then
+        schemaSet = Nothing
+        xsdfile = openDialog.FileName
+        statusStrip1.Items("Schemaname").Text = "DTD: " & New FileInfo(xsdfile).Name
+        statusStrip1.Items("Schemaname").ToolTipText = xsdfile
+        Return
+      End If
+
+      ' Schemas build up across calls. The set is only created when none exists, and only the DTD
+      ' branch or ClearSchema empties it.
+      If schemaSet Is Nothing Then schemaSet = New XmlSchemaSet
+
+      Dim message As String
+      Try
+        For Each existing As XmlSchema In schemaSet.Schemas()
+          If existing.SourceUri.Replace("/", "\").Contains(openDialog.FileName) Then
+            MessageBox.Show("SchemaSet already contains " & openDialog.FileName)
+            Return
+          End If
+        Next existing
+        ' Passing Nothing as the namespace makes XmlSchemaSet use the targetNamespace declared in
+        ' the schema file.
+        schemaSet.Add(Nothing, openDialog.FileName)
+      Catch ex As XmlSchemaException
+        message = ex.Message
+        If ex.LineNumber > 0 Then
+          message = message & Environment.NewLine & "Line " & ex.LineNumber.ToString
+        End If
+        If ex.LinePosition > 0 Then
+          message = message & "; position " & ex.LinePosition.ToString
+        End If
+        ft(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        failed = True
+      Catch ex As XmlException
+        ' A DTD-related XmlException returns without setting failed, so xsdfile and the status
+        ' text keep their previous values.
+        If ex.Message.Contains("DTD") Then
+          ft("Do not select a schema for DTD validation.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+          Return
+        End If
+        ft("Schema is not well-formed." & Environment.NewLine & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        failed = True
+      Catch ex As ArgumentNullException
+        ft(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        failed = True
+      End Try
+
+      ' On failure, xsdfile and the status text stay as they were. The set may still hold schemas
+      ' added earlier.
+      If Not failed Then
+        xsdfile = openDialog.FileName
+        Dim sourceList As New StringBuilder
+        For Each loaded As XmlSchema In schemaSet.Schemas()
+          sourceList.Append(Environment.NewLine & loaded.SourceUri)
+        Next loaded
+        statusStrip1.Items("Schemaname").Text = "Schema " & New FileInfo(xsdfile).Name
+        statusStrip1.Items("Schemaname").ToolTipText = "SchemaSet:" & Environment.NewLine & sourceList.ToString.Trim
+      End If
+    End If
+
+  End Sub 'AddSchema_Clicked
+
+
+#End Region 'Tools menu event procedures
+
+#Region " Errors - error grid event procedures "
+
+  Private Sub DataGridError_CellEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+
+    ' Going to a row's Tag only happens after a validation, find or XPath query has filled the
+    ' grid.
+    If validateNodeCount > 0 OrElse findAllCount > 0 OrElse textSearchString <> String.Empty OrElse XPathExpr <> String.Empty Then
+      If errorGrid.Rows.Count > 0 Then
+        If errorGrid.CurrentRow.Tag IsNot Nothing Then
+          Try
+            ᣤ(errorGrid.CurrentRow.Tag.ToString)
+          Catch ex As Exception
+            errorTrace = ex.Message & Environment.NewLine
+
+            Me.ᠬ("Error positioning query result.")
+          End Try
+        End If
+      End If
+    End If
+
+  End Sub 'DataGridError_CellEnter 'Tag starts empty, used in Validation - select a row, go to the line number it refers to. 
+
+  Private Sub ErrorGrid_CurrentCellChanged(ByVal sender As Object, ByVal e As EventArgs)
+
+    If validateNodeCount > 0 AndAlso findAll = False Then
+      ' The header shows a 1-based position. For row index 2 of 12 rows it reads "Messages (3 /
+      ' 12)".
+      errorGrid.Columns(0).HeaderText = "Messages (" & (CStr((errorGrid.CurrentCell.RowIndex + 1)) & " / " & Convert.ToString(errorGrid.Rows.Count)) & ")"
+    End If
+
+  End Sub 'ErrorGrid_CurrentCellChanged
+
+  Private Sub ErrorGrid_RowEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+
+    ' The first cell must not be empty, so the placeholder rows left by Clear do not get a row
+    ' count in the header.
+    If validateNodeCount > 0 AndAlso findAll = False AndAlso errorGrid.Rows.Count > 0 AndAlso Convert.ToString(errorGrid.Rows(0).Cells(0).Value) <> "" Then
+      errorGrid.Columns(0).HeaderText = "Messages (" & (CStr((errorGrid.CurrentCell.RowIndex + 1)) & " / " & Convert.ToString(errorGrid.Rows.Count)) & ")"
+
+    End If
+
+  End Sub 'ErrorGrid_RowEnter
+
+  'Rightmouse error grid menu: Save, clear, copy an error message.
+  Private Sub ErrorGridContextMenu_ItemClick(ByVal sender As Object, ByVal e As EventArgs)
+
+    If sender.ToString = "Copy" Then
+      fu()
+
+    ElseIf sender.ToString = "Go To" Then
+      If (validateNodeCount > 0 OrElse findAllCount > 0 OrElse textSearchString <> String.Empty) _
+        AndAlso errorGrid.Rows.Count > 0 Then
+        If errorGrid.CurrentRow.Tag IsNot Nothing Then
+          ᣤ(errorGrid.CurrentRow.Tag.ToString)
+        End If
+      End If
+
+    ElseIf sender.ToString = "SaveAll" Then
+      ' Saving requires a loaded file and a validation that has run.
+      If String.IsNullOrEmpty(xmlfile) OrElse validateNodeCount = 0 Then Return
+      Dim myFileDialog As New SaveFileDialog
+      myFileDialog.InitialDirectory = New FileInfo(xmlfile).DirectoryName
+      myFileDialog.DefaultExt = ".txt"
+      myFileDialog.CheckFileExists = False
+      myFileDialog.CheckPathExists = True
+      myFileDialog.Filter = "text files (*.txt)|*.txt|All files (*.*)|*.*"
+      myFileDialog.FilterIndex = 0
+
+      If myFileDialog.ShowDialog = DialogResult.OK Then
+        Using errSr As New StreamWriter(myFileDialog.FileName, False)
+          For Each errdgr As DataGridViewRow In errorGrid.Rows
+            errSr.WriteLine(errdgr.Cells(0).Value.ToString)
+          Next errdgr
+          errSr.Close()
+        End Using
+      End If
+
+    ElseIf sender.ToString = "Clear" Then
+      errorGrid.Rows.Clear()
+      errorGrid.Columns(0).HeaderText = "Messages"
+      ' Clear leaves two empty rows instead of none. FindNext tests errorGrid.Rows.Count > 1, and
+      ' these two rows satisfy that test.
+      errorGrid.Rows.Add(New String() {""}) 'Kludge.  
+      errorGrid.Rows.Add(New String() {""})
+
+    End If
+
+  End Sub 'ErrorGridContextMenu_ItemClick
+
+#End Region 'Error grid procedures
+
+#Region " TextBox menu copy/cut/paste events "
+  'Right mouse menu copy/cut and paste for text box currently on top.
+  Private Sub CutCopyPaste_Clicked(ByVal sender As Object, ByVal e As EventArgs)
+
+    ' hy() gives the index in ផᙂ of the text box that is on top. Every step below relies on that
+    ' control being a RichTextBox.
+    Dim str As String = CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText
+    Dim wholeStr As String = CType(ផᙂ.Controls(hy()), RichTextBox).Text
+    Try
+      Select Case sender.ToString
+        Case "Copy"
+          Try
+            ' Copy returns if the clipboard throws ExternalException. Cut catches the same
+            ' exception but still goes on to change the text.
+            Clipboard.Clear() : Thread.Sleep(500)
+            Clipboard.SetText(CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
+          Catch ex As ExternalException : Return
+          End Try
+
+        Case "Cut"
+          Try
+            Clipboard.Clear() : Thread.Sleep(500)
+            Clipboard.SetText(CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
+          Catch ex As ExternalException
+          End Try
+          CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Replace(str, String.Empty)
+
+        Case "Paste"
+          Dim pos As Integer = CType(ផᙂ.Controls(hy()), RichTextBox).SelectionStart
+          ' With no selection, the clipboard text goes in at the caret. Pasting "X" at position 3
+          ' of "abcdef" gives "abcXdef".
+          Dim pasted As String = Clipboard.GetText(TextDataFormat.Text)
+          If CType(ផᙂ.Controls(hy()), RichTextBox).SelectionLength = 0 Then
+            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Insert(pos, pasted)
+          Else
+            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Replace(str, pasted)
+
+          End If
+
+        Case Else : Return
+      End Select
+
+    Catch ex As ArgumentNullException 'Do nothing.
+    End Try
+
+  End Sub 'CutCopyPaste_Clicked
+
+
+  Private Sub TreeContextMenu_ItemClick(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    Select Case sender.ToString
+      Case "Copy" : ᡵ(Nothing, Nothing)
+      Case "Cut"
+        If Not cv.Controls.Count <= 0 AndAlso cv.SelectedNode IsNot Nothing _
+        AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
+          ᡠ(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        End If
+      ' Passing Nothing as sender keeps SaveAs_Clicked from overwriting errorTrace.
+      Case "Paste" : SaveAs_Clicked(Nothing, Nothing)
+      Case "Copy Path" : ᤎ()
+      Case Else
+    End Select
+
+  End Sub 'TreeContextMenu_ItemClick
+
+#End Region 'Context menus on Text Box, Treeview and Error Grid
+
+#End Region 'Code and event procedures
+
+
+ End Class 'Form1 class
+
+#End Region 'Main form class

@@ -1,0 +1,751 @@
+Imports System.IO
+Imports System.Text
+
+Partial Public Class Form1
+    Inherits Form
+
+    Dim cc As ToolStripMenuItem
+    Dim cd As ToolStripMenuItem
+
+    Dim គᙂ As SplitContainer
+    Dim cu As SplitContainer
+    Dim ex As ContextMenuStrip
+    Dim ᠾᙂ As ToolStripMenuItem
+    Dim ey As ToolStripMenuItem
+    Dim ez As ToolStripMenuItem
+    Dim fb As ContextMenuStrip
+    Dim ff As Boolean
+    Dim ᠡᙂ As Integer
+    Dim ᠣᙂ As Integer
+
+
+    Dim ᠯᙂ As TalteNexTreeNode
+
+    Dim ᡇᙂ As Integer
+
+    Private Shared eb As String
+    Private Shared ec As Integer
+    Friend Shared textSearchXmlNodes As TalteNex.Form1.XmlNodes
+    Friend Shared TalteNexTreeNodeFont As System.Drawing.Font
+
+    Private Sub ClearMessages_Click(sender As Object, e As EventArgs)
+        If sender IsNot Nothing Then
+            errorTrace = sender.ToString()
+        End If
+        ' A Tag on the first grid row marks the grid as holding validation results. Clearing them
+        ' needs confirmation and resets validateNodeCount.
+        If validateNodeCount > 0 AndAlso errorGrid.Rows.Count > 0 AndAlso errorGrid.Rows(0).Tag IsNot Nothing Then
+            Dim result As DialogResult = MessageBox.Show("Validation messages will be cleared. OK to proceed?", "", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
+            If result = DialogResult.No Then
+                Return
+            End If
+            validateNodeCount = 0
+        End If
+        ᣳ()
+        ឪᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
+    End Sub
+
+    Private Sub Find_Click(sender As Object, e As EventArgs)
+        If sender IsNot Nothing Then
+            errorTrace = sender.ToString()
+        End If
+        If ᠢᙂ Then
+            Return
+        End If
+        If ᡃᙂ <> 2 Then
+            Return
+        End If
+        If Not IsRegistered Then
+            ᢄ()
+        End If
+        Dim result As DialogResult
+        ' Answering No keeps the validation messages and cancels the search.
+        If validateNodeCount > 0 AndAlso errorGrid.Rows.Count > 0 AndAlso errorGrid.Rows(0).Tag IsNot Nothing Then
+            result = MessageBox.Show("Validation messages will be cleared. OK to proceed?", "", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
+            If result = System.Windows.Forms.DialogResult.No Then
+                Return
+            End If
+        End If
+        If validateNodeCount > 0 AndAlso errorGrid.Rows.Count > 0 Then
+            ᥘ()
+        End If
+        findAll = False
+        textSearchPathNumber = -1
+        textReplaceString = String.Empty
+        Dim searchDialog As New SearchDlg()
+        Dim dialogResult As DialogResult = searchDialog.ShowDialog()
+        If dialogResult = DialogResult.OK Then
+            queryState = 1
+            ' textSearchPathNumber -1 means search the whole document. A failed path lookup also
+            ' returns -1, so the search is aborted here instead of silently widening to the whole
+            ' file.
+            If Not String.IsNullOrEmpty(textSearchPath) Then
+                textSearchPathNumber = ᠳ()
+                If textSearchPathNumber = -1 Then
+                    MessageBox.Show("Unable to locate the specified path.", "", MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    Return
+                End If
+            Else
+                textSearchPathNumber = -1
+            End If
+            ' Items 2 and 3 are "SaveAll" and "Clear", in the order added in Form1_Load; they are
+            ' hidden while searching.
+            errorGrid.ContextMenuStrip.Items(2).Visible = False
+            errorGrid.ContextMenuStrip.Items(3).Visible = False
+            errorGrid.Rows.Clear()
+            errorGrid.Columns(0).HeaderText = "Searching..."
+            errorGrid.Columns(0).HeaderCell.ToolTipText = "Double-click to go to selected item."
+            errorGrid.Rows.Add(New String() {""})
+            ᤀ()
+            Me.Cursor = Cursors.WaitCursor
+            textSearchPosition = 0
+            តᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
+            ᣥ(textSearchString, textSearchCase)
+            Me.Cursor = Cursors.Default
+        End If
+    End Sub
+
+    Private Sub EditDeclaration_Click(sender As Object, e As EventArgs)
+        If cv.SelectedNode Is Nothing Then
+            Return
+        End If
+        Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim nodeType As String = getnodeType(key)
+        If nodeType <> "XmlDeclaration" Then
+            MessageBox.Show("The selected node must be XmlDeclaration.")
+            Return
+        End If
+        ᡑ()
+    End Sub
+
+    ''' <summary>
+    ''' Loads one segment's lines into list and returns how many were read. An empty file name in
+    ''' storage(segment, 0) means the segment has not been swapped out yet, so its lines are read
+    ''' from xmlfile. The read runs from this segment's start offset to the next segment's start
+    ''' offset. The last segment (segment = segmentCount) gets endPosition = startPosition.
+    ''' </summary>
+    Private Function LoadSegmentList(ByRef list As ListBox, segment As Integer) As Integer
+        Dim fileName As String = storage(segment, 0)
+        Dim startPosition As Long = 0
+        Dim endPosition As Long = 0
+        Dim count As Integer = 0
+        If String.IsNullOrEmpty(fileName) Then
+            startPosition = Convert.ToInt64(storage(segment, 1))
+            If segment < segmentCount Then
+                endPosition = Convert.ToInt64(storage(segment + 1, 1))
+            Else
+                endPosition = startPosition
+            End If
+            Dim startLine As Integer = Convert.ToInt32(storage(segment, 2))
+            Dim endLine As Integer = Convert.ToInt32(storage(segment, 3))
+            ' Placeholder line, removed again only when count > 0; when nothing is loaded the list
+            ' is left holding just this item.
+            list.Items.Add("xx")
+            ' For UTF-16 sources, the first segment's end offset is moved one byte further, and
+            ' only when more segments follow. The test is reference equality, so it matches only
+            ' the shared Encoding.Unicode instance, not another UnicodeEncoding object.
+            If segment = 0 AndAlso segment < segmentCount AndAlso enc Is Encoding.Unicode Then
+                endPosition += 1
+            End If
+            errorTrace = "LoadTempList "
+            Using stream As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
+                count = ᠫᙂ.LoadBufferFromSource(enc, stream, list, startPosition, endPosition, startLine, endLine)
+                stream.Close()
+                stream.Dispose()
+            End Using
+            If count > 0 Then
+                list.Items.RemoveAt(0)
+            End If
+        Else
+            count = ᢞ(fileName, list)
+        End If
+        Return count
+    End Function
+
+    ''' <summary>
+    ''' Always works on the last segment (segmentCount), not currentSegment. It edits the last line
+    ''' of the EndElement with this key and returns False when the segment is empty or no such line
+    ''' exists. The "&amp;" on both sides stop key 42 ("&amp;v=42&amp;") from matching
+    ''' "&amp;v=142&amp;" or "&amp;v=420&amp;".
+    ''' </summary>
+    Private Function ReplaceInLastSegment(key As Integer, oldText As String, newText As String) As Boolean
+        Dim result As Boolean = True
+        Dim segment As Integer = segmentCount
+        Dim fileName As String = storage(segment, 0)
+        Dim list As New ListBox()
+        Dim count As Integer = LoadSegmentList(list, segment)
+        If count <= 0 Then
+            Return False
+        End If
+        Dim index As Integer = list.Items.Count - 1
+        Dim keyText As String = "&v=" & key.ToString() & "&"
+        Do While index >= 0
+            If list.Items(index).ToString().Contains(keyText) AndAlso list.Items(index).ToString().Contains("&nodetype=EndElement&") Then
+                Exit Do
+            End If
+            index -= 1
+        Loop
+        If index < 0 Then
+            Return False
+        End If
+        Dim line As String = list.Items(index).ToString()
+        ' Every occurrence of oldText in that one line is replaced.
+        line = line.Replace(oldText, newText)
+        list.Items(index) = line
+        Dim savedSegment As Integer = currentSegment
+        ' An unswapped segment is given a swap file name here, so after the write it is read from
+        ' that file instead of the source.
+        If String.IsNullOrEmpty(fileName) Then
+            fileName = SwapFileName(segment)
+        End If
+        ' currentSegment points at the written segment only for the duration of the write and is
+        ' restored right after.
+        currentSegment = segment
+        ᢝ(fileName, 0, list)
+        currentSegment = savedSegment
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Acts on the focused panel control whose Tag starts with "Attribute"; the old name is the Tag
+    ''' text after its first ":". An empty new name, or one equal to the old name after trimming,
+    ''' leaves the line unchanged.
+    ''' </summary>
+    Private Sub RenameAttribute_Click(sender As Object, e As EventArgs)
+        If sender IsNot Nothing Then
+            errorTrace = sender.ToString()
+        End If
+        If getnodeType(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
+            Return
+        End If
+        Dim i As Integer = 0
+        Do While i < ផᙂ.Controls.Count
+            If ផᙂ.Controls(i).Focused AndAlso ផᙂ.Controls(i).Tag.ToString().StartsWith("Attribute") Then
+                Try
+                    Dim box As RichTextBox = DirectCast(ផᙂ.Controls(i), RichTextBox)
+                    Dim oldName As String = box.Tag.ToString().Substring(box.Tag.ToString().IndexOf(":") + 1)
+                    Dim newName As String = ᙫᙂ("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+                    If String.IsNullOrEmpty(newName) OrElse oldName.Trim() = newName.Trim() Then
+                        Exit Do
+                    End If
+                    ' The new name is accepted only if it parses as an element name inside a small
+                    ' test document, e.g. "<root><key/></root>".
+                    Dim testXml As String = "<root><" & newName & "/></root>"
+                    If Not ᡈ(testXml, False) Then
+                        Exit Do
+                    End If
+                    Dim listIndex As Integer = DirectCast(ផᙂ.Tag, Integer)
+                    Dim line As String = topList.Items(listIndex).ToString()
+                    Dim attributeText As String = String.Empty
+                    ' The attribute is located in the raw line as "name=" first, then as "name "
+                    ' (whitespace before the "=").
+                    If line.IndexOf(oldName & "=") >= 0 Then
+                        attributeText = line.Substring(line.IndexOf(oldName & "="))
+                    ElseIf line.IndexOf(oldName & " ") >= 0 Then
+                        attributeText = line.Substring(line.IndexOf(oldName & " "))
+                    End If
+                    If String.IsNullOrEmpty(attributeText) Then
+                        Exit Do
+                    End If
+                    Dim nextText As String = String.Empty
+                    If ផᙂ.Controls.Count >= i + 2 Then
+                        If ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Attribute") Then
+                            nextText = ផᙂ.Controls(i + 1).Text.Substring(2).Trim()
+                        ElseIf ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Text") Then
+                            nextText = ផᙂ.Controls(i + 2).Text
+                            nextText = ContractEntities(nextText)
+                        End If
+                    End If
+                    Dim cutIndex As Integer
+                    ' The attribute text is cut where the next value begins, else at "/>" or ">".
+                    ' The new text is the new name plus everything after the old name, e.g. id="1"
+                    ' becomes key="1".
+                    If Not String.IsNullOrEmpty(nextText) Then
+                        cutIndex = attributeText.IndexOf(nextText)
+                        If cutIndex = -1 Then
+                            cutIndex = attributeText.IndexOf(">")
+                        End If
+                        attributeText = attributeText.Substring(0, cutIndex)
+                    ElseIf attributeText.Contains("/>") Then
+                        attributeText = attributeText.Substring(0, attributeText.IndexOf("/>"))
+                    ElseIf attributeText.Contains(">") Then
+                        attributeText = attributeText.Substring(0, attributeText.IndexOf(">"))
+                    End If
+                    Dim newAttributeText As String = newName.Trim() & attributeText.Substring(attributeText.IndexOf(oldName) + oldName.Length)
+                    line = line.Replace(attributeText, newAttributeText)
+                    topList.Items(listIndex) = line
+                    ' If ᡥ returns an empty string, the node text falls back to the plain ᤄ
+                    ' result.
+                    Dim nodeText As String = ᤄ(listIndex)
+                    nodeText = ᡥ(nodeText, listIndex)
+                    If nodeText = String.Empty Then
+                        nodeText = ᤄ(listIndex)
+                    End If
+                    ᠯᙂ.Text = nodeText
+                    ᡤ(listIndex, ᠯᙂ)
+                    DataIsDirty = True
+                    ᠯ(Nothing, Nothing)
+                Catch exc As IndexOutOfRangeException
+                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                Catch exc As ArgumentOutOfRangeException
+                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                Catch exc As NullReferenceException
+                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                Catch exc As KeyNotFoundException
+                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                End Try
+            End If
+            i += 1
+        Loop
+    End Sub
+
+    Private Sub RunAction_Click(sender As Object, e As EventArgs)
+        If sender IsNot Nothing Then
+            errorTrace = sender.ToString()
+        End If
+        Try
+            ᢚ()
+        Catch exc As IndexOutOfRangeException
+            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+        Catch exc As ArgumentOutOfRangeException
+            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+        Catch exc As NullReferenceException
+            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+        Catch exc As KeyNotFoundException
+            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+        End Try
+    End Sub
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs)
+        If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
+            Application.Exit()
+        End If
+        Dim trialForm As FormTrial
+        Dim introForm As Intro
+        Dim introResult As DialogResult
+        Dim exitForm As FormExit
+        Dim textCopyItem, textCutItem, textPasteItem, gridCopyItem, gridGoToItem, gridSaveItem, gridClearItem As ToolStripMenuItem
+        Dim gridMenu As ContextMenuStrip
+        Try
+            AddHandler Me.Resize, AddressOf ᙚᙂ
+            fn()
+            If ᠣ(False) Then
+                IsTrialOver = True
+            End If
+            SetFolderPermission(licenseFolder)
+            SetFolderPermission(licenseFolder & "\GarnolorTemp")
+            SetFolderPermission(LocalAppDataFolder)
+            ' Once an unregistered trial has expired, both file size limits drop to 500000.
+            If IsTrialOver AndAlso Not IsRegistered Then
+                trialForm = New FormTrial()
+                trialForm.ShowDialog()
+                MAXBIGFILESIZE = 500000
+                MAXFILESIZE = 500000
+            End If
+            Size = New Size(703, 504)
+            ' Window bounds saved as "left,top,width,height", e.g. "100,50,703,504", plus the
+            ' window state in ec; Form1_Shown parses them back.
+            eb = Me.Bounds.Left.ToString() & "," & Me.Bounds.Top.ToString() & "," & Me.Bounds.Width.ToString() & "," & Me.Bounds.Height.ToString()
+            ec = CInt(WindowState)
+            ᠡ()
+            If Not IsRegistered Then
+                GetWindowsVersion()
+                If showIntro Then
+                    introForm = New Intro()
+                    introResult = introForm.ShowDialog()
+                    If introResult = DialogResult.Ignore Then
+                        exitForm = New FormExit()
+                        exitForm.ShowDialog()
+                        Application.Exit()
+                        Return
+                    End If
+                End If
+            End If
+        Catch exc As Exception
+            ' Setup failures are only shown; the menu and grid setup below still runs.
+            If Not Directory.Exists(tempFolder) Then
+                MessageBox.Show("Unable to create required temporary folder: " & tempFolder & Environment.NewLine & exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Else
+                MessageBox.Show(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            End If
+        End Try
+        XpathItems = New ListBox()
+        ᠥ()
+        statusStrip1.CanOverflow = True
+        StartPosition = FormStartPosition.CenterScreen
+        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ho))
+        ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf ho))
+        ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf ho))
+        fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf ho))
+        ex = New ContextMenuStrip()
+        ex.Items.Add(ᠾᙂ)
+        ex.Items.Add(ey)
+        ex.Items.Add(ez)
+        ex.Items.Add(fa)
+        textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hn))
+        textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf hn))
+        textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf hn))
+        fb = New ContextMenuStrip()
+        fb.Items.Add(textCopyItem)
+        fb.Items.Add(textCutItem)
+        fb.Items.Add(textPasteItem)
+        ᡛ(True)
+        errorGrid.Width = Me.Width
+        errorGrid.Columns.Add("", "")
+        errorGrid.Columns(1).Visible = False
+        errorGrid.Rows.Add(New String() {""})
+        errorGrid.Rows.Add(New String() {""})
+        AddHandler គᙂ.Panel1.Resize, AddressOf ᙍᙂ
+        gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hm))
+        gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf hm))
+        gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf hm))
+        gridClearItem = New ToolStripMenuItem("Clear", Nothing, New EventHandler(AddressOf hm))
+        ' Menu order is relied on by index elsewhere: 0 Copy, 1 Go To, 2 SaveAll, 3 Clear.
+        gridMenu = New ContextMenuStrip()
+        gridMenu.Items.Add(gridCopyItem)
+        gridMenu.Items.Add(gridGoToItem)
+        gridMenu.Items.Add(gridSaveItem)
+        gridMenu.Items.Add(gridClearItem)
+        errorGrid.ContextMenuStrip = gridMenu
+        errorGrid.Columns(0).HeaderText = "Messages"
+        gridCopyItem.ToolTipText = "Copy selected item to the clipboard."
+        gridGoToItem.ToolTipText = "Go to the selected item."
+        gridSaveItem.ToolTipText = "Save all messages to a file"
+        gridClearItem.ToolTipText = "Clear all items."
+        cv.Height = cu.SplitterDistance
+        cv.TabIndex = 0
+        AddHandler cv.MouseWheel, AddressOf Tree_MouseWheel
+        ᠡᙂ = cv.VisibleCount
+        ឡᙂ.Maximum = 0
+        cw.Maximum = 10
+        ᡇᙂ = ᠾ()
+        textSearchXmlNodes.Text = True
+        TalteNexTreeNodeFont = New Font("Courier New", fontSize, FontStyle.Regular)
+    End Sub
+
+    Private Sub Form1_Shown(sender As Object, e As EventArgs)
+        If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
+            Return
+        End If
+        Try
+            ' Bounds are applied only when exactly four non-empty parts exist, and each part is
+            ' applied on its own if it parses. The window state is restored whenever eb contains a
+            ' comma. Any exception is ignored.
+            If eb.Contains(",") Then
+                Dim parts As String() = eb.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                If parts.Length = 4 Then
+                    Dim value As Integer = 0
+                    If Integer.TryParse(parts(0), value) Then
+                        Me.Left = value
+                    End If
+                    If Integer.TryParse(parts(1), value) Then
+                        Me.Top = value
+                    End If
+                    If Integer.TryParse(parts(2), value) Then
+                        Me.Width = value
+                    End If
+                    If Integer.TryParse(parts(3), value) Then
+                        Me.Height = value
+                    End If
+                End If
+                WindowState = CType(ec, FormWindowState)
+            End If
+        Catch
+        End Try
+        If Not IsTrialOver Then
+            Me.Text = Application.ProductName & " " & Application.ProductVersion & "     " & maxTrialDays.ToString() & " Day Trial: for evaluation use only. "
+        Else
+            Me.Text = Application.ProductName & " " & Application.ProductVersion & " " & maxTrialDays.ToString() & " Day Trial period has expired. Features are limited."
+        End If
+        ' A Nothing string compares equal to String.Empty in Visual Basic, so an unset xmlfile
+        ' also skips opening a file.
+        If xmlfile <> String.Empty Then
+            ᠮᙂ = xmlfile
+            Try
+                ' On SecurityException recentDirectory keeps its previous value.
+                recentDirectory = New FileInfo(xmlfile).DirectoryName
+            Catch securityError As System.Security.SecurityException
+            End Try
+            gd()
+            Return
+        End If
+        If cv.Controls.Count = 0 Then
+            ងᙂ.Focus()
+            ងᙂ.SelectionStart = 0
+            ងᙂ.SelectionLength = 0
+        End If
+    End Sub
+
+    Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
+        Try
+            If DataIsDirty AndAlso sourceRead Then
+                Dim result As DialogResult = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+                If result = DialogResult.Yes Then
+                    ' Saving goes through ᡩ when the tree is visible, otherwise through ᤚ.
+                    If cv.Visible Then
+                        ᡩ(Nothing, Nothing)
+                    Else
+                        ᤚ(Nothing, Nothing)
+                    End If
+                ElseIf result = DialogResult.Cancel Then
+                    e.Cancel = True
+                    Return
+                End If
+            End If
+            ' ᙊ runs even when the close is cancelled here. Exceptions are swallowed, so the close
+            ' proceeds unless e.Cancel was already set.
+            If Not ᡖ() Then
+                e.Cancel = True
+            End If
+            ᙊ()
+        Catch exc As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Blocks the UI thread for 10 seconds. The single DoEvents call lets the form paint first, and
+    ''' no input is processed during the sleep.
+    ''' </summary>
+    Private Sub ShowTimedMessage(message As String)
+        Dim messageForm As New Form()
+        messageForm.ControlBox = False
+        messageForm.Text = "TalteNex"
+        messageForm.Width = 500
+        Dim box As New TextBox()
+        messageForm.Controls.Add(box)
+        box.ReadOnly = True
+        box.Multiline = True
+        ' MaxLength limits typing only, not the assigned Text.
+        box.MaxLength = 500
+        box.Height = 100
+        box.Width = 450
+        box.Top = 100
+        box.Left = 25
+        box.Font = New Font("Tahoma", 10.0F, FontStyle.Bold)
+        box.Text = message
+        box.Select(0, 0)
+        messageForm.Show()
+        Application.DoEvents()
+        System.Threading.Thread.Sleep(10000)
+        messageForm.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Any registry failure leaves WindowsVersion unchanged, and the key is always closed.
+    ''' </summary>
+    Private Function GetWindowsVersion() As String
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
+        Try
+            Try
+                key = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion", False)
+                WindowsVersion = DirectCast(key.GetValue("ProductName"), String)
+            Catch exc As Exception
+            End Try
+        Finally
+            If key IsNot Nothing Then
+                key.Close()
+            End If
+        End Try
+        Return WindowsVersion
+    End Function
+
+    ''' <summary>
+    ''' Returns cv.Controls.Count, never -1, when control is not among cv.Controls.
+    ''' </summary>
+    Private Function IndexOfControl(control As Object) As Integer
+        Dim index As Integer = -1
+        index = 0
+        Do While index < cv.Controls.Count
+            If cv.Controls(index) Is control Then
+                Exit Do
+            End If
+            index += 1
+        Loop
+        Return index
+    End Function
+
+    Private Sub ToggleExpand_Click(sender As Object, e As EventArgs)
+        If Not sourceRead Then
+            Return
+        End If
+        Dim index As Integer = IndexOfControl(sender)
+        If index < 0 Then
+            Return
+        End If
+        ' Wait cursor only for large buffers, e.g. with bufferSize 1000, above 2000 lines.
+        If topList.Items.Count > bufferSize * 2 Then
+            Me.Cursor = Cursors.WaitCursor
+        End If
+        Dim key As Integer = 0
+        ' For an unknown sender the index equals Controls.Count, so the lookup throws and key
+        ' becomes -1, which ends the method below.
+        Try
+            If sender.GetType().Name = "ExpandButton" Then
+                key = DirectCast(cv.Controls(index), ExpandButton).linkedXmlKey
+            ElseIf sender.GetType().Name = "TalteNexTreeNode" Then
+                key = DirectCast(cv.Controls(index), TalteNexTreeNode).linkedXmlKey
+            End If
+        Catch exc As Exception
+            key = -1
+        End Try
+        If key < 0 OrElse key >= topList.Items.Count Then
+            Return
+        End If
+        If ExpandedState(key) Then
+            If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
+                fl = False
+                ᠪᙂ.Items.Clear()
+                ᠪᙂ.Items.Add(key)
+                Dim line As String = topList.Items(key).ToString()
+                ' The tag is appended without a leading "&", so the line must already end in "&"
+                ' for the later "&ets=" test to find it. For example "...&v=0&" becomes
+                ' "...&v=0&ets=3&". It is added once, for the document element in segment 0 only.
+                If Not line.Contains("&ets=") Then
+                    line = line & "ets=" & segmentCount.ToString() & "&"
+                    topList.Items(key) = line
+                End If
+            End If
+            eo = False
+            eo = ᣘ(key, False)
+            If eo AndAlso ᤃ(key) = 1 AndAlso segmentCount > 0 AndAlso DEChildCount = 1 Then
+                ep = False
+            Else
+                ep = True
+            End If
+            ᣅ(key, False)
+            ' collapsedKey holds the collapsed key only while ᢡ runs and is -1 at all other times.
+            collapsedKey = key
+            ᠨᙂ = False
+            ᢡ(1, Keys.Next, key)
+            collapsedKey = -1
+        Else
+            If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
+                fl = True
+            End If
+            ᢦ(key, ᢢ(key))
+            ᣅ(key, True)
+            eo = False
+            ᣘ(key, True)
+            eo = True
+            ep = False
+            collapsedKey = -1
+            cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
+            ' Swap files are written after the expand and before the tree is repaged.
+            WriteSegmentSwapFiles(2, topList)
+            ᠨᙂ = False
+            ᢡ(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+        End If
+        index = ᠠ(key)
+        If index >= 0 And index < cv.Controls.Count Then
+            cv.SelectedNode = DirectCast(cv.Controls(index), RichTextBox)
+        Else
+            cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
+        End If
+        ᠯ(Nothing, Nothing)
+        ᠣᙂ = ᣀ() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
+        ' clamped first.
+        If ᠣᙂ > ឡᙂ.Maximum Then
+            ᠣᙂ = ឡᙂ.Maximum
+        End If
+        ឡᙂ.Value = ᠣᙂ
+        fq()
+        Me.Cursor = Cursors.Default
+    End Sub
+
+    Private Sub EditMenu_Opened(sender As Object, e As EventArgs)
+        ' KeyPreview lets the form see the Ctrl+C, Ctrl+V and Ctrl+X shortcuts before the focused
+        ' control does.
+        KeyPreview = True
+        cc.ShortcutKeys = Keys.C Or Keys.Control
+        cf.ShortcutKeys = Keys.V Or Keys.Control
+        cd.ShortcutKeys = Keys.X Or Keys.Control
+    End Sub
+
+    Private Sub Tree_Enter(sender As Object, e As EventArgs)
+        If cv.SelectedNode IsNot Nothing Then
+            cv.SelectedNode.BackColor = Color.Cornsilk
+        End If
+    End Sub
+
+    Private Sub Tree_MouseWheel(sender As Object, e As MouseEventArgs)
+        If cv.Controls.Count = 0 Then
+            Return
+        End If
+        Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim index As Integer = 0
+        ' One wheel notch is 120; smaller deltas do nothing. Paging starts three nodes in from the
+        ' top (down) or bottom (up) edge.
+        If e.Delta <= -120 Then
+            If ᠨᙂ Then
+                Return
+            End If
+            cv.SelectedNode = cv.TopNode
+            For i As Integer = 0 To 2
+                cv.SelectedNode = cv.SelectedNodeNextNode
+            Next
+            ᢡ(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ElseIf e.Delta >= 120 Then
+            If ᠧᙂ Then
+                Return
+            End If
+            ' Scrolling up stops once the top node of segment 0 is the node returned by ᠨ().
+            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = ᠨ() Then
+                Return
+            End If
+            cv.SelectedNode = cv.BottomNode
+            For i As Integer = 0 To 2
+                cv.SelectedNode = cv.SelectedNodePrevNode
+            Next
+            ᢡ(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        End If
+        index = ᠠ(key)
+        ' The previously selected key is reselected after paging, but not when it lands at index
+        ' 0.
+        If index > 0 Then
+            cv.SelectedNode = DirectCast(cv.Controls(index), TalteNexTreeNode)
+        End If
+        ᠯ(Nothing, Nothing)
+    End Sub
+
+    Private Sub Tree_Leave(sender As Object, e As EventArgs)
+        ' ff records that the node left was highlighted blue or yellow.
+        If cv.SelectedNode.BackColor = Color.LightSkyBlue OrElse cv.SelectedNode.BackColor = Color.Yellow Then
+            ff = True
+        End If
+        ' A highlight is a (key, segment) pair, so the same key in another segment stays white.
+        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
+            cv.SelectedNode.BackColor = Color.Yellow
+            Return
+        End If
+        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+            cv.SelectedNode.BackColor = Color.Yellow
+            Return
+        End If
+        If cv.SelectedNode IsNot Nothing Then
+            cv.SelectedNode.BackColor = Color.White
+        End If
+    End Sub
+
+    Private Sub Tree_SelectionChanged(sender As Object, e As EventArgs)
+        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
+            cv.SelectedNode.BackColor = Color.Yellow
+        ElseIf DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+            cv.SelectedNode.BackColor = Color.Yellow
+        Else
+            cv.SelectedNode.BackColor = Color.White
+        End If
+        ' The previous selection is recoloured before SelectedNode moves to the focused control.
+        cv.SelectedNode = DirectCast(cv.FocusedControl(), RichTextBox)
+        fq()
+        ᠯ(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' Double-clicking a node does the same as its expand button.
+    ''' </summary>
+    Private Sub Node_DoubleClick(sender As Object, e As EventArgs)
+        ToggleExpand_Click(sender, e)
+    End Sub
+
+End Class
