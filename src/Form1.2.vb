@@ -122,7 +122,7 @@ Partial Public Class Form1
 		Me.statusStrip1 = New System.Windows.Forms.StatusStrip()
 		Me.Filename = New System.Windows.Forms.ToolStripStatusLabel()
 		Me.Nodes = New System.Windows.Forms.ToolStripStatusLabel()
-		Me.Filesize = New System.Windows.Forms.ToolStripStatusLabel()
+		Me.FilesizeLabel = New System.Windows.Forms.ToolStripStatusLabel()
 		Me.Schemaname = New System.Windows.Forms.ToolStripStatusLabel()
 		Me.EncodingName = New System.Windows.Forms.ToolStripStatusLabel()
 		Me.LoadingIndicator = New System.Windows.Forms.ToolStripStatusLabel()
@@ -1194,7 +1194,7 @@ Partial Public Class Form1
 		'statusStrip1
 		'
 		Me.statusStrip1.Dock = System.Windows.Forms.DockStyle.Fill
-		Me.statusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.Filename, Me.Nodes, Me.Filesize, Me.Schemaname, Me.EncodingName, Me.LoadingIndicator, Me.toolStripProgressBar, Me.Deleted})
+		Me.statusStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.Filename, Me.Nodes, Me.FilesizeLabel, Me.Schemaname, Me.EncodingName, Me.LoadingIndicator, Me.toolStripProgressBar, Me.Deleted})
 		Me.statusStrip1.Location = New System.Drawing.Point(0, 0)
 		Me.statusStrip1.Name = "statusStrip1"
 		Me.statusStrip1.ShowItemToolTips = true
@@ -1217,9 +1217,9 @@ Partial Public Class Form1
 		'
 		'Filesize
 		'
-		Me.Filesize.BorderSides = System.Windows.Forms.ToolStripStatusLabelBorderSides.Right
-		Me.Filesize.Name = "Filesize"
-		Me.Filesize.Size = New System.Drawing.Size(4, 20)
+		Me.FilesizeLabel.BorderSides = System.Windows.Forms.ToolStripStatusLabelBorderSides.Right
+		Me.FilesizeLabel.Name = "Filesize"
+		Me.FilesizeLabel.Size = New System.Drawing.Size(4, 20)
 		'
 		'Schemaname
 		'
@@ -1350,6 +1350,116 @@ Partial Public Class Form1
 		Me.PerformLayout
 	End Sub
 #End Region
+	Friend WithEvents FileMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_New As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_OpenMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_OpenSourceView As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_Close As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_Save As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_SaveAs As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents File_Exit As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents EditMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Copy As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Cut As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Paste As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_PasteOption As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_FindText As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_FindNext As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_DeleteAttribute As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_RenameAttribute As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_RenameElement As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_GoTo As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_GoToNode As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Xmldeclaration As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_EolConversion As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Eol_win As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Eol_unix As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Edit_Eol_remove As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents InsertMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Element As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Element_After As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Element_Before As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Element_Child As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Attribute As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Comment As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Comment_After As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Comment_Before As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Comment_Child As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Cdata As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Cdata_After As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Cdata_Before As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Cdata_Child As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_ProcessingInstruction As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_PI_After As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_PI_Before As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_PI_Child As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_XmlDeclaration As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Fragment As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Insert_Root As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents SchemaMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Schema_File As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Schema_Validate As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Close_Schema As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Create_Schema As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents XpathMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents mnuNewXpath As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents ToolsMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_RemoveIllegalChars As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_ConvertDateTime As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_DeleteRange As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_DeleteRange_Begin As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_DeleteRange_End As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_DeleteRange_Delete As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Tools_DeleteRange_Clear As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents tools_ViewSource As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents tools_Xslt As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents toolsViewPaths As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents OptionsMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents HelpMenuItem As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents HelpContents As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents HelpTips As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents HelpAbout As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents Register As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents HelpFeedback As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents helpPurchase As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents mnuXpathQuery As System.Windows.Forms.ToolStripMenuItem
+	Friend WithEvents splitContainer3 As System.Windows.Forms.SplitContainer
+	Friend WithEvents splitContainer5 As System.Windows.Forms.SplitContainer
+	Friend WithEvents xtv As TreeViewEx
+	Friend Shadows WithEvents hScroll As System.Windows.Forms.HScrollBar
+	Friend WithEvents gbx As System.Windows.Forms.Panel
+	Friend WithEvents splitHorz As System.Windows.Forms.SplitContainer
+	Friend WithEvents newToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents openToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents TextViewToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents toolStripSeparator As System.Windows.Forms.ToolStripSeparator
+	Friend WithEvents cutToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents copyToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents pasteToolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents toolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+	Friend WithEvents findStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents FindTexttoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents toolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+	Friend WithEvents precedingPathtoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents nextPathtoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents toolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+	Friend WithEvents ExpandtoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents CollapsetoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents toolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+	Friend WithEvents SaveFragmenttoolStripButton As System.Windows.Forms.ToolStripButton
+	Friend WithEvents recentFilesCombo As System.Windows.Forms.ComboBox
+	Friend WithEvents Column1 As System.Windows.Forms.DataGridViewTextBoxColumn
+	Friend WithEvents Nodes As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents Schemaname As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents EncodingName As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents LoadingIndicator As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents toolStripProgressBar As System.Windows.Forms.ToolStripProgressBar
+	Friend WithEvents Deleted As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents textBox1 As System.Windows.Forms.TextBox
+	Friend WithEvents label1 As System.Windows.Forms.Label
+	Friend WithEvents textBox2 As System.Windows.Forms.RichTextBox
+	Friend WithEvents Filename As System.Windows.Forms.ToolStripStatusLabel
+	Friend WithEvents FilesizeLabel As System.Windows.Forms.ToolStripStatusLabel
 
 End Class
 'end namespace

@@ -178,7 +178,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     Private ReOpen As System.Windows.Forms.ToolStripButton
 
     ' Manage Delegate/Callback/Thread sub
-    Private loadDelegate As Form1.m
+    Private loadDelegate As IndexFileDelegate
     ''' <summary>
     ''' Holds the handle of the pending load so it can be checked or completed later. It is Nothing
     ''' while no load has started.

@@ -1,0 +1,3 @@
+Public Class SearchRTB
+    Inherits Form
+End Class

@@ -1,0 +1,2 @@
+Friend Class TextSearch
+End Class

@@ -1,0 +1,4 @@
+Friend Class DateTimeRoutines
+    Friend Class ParsedDateTime
+    End Class
+End Class
