@@ -11,7 +11,7 @@ Partial Friend Class IndexDialog
     '----------------------------------------------------------------------
     Private Sub btnCancelKeyPress(ByVal sender As Object, _
     ByVal e As System.Windows.Forms.KeyPressEventArgs)
-        If e.KeyChar = ChrW(Keys.Escape) Then Form1.queryState = QueryState.Cancel
+        If e.KeyChar = ChrW(Keys.Escape) Then Form1.queryState = Form1.QueryStatus.CANCEL
     End Sub
 
     '----------------------------------------------------------------------
@@ -22,8 +22,8 @@ Partial Friend Class IndexDialog
         If Form1.bw IsNot Nothing AndAlso Form1.bw.IsBusy Then
             Form1.indexingCancelled = True
             Form1.bw.CancelAsync()
-        ElseIf Not String.IsNullOrEmpty(ViewEditSource.searchText) Then
-            Form1.queryState = QueryState.Cancel
+        ElseIf Not String.IsNullOrEmpty(XmlErrors.searchText) Then
+            Form1.queryState = Form1.QueryStatus.CANCEL
         Else
             Form1.killAsync = True
         End If

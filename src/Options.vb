@@ -151,7 +151,7 @@ Public Class Options
         End If
         ' The values are copied to Form1 only here. Cancel just closes, so Form1 keeps its old
         ' settings.
-        Form1.SaveOptions()
+        Form1.SaveConfiguration()
         Me.Close()
     End Sub
 

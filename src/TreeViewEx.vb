@@ -2399,7 +2399,7 @@ Public Class TreeViewEx
                 Else
                     rdr = New XmlTextReader(sr)
                 End If
-            Catch ex As Text.DecoderFallbackException
+            Catch ex As System.Text.DecoderFallbackException
                 MessageBox.Show(ex.Message, "TalteNex", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 If Not rdr Is Nothing Then rdr.Close()
                 sr.Close()

@@ -2,8 +2,8 @@ Imports System.Text
 Imports System.Web
 Imports System.Web.UI
 
-	Public Class vigenere
-        Public Function vigenereDecipher(ByVal encrypted As String) As String
+	Public Class ErrorContainer
+        Public Function TextDecrypt(ByVal encrypted As String) As String
             Dim result As String = String.Empty
             Dim encryptBytesCount As Integer = System.Text.Encoding.UTF8.GetByteCount(encrypted.ToCharArray())
             Dim bytes As Byte() = New Byte(encryptBytesCount - 1) {}
@@ -22,7 +22,7 @@ Imports System.Web.UI
         End Function 'Decipherer
 
 
-        Public Function vigenereCipher(ByVal instring As String) As String
+        Public Function TextEncrypt(ByVal instring As String) As String
             Dim result As String = String.Empty
             Dim encryptBytesCount As Integer = System.Text.Encoding.UTF8.GetByteCount(instring.ToCharArray())
             Dim bytes As Byte() = New Byte(encryptBytesCount - 1) {}
