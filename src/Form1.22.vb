@@ -286,13 +286,13 @@ Partial Public Class Form1
                     DataIsDirty = True
                     ᠯ(Nothing, Nothing)
                 Catch exc As IndexOutOfRangeException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As ArgumentOutOfRangeException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As NullReferenceException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As KeyNotFoundException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 End Try
             End If
             i += 1
@@ -306,13 +306,13 @@ Partial Public Class Form1
         Try
             ᢚ()
         Catch exc As IndexOutOfRangeException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As ArgumentOutOfRangeException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As NullReferenceException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As KeyNotFoundException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         End Try
     End Sub
 
@@ -327,9 +327,9 @@ Partial Public Class Form1
         Dim textCopyItem, textCutItem, textPasteItem, gridCopyItem, gridGoToItem, gridSaveItem, gridClearItem As ToolStripMenuItem
         Dim gridMenu As ContextMenuStrip
         Try
-            AddHandler Me.Resize, AddressOf ᙚᙂ
-            fn()
-            If ᠣ(False) Then
+            AddHandler Me.Resize, AddressOf frmEditor_Resize
+            DateFromEncoded()
+            If IsTrialExpired(False) Then
                 IsTrialOver = True
             End If
             SetFolderPermission(licenseFolder)
@@ -347,7 +347,7 @@ Partial Public Class Form1
             ' window state in ec; Form1_Shown parses them back.
             eb = Me.Bounds.Left.ToString() & "," & Me.Bounds.Top.ToString() & "," & Me.Bounds.Width.ToString() & "," & Me.Bounds.Height.ToString()
             ec = CInt(WindowState)
-            ᠡ()
+            ReadHistorySettings()
             If Not IsRegistered Then
                 GetWindowsVersion()
                 If showIntro Then
@@ -370,36 +370,36 @@ Partial Public Class Form1
             End If
         End Try
         XpathItems = New ListBox()
-        ᠥ()
+        PopulateMRU()
         statusStrip1.CanOverflow = True
         StartPosition = FormStartPosition.CenterScreen
-        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ho))
-        ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf ho))
-        ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf ho))
-        fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf ho))
+        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         ex = New ContextMenuStrip()
         ex.Items.Add(ᠾᙂ)
         ex.Items.Add(ey)
         ex.Items.Add(ez)
         ex.Items.Add(fa)
-        textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hn))
-        textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf hn))
-        textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf hn))
+        textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
+        textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
+        textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         fb = New ContextMenuStrip()
         fb.Items.Add(textCopyItem)
         fb.Items.Add(textCutItem)
         fb.Items.Add(textPasteItem)
-        ᡛ(True)
+        SetMenuState(True)
         errorGrid.Width = Me.Width
         errorGrid.Columns.Add("", "")
         errorGrid.Columns(1).Visible = False
         errorGrid.Rows.Add(New String() {""})
         errorGrid.Rows.Add(New String() {""})
-        AddHandler គᙂ.Panel1.Resize, AddressOf ᙍᙂ
-        gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hm))
-        gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf hm))
-        gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf hm))
-        gridClearItem = New ToolStripMenuItem("Clear", Nothing, New EventHandler(AddressOf hm))
+        AddHandler គᙂ.Panel1.Resize, AddressOf ResetSmallChange
+        gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridClearItem = New ToolStripMenuItem("Clear", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
         ' Menu order is relied on by index elsewhere: 0 Copy, 1 Go To, 2 SaveAll, 3 Clear.
         gridMenu = New ContextMenuStrip()
         gridMenu.Items.Add(gridCopyItem)
@@ -418,7 +418,7 @@ Partial Public Class Form1
         ᠡᙂ = cv.VisibleCount
         ឡᙂ.Maximum = 0
         cw.Maximum = 10
-        ᡇᙂ = ᠾ()
+        ᡇᙂ = GetSpaceWidth()
         textSearchXmlNodes.Text = True
         TalteNexTreeNodeFont = New Font("Courier New", fontSize, FontStyle.Regular)
     End Sub
@@ -466,7 +466,7 @@ Partial Public Class Form1
                 recentDirectory = New FileInfo(xmlfile).DirectoryName
             Catch securityError As System.Security.SecurityException
             End Try
-            gd()
+            OpenFile()
             Return
         End If
         If cv.Controls.Count = 0 Then
@@ -494,10 +494,10 @@ Partial Public Class Form1
             End If
             ' ᙊ runs even when the close is cancelled here. Exceptions are swallowed, so the close
             ' proceeds unless e.Cancel was already set.
-            If Not ᡖ() Then
+            If Not IsCloseTraversable() Then
                 e.Cancel = True
             End If
-            ᙊ()
+            SaveConfiguration()
         Catch exc As Exception
         End Try
     End Sub

@@ -64,6 +64,23 @@ Partial Public Class Form1
    Private clonedNamespaceTable As New System.Collections.Generic.SortedList(Of Long, Long)
    Private sortRefreshRate As Integer = 1
    Private lasttodtime As TimeSpan = Date.Now.TimeOfDay
+   Private xmlDocTreeView As TreeViewEx
+   Private totalCharsBeforeNode As Integer
+#End Region
+
+#Region "Trial and history settings"
+   ''' <summary>
+   ''' Expiry date built from the AppConstants expiry parts by DateFromEncoded.
+   ''' </summary>
+   Private trialExpirationDate As Date
+   ''' <summary>
+   ''' Read-only recent-files entries, comma separated, as read from the history settings.
+   ''' </summary>
+   Private readOnlyMRUitems As String = [String].Empty
+   ''' <summary>
+   ''' Largest number of recent files kept; 10, the cap UpdateMRU uses, until the settings say otherwise.
+   ''' </summary>
+   Private mruCountMax As Integer = 10
 #End Region
 
 #End Region
@@ -139,6 +156,28 @@ Partial Public Class Form1
       Return failed
    End Function
 
+   '''-------------------------------------------------------------------------------
+   ''' <summary>
+   ''' True when "Everyone" already holds Modify rights on the existing folder. Where the ACL
+   ''' cannot be read at all (no ACLs on this platform), the folder is left as it is.
+   ''' </summary>
+   Private Shared Function permissionGranted(ByVal folder As String) As Boolean
+      Try
+         Dim everyone = New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
+         Dim rules As AuthorizationRuleCollection = Directory.GetAccessControl(folder).GetAccessRules(True, True, GetType(SecurityIdentifier))
+         For Each rule As FileSystemAccessRule In rules
+            If rule.AccessControlType = AccessControlType.Allow AndAlso everyone.Equals(rule.IdentityReference) AndAlso
+               (rule.FileSystemRights And FileSystemRights.Modify) = FileSystemRights.Modify Then
+               Return True
+            End If
+         Next
+      Catch ex As PlatformNotSupportedException
+         Return True
+      Catch
+      End Try
+      Return False
+   End Function
+
    Private Function GetSpaceWidth() As Integer
       Dim f As Font = New Font("Courier New", fontSize, FontStyle.Regular)
       ' The width of one space minus the width of two cancels the padding TextRenderer adds. For
@@ -159,6 +198,9 @@ Partial Public Class Form1
       Return version
    End Function
 
+#If False Then
+   ' Kept out of the build: nothing calls these two methods, and the menu items they set
+   ' (ToolStripMenuItem3-27, tsmi*, menuEditReplace) belong to no menu of this form.
    ''' <summary>
    ''' withdraw edit-only items when keyButtonConfig = 1
    ''' </summary>
@@ -397,10 +439,11 @@ Partial Public Class Form1
          ToolStripMenuItem27.Enabled = False
       End If
    End Sub
+#End If
 
    Private Sub ShowMessage(ByVal message As String)
       ' The default uses msgBoxTitle, an OK button and an error icon.
-      ShowMessage(message, msgBoxTitle, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+      ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.[Error])
    End Sub
 
    Private Function ShowMessage(ByVal message As String, ByVal title As String, ByVal buttons As MessageBoxButtons, ByVal messageIcon As MessageBoxIcon) As DialogResult
@@ -467,6 +510,8 @@ Partial Public Class Form1
       Return index
    End Function
 
+#If False Then
+   ' Kept out of the build: nothing calls it, and HideNodeAtIndex and ReDo_AfterCheck exist nowhere.
    Private Sub tva_AfterCheck(ByVal keyIndex As Integer)
 
       ' When a node cannot be hidden in the tree, the document element in segment 0 is unchecked
@@ -495,6 +540,7 @@ Partial Public Class Form1
       HideAllNodes = False
 
    End Sub
+#End If
 
    Private Function getUniqueElemKey(ByVal keyIndex As Integer) As Integer
       'GET indexOf p number WITHIN node string
@@ -582,7 +628,7 @@ Partial Public Class Form1
          topList.Items.Add("xx")
 
          errorTrace = "LoadSegment"
-         capacity = ParseFile(currentSegment, currentSegment, 1)
+         capacity = FetchData(currentSegment, currentSegment, 1)
          If capacity > 0 Then topList.Items.RemoveAt(0)
 
          If capacity = 0 Then
@@ -590,7 +636,7 @@ Partial Public Class Form1
             parsedOK = False
 
             'lets restore some state
-            CommonErrorHandler(origSegment, previouslyBufferedSegments)
+            rollback(origSegment, previouslyBufferedSegments)
          End If
       End If
       Return parsedOK
@@ -733,7 +779,7 @@ Partial Public Class Form1
                   lastMatchKeyOffset = nodeIndex + textReplaceString.Length
                   ReplaceAll(lastMatchKey)
                   DataIsDirty = True
-                  totalReplaces += 1
+                  replaceAllCount += 1
                ElseIf textReplace AndAlso (Not findAll) Then
                   strData = expandedDataForReplace
                   If Not caseSensitive Then
@@ -996,6 +1042,15 @@ Partial Public Class Form1
       Else
          InitializeMRU()
       End If
+   End Sub
+
+   ''' <summary>
+   ''' Puts the recent-files settings back to their defaults when no history settings file can
+   ''' be read.
+   ''' </summary>
+   Private Sub InitializeMRU()
+      readOnlyMRUitems = [String].Empty
+      mruCountMax = 10
    End Sub
 
 

@@ -343,6 +343,9 @@ Partial Public Class Form1
         ' runs and result keeps its earlier value.
         If encStr.Length > 10 Then
             If encStr.ToUpper().StartsWith(TalteNexConfig.TrialStart) Then
+                ' A tag with no date before a space cannot be read: it counts as expired rather
+                ' than throwing past the check.
+                If encStr.IndexOf(" ") < 4 Then Return True
                 ' The date runs from after a four-character prefix up to the first space.
                 Dim dateExtract As String = encStr.Substring(0, encStr.IndexOf(" "))
                 dateExtract = dateExtract.Substring(4)
@@ -384,6 +387,39 @@ Partial Public Class Form1
 
         Return result
     End Function
+
+    ''' <summary>
+    ''' Recheck expiration dates before a trial-limited feature runs. The /D extension was
+    ''' handled once at start-up and is not repeated here. A check that fails counts as expired,
+    ''' and an expired trial gets the same file size limits as at start-up.
+    ''' </summary>
+    Private Sub ᢄ()
+        Dim expired As Boolean
+        extendTrial = False
+        Try
+            expired = IsTrialExpired(False)
+        Catch
+            expired = True
+        End Try
+        If expired Then
+            IsTrialOver = True
+            If Not IsRegistered Then
+                MAXBIGFILESIZE = 500000
+                MAXFILESIZE = 500000
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Rechecks the trial before a trial-limited feature and tells the user when the trial
+    ''' period is over and the feature's results are limited.
+    ''' </summary>
+    Private Sub DoTrialMsg()
+        ᢄ()
+        If IsTrialOver Then
+            MessageBox.Show(maxTrialDays.ToString() & " Day Trial period has expired. Features are limited.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+    End Sub
 
     Private Function GetMRU() As String
         Dim mruItem As String = String.Empty
@@ -499,6 +535,8 @@ Partial Public Class Form1
         End Try
     End Sub
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and GetParentIndex, CanExpand and SetExpandTag exist nowhere.
     Private Sub SetExpandTagsList(ByVal idx As Integer, ByVal bExpand As Boolean)
         Dim parent As Integer = GetParentIndex(idx)
         If parent < 0 Then
@@ -524,6 +562,7 @@ Partial Public Class Form1
             ShowMessage(se.Message, ErrorCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
+#End If
 
     Private Function GetTopListStart() As Integer
         ' -1 means the first segment is not in the buffer, so the loaded tree's start is not
@@ -558,6 +597,8 @@ Partial Public Class Form1
         Return retvalue
     End Function
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and GetParentIndex exists nowhere.
     Private Function NextExpandTag(ByVal nextIdx As Integer, ByVal topparent As Integer) As Integer
         Dim initIdx As Integer = nextIdx
         Dim parent As Integer = -1
@@ -592,6 +633,7 @@ Partial Public Class Form1
 
         Return nextIdx
     End Function
+#End If
 
     Private Function IsCloseTraversable() As Boolean
         If AsyncReadRunning Then
@@ -616,7 +658,7 @@ Partial Public Class Form1
         ' A load that ended with this trace skips the error report dialog but still resets the
         ' controls.
         If errorTrace <> "LBFS XmlException" Then
-            ProcessError(New System.Exception(caption))
+            WriteErrorFile(New System.Exception(caption))
             Dim mdlg As New ErrorReport
             mdlg.ShowDialog()
         End If
@@ -626,7 +668,7 @@ Partial Public Class Form1
             XmlValidator.CloseSourceFile()
         End If
 
-        DisposeSearchForm()
+        CancelQueryOrXpath()
         ' Value is set to the current Minimum first so it stays in range while Minimum is changed.
         vsBar.Value = vsBar.Minimum
         vsBar.Minimum = 0
@@ -635,6 +677,8 @@ Partial Public Class Form1
         Me.Cursor = Cursors.Default
     End Sub
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and no editbox_* handler is ever added.
     Private Sub RemoveTreeeditHandlers()
         For i As Integer = 0 To treeDocument.Controls.Count - 1
             ' Controls are matched by type name and then cast to RichTextBox, so TalteNexTreeNode
@@ -649,8 +693,11 @@ Partial Public Class Form1
             End If
         Next
     End Sub
+#End If
 
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and no schemaEdit_* handler is ever added.
     Private Sub RemoveSchemaEditHandlers()
         ' Only controls at even indexes from 2 up carry schema edit handlers. The first two
         ' controls and the odd ones are left as they are.
@@ -666,6 +713,7 @@ Partial Public Class Form1
             End If
         Next
     End Sub
+#End If
 
 #End Region
 
