@@ -329,6 +329,8 @@ Partial Public Class Form1
         Try
             AddHandler Me.Resize, AddressOf frmEditor_Resize
             DateFromEncoded()
+            ' A stored licence counts only when its key validates again.
+            Load_CU_License_Settings()
             If IsTrialExpired(False) Then
                 IsTrialOver = True
             End If

@@ -685,6 +685,8 @@ Partial Public Class Form1
 
    End Function
 
+#If False Then
+   ' Kept out of the build: nothing calls it, and ReplaceAll exists nowhere.
    ''' <summary>
    ''' Used in Find Text feature
    ''' </summary>
@@ -779,7 +781,7 @@ Partial Public Class Form1
                   lastMatchKeyOffset = nodeIndex + textReplaceString.Length
                   ReplaceAll(lastMatchKey)
                   DataIsDirty = True
-                  replaceAllCount += 1
+                  totalReplaces += 1
                ElseIf textReplace AndAlso (Not findAll) Then
                   strData = expandedDataForReplace
                   If Not caseSensitive Then
@@ -812,6 +814,7 @@ Partial Public Class Form1
 
       Return textIndex
    End Function
+#End If
 
 #Region "CommandHandlers"
 

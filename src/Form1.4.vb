@@ -718,4 +718,151 @@ Partial Public Class Form1
 #End Region
 
 
+#Region "Licence"
+    ''' <summary>
+    ''' The licence types a key's checksum stands for. Misc.CheckSum gives 0 or 10 to 80, so no
+    ''' entered key reaches either value: this build holds no licence values.
+    ''' </summary>
+    Friend Const ZSINGLEUSER As Integer = -101
+    Friend Const ZSERVER As Integer = -202
+    ''' <summary>
+    ''' The key accepted by RegForm or read back from the licence file.
+    ''' </summary>
+    Friend Shared registrationKey As String = String.Empty
+    ''' <summary>
+    ''' The folder shared by all users, which holds licenseFolder.
+    ''' </summary>
+    Friend Shared ReadOnly commonAppFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+    Private Shared instanceCount As Integer = 0
+
+    ''' <summary>
+    ''' The licence type of a key: ZSINGLEUSER or ZSERVER when the key decrypts and its last ten
+    ''' digits give one of them, otherwise 0. Whatever DecryptKey throws makes the key invalid.
+    ''' </summary>
+    Private Shared Function LicenseTypeOfKey(ByVal key As String) As Integer
+        If String.IsNullOrEmpty(key) Then Return 0
+        Try
+            Dim util As New Misc()
+            Dim decoded As String = util.DecryptKey(key)
+            If decoded.Length >= 10 Then
+                Dim licType As Integer = util.CheckSum(decoded.Substring(decoded.Length - 10))
+                If licType = ZSINGLEUSER OrElse licType = ZSERVER Then
+                    Return licType
+                End If
+            End If
+        Catch
+        End Try
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' True when the licence folder exists or can be made and a file can be written in it, and
+    ''' an existing licence file can be opened for writing.
+    ''' </summary>
+    Friend Shared Function HasWritableCU() As Boolean
+        If String.IsNullOrEmpty(licenseFolder) Then Return False
+        Try
+            Directory.CreateDirectory(licenseFolder)
+            Dim probe As String = Path.Combine(licenseFolder, Path.GetRandomFileName())
+            File.WriteAllText(probe, String.Empty)
+            File.Delete(probe)
+            If File.Exists(licenseFile) Then
+                Using fs As New FileStream(licenseFile, FileMode.Open, FileAccess.ReadWrite)
+                    fs.Close()
+                End Using
+            End If
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Writes registrationKey, its licence type and this version to the licence file. The key is
+    ''' checked again here: an invalid key is never written, and False is returned.
+    ''' </summary>
+    Friend Shared Function Save_CU_License_Settings() As Boolean
+        Dim licType As Integer = LicenseTypeOfKey(registrationKey)
+        If licType = 0 OrElse String.IsNullOrEmpty(licenseFile) Then Return False
+        Try
+            Directory.CreateDirectory(licenseFolder)
+            Dim xws As New XmlWriterSettings()
+            xws.Indent = True
+            Using writer As XmlWriter = XmlWriter.Create(licenseFile, xws)
+                writer.WriteStartElement("License")
+                writer.WriteElementString("Key", registrationKey)
+                writer.WriteElementString("Type", licType.ToString())
+                writer.WriteElementString("Version", Application.ProductVersion)
+                writer.WriteEndElement()
+                writer.Flush()
+            End Using
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads the licence file back. Only a key that validates again, stored for this version,
+    ''' sets registrationKey, licenseType and IsRegistered; the file existing proves nothing.
+    ''' </summary>
+    Friend Shared Sub Load_CU_License_Settings()
+        If String.IsNullOrEmpty(licenseFile) OrElse Not File.Exists(licenseFile) Then Return
+        Try
+            Dim xmldoc As New XmlDocument()
+            xmldoc.XmlResolver = Nothing
+            xmldoc.Load(licenseFile)
+            Dim keyNode As XmlNode = xmldoc.SelectSingleNode("/License/Key")
+            Dim versionNode As XmlNode = xmldoc.SelectSingleNode("/License/Version")
+            If keyNode Is Nothing OrElse versionNode Is Nothing Then Return
+            ' A licence is registered for each new version installed.
+            If versionNode.InnerText <> Application.ProductVersion Then Return
+            Dim licType As Integer = LicenseTypeOfKey(keyNode.InnerText)
+            If licType <> 0 Then
+                registrationKey = keyNode.InnerText
+                licenseType = licType
+                IsRegistered = True
+            End If
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Shows the loaded licence in the main window: a registered copy drops the trial title.
+    ''' </summary>
+    Friend Shared Sub UpdateCU()
+        If Not IsRegistered Then Return
+        For Each openForm As Form In Application.OpenForms
+            If TypeOf openForm Is Form1 Then
+                openForm.Text = Application.ProductName & " " & Application.ProductVersion
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Counts the running copies of this program for the registration request.
+    ''' </summary>
+    Friend Shared Sub getInstances()
+        Try
+            instanceCount = Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length
+        Catch
+            instanceCount = 1
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The features in use, sent with the registration request: the options that are on and the
+    ''' number of running copies found by getInstances.
+    ''' </summary>
+    Friend Shared Function XFeaturesItems() As String
+        Dim items As New List(Of String)
+        If ProcessXmlPaths Then items.Add("XmlPaths")
+        If ShowXmlPathTooltip Then items.Add("XmlPathTooltip")
+        If IsValidateOnOpen Then items.Add("ValidateOnOpen")
+        If OptimizeParsing Then items.Add("OptimizeParsing")
+        items.Add("Instances:" & instanceCount.ToString())
+        Return String.Join(",", items.ToArray())
+    End Function
+#End Region
+
 End Class

@@ -31,9 +31,9 @@ Public Class RegForm
         txtMsg.Text &= System.Environment.NewLine &
             "You should be an administrator with elevated rights to ensure write access to Windows Registry."
         Try
-            Dim wi As System.Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent()
-            Dim wp As Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(wi)
-            If Not wp.IsInRole(Security.Principal.WindowsBuiltInRole.Administrator) Then
+            Dim wi As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
+            Dim wp As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(wi)
+            If Not wp.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator) Then
                 txtMsg.Text &= System.Environment.NewLine & System.Environment.NewLine &
                      "WARNING: if you do  not have elevated administrator rights, you may be the only user that can run this program in licensed mode."
             End If
@@ -68,7 +68,8 @@ Public Class RegForm
 
             regCodeDecoded = util.DecryptKey(regCode)
 
-        Catch ex As System.FormatException
+        Catch ex As System.Exception
+            ' Whatever DecryptKey throws (bad Base64, no passphrase) leaves the key invalid.
         End Try
 
 
@@ -94,6 +95,8 @@ Public Class RegForm
         If Not keyOK Then
             MessageBox.Show("Key is not valid.", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Me.DialogResult = DialogResult.Cancel
+            ' A refused key goes no further: nothing is saved or sent.
+            Exit Sub
         End If
 
         If Not Form1.HasWritableCU() Then
@@ -153,7 +156,12 @@ Public Class RegForm
 
                     Dim webAddr As String = String.Empty
 
-                    webAddr = "http://www.vendor.example/register.aspx"
+                    ' The licence server is a setting (appSettings "LicenseServer"); it must be an
+                    ' address on this machine.
+                    webAddr = System.Configuration.ConfigurationManager.AppSettings("LicenseServer")
+                    If String.IsNullOrEmpty(webAddr) OrElse Not New Uri(webAddr).IsLoopback Then
+                        webAddr = "http://127.0.0.1:8391/register.aspx"
+                    End If
                     request = TryCast(WebRequest.Create(webAddr), HttpWebRequest)
                     request.Method = "POST"
                     Dim encoding As New System.Text.UTF8Encoding()
