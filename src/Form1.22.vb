@@ -41,7 +41,7 @@ Partial Public Class Form1
             End If
             validateNodeCount = 0
         End If
-        ᣳ()
+        ClearErrorGrid()
         ឪᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
     End Sub
 
@@ -67,7 +67,7 @@ Partial Public Class Form1
             End If
         End If
         If validateNodeCount > 0 AndAlso errorGrid.Rows.Count > 0 Then
-            ᥘ()
+            ResetErrorGrid()
         End If
         findAll = False
         textSearchPathNumber = -1
@@ -80,7 +80,7 @@ Partial Public Class Form1
             ' returns -1, so the search is aborted here instead of silently widening to the whole
             ' file.
             If Not String.IsNullOrEmpty(textSearchPath) Then
-                textSearchPathNumber = ᠳ()
+                textSearchPathNumber = CompareTextSearchPath()
                 If textSearchPathNumber = -1 Then
                     MessageBox.Show("Unable to locate the specified path.", "", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                     Return
@@ -100,7 +100,7 @@ Partial Public Class Form1
             Me.Cursor = Cursors.WaitCursor
             textSearchPosition = 0
             តᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
-            ᣥ(textSearchString, textSearchCase)
+            StartSearch(textSearchString, textSearchCase)
             Me.Cursor = Cursors.Default
         End If
     End Sub
@@ -115,7 +115,7 @@ Partial Public Class Form1
             MessageBox.Show("The selected node must be XmlDeclaration.")
             Return
         End If
-        ᡑ()
+        InsertXmlDeclaration()
     End Sub
 
     ''' <summary>
@@ -157,7 +157,7 @@ Partial Public Class Form1
                 list.Items.RemoveAt(0)
             End If
         Else
-            count = ᢞ(fileName, list)
+            count = ReloadSegmentSwapFile(fileName, list)
         End If
         Return count
     End Function
@@ -201,7 +201,7 @@ Partial Public Class Form1
         ' currentSegment points at the written segment only for the duration of the write and is
         ' restored right after.
         currentSegment = segment
-        ᢝ(fileName, 0, list)
+        WriteTempFile(fileName, 0, list)
         currentSegment = savedSegment
         Return result
     End Function
@@ -224,7 +224,7 @@ Partial Public Class Form1
                 Try
                     Dim box As RichTextBox = DirectCast(ផᙂ.Controls(i), RichTextBox)
                     Dim oldName As String = box.Tag.ToString().Substring(box.Tag.ToString().IndexOf(":") + 1)
-                    Dim newName As String = ᙫᙂ("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+                    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(newName) OrElse oldName.Trim() = newName.Trim() Then
                         Exit Do
                     End If
@@ -284,7 +284,7 @@ Partial Public Class Form1
                     ᠯᙂ.Text = nodeText
                     ᡤ(listIndex, ᠯᙂ)
                     DataIsDirty = True
-                    ᠯ(Nothing, Nothing)
+                    ShowNodeDetail(Nothing, Nothing)
                 Catch exc As IndexOutOfRangeException
                     ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As ArgumentOutOfRangeException
@@ -608,26 +608,26 @@ Partial Public Class Form1
                 End If
             End If
             eo = False
-            eo = ᣘ(key, False)
-            If eo AndAlso ᤃ(key) = 1 AndAlso segmentCount > 0 AndAlso DEChildCount = 1 Then
+            eo = SetEndTagState(key, False)
+            If eo AndAlso getNodeCount(key) = 1 AndAlso segmentCount > 0 AndAlso DEChildCount = 1 Then
                 ep = False
             Else
                 ep = True
             End If
-            ᣅ(key, False)
+            SetExpandedState(key, False)
             ' collapsedKey holds the collapsed key only while ᢡ runs and is -1 at all other times.
             collapsedKey = key
             ᠨᙂ = False
-            ᢡ(1, Keys.Next, key)
+            NavigateList(1, Keys.Next, key)
             collapsedKey = -1
         Else
             If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                 fl = True
             End If
             ᢦ(key, ᢢ(key))
-            ᣅ(key, True)
+            SetExpandedState(key, True)
             eo = False
-            ᣘ(key, True)
+            SetEndTagState(key, True)
             eo = True
             ep = False
             collapsedKey = -1
@@ -635,15 +635,15 @@ Partial Public Class Form1
             ' Swap files are written after the expand and before the tree is repaged.
             WriteSegmentSwapFiles(2, topList)
             ᠨᙂ = False
-            ᢡ(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
         End If
-        index = ᠠ(key)
+        index = GetTreeViewIndexForLinkedNode(key)
         If index >= 0 And index < cv.Controls.Count Then
             cv.SelectedNode = DirectCast(cv.Controls(index), RichTextBox)
         Else
             cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
         End If
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         ᠣᙂ = ᣀ() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
         ' clamped first.
@@ -651,7 +651,7 @@ Partial Public Class Form1
             ᠣᙂ = ឡᙂ.Maximum
         End If
         ឡᙂ.Value = ᠣᙂ
-        fq()
+        ShowNodeCountInfo()
         Me.Cursor = Cursors.Default
     End Sub
 
@@ -686,28 +686,28 @@ Partial Public Class Form1
             For i As Integer = 0 To 2
                 cv.SelectedNode = cv.SelectedNodeNextNode
             Next
-            ᢡ(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ElseIf e.Delta >= 120 Then
             If ᠧᙂ Then
                 Return
             End If
             ' Scrolling up stops once the top node of segment 0 is the node returned by ᠨ().
-            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = ᠨ() Then
+            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                 Return
             End If
             cv.SelectedNode = cv.BottomNode
             For i As Integer = 0 To 2
                 cv.SelectedNode = cv.SelectedNodePrevNode
             Next
-            ᢡ(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
-        index = ᠠ(key)
+        index = GetTreeViewIndexForLinkedNode(key)
         ' The previously selected key is reselected after paging, but not when it lands at index
         ' 0.
         If index > 0 Then
             cv.SelectedNode = DirectCast(cv.Controls(index), TalteNexTreeNode)
         End If
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
     End Sub
 
     Private Sub Tree_Leave(sender As Object, e As EventArgs)
@@ -739,8 +739,8 @@ Partial Public Class Form1
         End If
         ' The previous selection is recoloured before SelectedNode moves to the focused control.
         cv.SelectedNode = DirectCast(cv.FocusedControl(), RichTextBox)
-        fq()
-        ᠯ(Nothing, Nothing)
+        ShowNodeCountInfo()
+        ShowNodeDetail(Nothing, Nothing)
     End Sub
 
     ''' <summary>
