@@ -276,10 +276,10 @@ Partial Public Class Form1
                     topList.Items(listIndex) = line
                     ' If ᡥ returns an empty string, the node text falls back to the plain ᤄ
                     ' result.
-                    Dim nodeText As String = ᤄ(listIndex)
-                    nodeText = ᡥ(nodeText, listIndex)
+                    Dim nodeText As String = getnodeValue(listIndex)
+                    nodeText = ShortenXml(nodeText, listIndex)
                     If nodeText = String.Empty Then
-                        nodeText = ᤄ(listIndex)
+                        nodeText = getnodeValue(listIndex)
                     End If
                     ᠯᙂ.Text = nodeText
                     ᡤ(listIndex, ᠯᙂ)
