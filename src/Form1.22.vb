@@ -384,6 +384,8 @@ Partial Public Class Form1
         ex.Items.Add(ey)
         ex.Items.Add(ez)
         ex.Items.Add(fa)
+        ' The tree rows (AddNewNode) take their context menu from popupMenuStrip.
+        popupMenuStrip = ex
         textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
