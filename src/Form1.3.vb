@@ -89,6 +89,12 @@ Partial Public Class Form1
 
       ' This call is required by the designer.
       InitializeComponent()
+      xmlDocTreeView = xtv
+      comboFiles = recentFilesCombo
+      cc = Edit_Copy
+      cd = Edit_Cut
+      cu = splitContainer5
+      គᙂ = splitContainer1
    End Sub
 
    Private Sub DateFromEncoded()
