@@ -646,7 +646,7 @@ Partial Public Class Form1
             cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
         End If
         ShowNodeDetail(Nothing, Nothing)
-        ᠣᙂ = ᣀ() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ᠣᙂ = getCurrentPosition() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
         ' clamped first.
         If ᠣᙂ > ឡᙂ.Maximum Then
