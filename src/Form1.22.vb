@@ -480,6 +480,16 @@ Partial Public Class Form1
         End If
     End Sub
 
+    ''' <summary>
+    ''' Help > License: the licence key entry form. A licence it registers shows in the title.
+    ''' </summary>
+    Private Sub Register_Click(sender As Object, e As EventArgs)
+        Using regDialog As New RegForm()
+            regDialog.ShowDialog(Me)
+        End Using
+        UpdateCU()
+    End Sub
+
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
         Try
             If DataIsDirty AndAlso sourceRead Then
