@@ -41,7 +41,7 @@ Partial Public Class Form1
             End If
             validateNodeCount = 0
         End If
-        ᣳ()
+        ClearErrorGrid()
         ឪᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
     End Sub
 
@@ -67,7 +67,7 @@ Partial Public Class Form1
             End If
         End If
         If validateNodeCount > 0 AndAlso errorGrid.Rows.Count > 0 Then
-            ᥘ()
+            ResetErrorGrid()
         End If
         findAll = False
         textSearchPathNumber = -1
@@ -80,7 +80,7 @@ Partial Public Class Form1
             ' returns -1, so the search is aborted here instead of silently widening to the whole
             ' file.
             If Not String.IsNullOrEmpty(textSearchPath) Then
-                textSearchPathNumber = ᠳ()
+                textSearchPathNumber = CompareTextSearchPath()
                 If textSearchPathNumber = -1 Then
                     MessageBox.Show("Unable to locate the specified path.", "", MessageBoxButtons.OK, MessageBoxIcon.Hand)
                     Return
@@ -100,7 +100,7 @@ Partial Public Class Form1
             Me.Cursor = Cursors.WaitCursor
             textSearchPosition = 0
             តᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
-            ᣥ(textSearchString, textSearchCase)
+            StartSearch(textSearchString, textSearchCase)
             Me.Cursor = Cursors.Default
         End If
     End Sub
@@ -115,7 +115,7 @@ Partial Public Class Form1
             MessageBox.Show("The selected node must be XmlDeclaration.")
             Return
         End If
-        ᡑ()
+        InsertXmlDeclaration()
     End Sub
 
     ''' <summary>
@@ -157,7 +157,7 @@ Partial Public Class Form1
                 list.Items.RemoveAt(0)
             End If
         Else
-            count = ᢞ(fileName, list)
+            count = ReloadSegmentSwapFile(fileName, list)
         End If
         Return count
     End Function
@@ -201,7 +201,7 @@ Partial Public Class Form1
         ' currentSegment points at the written segment only for the duration of the write and is
         ' restored right after.
         currentSegment = segment
-        ᢝ(fileName, 0, list)
+        WriteTempFile(fileName, 0, list)
         currentSegment = savedSegment
         Return result
     End Function
@@ -224,7 +224,7 @@ Partial Public Class Form1
                 Try
                     Dim box As RichTextBox = DirectCast(ផᙂ.Controls(i), RichTextBox)
                     Dim oldName As String = box.Tag.ToString().Substring(box.Tag.ToString().IndexOf(":") + 1)
-                    Dim newName As String = ᙫᙂ("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+                    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(newName) OrElse oldName.Trim() = newName.Trim() Then
                         Exit Do
                     End If
@@ -276,23 +276,23 @@ Partial Public Class Form1
                     topList.Items(listIndex) = line
                     ' If ᡥ returns an empty string, the node text falls back to the plain ᤄ
                     ' result.
-                    Dim nodeText As String = ᤄ(listIndex)
-                    nodeText = ᡥ(nodeText, listIndex)
+                    Dim nodeText As String = getnodeValue(listIndex)
+                    nodeText = ShortenXml(nodeText, listIndex)
                     If nodeText = String.Empty Then
-                        nodeText = ᤄ(listIndex)
+                        nodeText = getnodeValue(listIndex)
                     End If
                     ᠯᙂ.Text = nodeText
                     ᡤ(listIndex, ᠯᙂ)
                     DataIsDirty = True
-                    ᠯ(Nothing, Nothing)
+                    ShowNodeDetail(Nothing, Nothing)
                 Catch exc As IndexOutOfRangeException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As ArgumentOutOfRangeException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As NullReferenceException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As KeyNotFoundException
-                    ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 End Try
             End If
             i += 1
@@ -306,13 +306,13 @@ Partial Public Class Form1
         Try
             ᢚ()
         Catch exc As IndexOutOfRangeException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As ArgumentOutOfRangeException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As NullReferenceException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As KeyNotFoundException
-            ft(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         End Try
     End Sub
 
@@ -327,9 +327,11 @@ Partial Public Class Form1
         Dim textCopyItem, textCutItem, textPasteItem, gridCopyItem, gridGoToItem, gridSaveItem, gridClearItem As ToolStripMenuItem
         Dim gridMenu As ContextMenuStrip
         Try
-            AddHandler Me.Resize, AddressOf ᙚᙂ
-            fn()
-            If ᠣ(False) Then
+            AddHandler Me.Resize, AddressOf frmEditor_Resize
+            DateFromEncoded()
+            ' A stored licence counts only when its key validates again.
+            Load_CU_License_Settings()
+            If IsTrialExpired(False) Then
                 IsTrialOver = True
             End If
             SetFolderPermission(licenseFolder)
@@ -347,7 +349,7 @@ Partial Public Class Form1
             ' window state in ec; Form1_Shown parses them back.
             eb = Me.Bounds.Left.ToString() & "," & Me.Bounds.Top.ToString() & "," & Me.Bounds.Width.ToString() & "," & Me.Bounds.Height.ToString()
             ec = CInt(WindowState)
-            ᠡ()
+            ReadHistorySettings()
             If Not IsRegistered Then
                 GetWindowsVersion()
                 If showIntro Then
@@ -370,36 +372,38 @@ Partial Public Class Form1
             End If
         End Try
         XpathItems = New ListBox()
-        ᠥ()
+        PopulateMRU()
         statusStrip1.CanOverflow = True
         StartPosition = FormStartPosition.CenterScreen
-        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ho))
-        ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf ho))
-        ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf ho))
-        fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf ho))
+        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         ex = New ContextMenuStrip()
         ex.Items.Add(ᠾᙂ)
         ex.Items.Add(ey)
         ex.Items.Add(ez)
         ex.Items.Add(fa)
-        textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hn))
-        textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf hn))
-        textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf hn))
+        ' The tree rows (AddNewNode) take their context menu from popupMenuStrip.
+        popupMenuStrip = ex
+        textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
+        textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
+        textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         fb = New ContextMenuStrip()
         fb.Items.Add(textCopyItem)
         fb.Items.Add(textCutItem)
         fb.Items.Add(textPasteItem)
-        ᡛ(True)
+        SetMenuState(True)
         errorGrid.Width = Me.Width
         errorGrid.Columns.Add("", "")
         errorGrid.Columns(1).Visible = False
         errorGrid.Rows.Add(New String() {""})
         errorGrid.Rows.Add(New String() {""})
-        AddHandler គᙂ.Panel1.Resize, AddressOf ᙍᙂ
-        gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf hm))
-        gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf hm))
-        gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf hm))
-        gridClearItem = New ToolStripMenuItem("Clear", Nothing, New EventHandler(AddressOf hm))
+        AddHandler គᙂ.Panel1.Resize, AddressOf ResetSmallChange
+        gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
+        gridClearItem = New ToolStripMenuItem("Clear", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
         ' Menu order is relied on by index elsewhere: 0 Copy, 1 Go To, 2 SaveAll, 3 Clear.
         gridMenu = New ContextMenuStrip()
         gridMenu.Items.Add(gridCopyItem)
@@ -418,7 +422,7 @@ Partial Public Class Form1
         ᠡᙂ = cv.VisibleCount
         ឡᙂ.Maximum = 0
         cw.Maximum = 10
-        ᡇᙂ = ᠾ()
+        ᡇᙂ = GetSpaceWidth()
         textSearchXmlNodes.Text = True
         TalteNexTreeNodeFont = New Font("Courier New", fontSize, FontStyle.Regular)
     End Sub
@@ -466,7 +470,7 @@ Partial Public Class Form1
                 recentDirectory = New FileInfo(xmlfile).DirectoryName
             Catch securityError As System.Security.SecurityException
             End Try
-            gd()
+            OpenFile()
             Return
         End If
         If cv.Controls.Count = 0 Then
@@ -474,6 +478,16 @@ Partial Public Class Form1
             ងᙂ.SelectionStart = 0
             ងᙂ.SelectionLength = 0
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Help > License: the licence key entry form. A licence it registers shows in the title.
+    ''' </summary>
+    Private Sub Register_Click(sender As Object, e As EventArgs)
+        Using regDialog As New RegForm()
+            regDialog.ShowDialog(Me)
+        End Using
+        UpdateCU()
     End Sub
 
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
@@ -494,10 +508,10 @@ Partial Public Class Form1
             End If
             ' ᙊ runs even when the close is cancelled here. Exceptions are swallowed, so the close
             ' proceeds unless e.Cancel was already set.
-            If Not ᡖ() Then
+            If Not IsCloseTraversable() Then
                 e.Cancel = True
             End If
-            ᙊ()
+            SaveConfiguration()
         Catch exc As Exception
         End Try
     End Sub
@@ -606,26 +620,26 @@ Partial Public Class Form1
                 End If
             End If
             eo = False
-            eo = ᣘ(key, False)
-            If eo AndAlso ᤃ(key) = 1 AndAlso segmentCount > 0 AndAlso DEChildCount = 1 Then
+            eo = SetEndTagState(key, False)
+            If eo AndAlso getNodeCount(key) = 1 AndAlso segmentCount > 0 AndAlso DEChildCount = 1 Then
                 ep = False
             Else
                 ep = True
             End If
-            ᣅ(key, False)
+            SetExpandedState(key, False)
             ' collapsedKey holds the collapsed key only while ᢡ runs and is -1 at all other times.
             collapsedKey = key
             ᠨᙂ = False
-            ᢡ(1, Keys.Next, key)
+            NavigateList(1, Keys.Next, key)
             collapsedKey = -1
         Else
             If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                 fl = True
             End If
             ᢦ(key, ᢢ(key))
-            ᣅ(key, True)
+            SetExpandedState(key, True)
             eo = False
-            ᣘ(key, True)
+            SetEndTagState(key, True)
             eo = True
             ep = False
             collapsedKey = -1
@@ -633,23 +647,23 @@ Partial Public Class Form1
             ' Swap files are written after the expand and before the tree is repaged.
             WriteSegmentSwapFiles(2, topList)
             ᠨᙂ = False
-            ᢡ(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
         End If
-        index = ᠠ(key)
+        index = GetTreeViewIndexForLinkedNode(key)
         If index >= 0 And index < cv.Controls.Count Then
             cv.SelectedNode = DirectCast(cv.Controls(index), RichTextBox)
         Else
             cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
         End If
-        ᠯ(Nothing, Nothing)
-        ᠣᙂ = ᣀ() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ShowNodeDetail(Nothing, Nothing)
+        ᠣᙂ = getCurrentPosition() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
         ' clamped first.
         If ᠣᙂ > ឡᙂ.Maximum Then
             ᠣᙂ = ឡᙂ.Maximum
         End If
         ឡᙂ.Value = ᠣᙂ
-        fq()
+        ShowNodeCountInfo()
         Me.Cursor = Cursors.Default
     End Sub
 
@@ -684,28 +698,28 @@ Partial Public Class Form1
             For i As Integer = 0 To 2
                 cv.SelectedNode = cv.SelectedNodeNextNode
             Next
-            ᢡ(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ElseIf e.Delta >= 120 Then
             If ᠧᙂ Then
                 Return
             End If
             ' Scrolling up stops once the top node of segment 0 is the node returned by ᠨ().
-            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = ᠨ() Then
+            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                 Return
             End If
             cv.SelectedNode = cv.BottomNode
             For i As Integer = 0 To 2
                 cv.SelectedNode = cv.SelectedNodePrevNode
             Next
-            ᢡ(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
-        index = ᠠ(key)
+        index = GetTreeViewIndexForLinkedNode(key)
         ' The previously selected key is reselected after paging, but not when it lands at index
         ' 0.
         If index > 0 Then
             cv.SelectedNode = DirectCast(cv.Controls(index), TalteNexTreeNode)
         End If
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
     End Sub
 
     Private Sub Tree_Leave(sender As Object, e As EventArgs)
@@ -737,8 +751,8 @@ Partial Public Class Form1
         End If
         ' The previous selection is recoloured before SelectedNode moves to the focused control.
         cv.SelectedNode = DirectCast(cv.FocusedControl(), RichTextBox)
-        fq()
-        ᠯ(Nothing, Nothing)
+        ShowNodeCountInfo()
+        ShowNodeDetail(Nothing, Nothing)
     End Sub
 
     ''' <summary>

@@ -343,6 +343,9 @@ Partial Public Class Form1
         ' runs and result keeps its earlier value.
         If encStr.Length > 10 Then
             If encStr.ToUpper().StartsWith(TalteNexConfig.TrialStart) Then
+                ' A tag with no date before a space cannot be read: it counts as expired rather
+                ' than throwing past the check.
+                If encStr.IndexOf(" ") < 4 Then Return True
                 ' The date runs from after a four-character prefix up to the first space.
                 Dim dateExtract As String = encStr.Substring(0, encStr.IndexOf(" "))
                 dateExtract = dateExtract.Substring(4)
@@ -384,6 +387,39 @@ Partial Public Class Form1
 
         Return result
     End Function
+
+    ''' <summary>
+    ''' Recheck expiration dates before a trial-limited feature runs. The /D extension was
+    ''' handled once at start-up and is not repeated here. A check that fails counts as expired,
+    ''' and an expired trial gets the same file size limits as at start-up.
+    ''' </summary>
+    Private Sub ᢄ()
+        Dim expired As Boolean
+        extendTrial = False
+        Try
+            expired = IsTrialExpired(False)
+        Catch
+            expired = True
+        End Try
+        If expired Then
+            IsTrialOver = True
+            If Not IsRegistered Then
+                MAXBIGFILESIZE = 500000
+                MAXFILESIZE = 500000
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Rechecks the trial before a trial-limited feature and tells the user when the trial
+    ''' period is over and the feature's results are limited.
+    ''' </summary>
+    Private Sub DoTrialMsg()
+        ᢄ()
+        If IsTrialOver Then
+            MessageBox.Show(maxTrialDays.ToString() & " Day Trial period has expired. Features are limited.", Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+    End Sub
 
     Private Function GetMRU() As String
         Dim mruItem As String = String.Empty
@@ -499,6 +535,8 @@ Partial Public Class Form1
         End Try
     End Sub
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and GetParentIndex, CanExpand and SetExpandTag exist nowhere.
     Private Sub SetExpandTagsList(ByVal idx As Integer, ByVal bExpand As Boolean)
         Dim parent As Integer = GetParentIndex(idx)
         If parent < 0 Then
@@ -524,6 +562,7 @@ Partial Public Class Form1
             ShowMessage(se.Message, ErrorCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
+#End If
 
     Private Function GetTopListStart() As Integer
         ' -1 means the first segment is not in the buffer, so the loaded tree's start is not
@@ -558,6 +597,8 @@ Partial Public Class Form1
         Return retvalue
     End Function
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and GetParentIndex exists nowhere.
     Private Function NextExpandTag(ByVal nextIdx As Integer, ByVal topparent As Integer) As Integer
         Dim initIdx As Integer = nextIdx
         Dim parent As Integer = -1
@@ -592,6 +633,7 @@ Partial Public Class Form1
 
         Return nextIdx
     End Function
+#End If
 
     Private Function IsCloseTraversable() As Boolean
         If AsyncReadRunning Then
@@ -616,7 +658,7 @@ Partial Public Class Form1
         ' A load that ended with this trace skips the error report dialog but still resets the
         ' controls.
         If errorTrace <> "LBFS XmlException" Then
-            ProcessError(New System.Exception(caption))
+            WriteErrorFile(New System.Exception(caption))
             Dim mdlg As New ErrorReport
             mdlg.ShowDialog()
         End If
@@ -626,7 +668,7 @@ Partial Public Class Form1
             XmlValidator.CloseSourceFile()
         End If
 
-        DisposeSearchForm()
+        CancelQueryOrXpath()
         ' Value is set to the current Minimum first so it stays in range while Minimum is changed.
         vsBar.Value = vsBar.Minimum
         vsBar.Minimum = 0
@@ -635,6 +677,8 @@ Partial Public Class Form1
         Me.Cursor = Cursors.Default
     End Sub
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and no editbox_* handler is ever added.
     Private Sub RemoveTreeeditHandlers()
         For i As Integer = 0 To treeDocument.Controls.Count - 1
             ' Controls are matched by type name and then cast to RichTextBox, so TalteNexTreeNode
@@ -649,8 +693,11 @@ Partial Public Class Form1
             End If
         Next
     End Sub
+#End If
 
 
+#If False Then
+    ' Kept out of the build: nothing calls it, and no schemaEdit_* handler is ever added.
     Private Sub RemoveSchemaEditHandlers()
         ' Only controls at even indexes from 2 up carry schema edit handlers. The first two
         ' controls and the odd ones are left as they are.
@@ -666,8 +713,156 @@ Partial Public Class Form1
             End If
         Next
     End Sub
+#End If
 
 #End Region
 
+
+#Region "Licence"
+    ''' <summary>
+    ''' The licence types a key's checksum stands for. Misc.CheckSum gives 0 or 10 to 80, so no
+    ''' entered key reaches either value: this build holds no licence values.
+    ''' </summary>
+    Friend Const ZSINGLEUSER As Integer = -101
+    Friend Const ZSERVER As Integer = -202
+    ''' <summary>
+    ''' The key accepted by RegForm or read back from the licence file.
+    ''' </summary>
+    Friend Shared registrationKey As String = String.Empty
+    ''' <summary>
+    ''' The folder shared by all users, which holds licenseFolder.
+    ''' </summary>
+    Friend Shared ReadOnly commonAppFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
+    Private Shared instanceCount As Integer = 0
+
+    ''' <summary>
+    ''' The licence type of a key: ZSINGLEUSER or ZSERVER when the key decrypts and its last ten
+    ''' digits give one of them, otherwise 0. Whatever DecryptKey throws makes the key invalid.
+    ''' </summary>
+    Private Shared Function LicenseTypeOfKey(ByVal key As String) As Integer
+        If String.IsNullOrEmpty(key) Then Return 0
+        Try
+            Dim util As New Misc()
+            Dim decoded As String = util.DecryptKey(key)
+            If decoded.Length >= 10 Then
+                Dim licType As Integer = util.CheckSum(decoded.Substring(decoded.Length - 10))
+                If licType = ZSINGLEUSER OrElse licType = ZSERVER Then
+                    Return licType
+                End If
+            End If
+        Catch
+        End Try
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' True when the licence folder exists or can be made and a file can be written in it, and
+    ''' an existing licence file can be opened for writing.
+    ''' </summary>
+    Friend Shared Function HasWritableCU() As Boolean
+        If String.IsNullOrEmpty(licenseFolder) Then Return False
+        Try
+            Directory.CreateDirectory(licenseFolder)
+            Dim probe As String = Path.Combine(licenseFolder, Path.GetRandomFileName())
+            File.WriteAllText(probe, String.Empty)
+            File.Delete(probe)
+            If File.Exists(licenseFile) Then
+                Using fs As New FileStream(licenseFile, FileMode.Open, FileAccess.ReadWrite)
+                    fs.Close()
+                End Using
+            End If
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Writes registrationKey, its licence type and this version to the licence file. The key is
+    ''' checked again here: an invalid key is never written, and False is returned.
+    ''' </summary>
+    Friend Shared Function Save_CU_License_Settings() As Boolean
+        Dim licType As Integer = LicenseTypeOfKey(registrationKey)
+        If licType = 0 OrElse String.IsNullOrEmpty(licenseFile) Then Return False
+        Try
+            Directory.CreateDirectory(licenseFolder)
+            Dim xws As New XmlWriterSettings()
+            xws.Indent = True
+            Using writer As XmlWriter = XmlWriter.Create(licenseFile, xws)
+                writer.WriteStartElement("License")
+                writer.WriteElementString("Key", registrationKey)
+                writer.WriteElementString("Type", licType.ToString())
+                writer.WriteElementString("Version", Application.ProductVersion)
+                writer.WriteEndElement()
+                writer.Flush()
+            End Using
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reads the licence file back. Only a key that validates again, stored for this version,
+    ''' sets registrationKey, licenseType and IsRegistered; the file existing proves nothing.
+    ''' </summary>
+    Friend Shared Sub Load_CU_License_Settings()
+        If String.IsNullOrEmpty(licenseFile) OrElse Not File.Exists(licenseFile) Then Return
+        Try
+            Dim xmldoc As New XmlDocument()
+            xmldoc.XmlResolver = Nothing
+            xmldoc.Load(licenseFile)
+            Dim keyNode As XmlNode = xmldoc.SelectSingleNode("/License/Key")
+            Dim versionNode As XmlNode = xmldoc.SelectSingleNode("/License/Version")
+            If keyNode Is Nothing OrElse versionNode Is Nothing Then Return
+            ' A licence is registered for each new version installed.
+            If versionNode.InnerText <> Application.ProductVersion Then Return
+            Dim licType As Integer = LicenseTypeOfKey(keyNode.InnerText)
+            If licType <> 0 Then
+                registrationKey = keyNode.InnerText
+                licenseType = licType
+                IsRegistered = True
+            End If
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Shows the loaded licence in the main window: a registered copy drops the trial title.
+    ''' </summary>
+    Friend Shared Sub UpdateCU()
+        If Not IsRegistered Then Return
+        For Each openForm As Form In Application.OpenForms
+            If TypeOf openForm Is Form1 Then
+                openForm.Text = Application.ProductName & " " & Application.ProductVersion
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Counts the running copies of this program for the registration request.
+    ''' </summary>
+    Friend Shared Sub getInstances()
+        Try
+            instanceCount = Process.GetProcessesByName(Process.GetCurrentProcess().ProcessName).Length
+        Catch
+            instanceCount = 1
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The features in use, sent with the registration request: the options that are on and the
+    ''' number of running copies found by getInstances.
+    ''' </summary>
+    Friend Shared Function XFeaturesItems() As String
+        Dim items As New List(Of String)
+        If ProcessXmlPaths Then items.Add("XmlPaths")
+        If ShowXmlPathTooltip Then items.Add("XmlPathTooltip")
+        If IsValidateOnOpen Then items.Add("ValidateOnOpen")
+        If OptimizeParsing Then items.Add("OptimizeParsing")
+        items.Add("Instances:" & instanceCount.ToString())
+        Return String.Join(",", items.ToArray())
+    End Function
+#End Region
 
 End Class
