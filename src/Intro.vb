@@ -18,7 +18,7 @@ Public Partial Class Intro
         AddHandler testIntervalTimer.Tick, AddressOf testIntervalTimer_Tick
 		Try
             Using strm As New FileStream(Form1.LocalAppDataFolder & "\backimage.jpeg", FileMode.Create, FileAccess.ReadWrite)
-                Properties.Resources.hugewave.Save(strm, Imaging.ImageFormat.Jpeg)
+                My.Resources.hugewave.Save(strm, Imaging.ImageFormat.Jpeg)
             End Using
 		Catch
 

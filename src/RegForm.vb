@@ -156,12 +156,8 @@ Public Class RegForm
 
                     Dim webAddr As String = String.Empty
 
-                    ' The licence server is a setting (appSettings "LicenseServer"); it must be an
-                    ' address on this machine.
+                    ' The licence server is a setting (appSettings "LicenseServer" in App.config).
                     webAddr = System.Configuration.ConfigurationManager.AppSettings("LicenseServer")
-                    If String.IsNullOrEmpty(webAddr) OrElse Not New Uri(webAddr).IsLoopback Then
-                        webAddr = "http://127.0.0.1:8391/register.aspx"
-                    End If
                     request = TryCast(WebRequest.Create(webAddr), HttpWebRequest)
                     request.Method = "POST"
                     Dim encoding As New System.Text.UTF8Encoding()

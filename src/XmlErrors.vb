@@ -115,7 +115,7 @@ Partial Public Class XmlErrors
 
     Friend Sub New(ByVal _lineNumbers As Int64(), ByVal _linePositions As Int64())
         InitializeComponent()
-        Dim penIcon As Icon = Properties.Resources.pen
+        Dim penIcon As Icon = My.Resources.pen
         Me.Icon = penIcon
         Form1.textSearchPosition = 0L
         txtError.WordWrap = False
