@@ -25,7 +25,7 @@ Partial Public Class Form1
     Private ᠫᙂ As TreeViewEx
     Private ᠰᙂ As System.Windows.Forms.ListBox
     Private ᠱᙂ As Integer
-    Private fd As Integer
+    Private fd As Integer = -1
     Private ᠲᙂ As Integer
     Private Shared ᡊᙂ As String
 
@@ -127,13 +127,13 @@ Partial Public Class Form1
         End If
         ' Segment 0 holds the document element, and the document element is never copied.
         If Me.cv.Controls.Count = 0 OrElse (currentSegment = 0 AndAlso ᠲᙂ = docElemTreeNode.linkedXmlKey) Then
-            ft("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
 
         errorTrace = "Copy. "
 
-        Dim depth As Integer = ᤃ(ᠲᙂ)
+        Dim depth As Integer = getNodeCount(ᠲᙂ)
         Dim loadResult As Integer = 0
         Dim buffer As New ListBox
         Dim endIndex As Integer = 0
@@ -141,16 +141,16 @@ Partial Public Class Form1
         Dim itemIndex As Integer = 0
         Dim clipText As New System.Text.StringBuilder
         Try
-            If ᣱ(ᠲᙂ) = False Then
+            If NodeHasEndTag(ᠲᙂ) = False Then
                 endIndex = ᠲᙂ
             Else
-                endIndex = ᣉ(ᤃ(ᠲᙂ), ᠲᙂ)
+                endIndex = congenitor(getNodeCount(ᠲᙂ), ᠲᙂ)
             End If
 
             If endIndex < topList.Items.Count Then
                 ' everything is easy here. either all fits in the topList or the parent tag is in topList and the rest can be buffered
                 ' we should not have to buffer in a loop 
-                segment = ᢢ(endIndex)
+                segment = GetSegment(endIndex)
                 If segment <> currentSegment OrElse segment - currentSegment > 1 Then
                     ' either the node spans 3 segments or no parent is visible
                     ' try to buffer and check
@@ -161,7 +161,7 @@ Partial Public Class Form1
                         ' Example: {3,4,5} with currentSegment 3 and the end in 5 passes. {3,5,4}
                         ' fails, because 4 is not at the position after 3.
                         If Not bufferedSegments.Contains(seg) OrElse bufferedSegments.IndexOf(seg) <> prevIndex + 1 Then
-                            ft("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            ShowMessage("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                             ᠲᙂ = -1
                             ' Setting ᠲᙂ to -1 makes ᡄ and ᡅ do nothing until a later copy
                             ' succeeds. Every failure path repeats this same reset.
@@ -182,7 +182,7 @@ Partial Public Class Form1
                 ' the next segment. That only lines up when currentSegment is the last buffered
                 ' segment.
                 If currentSegment <> bufferedSegments(bufferedSegments.Count - 1) Then
-                    ft("Unable to copy selected node  because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Unable to copy selected node  because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     ᠲᙂ = -1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
@@ -193,7 +193,7 @@ Partial Public Class Form1
                 End If
                 ' this node spans segments
                 'Get the real closing tag segment and item index
-                segment = gh(getnodeName(ᠲᙂ), ᠲᙂ)
+                segment = FindEndTagSegment(getnodeName(ᠲᙂ), GetSegment(ᠲᙂ))
 
                 ' buffer until we are at this segment
 
@@ -209,7 +209,7 @@ Partial Public Class Form1
                 ' Only one further segment is read below, so an end more than one segment past the
                 ' last buffered one is refused.
                 If segment > bufferedSegments(bufferedSegments.Count - 1) + 1 Then
-                    ft("Unable to copy selected node because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Unable to copy selected node because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     ᠲᙂ = -1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
@@ -265,11 +265,11 @@ Partial Public Class Form1
                         buffer.Items.RemoveAt(0)
                     End If
                 Else
-                    loadResult = ᢞ(segmentData, buffer)
+                    loadResult = ReloadSegmentSwapFile(segmentData, buffer)
                 End If
 
                 If loadResult <= 0 Then ' something went wrong with loadbuffer
-                    ft("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     ᠲᙂ = -1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
@@ -295,7 +295,7 @@ Partial Public Class Form1
 
                 If loadResult >= buffer.Items.Count Then
                     'copy item not found, cant copy
-                    ft("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     ᠲᙂ = -1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
@@ -380,7 +380,7 @@ Partial Public Class Form1
 
 
         ' When ᣱ is false the node is a single item, so the range collapses to startIndex.
-        If ᣱ(startIndex) = False Then ' not a parent tag
+        If NodeHasEndTag(startIndex) = False Then ' not a parent tag
             endIndex = startIndex
         End If
         Try
@@ -391,7 +391,7 @@ Partial Public Class Form1
 
                     ᠰᙂ.Items.Add(topList.Items(i))
                     ' Items end with "&", so the appended text forms "&i&".
-                    If (getnodeType(i) = "Element") AndAlso Not gm(i) Then
+                    If (getnodeType(i) = "Element") AndAlso Not HasChildNodes(i) Then
                         ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) &= "i&"
                     End If
                     If getnodeType(i) <> "EndElement" Then
@@ -462,11 +462,11 @@ Partial Public Class Form1
                 ' Items up to and including the document element in segment 0 cannot take a pasted
                 ' child.
                 If (nodeKey <= Form1.docElemTreeNode.linkedXmlKey AndAlso Form1.currentSegment = 0) Then
-                    ft("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Exit Sub
                 End If
 
-                If Not ᡝ() Then
+                If Not IsEditable() Then
                     Exit Sub
                 End If
 
@@ -489,19 +489,19 @@ Partial Public Class Form1
                     Dim savedSegments(bufferedSegments.Count - 1) As Integer
 
                     bufferedSegments.CopyTo(savedSegments)
-                    depth = ᤃ(nodeKey)
+                    depth = getNodeCount(nodeKey)
 
-                    If ᣱ(nodeKey) Then
-                        endIndex = ᣉ(depth, nodeKey)
+                    If NodeHasEndTag(nodeKey) Then
+                        endIndex = congenitor(depth, nodeKey)
                     Else
                         endIndex = nodeKey
                     End If
 
                     If endIndex >= topList.Items.Count Then
                         ' add a closing tag
-                        index = gh(getnodeName(nodeKey), nodeKey)
+                        index = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
                         If index = -1 Then
-                            ft("Unable to paste.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                            ShowMessage("Unable to paste.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Exit Sub
                         End If
                         ' swapAll is true only for the duration of this write.
@@ -519,29 +519,29 @@ Partial Public Class Form1
                             ' is called.
                             topList.Items.Add("xx")
                             errorTrace = "pasteinsert"
-                            loadResult = ᢠ(index, index, 1)
+                            loadResult = FetchData(index, index, 1)
                             If loadResult > 0 Then
                                 topList.Items.RemoveAt(0)
                             End If
 
                             If loadResult <= 0 Then
-                                ᣰ(savedSegment, savedSegments)  ' put back original buffered segments
+                                rollback(savedSegment, savedSegments)  ' put back original buffered segments
                                 Exit Sub
                             End If
 
-                            endIndex = ᣉ(depth, 0)
+                            endIndex = congenitor(depth, 0)
                             If endIndex >= topList.Items.Count Then
-                                ft("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                                ᣰ(savedSegment, savedSegments)  ' put back original buffered segments
+                                ShowMessage("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                rollback(savedSegment, savedSegments)  ' put back original buffered segments
                                 Exit Sub
                             End If
                         End If
 
                     Else
-                        index = ᢢ(endIndex)
+                        index = GetSegment(endIndex)
 
                         If bufferedSegments.Contains(index) = False Then
-                            ft("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            ShowMessage("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Exit Sub
                         End If
                         currentSegment = index
@@ -629,17 +629,17 @@ Partial Public Class Form1
 
 
                 ' update chidcount for parent node
-                Call ᢧ(ᢪ(endIndex, currentSegment), ᠰᙂ.Items.Count)
+                Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
                 eg = True ' file changed
-                Call ᡋ() ' set the current node to focus
-                Call ᡉ(newBlockIndex, ᠰᙂ.Items.Count)
-                ᢛ(True)
+                If Me.cv.SelectedNode IsNot Nothing Then Me.cv.SelectedNode.Focus() ' set the current node to focus
+                Call UpdateNodeCount(newBlockIndex, ᠰᙂ.Items.Count)
+                DataIsDirty = True
                 If nodeKey < Form1.docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                     Form1.docElemTreeNode.linkedXmlKey += 1
                 End If
 
                 ᠨᙂ = False
-                Call ᣨ(newBlockIndex)
+                Call ScrollToNode(newBlockIndex)
 
             End If
 
@@ -654,7 +654,7 @@ Partial Public Class Form1
 
         If Me.cv.SelectedNode Is Nothing Then Exit Sub
         Dim nodeKey As Integer = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        Dim depth As Integer = ᤃ(nodeKey)
+        Dim depth As Integer = getNodeCount(nodeKey)
         Dim nodeTotal As Integer = 0
         Dim index As Integer = 0
 
@@ -667,18 +667,18 @@ Partial Public Class Form1
             ' Besides the prolog and the document element, end tags cannot be pasted over.
             If (nodeKey <= Form1.docElemTreeNode.linkedXmlKey AndAlso Form1.currentSegment = 0) _
                    OrElse nodeType = "EndElement" Then
-                ft("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Exit Sub
             End If
 
-            If Not ᡝ() Then
+            If Not IsEditable() Then
                 Exit Sub
             End If
             Dim buffer As ListBox = Nothing
 
             Dim endIndex As Integer = 0
-            If ᣱ(nodeKey) Then
-                endIndex = ᣉ(depth, nodeKey)
+            If NodeHasEndTag(nodeKey) Then
+                endIndex = congenitor(depth, nodeKey)
             Else
                 endIndex = nodeKey
             End If
@@ -699,11 +699,11 @@ Partial Public Class Form1
                     nodeTotal -= 1
                     storage(currentSegment, 4) = nodeTotal.ToString()
 
-                    ᢥ(ᢪ(nodeKey, currentSegment), ᢪ(endIndex, currentSegment), 1)
+                    shift_minusBI_updateEndRowForRemovedElement(xListKey2LinkedXMLKey(nodeKey, currentSegment), xListKey2LinkedXMLKey(endIndex, currentSegment), 1)
 
                 Else
 
-                    Call ᡠ(True, False, CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                    Call Delete(True, False, CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
                 End If
 
@@ -798,15 +798,15 @@ Partial Public Class Form1
             xmlNodeCount += ᠱᙂ
 
 
-            Call ᡉ(endIndex + 1, ᠰᙂ.Items.Count) ' moves the select item to the inserted block!
-            Call ᢛ(True)
+            Call UpdateNodeCount(endIndex + 1, ᠰᙂ.Items.Count) ' moves the select item to the inserted block!
+            DataIsDirty = True
             ' update chidcount for parent node
-            Call ᢧ(ᢪ(endIndex, currentSegment), ᠰᙂ.Items.Count)
+            Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
 
             eg = True ' file changed
-            Call ᡋ()
+            If Me.cv.SelectedNode IsNot Nothing Then Me.cv.SelectedNode.Focus()
             ᠨᙂ = False
-            Call ᣨ(nodeKey)
+            Call ScrollToNode(nodeKey)
 
 
         End If
@@ -830,13 +830,13 @@ Partial Public Class Form1
         bufferedSegments.CopyTo(savedSegments)
         Dim nodeKey As Integer = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 
-        Dim depth As Integer = ᤃ(nodeKey)
+        Dim depth As Integer = getNodeCount(nodeKey)
         Dim savedSegment As Integer = 0
         Dim newDepth As Integer = 0
 
         Dim closeTag As String = "</" + getnodeName(nodeKey) + ">"
         ' The closing tag gets a leading line feed only when nodeKey is below ᢰ().
-        If nodeKey < ᢰ() Then
+        If nodeKey < GetTopListEnd() Then
             closeTag = ControlChars.Lf & closeTag
         End If
 
@@ -848,13 +848,13 @@ Partial Public Class Form1
         Dim original As String = item
         item = item.Replace("&e=false", "&e=true")
 
-        Dim isParent As Boolean = ᣱ(nodeKey)
+        Dim isParent As Boolean = NodeHasEndTag(nodeKey)
 
         If isParent = False Then
             ' If ᢓ returns text or ᢘ is false, the closing tag is removed from the selected line.
             ' That tag is added back below as its own item after the new child.
-            If (String.IsNullOrEmpty(ᢓ(nodeKey)) = False _
-                OrElse ᢘ(nodeKey) = False) Then
+            If (String.IsNullOrEmpty(GetParentText(nodeKey)) = False _
+                OrElse OpenElementNodeType(nodeKey) = False) Then
                 item = item.Replace(closeTag, "")
             Else
                 ' " />" is checked first so the space goes too: "<a />" becomes "<a>", not "<a >".
@@ -868,9 +868,9 @@ Partial Public Class Form1
         ' items may be deleted from the set so do all this to get the index right
         topList.Items(nodeKey) = item
 
-        newDepth = ᤃ(nodeKey) + 1
+        newDepth = getNodeCount(nodeKey) + 1
 
-        Dim indent As String = ᢗ(nodeKey, newDepth)
+        Dim indent As String = GetNodeSpaceIndent(nodeKey, newDepth)
 
         item = indent & nodeText + "&v=" + newDepth.ToString & "&e=true&nodetype=" + nodeType _
             & "&t=false&a=false&"
@@ -882,7 +882,7 @@ Partial Public Class Form1
         End If
 
 
-        Dim parentIndent As String = ᢗ(nodeKey, ᤃ(nodeKey))
+        Dim parentIndent As String = GetNodeSpaceIndent(nodeKey, getNodeCount(nodeKey))
         savedSegment = currentSegment
 
         Dim insertIndex As Integer = 0
@@ -891,21 +891,21 @@ Partial Public Class Form1
         If isParent = False Then
             insertIndex = nodeKey + 1
         Else
-            insertIndex = ᣉ(depth, nodeKey)
+            insertIndex = congenitor(depth, nodeKey)
         End If
 
         If insertIndex >= topList.Items.Count AndAlso currentSegment < segmentCount Then
             ' search for the segment containing the closing tag
             closeSegment = 0
             ' At depth 0 the closing tag is looked for in the last segment.
-            If ᤃ(nodeKey) = 0 Then
+            If getNodeCount(nodeKey) = 0 Then
                 closeSegment = segmentCount
             Else
-                closeSegment = gh(getnodeName(nodeKey), nodeKey)
+                closeSegment = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
             End If
 
             If closeSegment = -1 Then ' a problem occured with searching for a closing tag so exit
-                ft("Append failed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ShowMessage("Append failed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End If
             swapAll = True
@@ -920,10 +920,10 @@ Partial Public Class Form1
                 topList.Items.Clear()
                 topList.Items.Add("xx")
                 errorTrace = "appendchild"
-                loadResult = ᢠ(closeSegment, closeSegment, 1)
+                loadResult = FetchData(closeSegment, closeSegment, 1)
                 If loadResult > 0 Then
                     topList.Items.RemoveAt(0)
-                    insertIndex = ᣉ(depth, 0)
+                    insertIndex = congenitor(depth, 0)
                     If insertIndex >= topList.Items.Count Then
                         ' When the end is not found in the reloaded segment, the child is inserted
                         ' before the last item.
@@ -932,13 +932,13 @@ Partial Public Class Form1
                 End If
             End If
             If loadResult <= 0 OrElse closeSegment = -1 OrElse insertIndex = -1 Then
-                ᣰ(savedSegment, savedSegments)  ' put back original buffered segments
+                rollback(savedSegment, savedSegments)  ' put back original buffered segments
                 ' Reverts the &e and closing-tag edit already written to the selected item.
                 topList.Items(nodeKey) = original
                 Exit Sub
             End If
         Else
-            currentSegment = ᢢ(insertIndex)
+            currentSegment = GetSegment(insertIndex)
         End If
 
         nodeKey = insertIndex
@@ -979,7 +979,7 @@ Partial Public Class Form1
                 If Not isParent Then
                     insertIndex += 1
                 Else
-                    insertIndex = ᣉ(depth, nodeKey)
+                    insertIndex = congenitor(depth, nodeKey)
                 End If
 
                 item = ᡆ(insertIndex, item)
@@ -1004,11 +1004,11 @@ Partial Public Class Form1
         If segmentCount = 0 AndAlso CType(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey < nodeKey _
              AndAlso nodeKey <= CType(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
 
-            ᢡ(1, Keys.Next, CType(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, CType(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
         Else
             ' adjust the topnode to show the appended 
             Dim previousCount As Integer = Me.topList.Items.Count
-            ᢡ(2, Keys.Prior, insertIndex + 1)
+            NavigateList(2, Keys.Prior, insertIndex + 1)
             ' If ᢡ loaded items ahead of the new child, fd is moved by the growth. Example: a
             ' count going from 500 to 620 moves fd from 11 to 131.
             If Me.topList.Items.Count > previousCount Then

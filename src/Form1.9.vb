@@ -10,7 +10,7 @@ Partial Public Class Form1
 	Private vScrollBar1 As VScrollBar
 	Private nodeView As TreeViewEx
 	Private hsb As HScrollBar
-	Private dToolTip As ToolTip
+	Private dToolTip As New ToolTip
 	Private newTopNodeKeySet As Boolean
 	Private loadedNodeSeg As Integer
 	Private findLoadedNodeSeg As Integer
@@ -25,11 +25,11 @@ Partial Public Class Form1
 	Private nostubMode As Integer
 	Private loadedNodeIndex As Integer
 	Private findLoadedNodeIndex As Integer
-	Private nodeIndexList As ListBox
-	Private rtfColorPreamble As String
-	Private charDisplayLen As Integer
-	Private charLen As Integer
-	Private barScale As Integer
+	Private nodeIndexList As New ListBox
+	Private rtfColorPreamble As String = "{\colortbl ;\red128\green0\blue0;\red0\green128\blue0;\red0\green0\blue255;\red255\green0\blue0;\red190\green190\blue190;}"
+	Private charDisplayLen As Integer = 500
+	Private charLen As Integer = 8
+	Private barScale As Integer = 1
 
 	''' <summary>
 	''' Deletes the node at nodeKey and, when it has an end tag, all its descendants, possibly
@@ -64,7 +64,7 @@ Partial Public Class Form1
 				' The root element of the first segment cannot go; only its contents and
 				' attributes are cleared.
 				If nodeKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
-					selectedNodeKey = GetNodeAlternatingBufferedIndex()
+					selectedNodeKey = nodeKey
 					' A root entry already in "/>&v=0" form has nothing left to clear.
 					If selectedNodeKey >= 0 AndAlso topList.Items(selectedNodeKey).ToString().Contains("/>&v=0") Then
 						MessageBox.Show("Xml must have a root element. It may be renamed (Edit menu).")
@@ -76,11 +76,11 @@ Partial Public Class Form1
 						Return 0
 					End If
 					Cursor = Cursors.WaitCursor
-					done = DeleteRootInside(nodeKey)
+					done = DeleteRoot(nodeKey)
 					Cursor = Cursors.Default
 					DataIsDirty = True
 					newTopNodeKeySet = True
-					AdjustmentAfterNodeRemoved()
+					ClearUnusedNodes()
 					Return done
 				End If
 				Cursor = Cursors.WaitCursor
@@ -88,20 +88,20 @@ Partial Public Class Form1
 				' When nostubMode is 1, newSegmentIndex stays -1.
 				If nostubMode <> 1 Then
 					If deleteOK Then
-						newSegmentIndex = GetLoadSegmentIndex(getnodeName(nodeKey), nodeKey)
+						newSegmentIndex = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
 					End If
 				End If
 				bufferedSegments.CopyTo(bufSegStorage)
 				selNodeIndex = nodeKey
-				nodeDepth = GetNodeDepth(nodeKey)
-				parentNodeIndex = GetParentOpeningIndex(nodeKey)
+				nodeDepth = getNodeCount(nodeKey)
+				parentNodeIndex = GetParentRowIndex(nodeKey)
 				' End tags are only removed together with their opening element.
 				If nodeKey < 0 OrElse getnodeType(nodeKey) = "EndElement" Then
 					ShowMessage("Cannot delete this node", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
 					Return 0
 				End If
 				If confirm Then
-					DiscoverChains(Nothing, Nothing)
+					ClearRangeMarksClick(Nothing, Nothing)
 				End If
 				selectedNodeName = getnodeName(nodeKey)
 				parentCurrentNodeNameCount = 0
@@ -126,7 +126,7 @@ Partial Public Class Form1
 					' The search for descendants starts at the entry after the node.
 					nodeKey += 1
 					If nodeKey < topList.Items.Count Then
-						lastSegment = FindLastNodeDeleted(nodeKey, nodeDepth, topList, clearend)
+						lastSegment = BlankRowsToEndElement(nodeKey, nodeDepth, topList, clearend)
 						done += lastSegment
 						lastOpenDeletedNode = nodeKey - 1 + lastSegment
 						' The deletion reached past the starting segment. Buffered edits are
@@ -141,7 +141,7 @@ Partial Public Class Form1
 							If (Not String.IsNullOrEmpty(storage(currentSegment, 8))) AndAlso (Convert.ToInt32(storage(currentSegment, 4)) = Convert.ToInt32(storage(currentSegment, 8))) Then
 								currentSegment = 0
 							Else
-								UpdateNewSegLen(currentSegment, selectedNodeName)
+								TrimChildCache(currentSegment, selectedNodeName)
 							End If
 							bufferedSegments.Clear()
 							bufferedSegments.Add(currentSegment)
@@ -149,7 +149,7 @@ Partial Public Class Form1
 							' removed only when LoadSegment returns a positive result.
 							topList.Items.Add("xx")
 							errorTrace = "delete "
-							controlLoc = LoadSegment(currentSegment, currentSegment, 1)
+							controlLoc = FetchData(currentSegment, currentSegment, 1)
 							If controlLoc > 0 Then
 								topList.Items.RemoveAt(0)
 							End If
@@ -162,8 +162,8 @@ Partial Public Class Form1
 						' DeleteBufferLoad is reported, and a false one is raised to the handler
 						' below.
 						If newSegmentIndex = -1 Then
-							If DeleteBufferLoad() Then
-								ReportError("Delete Buffer Load Error.")
+							If EnsureSegmentLoaded(currentSegment) Then
+								ShowMessage("Delete Buffer Load Error.")
 							Else
 								Throw New Exception(" error loading segment")
 							End If
@@ -175,26 +175,26 @@ Partial Public Class Form1
 						done += segInx
 						' Jumps only to a segment index in the range 0 to segmentCount.
 						If newSegmentIndex >= 0 AndAlso newSegmentIndex <= segmentCount Then
-							UpdateSegmentLen(currentSegment, selectedNodeName)
+							TrimChildOfCache(currentSegment, selectedNodeName)
 							currentSegment = newSegmentIndex
 							bufferedSegments.Clear()
 							bufferedSegments.Add(currentSegment)
 							topList.Items.Clear()
 							topList.Items.Add("xx")
 							errorTrace = "delete2 "
-							controlLoc = LoadSegment(newSegmentIndex, newSegmentIndex, 1)
+							controlLoc = FetchData(newSegmentIndex, newSegmentIndex, 1)
 							If controlLoc > 0 Then
 								topList.Items.RemoveAt(0)
-								lastSegment = FindLastNodeDeleted(0, nodeDepth, topList, clearend)
+								lastSegment = BlankRowsToEndElement(0, nodeDepth, topList, clearend)
 								If lastSegment > 0 Then
 									done += lastSegment
 									' The index is now relative to the newly loaded segment.
 									lastOpenDeletedNode = lastSegment - 1
 								End If
-								UpdateNewSegLen(newSegmentIndex, selectedNodeName)
+								TrimChildCache(newSegmentIndex, selectedNodeName)
 							ElseIf lastSegment = 0 Then
-								If DeleteBufferLoad() Then
-									ReportError("Delete Buffer Load Error.")
+								If EnsureSegmentLoaded(currentSegment) Then
+									ShowMessage("Delete Buffer Load Error.")
 								Else
 									Throw New Exception("Delete Buffer Load Error.")
 								End If
@@ -205,11 +205,11 @@ Partial Public Class Form1
 				' When the parent sits one level up in the starting segment and has a separate end
 				' tag, IsParentClosable may fold that end tag into the parent entry. The blanked
 				' end tag counts as one more removed node.
-				If (parentNodeIndex >= 0) AndAlso (bufferedSegments.Contains(totBufSegIndex)) AndAlso (GetNodeDepth(parentNodeIndex) = nodeDepth - 1) AndAlso (getnodeType(parentNodeIndex) = "Element") AndAlso (Not NodeHasEndTag(parentNodeIndex, GetNodeDepth(parentNodeIndex))) AndAlso (IsParentClosable(parentNodeIndex)) Then
+				If (parentNodeIndex >= 0) AndAlso (bufferedSegments.Contains(totBufSegIndex)) AndAlso (getNodeCount(parentNodeIndex) = nodeDepth - 1) AndAlso (getnodeType(parentNodeIndex) = "Element") AndAlso (Not NodeHasEndTag(parentNodeIndex, getNodeCount(parentNodeIndex))) AndAlso (IsParentClosable(parentNodeIndex)) Then
 					done += 1
 				End If
 				totalNodeCount -= done
-				AddOrSubstractXmlTextLen(True)
+				ShowNodeCountInfo()
 				' This is integer division: 1,000,000 nodes with barScale 100 give a maximum of
 				' 10,000.
 				vScrollBar1.Maximum = CInt(totalNodeCount \ barScale)
@@ -227,48 +227,48 @@ Partial Public Class Form1
 						' The deleted node was the top row, so the view moves to its next sibling,
 						' or else to the next entry.
 						If topNodeKey = selNodeIndex Then
-							siblingIndex = FindSibling(selNodeIndex, nodeDepth)
+							siblingIndex = NextSameLvlNdx(selNodeIndex, nodeDepth)
 							If siblingIndex >= 0 Then
-								SetScroll(1, Keys.Next, siblingIndex)
+								NavigateList(1, Keys.Next, siblingIndex)
 							Else
-								SetScroll(1, Keys.Down, topNodeKey + 1)
+								NavigateList(1, Keys.Down, topNodeKey + 1)
 							End If
 						Else
 							' The remaining nodes fit on one screen, so the view scrolls to the
 							' start.
 							If totalNodeCount <= nodeView.VisibleCount Then
-								SetScroll(1, Keys.Home, 0)
+								NavigateList(1, Keys.Home, 0)
 							Else
-								SetScroll(1, Keys.Next, DirectCast(nodeView.TopNode, TalteNexTreeNode).linkedXmlKey)
+								NavigateList(1, Keys.Next, DirectCast(nodeView.TopNode, TalteNexTreeNode).linkedXmlKey)
 							End If
 						End If
 					Else
 						If nostubMode = 1 AndAlso topNodeKey <> selNodeIndex Then
-							SetScroll(1, Keys.Down, topNodeKey)
+							NavigateList(1, Keys.Down, topNodeKey)
 						Else
 							If (lastOpenDeletedNode + 1 < topList.Items.Count) AndAlso (Not String.IsNullOrEmpty(topList.Items(lastOpenDeletedNode + 1).ToString())) Then
-								SetScroll(1, Keys.Next, lastOpenDeletedNode + 1)
+								NavigateList(1, Keys.Next, lastOpenDeletedNode + 1)
 							Else
-								SetScroll(1, Keys.Home, 0)
+								NavigateList(1, Keys.Home, 0)
 							End If
 						End If
 					End If
-					nodeView_MouseDown(Nothing, Nothing)
+					ShowNodeDetail(Nothing, Nothing)
 				End If
-				SetGCCollect()
+				GC.Collect()
 				If deleteOK Then
 					' The log covers the selected node through the last removed descendant; a
 					' single-node delete logs one position.
-					TransLog(GetFirstFragmentModifiedIndex(selNodeIndex, totBufSegIndex), GetFirstFragmentModifiedIndex(lastOpenDeletedNode, currentSegment), done)
+					TransLog(xListKey2LinkedXMLKey(selNodeIndex, totBufSegIndex), xListKey2LinkedXMLKey(lastOpenDeletedNode, currentSegment), done)
 				Else
-					TransLog(GetFirstFragmentModifiedIndex(selNodeIndex, totBufSegIndex), GetFirstFragmentModifiedIndex(selNodeIndex, totBufSegIndex), done)
+					TransLog(xListKey2LinkedXMLKey(selNodeIndex, totBufSegIndex), xListKey2LinkedXMLKey(selNodeIndex, totBufSegIndex), done)
 				End If
 			Catch ex1 As Exception
-				ShowStreamException(New Exception("Delete " & Environment.NewLine & ex1.Message))
+				WriteErrorFile(New Exception("Delete " & Environment.NewLine & ex1.Message))
 				errorReportForm = New ErrorReport()
 				errorReportForm.ShowDialog()
 				Cursor = Cursors.Default
-				ExceptionCleanup()
+				rollback(totBufSegIndex, bufSegStorage)
 				' A zero count keeps the Finally block from adjusting the view after a failed
 				' delete.
 				done = 0
@@ -276,7 +276,7 @@ Partial Public Class Form1
 				Cursor = Cursors.Default
 				If done > 0 Then
 					newTopNodeKeySet = True
-					AdjustmentAfterNodeRemoved()
+					ClearUnusedNodes()
 				End If
 			End Try
 		End If
@@ -291,7 +291,7 @@ Partial Public Class Form1
 	Private Function IsParentClosable(nodeIndex As Integer) As Boolean
 		Dim saveText As String = topList.Items(nodeIndex).ToString()
 		Dim tempText As String = saveText
-		If Not String.IsNullOrEmpty(GetNodeValueAndFirstAttributes(nodeIndex)) Then
+		If Not String.IsNullOrEmpty(GetParentText(nodeIndex)) Then
 			Dim openingtag As String = saveText.Substring(0, saveText.IndexOf("&v="))
 			Dim closingtag As String = "</" & getnodeName(nodeIndex) & ">"
 			saveText = saveText.Replace(openingtag, openingtag & closingtag)
@@ -299,7 +299,7 @@ Partial Public Class Form1
 			saveText = saveText.Replace(">", "/>")
 		End If
 		topList.Items(nodeIndex) = saveText
-		Dim tmp As Integer = MatchOpeningClosingTags(GetNodeDepth(nodeIndex), nodeIndex)
+		Dim tmp As Integer = congenitor(getNodeCount(nodeIndex), nodeIndex)
 		If (tmp >= 0) AndAlso (tmp < topList.Items.Count) Then
 			topList.Items(tmp) = ""
 		Else
@@ -346,6 +346,11 @@ Partial Public Class Form1
 		Dim saveText As String = String.Empty
 		Dim rCount As Long = 0
 		Dim fileName As String = xmlfile & ".stb"
+		' readWrite is the same reader that FinalizeTree closes and renews once the load is done.
+		If ᠫᙂ Is Nothing Then ᠫᙂ = New TreeViewEx
+		readWrite = ᠫᙂ
+		' Row width follows the measured character width of the tree font.
+		If ᡇᙂ > 0 Then charLen = ᡇᙂ
 		' A stub file next to the XML, with the ".stb" suffix, lets the node list and segment
 		' table load without rereading the source. It is skipped when validating on open.
 		If (Not IsValidateOnOpen) AndAlso readWrite.LoadFromStub(xmlfile) Then
@@ -400,15 +405,15 @@ Partial Public Class Form1
 		If Not sourceRead Then
 			Me.ControlBox = False
 			Me.FormBorderStyle = FormBorderStyle.FixedSingle
-			LoadInProgressSetCursor(True)
-			stopLoadToolStripMenuItem.Enabled = True
+			statusStrip1.Items("LoadingIndicator").BackColor = Color.Red
+			If stopLoadToolStripMenuItem IsNot Nothing Then stopLoadToolStripMenuItem.Enabled = True
 			backgroundReadStarted = True
 			' This must match the branch above, which is the one that created openValidator.
 			If IsValidateOnOpen OrElse Not AllowUndeclaredEntity Then
-				Dim readerDel As ReadFile = New ReadFile(AddressOf openValidator.SegmentStartBytes)
+				Dim readerDel As IndexFileDelegate = New IndexFileDelegate(AddressOf openValidator.SegmentStartBytes)
 				readerDel.BeginInvoke(enc, xmlfile, AddressOf ReadDone, totalNodeCount)
 			Else
-				Dim readF As ReadFile = New ReadFile(AddressOf readWrite.SegmentStartBytes)
+				Dim readF As IndexFileDelegate = New IndexFileDelegate(AddressOf readWrite.SegmentStartBytes)
 				readF.BeginInvoke(enc, xmlfile, AddressOf ReadDone, totalNodeCount)
 			End If
 		Else
@@ -442,7 +447,7 @@ Partial Public Class Form1
 			thisItem = AddNewNode(saveText, inx, False)
 			nodeIndexList.Items.Add(inx)
 
-			tryType = GetNodeDepth(inx)
+			tryType = getNodeCount(inx)
 			' The document element is the first depth-0 entry that is neither a "<?" declaration
 			' nor "<!" markup.
 			If docElemTreeNode Is Nothing AndAlso tryType = 0 Then
@@ -458,17 +463,17 @@ Partial Public Class Form1
 			itemCount += 1
 			textBoxCount += 1
 		Loop
-		SetNumericNodeVerticalValue()
+		vScrollBar1.Value = vScrollBar1.Minimum
 
 		inx += 1
 		' If the visible rows did not contain the document element, the scan continues through the
 		' rest of the list.
 		Do While docElemTreeNode Is Nothing AndAlso inx < topList.Items.Count
 			saveText = topList.Items(inx).ToString()
-			If (GetNodeDepth(inx) = 0) AndAlso (saveText.IndexOf("<?") = -1) AndAlso (saveText.IndexOf("<!") = -1) Then
+			If (getNodeCount(inx) = 0) AndAlso (saveText.IndexOf("<?") = -1) AndAlso (saveText.IndexOf("<!") = -1) Then
 				docElemTreeNode = New TalteNexTreeNode
 				docElemTreeNode.linkedXmlKey = inx
-				docElemTreeNode.Text = GetNodeText(inx)
+				docElemTreeNode.Text = getnodeValue(inx)
 			End If
 			inx += 1
 		Loop
@@ -481,7 +486,7 @@ Partial Public Class Form1
 		Dim textlineold As String = textline
 		Dim tryValue As String = getnodeType(nodeIndex)
 		Dim nodeName As String = getnodeName(nodeIndex)
-		Dim linkValue As String = GetNodeText(nodeIndex)
+		Dim linkValue As String = getnodeValue(nodeIndex)
 		Dim tempCount As Integer = -1
 		box.Clear()
 		'Insert the default no-color RTF information at the beginning
@@ -700,7 +705,7 @@ Partial Public Class Form1
 		Dim linkXml As String = String.Empty
 		Dim rootType As XmlNodeType = XmlNodeType.Document
 		If originalText.TrimStart().StartsWith("<") Then
-			linkXml = GetNodeValueAndFirstAttributes(nodeIndex)
+			linkXml = GetParentText(nodeIndex)
 		Else
 			linkXml = originalText
 			If String.IsNullOrEmpty(dtdSubset) Then
@@ -734,7 +739,7 @@ Partial Public Class Form1
 		End If
 
 		Dim wasminimized As Boolean = topList.Items(nodeIndex).ToString().Contains("a=true")
-		If (Not NodeHasShortenedChild(nodeIndex)) AndAlso (linkXml = String.Empty) AndAlso Not wasminimized Then
+		If (Not getnodeValue(nodeIndex).Contains("&")) AndAlso (linkXml = String.Empty) AndAlso Not wasminimized Then
 			Return originalText
 		End If
 		If String.IsNullOrEmpty(dtdSubset) Then
@@ -816,21 +821,21 @@ Partial Public Class Form1
 		Else
 			main = New TalteNexTreeNode()
 			nodeView.Controls.Add(main)
-			If (GetNodeDepth(nodeIndex) = 0) AndAlso (getnodeType(nodeIndex) = "Element") AndAlso docElemTreeNode IsNot Nothing Then
+			If (getNodeCount(nodeIndex) = 0) AndAlso (getnodeType(nodeIndex) = "Element") AndAlso docElemTreeNode IsNot Nothing Then
 				docElemTreeNode.linkedXmlKey = nodeIndex
 			End If
-			AddHandler main.KeyDown, AddressOf Item_KeyDown
-			AddHandler main.KeyUp, AddressOf Item_KeyUp
-			AddHandler main.Click, AddressOf Item_Click
-			AddHandler main.Leave, AddressOf Item_Leave
-			AddHandler main.DoubleClick, AddressOf Item_DoubleClick
-			AddHandler main.MouseWheel, AddressOf Item_MouseWheel
-			main.ContextMenuStrip = popupMenuStrip
+			AddHandler main.KeyDown, AddressOf frmEditor_KeyDown
+			AddHandler main.KeyUp, AddressOf frmEditor_KeyUp
+			AddHandler main.Click, AddressOf Tree_SelectionChanged
+			AddHandler main.Leave, AddressOf Tree_Leave
+			AddHandler main.DoubleClick, AddressOf Node_DoubleClick
+			AddHandler main.MouseWheel, AddressOf Tree_MouseWheel
+			main.ContextMenuStrip = ex
 		End If
 		main.Top = textBoxCount * main.Bounds.Height + 5
 		' There are 11 pixels of margin plus 7 per depth level, so a node at depth 3 sits 32
 		' pixels right of nodeView.Left.
-		main.Left = nodeView.Left + 11 + GetNodeDepth(nodeIndex) * 7
+		main.Left = nodeView.Left + 11 + getNodeCount(nodeIndex) * 7
 		main.ForeColor = Color.Black
 		main.BackColor = Color.White
 		' Line breaks are dropped so every node shows as one line.
@@ -872,5 +877,72 @@ Partial Public Class Form1
 		End If
 		Return main
 	End Function
+
+	''' <summary>
+	''' True for an Element entry whose end tag is an entry of its own, that is, an entry that is
+	''' neither self-closing ("&lt;a/&gt;") nor closed on its own line ("&lt;a&gt;x&lt;/a&gt;").
+	''' </summary>
+	Private Function NodeHasEndTag(ByVal key As Integer) As Boolean
+		If getnodeType(key) <> "Element" Then Return False
+		Dim value As String = getnodeValue(key)
+		If value.Contains("/>") OrElse value.Contains("</") Then Return False
+		Return True
+	End Function
+
+	''' <summary>
+	''' True while the element at key, which sits at depth, still has a child entry before its end
+	''' tag. Blank (deleted) entries are skipped. When the list ends first, the rest of the element
+	''' lies in a later segment and it counts as having children.
+	''' </summary>
+	Private Function NodeHasEndTag(ByVal key As Integer, ByVal depth As Integer) As Boolean
+		If Not NodeHasEndTag(key) Then Return False
+		Dim i As Integer = key + 1
+		While i < topList.Items.Count
+			If topList.Items(i).ToString().Trim().Length > 0 Then
+				Return getNodeCount(i) > depth
+			End If
+			i += 1
+		End While
+		Return True
+	End Function
+
+	''' <summary>
+	''' The stub holds the segment table only. This reads segment 0 into topList from the source,
+	''' using that table, and reports whether any entries were read.
+	''' </summary>
+	Private Function IsMetaFileReadSuccess() As Boolean
+		currentSegment = 0
+		bufferedSegments.Clear()
+		bufferedSegments.Add(0)
+		topList.Items.Clear()
+		topList.Items.Add("xx")
+		errorTrace = "stub "
+		Dim loaded As Integer = FetchData(0, 0, 1)
+		If loaded > 0 Then
+			topList.Items.RemoveAt(0)
+			Return True
+		End If
+		topList.Items.Clear()
+		Return False
+	End Function
+
+	''' <summary>
+	''' Appends one line per delete to the run log in LocalAppDataFolder: the time, the file-wide
+	''' keys of the first and last removed entries and the number of nodes removed. The log is
+	''' created with its header when missing; a log that cannot be written is skipped.
+	''' </summary>
+	Private Sub TransLog(ByVal firstKey As Long, ByVal lastKey As Long, ByVal count As Long)
+		Dim logfile As String = LocalAppDataFolder + TalteNexConfig.RunLogFile
+		Try
+			If Not File.Exists(logfile) Then
+				If Not CreateLogFiles(LocalAppDataFolder) Then Return
+			End If
+			Using sw As New StreamWriter(logfile, True)
+				sw.WriteLine(DateTime.Now.ToString("s") & " delete " & firstKey.ToString() & "-" & lastKey.ToString() & " nodes=" & count.ToString() & " file=" & xmlfile)
+			End Using
+		Catch ex As IOException
+		Catch ex As UnauthorizedAccessException
+		End Try
+	End Sub
 
 End Class
