@@ -17,7 +17,7 @@ Partial Public Class Form1
     Private bytesCutoff As Long
     Private efdt As DateTimeRoutines.ParsedDateTime
     Private flagStartNode As Integer
-    Private progressInterval As Integer
+    Private progressInterval As Integer = 1000
 
     Private Shared caption As String
     Friend Shared bw As System.ComponentModel.BackgroundWorker
@@ -33,6 +33,8 @@ Partial Public Class Form1
         If Not sender Is Nothing Then
             errorTrace = sender.ToString()
         End If
+        ' The trial limit below is a fraction of the file length.
+        bytesCutoff = New FileInfo(xmlfile).Length
 
         If validateNodeCount > 0 Then
             ResetErrorGrid()
@@ -271,7 +273,7 @@ Partial Public Class Form1
                 ShowMessage(ex.Message & System.Environment.NewLine & "Tools menu has a function to find and remove all illegal characters.", caption, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 ' Selects the node reached when the reader stopped, so the illegal character can
                 ' be found.
-                SelectFragmentNode(validateNodeCount)
+                GotoPosition(validateNodeCount)
             Else
                 ShowMessage(ex.Message, caption, MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
@@ -310,7 +312,7 @@ Partial Public Class Form1
             "; position " & args.Exception.LinePosition.ToString _
             & "; tree node " & Convert.ToString((validateNodeCount + 1))
             Dim msglist() As String = {msg}
-            AddErrorsToGrid(msglist)
+            addToErrorGridList(msglist)
             Select Case CType(sender, XmlReader).NodeType
                 ' Text and end-element errors belong to an element that was already counted, so
                 ' the Tag points one node back.
@@ -399,7 +401,7 @@ Partial Public Class Form1
                 result = ex.Message & " NodeType: " & xtr.NodeType.ToString() & " Name: " & xtr.Name
                 If Not ixli Is Nothing Then
                     If isFile Then
-                        lineNumber = ixli.LineNumber + FindFragmentLinecount((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
+                        lineNumber = ixli.LineNumber + getLineNumber((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
                     Else
                         lineNumber = ixli.LineNumber
                     End If
@@ -411,7 +413,7 @@ Partial Public Class Form1
             result = ex.Message & " NodeType: " & xtr.NodeType.ToString() & " Name: " & xtr.Name
             If Not ixli Is Nothing Then
                 If isFile Then
-                    lineNumber = ixli.LineNumber + FindFragmentLinecount((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
+                    lineNumber = ixli.LineNumber + getLineNumber((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
                 Else
                     lineNumber = ixli.LineNumber
                 End If
@@ -590,7 +592,7 @@ Partial Public Class Form1
                     ' Flushing every bufferSize lines keeps memory bounded regardless of file
                     ' size.
                     If lstb.Items.Count > bufferSize Then
-                        WriteFirstNodeLastNode(tmpfile, lstb, -1)
+                        WriteListBoxToFile(tmpfile, lstb, -1)
                         lstb.Items.Clear()
                     End If
                 End If
@@ -601,7 +603,7 @@ Partial Public Class Form1
         xtr.Close()
 
         If lstb.Items.Count > 0 AndAlso Not indexingCancelled Then
-            WriteFirstNodeLastNode(tmpfile, lstb, -1)
+            WriteListBoxToFile(tmpfile, lstb, -1)
         End If
 
         If localCount > 0 AndAlso Not indexingCancelled Then

@@ -22,7 +22,7 @@ Partial Public Class Form1
     Private controlsInserted As Boolean
     Private txtShowPanelScrolledOff As Boolean
     Private documentView As TreeViewEx
-    Private swapMode As Integer
+    Private swapMode As Integer = 2 ' nothing else sets it; GotoStartEndTag needs 2
     Private forcedCollapse As Boolean
 
 #End Region
@@ -339,9 +339,9 @@ IllegalXml:
 
         Dim sb As New StringBuilder
 
-        Dim firstIndex As Integer = getListIndex(segment)
+        Dim firstIndex As Integer = getNodeCount(segment)
         'figure out how many lines we have to save to the current fragment
-        j = getLastLineIndex(getListIndex(segment), segment)
+        j = congenitor(getNodeCount(segment), segment)
 
         'in one file? / prior segment in view?
         If j < topList.Items.Count Then
@@ -395,6 +395,7 @@ IllegalXml:
                 End If
 
                 errorTrace = "CreateFragment "
+                If documentView Is Nothing Then documentView = New TreeViewEx
                 Using FileStreamT As FileStream = New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
                     byteCount = documentView.LoadBufferFromSource(enc, FileStreamT, tmpList, startIndex, dummy, byteStart, byteEnd)
                     FileStreamT.Close()
@@ -407,7 +408,7 @@ IllegalXml:
                     tmpList.Items.RemoveAt(current)
                 End If
             Else
-                byteCount = FetchLinesFromSwap(result, tmpList) 'next segment from its swap data
+                byteCount = ReloadSegmentSwapFile(result, tmpList) 'next segment from its swap data
             End If
 
             If byteCount = 0 Then
@@ -456,7 +457,7 @@ IllegalXml:
         ' shown.
         If getnodeType(DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey) <> "Element" OrElse _
             (currentSegment = segmentCount AndAlso DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey) Then
-            MyMessageBox("Not allowed with this node", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+            ShowMessage("Not allowed with this node", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
             Exit Sub
         End If
         Dim filepath As String = String.Empty
@@ -464,11 +465,11 @@ IllegalXml:
         ' An unset directory or the Recent folder is replaced by GetTalteNexDirectory, with Recent
         ' used only when that is empty.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Recent) Then
-            recentDirectory = GetTalteNexDirectory()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then recentDirectory = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Recent)
         End If
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Recent) Then
-            recentDirectory = GetTalteNexDirectory()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then recentDirectory = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Recent)
         End If
 
@@ -486,11 +487,11 @@ IllegalXml:
                     End If
                 End If
                 filepath = dlg.FileName
-                InsertFileAfter(filepath)
+                CreateFragmentFile(filepath)
             Catch ex As UnauthorizedAccessException
-                MyMessageBox(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                ShowMessage(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
             Catch ex As IO.IOException
-                MyMessageBox(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                ShowMessage(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
             End Try
 
         End If
@@ -534,10 +535,10 @@ IllegalXml:
             attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex - 1), localNodeIndex + 2)
 
             Dim ndIndex As Integer = CInt(attributesPanel.Tag)
-            Dim strNode As String = GetCurrentAttributeNode(ndIndex)
+            Dim strNode As String = getnodeValue(ndIndex)
 
             If strNode.Contains("?xml ") Then
-                MyMessageBox("Cannot bump XmlDeclaration attributes", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                ShowMessage("Cannot bump XmlDeclaration attributes", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
                 Exit Sub
             End If
 
@@ -585,7 +586,7 @@ IllegalXml:
             Dim rtb As RichTextBox = docView.SelectedNode
             attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
 
-            attStr = ReformatNodeText(attStr, ndIndex)
+            attStr = ShortenXml(attStr, ndIndex)
             ' If reformatting gives nothing, the raw line text is shown instead.
             If attStr = String.Empty Then
                 attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
@@ -593,10 +594,10 @@ IllegalXml:
 
             rtb.Text = attStr
 
-            LoadAttributes(Nothing, Nothing)
+            ShowNodeDetail(Nothing, Nothing)
             attributesPanel.Controls(localNodeIndex + 2).Focus() 'Note- control index difference
             DataIsDirty = True
-            CursorToNewNode(ndIndex, rtb)
+            ColorSyntax(ndIndex, rtb)
         End If
     End Sub
 
@@ -631,10 +632,10 @@ IllegalXml:
             attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex), localNodeIndex - 2)
 
             Dim ndIndex As Integer = CInt(attributesPanel.Tag)
-            Dim strNode As String = GetCurrentAttributeNode(ndIndex)
+            Dim strNode As String = getnodeValue(ndIndex)
 
             If strNode.Contains("?xml ") Then
-                MyMessageBox("Cannot bump XmlDeclaration attributes", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
+                ShowMessage("Cannot bump XmlDeclaration attributes", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
                 Exit Sub
             End If
 
@@ -689,16 +690,16 @@ IllegalXml:
             topList.Items(ndIndex) = listStr
             Dim rtb As RichTextBox = docView.SelectedNode
             attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
-            attStr = ReformatNodeText(attStr, ndIndex)
+            attStr = ShortenXml(attStr, ndIndex)
             If attStr = String.Empty Then
                 attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
             End If
             rtb.Text = attStr
 
-            LoadAttributes(Nothing, Nothing)
+            ShowNodeDetail(Nothing, Nothing)
             attributesPanel.Controls(localNodeIndex - 2).Focus()
             DataIsDirty = True
-            CursorToNewNode(ndIndex, rtb)
+            ColorSyntax(ndIndex, rtb)
         End If
     End Sub
 
@@ -716,13 +717,16 @@ IllegalXml:
 
         ' It saves only when the tree has controls and the selected node has a valid key.
         If tv.Controls.Count > 0 AndAlso tv.SelectedNode IsNot Nothing AndAlso DirectCast(tv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
-            SaveFile(False, True, DirectCast(tv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            Delete(False, True, DirectCast(tv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
 
 
         Me.Cursor = Cursors.Default
     End Sub
 
+    ' Tag-index export is out of the build: no menu item or code calls these two handlers, and
+    ' GetTagIndexList and ExportAsIndex exist nowhere in the project.
+#If False Then
     Private Sub SaveIndexFileMenuItem1Click(sender As [Object], e As System.EventArgs)
         If sender IsNot Nothing Then
             Form1.errorTrace = sender.ToString()
@@ -736,6 +740,7 @@ IllegalXml:
         End If
         ExportAsIndex(Nothing, Nothing)
     End Sub
+#End If
 
 #End Region
 
@@ -749,7 +754,7 @@ IllegalXml:
         End If
         If docView.Controls.Count = 0 Then Exit Sub
         Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        If getnodeType(key) <> "Element" OrElse IsThereElementChildren(key) = False Then
+        If getnodeType(key) <> "Element" OrElse NodeHasEndTag(key) = False Then
             Exit Sub
         End If
         ' The document element in segment 0 is refused.
@@ -762,31 +767,31 @@ IllegalXml:
 
         Me.Cursor = Cursors.WaitCursor
 
-        TokenMaxHandler(key, False)
+        SetExpandedState(key, False)
         ' collapsedKey is set only for the PanelSegmentHandler call below and reset to -1 right
         ' after it.
         collapsedKey = key
         collapsingNode = True
         forcedCollapse = False
-        forcedCollapse = ExpandBranch(key, False)
+        forcedCollapse = SetEndTagState(key, False)
         txtShowPanelScrolledOff = False
 
-        PanelSegmentHandler(1, Keys.PageDown, key)
+        NavigateList(1, Keys.PageDown, key)
         collapsedKey = -1
-        Dim j As Integer = GetIndex(key)
+        Dim j As Integer = GetTreeViewIndexForLinkedNode(key)
         If j >= 0 And j < docView.Controls.Count Then
             docView.SelectedNode = DirectCast(docView.Controls(j), RichTextBox)
         Else
             docView.SelectedNode = DirectCast(docView.Controls(0), RichTextBox)
         End If
-        LoadAttributes(Nothing, Nothing)
-        oldInnerPanelTopElement = AttributeIndex() + If(docView.SelectedNode Is Nothing, 0, DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ShowNodeDetail(Nothing, Nothing)
+        oldInnerPanelTopElement = CInt(CumNodeCount(currentSegment)) + If(docView.SelectedNode Is Nothing, 0, DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' ScrollBar.Value outside Minimum..Maximum throws, so the value is clamped first.
         If oldInnerPanelTopElement > VScrollNode.Maximum Then
             oldInnerPanelTopElement = VScrollNode.Maximum
         End If
         VScrollNode.Value = oldInnerPanelTopElement
-        InsertControlsDuringScroll()
+        ShowNodeCountInfo()
 
         Me.Cursor = Cursors.Default
     End Sub
@@ -799,7 +804,7 @@ IllegalXml:
         End If
         If docView.Controls.Count = 0 Then Exit Sub
         Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        If getnodeType(key) <> "Element" OrElse IsThereElementChildren(key) = False Then
+        If getnodeType(key) <> "Element" OrElse NodeHasEndTag(key) = False Then
             Exit Sub
         End If
         If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
@@ -811,23 +816,23 @@ IllegalXml:
         Dim firstControlNodeKey As Integer = DirectCast(docView.TopNode, TalteNexTreeNode).linkedXmlKey
 
 
-        TokenMaxHandler(key, True)
+        SetExpandedState(key, True)
 
-        NodeCollapsedState(key, GetNodeDepth(key))
+        SetEndTagStateAt(key, getNodeCount(key), False, currentSegment)
         forcedCollapse = True
         collapsingNode = False
 
         collapsedKey = -1
         txtShowPanelScrolledOff = False
-        PanelSegmentHandler(1, Keys.PageDown, firstControlNodeKey)
-        Dim j As Integer = GetIndex(key)
+        NavigateList(1, Keys.PageDown, firstControlNodeKey)
+        Dim j As Integer = GetTreeViewIndexForLinkedNode(key)
 
         If j >= 0 Then
             docView.SelectedNode = DirectCast(docView.Controls(j), RichTextBox)
         Else
             docView.SelectedNode = DirectCast(docView.Controls(0), RichTextBox)
         End If
-        LoadAttributes(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         Me.Cursor = Cursors.Default
     End Sub
     Private Sub SetOptionsMenuItemClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -859,14 +864,14 @@ IllegalXml:
         Catch ex As Exception
             ' After any failure it first tries to recover from swap data. Only if that fails is
             ' the error logged and reported and the emergency swap prepared.
-            If TryFetchSwapX() Then
-                MakeStatusNotification("GotoStartEndTag.")
+            If EnsureSegmentLoaded(currsegment) Then
+                ShowTimedMessage("GotoStartEndTag.")
             Else
-                WriteErrorLog(New System.Exception("GotoStartEndTag :" & ex.Message))
+                WriteErrorFile(New System.Exception("GotoStartEndTag :" & ex.Message))
                 Dim err As New ErrorReport
                 err.ShowDialog()
                 Me.Cursor = Cursors.Default
-                EmergencySwapFilesPrepare()
+                WriteSegmentSwapFiles(1, topList)
             End If
         End Try
     End Sub
@@ -884,17 +889,17 @@ IllegalXml:
         Dim nodeType As String = getnodeType(key)
         Dim nodeName As String = getnodeName(key)
         Dim listLine As String = String.Empty
-        Dim listIndex As Integer = getListIndex(key)
+        Dim listIndex As Integer = getNodeCount(key)
         Dim targetSegment As Integer = -1
 
         If nodeType = "Element" Then
-            If IsThereElementChildren(key) = False Then Exit Sub
-            targetSegment = GetEndTagSegment(key)
+            If NodeHasEndTag(key) = False Then Exit Sub
+            targetSegment = getBufferIndexOf_collapsedParentKey(key)
             If targetSegment = -1 Then
-                targetSegment = SearchEndTagSegment(nodeName, key)
+                targetSegment = FindEndTagSegment(nodeName, GetSegment(key))
             End If
             If targetSegment = -1 Then
-                MyMessageBox("Not available.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                ShowMessage("Not available.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Exit Sub
             End If
             listLine = topList.Items(key).ToString
@@ -918,24 +923,24 @@ IllegalXml:
                 ' RestoreSegments puts back the saved segments and current segment.
                 topList.Items.Add("xx")
                 errorTrace = "gotostartendtag "
-                loadedCount = LoadSegmentLines(currentSegment, currentSegment, 1)
+                loadedCount = FetchData(currentSegment, currentSegment, 1)
                 If loadedCount > 0 Then
                     topList.Items.RemoveAt(0)
                 End If
                 If loadedCount = 0 Then
-                    MyMessageBox("Unable to locate tag", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
-                    RestoreSegments(startSegment, savedSegments)
+                    ShowMessage("Unable to locate tag", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    rollback(startSegment, savedSegments)
                     Exit Sub
                 End If
                 ' If the loaded segment begins with the matching end tag, that line is used.
                 ' Otherwise the end line is searched from the top.
-                If getListIndex(0) = listIndex AndAlso getnodeName(0) = nodeName AndAlso getnodeType(0) = "EndElement" Then
+                If getNodeCount(0) = listIndex AndAlso getnodeName(0) = nodeName AndAlso getnodeType(0) = "EndElement" Then
                     key = 0
                 Else
-                    key = getLastLineIndex(listIndex, 0)
+                    key = congenitor(listIndex, 0)
                 End If
             Else
-                key = getLastLineIndex(listIndex, key)
+                key = congenitor(listIndex, key)
             End If
             If getnodeName(key) = nodeName AndAlso getnodeType(key) = "EndElement" Then
                 listLine = topList.Items(key).ToString
@@ -943,22 +948,22 @@ IllegalXml:
                     listLine = listLine & "sts=" & startSegment.ToString & "&"
                     topList.Items(key) = listLine
                 End If
-                SetNodeState(key, True)
+                SetExpandedState(key, True)
                 controlsInserted = False
                 txtShowPanelScrolledOff = False
                 ' PageDown is used when the target lies within the first visible screen, and
                 ' PageUp otherwise.
                 If key < docView.VisibleCount Then
-                    PanelSegmentHandler(1, Keys.PageDown, key)
+                    NavigateList(1, Keys.PageDown, key)
                 Else
-                    PanelSegmentHandler(2, Keys.PageUp, key)
+                    NavigateList(2, Keys.PageUp, key)
                 End If
-                Dim controlIndex As Integer = GetIndex(key)
+                Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(key)
                 If controlIndex > 0 Then
                     docView.SelectedNode = DirectCast(docView.Controls(controlIndex), TalteNexTreeNode)
                     docView.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
-                LoadAttributes(Nothing, Nothing)
+                ShowNodeDetail(Nothing, Nothing)
                 Exit Sub
             End If
             ' A mismatch is thrown so that GotoStartEndTag can run its recovery path.
@@ -968,7 +973,7 @@ IllegalXml:
         If nodeType = "EndElement" Then
             listLine = topList.Items(key).ToString
             If Not listLine.Contains("&sts=") Then
-                MyMessageBox("Not available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                ShowMessage("Not available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Exit Sub
             End If
             ' The segment number lies between "&sts=" and the next '&'. For example, "&sts=12&"
@@ -981,7 +986,7 @@ IllegalXml:
                 targetSegment = CInt(parsedSegment)
             End If
             If targetSegment = -1 Then
-                MyMessageBox("Not available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                ShowMessage("Not available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Exit Sub
             End If
             If targetSegment <> -1 Then
@@ -997,23 +1002,23 @@ IllegalXml:
                     topList.Items.Clear()
                     topList.Items.Add("xx")
                     errorTrace = "gotostarttag "
-                    loadedCount = LoadSegmentLines(startSegment, targetSegment, 2)
+                    loadedCount = FetchData(startSegment, targetSegment, 2)
                     If loadedCount > 0 Then
                         topList.Items.RemoveAt(0)
                     End If
                     If loadedCount = 0 Then
-                        MyMessageBox("Not Available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
-                        RestoreSegments(startSegment, savedSegments)
+                        ShowMessage("Not Available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                        rollback(startSegment, savedSegments)
                         Exit Sub
                     End If
                     ' The search for the start line begins at the last list line.
-                    key = getFirstLineIndex(listIndex, topList.Items.Count - 1)
+                    key = findprecedingrealnode(listIndex, topList.Items.Count - 1)
                 Else
-                    key = getFirstLineIndex(listIndex, key)
+                    key = findprecedingrealnode(listIndex, key)
                 End If
                 If key = -1 Then
-                    MyMessageBox("Not Available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
-                    RestoreSegments(startSegment, savedSegments)
+                    ShowMessage("Not Available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    rollback(startSegment, savedSegments)
                     Me.Cursor = Cursors.Default
                     Exit Sub
                 End If
@@ -1026,13 +1031,13 @@ IllegalXml:
                         topList.Items(key) = listLine
                     End If
                     txtShowPanelScrolledOff = False
-                    PanelSegmentHandler(1, Keys.PageDown, key)
-                    Dim controlIndex As Integer = GetIndex(key)
+                    NavigateList(1, Keys.PageDown, key)
+                    Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(key)
                     If controlIndex > 0 Then
                         docView.SelectedNode = DirectCast(docView.Controls(controlIndex), TalteNexTreeNode)
                         docView.SelectedNode.BackColor = Color.LightSkyBlue
                     End If
-                    LoadAttributes(Nothing, Nothing)
+                    ShowNodeDetail(Nothing, Nothing)
                     Exit Sub
                 End If
                 Throw New IndexOutOfRangeException()
