@@ -606,7 +606,8 @@ Partial Public Class Form1
             WriteListBoxToFile(tmpfile, lstb, -1)
         End If
 
-        If localCount > 0 AndAlso Not indexingCancelled Then
+        ' The original is replaced only when the converted copy was written.
+        If localCount > 0 AndAlso Not indexingCancelled AndAlso File.Exists(tmpfile) Then
             ' File.Move fails if the destination exists, so the original is deleted first.
             If File.Exists(xmlfile) Then
                 File.Delete(xmlfile)

@@ -306,7 +306,7 @@ IllegalXml:
                 If Not (fixInt = 9 OrElse fixInt = 10 OrElse fixInt = 13 _
                     OrElse (fixInt >= 32 AndAlso fixInt <= 55295) _
                     OrElse (fixInt >= 57344 AndAlso fixInt <= 65533) _
-                    OrElse (fixInt >= 10000 AndAlso fixInt <= 1114111)) Then
+                    OrElse (fixInt >= &H10000 AndAlso fixInt <= 1114111)) Then ' was 10000, which let surrogates (&#xD800;) pass
                     ' The size is counted in characters up to and including ';'; the caller
                     ' multiplies it by shift. For example, "&#x1;" gives 5, while "&#65;" is legal
                     ' and gives 0.
@@ -341,7 +341,7 @@ IllegalXml:
 
         Dim firstIndex As Integer = getNodeCount(segment)
         'figure out how many lines we have to save to the current fragment
-        j = congenitor(getNodeCount(segment), segment)
+        j = If(NodeHasEndTag(segment), congenitor(getNodeCount(segment), segment), segment)
 
         'in one file? / prior segment in view?
         If j < topList.Items.Count Then
@@ -876,6 +876,18 @@ IllegalXml:
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The segment holding the end tag of the element at key: the buffered segment when that end
+    ''' tag is in topList, otherwise the segment recorded in the element's "&amp;ets=" field, or -1.
+    ''' </summary>
+    Private Function GetEndTagSegment(ByVal key As Integer) As Integer
+        Dim endIndex As Integer = congenitor(getNodeCount(key), key)
+        If endIndex < topList.Items.Count AndAlso getnodeType(endIndex) = "EndElement" AndAlso getnodeName(endIndex) = getnodeName(key) Then
+            Return GetSegment(endIndex)
+        End If
+        Return getBufferIndexOf_collapsedParentKey(key)
+    End Function
+
     Private Sub GotoStartEndTagPrivate()
         Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If key < 0 OrElse key > topList.Items.Count Then Exit Sub
@@ -894,7 +906,7 @@ IllegalXml:
 
         If nodeType = "Element" Then
             If NodeHasEndTag(key) = False Then Exit Sub
-            targetSegment = getBufferIndexOf_collapsedParentKey(key)
+            targetSegment = GetEndTagSegment(key)
             If targetSegment = -1 Then
                 targetSegment = FindEndTagSegment(nodeName, GetSegment(key))
             End If
@@ -972,6 +984,11 @@ IllegalXml:
 
         If nodeType = "EndElement" Then
             listLine = topList.Items(key).ToString
+            ' An end tag not reached from its start tag has no "&sts="; its start tag is then looked
+            ' for in the list, from the end tag's own segment.
+            If Not listLine.Contains("&sts=") AndAlso GetSegment(key) >= 0 Then
+                listLine = listLine & "sts=" & GetSegment(key).ToString & "&"
+            End If
             If Not listLine.Contains("&sts=") Then
                 ShowMessage("Not available", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Exit Sub

@@ -351,6 +351,8 @@ Partial Public Class Form1
 		readWrite = ᠫᙂ
 		' Row width follows the measured character width of the tree font.
 		If ᡇᙂ > 0 Then charLen = ᡇᙂ
+		' Rows are placed from the top of the tree for each load.
+		textBoxCount = 0
 		' A stub file next to the XML, with the ".stb" suffix, lets the node list and segment
 		' table load without rereading the source. It is skipped when validating on open.
 		If (Not IsValidateOnOpen) AndAlso readWrite.LoadFromStub(xmlfile) Then
