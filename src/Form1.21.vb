@@ -874,6 +874,8 @@ IllegalXml:
                 WriteSegmentSwapFiles(1, topList)
             End If
         End Try
+        ' The wait cursor set above was left on after a jump that succeeded.
+        Me.Cursor = Cursors.Default
     End Sub
 
     ''' <summary>
@@ -1029,7 +1031,7 @@ IllegalXml:
                         Exit Sub
                     End If
                     ' The search for the start line begins at the last list line.
-                    key = findprecedingrealnode(listIndex, topList.Items.Count - 1)
+                    key = findprecedingrealnode(listIndex, topList.Items.Count)
                 Else
                     key = findprecedingrealnode(listIndex, key)
                 End If
