@@ -26,7 +26,7 @@ Partial Public Class Form1
     Private ᠰᙂ As System.Windows.Forms.ListBox
     Private ᠱᙂ As Integer
     Private fd As Integer = -1
-    Private ᠲᙂ As Integer
+    Private ᠲᙂ As Integer = -1 ' -1 until a copy succeeds, so an early paste does nothing
     Private Shared ᡊᙂ As String
 
 #End Region

@@ -80,6 +80,8 @@ Partial Public Class Form1
 					Cursor = Cursors.Default
 					DataIsDirty = True
 					newTopNodeKeySet = True
+					' What is left of the document is shown again from the top.
+					NavigateList(1, Keys.Home, 0)
 					ClearUnusedNodes()
 					Return done
 				End If
@@ -88,7 +90,8 @@ Partial Public Class Form1
 				' When nostubMode is 1, newSegmentIndex stays -1.
 				If nostubMode <> 1 Then
 					If deleteOK Then
-						newSegmentIndex = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
+						newSegmentIndex = GetEndTagSegment(nodeKey)
+						If newSegmentIndex = -1 Then newSegmentIndex = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
 					End If
 				End If
 				bufferedSegments.CopyTo(bufSegStorage)
