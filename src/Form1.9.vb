@@ -830,12 +830,12 @@ Partial Public Class Form1
 				docElemTreeNode.linkedXmlKey = nodeIndex
 			End If
 			AddHandler main.KeyDown, AddressOf frmEditor_KeyDown
-			AddHandler main.KeyUp, AddressOf frmEditor_KeyUp
+			AddHandler main.KeyUp, AddressOf Form1_KeyUp
 			AddHandler main.Click, AddressOf Tree_SelectionChanged
 			AddHandler main.Leave, AddressOf Tree_Leave
 			AddHandler main.DoubleClick, AddressOf Node_DoubleClick
 			AddHandler main.MouseWheel, AddressOf Tree_MouseWheel
-			main.ContextMenuStrip = ex
+			main.ContextMenuStrip = popupMenuStrip
 		End If
 		main.Top = textBoxCount * main.Bounds.Height + 5
 		' There are 11 pixels of margin plus 7 per depth level, so a node at depth 3 sits 32
