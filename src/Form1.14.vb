@@ -43,7 +43,7 @@ Partial Public Class Form1
         Try
             sourceReader = New StreamReader(xmlfile, enc, False)
             sourceStream = New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
-            position = SegmentOffset(segment)
+            position = Convert.ToInt64(storage(segment, 1))
             If position < 0 Then
                 Return -1
             End If
@@ -162,7 +162,7 @@ Partial Public Class Form1
         End If
         Dim level As Integer = 0
         While key >= 0
-            level = nextKey(key)
+            level = getNodeCount(key)
             If level = -1 Then
                 key -= 1
             Else
@@ -201,7 +201,7 @@ Partial Public Class Form1
                 ᠩᙂ += 1
                 If ᠩᙂ < cv.VisibleCount Then
                     If expanded AndAlso getnodeType(key) = "Element" Then
-                        StreamNodeAndDescendants(key)
+                        ShowChildren(key)
                     End If
                 End If
                 If ᠩᙂ >= cv.VisibleCount Then
@@ -212,7 +212,7 @@ Partial Public Class Form1
                 End If
                 ' A level-0 closing tag on screen means the document end is visible, which turns
                 ' off the fill below.
-                If nextKey(key) = 0 AndAlso getnodeType(key) = "EndElement" Then
+                If getNodeCount(key) = 0 AndAlso getnodeType(key) = "EndElement" Then
                     endFound = True
                 End If
             End If
@@ -223,7 +223,7 @@ Partial Public Class Form1
         ' Leftover rows are filled only when four things hold: the first row is at level 0, the
         ' level-0 closing tag has not been shown, and the last segment is current. The fill
         ' continues after lastBufferedKey up to the list end or the next buffered segment's start.
-        If cv.Controls.Count < cv.VisibleCount AndAlso nextKey(CInt(ᠪᙂ.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
+        If cv.Controls.Count < cv.VisibleCount AndAlso getNodeCount(CInt(ᠪᙂ.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
             key = lastBufferedKey()
             If CInt(ᠪᙂ.Items(0)) < key AndAlso CType(node, TalteNexTreeNode).linkedXmlKey < key Then
                 If fl Then
@@ -284,14 +284,14 @@ Partial Public Class Form1
         For i As Integer = 0 To cm
             Try
                 Dim key As Integer = CType(cv.Controls(i), TalteNexTreeNode).linkedXmlKey
-                If getnodeType(key) = "Element" AndAlso hasChildContent(key) Then
+                If getnodeType(key) = "Element" AndAlso HasChildNodes(key) Then
 
                     Dim button As Label = New ExpandButton(key)
                     button.Text = If(ExpandedState(key), "-", "+")
                     button.Tag = "icon"
                     button.Location = New Point(Math.Max(0, cv.Controls(i).Left - 13), CType(cv.Controls(i), RichTextBox).Location.Y)
                     button.Height = CType(cv.Controls(i), RichTextBox).Height
-                    AddHandler button.Click, AddressOf MoreButtonClick
+                    AddHandler button.Click, AddressOf ToggleExpand_Click
                     cv.Controls.Add(button)
                 End If
             Catch ex As Exception
@@ -306,14 +306,14 @@ Partial Public Class Form1
         ' at the first entry at or above it.
         If getnodeType(key) <> "Element" OrElse Not ExpandedState(key) Then Exit Sub
 
-        Dim stoppingKey As Integer = nextKey(key)
+        Dim stoppingKey As Integer = getNodeCount(key)
         key = key + 1
 
-        Dim compkey As Integer = nextKey(key)
+        Dim compkey As Integer = getNodeCount(key)
         While compkey = -1 AndAlso key < topList.Items.Count
 
             key = key + 1
-            compkey = nextKey(key)
+            compkey = getNodeCount(key)
 
         End While
 
@@ -324,7 +324,7 @@ Partial Public Class Form1
                 DisplayNode(key)
                 ᠩᙂ += 1
                 If ᠩᙂ < cv.VisibleCount AndAlso ExpandedState(key) Then
-                    StreamNodeAndDescendants(key)
+                    ShowChildren(key)
                 End If
             End If
 
@@ -338,12 +338,12 @@ Partial Public Class Form1
             If getnodeType(key) = "EndElement" Then
                 key = key + 1
             End If
-            compkey = nextKey(key)
+            compkey = getNodeCount(key)
 
             While compkey = -1 AndAlso key < topList.Items.Count
 
                 key = key + 1
-                compkey = nextKey(key)
+                compkey = getNodeCount(key)
 
             End While
         End While
@@ -379,7 +379,7 @@ Partial Public Class Form1
                 If expState Then
                     If ky <> key Then
                         If ct > 0 Then
-                            Dim delct As Integer = DeleteAttBuffer(nextKey(ky) + 1)
+                            Dim delct As Integer = DeleteAttBuffer(getNodeCount(ky) + 1)
                             If vls < 0 Then
                                 vls = 0
                             End If
@@ -401,8 +401,8 @@ Partial Public Class Form1
                     ky = prnt
                     ctr += ctr2
 
-                ElseIf ᠪᙂ.Items.Count > 1 AndAlso nextKey(ky) < nextKey(CInt(ᠪᙂ.Items(1))) Then
-                    Dim dl As Integer = DeleteAttBuffer(nextKey(ky) + 1)
+                ElseIf ᠪᙂ.Items.Count > 1 AndAlso getNodeCount(ky) < getNodeCount(CInt(ᠪᙂ.Items(1))) Then
+                    Dim dl As Integer = DeleteAttBuffer(getNodeCount(ky) + 1)
                     vls -= dl
                     If vls < 0 Then
                         vls = 0
@@ -414,9 +414,9 @@ Partial Public Class Form1
                     ' The head row is removed if it is this element's closing tag, except for the
                     ' level-0 closing tag while the last segment is current. Removing the closing
                     ' row of a collapsed element also gives its row back in vls.
-                    If currentSegment <> segmentCount OrElse nextKey(CInt(ᠪᙂ.Items(0))) <> 0 OrElse Not getnodeType(CInt(ᠪᙂ.Items(0))) = "EndElement" Then
+                    If currentSegment <> segmentCount OrElse getNodeCount(CInt(ᠪᙂ.Items(0))) <> 0 OrElse Not getnodeType(CInt(ᠪᙂ.Items(0))) = "EndElement" Then
                         Dim aStr As String = topList.Items(CInt(ᠪᙂ.Items(0))).ToString
-                        If aStr.Contains("&v=" & nextKey(ky).ToString) AndAlso aStr.Contains("&nodetype=EndElement") Then
+                        If aStr.Contains("&v=" & getNodeCount(ky).ToString) AndAlso aStr.Contains("&nodetype=EndElement") Then
                             ᠪᙂ.Items.RemoveAt(0)
 
                             If ExpandedState(ky) = False Then
@@ -434,7 +434,7 @@ Partial Public Class Form1
                 ' A closing tag gets a row when expanded, or when it is at level 0 in the last
                 ' segment. A collapsed one makes the walk jump back to the previous entry at the
                 ' same level, skipping the hidden content. With no such entry, the walk ends.
-                If currentSegment = segmentCount AndAlso nextKey(ky) = 0 OrElse expState Then
+                If currentSegment = segmentCount AndAlso getNodeCount(ky) = 0 OrElse expState Then
 
                     ct += 1
                     vls += 1
@@ -445,7 +445,7 @@ Partial Public Class Form1
                     If ep = False Then
                         collapsedKey = ky
                     End If
-                    prntKey = nextKey(ky)
+                    prntKey = getNodeCount(ky)
                     ky = findprecedingrealnode(prntKey, ky)
                     If ky <> -1 Then
                         Continue While
@@ -466,7 +466,7 @@ Partial Public Class Form1
         End While
 
         If ᠪᙂ.Items.Count > 0 Then
-            If CInt(ᠪᙂ.Items(0)) = topSegmentFirstKey() Then
+            If CInt(ᠪᙂ.Items(0)) = GetTopListStart() Then
                 ᠧᙂ = True
             End If
         End If
@@ -474,6 +474,18 @@ Partial Public Class Form1
         Return vls
 
     End Function
+
+    ''' <summary>
+    ''' Collapses the element whose opening entry is startKey and whose closing entry is endKey:
+    ''' both carry e=false afterwards, so the rows between are skipped when the tree is laid out.
+    ''' </summary>
+    Private Sub CollapseRange(startKey As Integer, endKey As Integer)
+        If startKey < 0 OrElse endKey >= topList.Items.Count OrElse startKey > endKey Then
+            Throw New ArgumentOutOfRangeException("startKey")
+        End If
+        SetExpandedState(startKey, False)
+        SetExpandedState(endKey, False)
+    End Sub
 
     ''' <summary>
     ''' Out-of-range keys are ignored. The flag is flipped by replacing text in the entry.
@@ -526,16 +538,16 @@ Partial Public Class Form1
         Dim firstOrder As Integer = 0
         If attType = -1 Then
 
-            attType = nextKey(key)
+            attType = getNodeCount(key)
             While attType = -1 AndAlso attType < 1 AndAlso key < topList.Items.Count
 
                 key = key + 1
-                attType = nextKey(key)
+                attType = getNodeCount(key)
 
             End While
             firstOrder = attType
         Else
-            firstOrder = nextKey(key)
+            firstOrder = getNodeCount(key)
         End If
 
         While firstOrder > 1 And key < topList.Items.Count And vls < stopcondition
@@ -553,7 +565,7 @@ Partial Public Class Form1
                     vls += 1
                     ᠪᙂ.Items.Add(key)
                 End If
-                If nodet = "Element" AndAlso hasChildContent(key) Then
+                If nodet = "Element" AndAlso HasChildNodes(key) Then
                     If expState Then
                         parentkey = key
                         ctr = 0
@@ -575,13 +587,13 @@ Partial Public Class Form1
             End If
             key += 1
             If key < topList.Items.Count Then
-                firstOrder = nextKey(key)
+                firstOrder = getNodeCount(key)
             End If
 
             While firstOrder = -1 And key <= topList.Items.Count - 1
                 key += 1
                 If key < topList.Items.Count Then
-                    firstOrder = nextKey(key)
+                    firstOrder = getNodeCount(key)
                 End If
             End While
         End While
@@ -608,7 +620,7 @@ Partial Public Class Form1
                     End If
                 End If
             End If
-            If firstOrder >= 0 AndAlso nodet = "Element" AndAlso hasChildContent(key) Then
+            If firstOrder >= 0 AndAlso nodet = "Element" AndAlso HasChildNodes(key) Then
                 If expState Then
                     parentkey = key
                     ctr = 0
@@ -647,13 +659,13 @@ Partial Public Class Form1
 
                 key += 1
                 If key < topList.Items.Count Then
-                    firstOrder = nextKey(key)
+                    firstOrder = getNodeCount(key)
                 End If
 
                 While (firstOrder = -1 OrElse firstOrder > 1) And key < topList.Items.Count
                     key += 1
                     If key < topList.Items.Count Then
-                        firstOrder = nextKey(key)
+                        firstOrder = getNodeCount(key)
                     End If
                 End While
             Else
@@ -661,17 +673,17 @@ Partial Public Class Form1
             End If
 
             If key < topList.Items.Count Then
-                firstOrder = nextKey(key)
+                firstOrder = getNodeCount(key)
             End If
             While firstOrder = -1 And key < topList.Items.Count
                 key += 1
                 If key < topList.Items.Count Then
-                    firstOrder = nextKey(key)
+                    firstOrder = getNodeCount(key)
                 End If
             End While
         End While
 
-        If ᠪᙂ.Items.Count > 0 AndAlso CInt(ᠪᙂ.Items(ᠪᙂ.Items.Count - 1)) = topSegmentLastKey() Then
+        If ᠪᙂ.Items.Count > 0 AndAlso CInt(ᠪᙂ.Items(ᠪᙂ.Items.Count - 1)) = GetTopListEnd() Then
             ᠨᙂ = True
         End If
 
@@ -758,7 +770,7 @@ Partial Public Class Form1
             Return False
         End If
         Dim startKey As Integer = key
-        Dim level As Integer = nextKey(key)
+        Dim level As Integer = getNodeCount(key)
         Dim lastKey As Integer = lastBufferedKey()
         ' The level-0 element closes at the last buffered entry, which is always marked expanded.
         ' Only a collapse touches the range.
@@ -817,7 +829,7 @@ Partial Public Class Form1
             Else
                 swapFile = storage(seg, 0)
                 segmentList = New ListBox
-                loaded = LoadSegment(segmentList, seg)
+                loaded = LoadSegmentList(segmentList, seg)
                 If loaded <= 0 Then
                     Return False
                 End If
@@ -852,7 +864,7 @@ Partial Public Class Form1
                     swapFile = SwapFileName(seg)
                 End If
                 currentSegment = seg
-                SaveSegment(swapFile, 0, segmentList)
+                WriteTempFile(swapFile, 0, segmentList)
                 currentSegment = savedSegment
             End If
             stng = topList.Items(startKey).ToString
@@ -865,7 +877,7 @@ Partial Public Class Form1
         End If
         Dim compLevel As Integer = 0
         If key < topList.Items.Count Then
-            compLevel = nextKey(key)
+            compLevel = getNodeCount(key)
             While key < topList.Items.Count
                 ' Stops at the first closing tag at or above the start level. It counts only if
                 ' its level equals the start level.
@@ -873,7 +885,7 @@ Partial Public Class Form1
                     Exit While
                 End If
                 key += 1
-                compLevel = nextKey(key)
+                compLevel = getNodeCount(key)
             End While
         End If
         If key < topList.Items.Count AndAlso compLevel = level Then
@@ -917,13 +929,13 @@ Partial Public Class Form1
             Return True
         End If
         If key < topList.Items.Count Then
-            level = nextKey(key)
+            level = getNodeCount(key)
             While key < topList.Items.Count
                 If level <= startLevel AndAlso getnodeType(key) = "EndElement" Then
                     Exit While
                 End If
                 key += 1
-                level = nextKey(key)
+                level = getNodeCount(key)
             End While
         End If
         If key < topList.Items.Count AndAlso level = startLevel Then
@@ -953,7 +965,7 @@ Partial Public Class Form1
     ''' row, and its deeper entries are passed over.
     ''' </summary>
     Private Sub CountDescendants(ByRef key As Integer, ByRef count As Integer, nested As Boolean)
-        Dim level As Integer = nextKey(key)
+        Dim level As Integer = getNodeCount(key)
         If level = -1 Then
             Exit Sub
         End If
@@ -961,13 +973,13 @@ Partial Public Class Form1
         If key >= topList.Items.Count Then
             Exit Sub
         End If
-        Dim childLevel As Integer = nextKey(key)
+        Dim childLevel As Integer = getNodeCount(key)
         While childLevel = -1
             key = key + 1
             If key >= topList.Items.Count Then
                 Exit Sub
             End If
-            childLevel = nextKey(key)
+            childLevel = getNodeCount(key)
         End While
         While childLevel >= level And key < topList.Items.Count
             ' Reaching the start level means the element's own closing tag. The outer call counts
@@ -981,7 +993,7 @@ Partial Public Class Form1
             End If
             If ExpandedState(key) Then
                 count = count + 1
-                If hasChildContent(key) Then
+                If HasChildNodes(key) Then
                     Dim parentKey As Integer = key
                     CountDescendants(key, count, True)
                     ' key is put back only when the recursion stopped on an Element. On an
@@ -1010,31 +1022,31 @@ Partial Public Class Form1
                         Exit Sub
                     End If
                 End If
-                If hasChildContent(key) Then
+                If HasChildNodes(key) Then
                     key = key + 1
                     If key >= topList.Items.Count Then
                         Exit Sub
                     End If
-                    Dim nextLevel As Integer = nextKey(key)
+                    Dim nextLevel As Integer = getNodeCount(key)
                     While nextLevel = -1
                         key = key + 1
                         If key >= topList.Items.Count Then
                             Exit Sub
                         End If
-                        nextLevel = nextKey(key)
+                        nextLevel = getNodeCount(key)
                     End While
                     While nextLevel > childLevel
                         key = key + 1
                         If key >= topList.Items.Count Then
                             Exit Sub
                         End If
-                        nextLevel = nextKey(key)
+                        nextLevel = getNodeCount(key)
                         While nextLevel = -1
                             key = key + 1
                             If key >= topList.Items.Count Then
                                 Exit Sub
                             End If
-                            nextLevel = nextKey(key)
+                            nextLevel = getNodeCount(key)
                         End While
                     End While
                 Else
@@ -1044,13 +1056,13 @@ Partial Public Class Form1
             If key >= topList.Items.Count Then
                 Exit Sub
             End If
-            childLevel = nextKey(key)
+            childLevel = getNodeCount(key)
             While childLevel = -1
                 key = key + 1
                 If key >= topList.Items.Count Then
                     Exit Sub
                 End If
-                childLevel = nextKey(key)
+                childLevel = getNodeCount(key)
             End While
         End While
     End Sub
@@ -1085,7 +1097,7 @@ Partial Public Class Form1
         If String.IsNullOrEmpty(nodet) Then
             Return Nothing
         End If
-        nextKey(key)
+        getNodeCount(key)
         Dim nodeText As String = topList.Items(key).ToString
         If String.IsNullOrEmpty(dtdSubset) AndAlso nodeText = String.Empty Then
             nodeText = topList.Items(key).ToString
@@ -1100,7 +1112,7 @@ Partial Public Class Form1
         Else
             nodeText = nodeText.Substring(0, nodeText.IndexOf("&v="))
         End If
-        Dim node As TalteNexTreeNode = CreateTreeNode(nodeText, key, True)
+        Dim node As TalteNexTreeNode = AddNewNode(nodeText, key, True)
         Return node
     End Function
 

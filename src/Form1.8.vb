@@ -43,26 +43,26 @@ Partial Public Class Form1
 	Private eh As Integer
 	Private ei As Integer
 	Private ᠮᙂ As String
-	Private ᡈᙂ As SortedList(Of Long, Long)
+	Private ᡈᙂ As New SortedList(Of Long, Long)
 	Private ᡉᙂ As Integer
 
 	Private Sub InsertFragment()
 
 
 		Dim currentRowIndex As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-		Dim currentColumnIndex As Integer = getEleNestLevel(currentRowIndex) 'returns 0 if missing (node has not been loaded yet)
+		Dim currentColumnIndex As Integer = getNodeCount(currentRowIndex) 'returns 0 if missing (node has not been loaded yet)
 
 		' Nest level 0 covers the root, rows before it and rows not yet loaded. Inserting there or
 		' on an end tag is refused.
 		If currentColumnIndex = 0 OrElse getnodeType(currentRowIndex) = "EndElement" Then
-			ShowErrMess("Operation not allowed on or before root nor on EndElement", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
+			ShowMessage("Operation not allowed on or before root nor on EndElement", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
 			Exit Sub
 		End If
 
 		' An empty directory or the Recent folder is replaced by the default open directory, and
 		' Recent is used only as the fallback.
 		If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-			recentDirectory = GetDefaultOpenDirectory()
+			recentDirectory = GetMRU()
 			If String.IsNullOrEmpty(recentDirectory) Then recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
 		End If
 		Dim MyFilePath As String = String.Empty
@@ -138,14 +138,14 @@ Partial Public Class Form1
 
 			' A trailing fragment row with nest level 0 is dropped before the bottom rows are
 			' rebuilt.
-			If getEleNestLevel(Form1.topList.Items.Count - 1) = 0 Then Form1.topList.Items.RemoveAt(Form1.topList.Items.Count - 1)
-			ReBuildTabs(bottomList, 2)
+			If getNodeCount(Form1.topList.Items.Count - 1) = 0 Then Form1.topList.Items.RemoveAt(Form1.topList.Items.Count - 1)
+			MergeList(bottomList, 2)
 		Catch ex As System.IndexOutOfRangeException
-			ShowErrMess(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Catch ex As System.ArgumentOutOfRangeException
-			ShowErrMess(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Catch ex As System.ArgumentException
-			ShowErrMess(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Finally
 			' This runs on success, on the not-well-formed return and after a caught exception, so
 			' each count grows only by newNodeCount.
@@ -157,12 +157,12 @@ Partial Public Class Form1
 			' because BlankRowsToEndElement uses it to find where each buffered segment ends.
 			storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + newNodeCount).ToString()
 
-			EnableButtons(False)
+			SetMenuState(False)
 			ᠨᙂ = False
 			UpdateBytesArray(currentRowIndex)
 			RenderScreen()
 			If newNodeCount > 0 Then
-				UpdateParentIsDirty(GetCandidateParentIndex(currentRowIndex, currentSegment), newNodeCount)
+				UpdateNodeCount(GetParentRowIndex(currentRowIndex), newNodeCount)
 				eg = True
 				CheckForSwap()
 			End If
@@ -195,12 +195,12 @@ Partial Public Class Form1
 			' Wrapping the name as an empty element in a dummy root makes isXml refuse a name that
 			' does not give well-formed XML.
 			x = "<root><" + repsonse + "/></root>"
-			If Not isXml(x, False) Then
+			If Not ᡈ(x, False) Then
 				Exit Sub
 			End If
 
-			Dim ncol As Integer = getEleNestLevel(currentRowIndex)
-			Dim newTabs As String = makeTabs(currentRowIndex, ncol)
+			Dim ncol As Integer = getNodeCount(currentRowIndex)
+			Dim newTabs As String = GetNodeSpaceIndent(currentRowIndex, ncol)
 
 			' The new start row takes the old root's nest level and tabs. Rows below keep their
 			' levels, and the file is written out further down.
@@ -212,7 +212,7 @@ Partial Public Class Form1
 			If fd >= 0 Then
 				storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + 1).ToString 'increment current segment node count
 			End If
-			UpdateParentIsDirty(GetCandidateParentIndex(fd, currentSegment), 1)
+			UpdateNodeCount(GetParentRowIndex(fd), 1)
 
 			'if we have a current file create root element in that file
 			If segmentCount > 0 Then
@@ -228,10 +228,10 @@ Partial Public Class Form1
 				errorTrace = "insertroot "
 				' The "xx" row is removed only when rows were loaded. A count of 0 aborts before
 				' any closing tag is added.
-				Dim p As Integer = LoadBufferFromSwapFiles(currentSegment, currentSegment, 1)
+				Dim p As Integer = FetchData(currentSegment, currentSegment, 1)
 				If p > 0 Then Form1.topList.Items.RemoveAt(0)
 				If p = 0 Then
-					ReportError("Segment loading error.")
+					ShowMessage("Segment loading error.")
 					Exit Sub
 				End If
 
@@ -239,12 +239,12 @@ Partial Public Class Form1
 				Dim itemCount As Integer = Form1.topList.Items.Count
 				' Stops at the first row with nest level 0, and the closing tag goes right after
 				' it.
-				While getEleNestLevel(currentRowIndex) > 0 AndAlso currentRowIndex < itemCount
+				While getNodeCount(currentRowIndex) > 0 AndAlso currentRowIndex < itemCount
 					currentRowIndex += 1
 				End While
 
 			Else
-				currentRowIndex = FindRootEndElementIndex()
+				currentRowIndex = GetTopListEnd()
 			End If
 
 			newRowS = If(InsertNewline, vbLf, "") & newTabs & "</" & repsonse & ">" & "&v=" & ncol.ToString & "&e=true&nodetype=EndElement&t=false&a=false&&i&"
@@ -261,15 +261,15 @@ Partial Public Class Form1
 			' CloseSourceFile is called on both before WriteXml writes to xmlfile, the path that
 			' was opened.
 			Me.Cursor = Cursors.WaitCursor
-			ReleaseBuffers()
+			CancelQueryOrXpath()
 			ᠫᙂ.CloseSourceFile()
 			If ᠬᙂ IsNot Nothing Then
 				ᠬᙂ.CloseSourceFile()
 			End If
 
-			WriteXml(xmlfile, False)
+			Save_Loaded_File(xmlfile)
 			DataIsDirty = False
-			PerformCleanup(Nothing, Nothing)
+			CloseCurrentFile(Nothing, Nothing)
 			Dim out As DialogResult = MessageBox.Show("File saved OK. Reload it now?", "", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 			If out = Windows.Forms.DialogResult.Yes Then
 				' The path copied to ᠮᙂ at entry is what gets reopened.
@@ -278,7 +278,7 @@ Partial Public Class Form1
 			End If
 		Catch
 			errorTrace = "Insert Root"
-			ReportError("Insert Root")
+			ShowMessage("Insert Root")
 		End Try
 	End Sub
 
@@ -335,7 +335,7 @@ Partial Public Class Form1
 		If ᠬᙂ IsNot Nothing Then
 			ᠬᙂ.CloseSourceFile()
 		End If
-		ReleaseBuffers()
+		CancelQueryOrXpath()
 		Application.Exit()
 		Return True
 	End Function
@@ -367,7 +367,7 @@ Partial Public Class Form1
 				' The root's end row becomes an empty start row: "</doc>" turns into "<doc/>" and
 				' EndElement into Element. Rows between the root start and this row are not
 				' copied, which removes the content.
-				indexOfEndElement = FindRootEndElementIndex()
+				indexOfEndElement = GetTopListEnd()
 				newLine = topList.Items(indexOfEndElement).ToString
 				newLine = newLine.Replace("</", "<")
 				newLine = newLine.Replace(">", "/>")
@@ -409,17 +409,17 @@ Partial Public Class Form1
 					End If
 
 				Else
-					elementCount = LoadBufferFromSwapElement(usNodeName, Form1.topList)
+					elementCount = ReloadSegmentSwapFile(usNodeName, Form1.topList)
 				End If
 				' This returns before the reset below runs, with topList already cleared and the
 				' last segment as the only buffered one.
 				If elementCount = 0 Then
-					ShowErrMess("Unable to delete the root.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+					ShowMessage("Unable to delete the root.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
 					Return 0
 				End If
 
 				'handle rootelement endelement
-				indexOfEndElement = FindRootEndElementIndex()
+				indexOfEndElement = GetTopListEnd()
 				newLine = Form1.topList.Items(indexOfEndElement).ToString
 				newLine = newLine.Replace("</", "<")
 				newLine = newLine.Replace(">", "/>")
@@ -443,7 +443,7 @@ Partial Public Class Form1
 			End While
 
 		Catch ex As System.IndexOutOfRangeException
-			ShowErrMess(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		End Try
 
 		' What is left fits in segment 0. Swap files are deleted, storage is cut to one row
@@ -452,7 +452,7 @@ Partial Public Class Form1
 		bufferedSegments.Add(0) 'current segment 0 loaded
 		totalNodeCount = Form1.topList.Items.Count
 		xmlNodeCount = Form1.topList.Items.Count
-		EnableButtons(False)
+		SetMenuState(False)
 		docElemTreeNode.linkedXmlKey = -1
 
 		DeleteSwapFiles()
@@ -478,8 +478,8 @@ Partial Public Class Form1
 	''' </summary>
 	Private Function GetParentRowIndex(ByVal currentRowIndex As Integer) As Integer
 		'return -1 if error, else parent row
-		If getEleNestLevel(currentRowIndex) = 0 Then Return -1
-		Dim nestLevel As Integer = getEleNestLevel(currentRowIndex) - 1
+		If getNodeCount(currentRowIndex) = 0 Then Return -1
+		Dim nestLevel As Integer = getNodeCount(currentRowIndex) - 1
 		Dim parentNestLevelStr As String = "&v=" & Convert.ToString(nestLevel) + "&"
 		Dim n As Integer = currentRowIndex - 1
 		While n >= 0
@@ -520,7 +520,7 @@ Partial Public Class Form1
 				If startRowIndex >= p_List.Items.Count Then
 					Exit While
 				End If
-				currentSegment = SetIndexToBufferedSegment(startRowIndex)
+				currentSegment = GetSegment(startRowIndex)
 				startSegmentIndex = BufferSegmentIndex(currentSegment)
 				endSegmentIndex = startSegmentIndex + System.Convert.ToInt32(storage(currentSegment, 4)) - 1
 			End If
@@ -531,8 +531,8 @@ Partial Public Class Form1
 			If p_List.Items(startRowIndex).ToString.Trim() = String.Empty Then
 				startRowIndex += 1
 			Else
-				nodeType = GetNodeTypeFromList(startRowIndex, p_List)
-				currentNodeLevel = getEleNestLevel(startRowIndex, p_List)
+				nodeType = getnodeType(startRowIndex, p_List)
+				currentNodeLevel = getNodeCount(startRowIndex, p_List)
 				If currentNodeLevel = endElementStartTabLevel AndAlso nodeType = "EndElement" Then
 					counter = counter + 1
 					tp = tp + 1
@@ -616,7 +616,7 @@ Partial Public Class Form1
 		Dim pp As Long = 0
 		Try
 			Dim ar As System.Runtime.Remoting.Messaging.AsyncResult = DirectCast(result, System.Runtime.Remoting.Messaging.AsyncResult)
-			Dim Worker As ReadWorkerDelegate = CType(ar.AsyncDelegate, ReadWorkerDelegate)
+			Dim Worker As IndexFileDelegate = CType(ar.AsyncDelegate, IndexFileDelegate)
 			pp = Worker.EndInvoke(result)
 			ᠢᙂ = False
 		Catch ex As System.Xml.XmlException
@@ -634,12 +634,12 @@ Partial Public Class Form1
 	End Sub
 
 	Public Sub FinalizeTree(ByVal nodecount As Long)
-		Dim callback As FinalizeTreeDelegate
+		Dim callback As NodeCountDelegate
 		Dim s As String
 		' Off the UI thread this re-enters itself through Invoke. The three exception types are
 		' ignored, so a closing form raises nothing here.
 		If InvokeRequired Then
-			callback = New FinalizeTreeDelegate(AddressOf FinalizeTree)
+			callback = New NodeCountDelegate(AddressOf FinalizeTree)
 			Try
 				Invoke(callback, New Object() {nodecount})
 			Catch ex As InvalidOperationException
@@ -655,7 +655,7 @@ Partial Public Class Form1
 				ᠫᙂ.Dispose()
 				ᠫᙂ = New TreeViewEx
 				If fatalXmlException IsNot Nothing Then
-					ButtonInvalid_Click(fatalXmlException)
+					LoadErrorInGrid(fatalXmlException)
 				End If
 			Else
 				ᝤᙂ.Enabled = True
@@ -677,7 +677,7 @@ Partial Public Class Form1
 					If statusStrip1.Items("Nodes").Text.Trim = String.Empty Then
 						statusStrip1.Items("Nodes").Text = "1 of " & String.Format("{0:N0}", totalNodeCount) & " Nodes"
 					Else
-						UpdateNodeCounts()
+						ShowNodeCountInfo()
 					End If
 
 					If enc IsNot Nothing Then
@@ -718,7 +718,7 @@ Partial Public Class Form1
 								MessageBox.Show("Trial version validates only the first " & CInt(Fix(maxTrialValidationFraction * 100)) & " percent of the XML file: no validation errors occurred up to that point.")
 							End If
 						Else
-							LoadErrorGrid()
+							loadStringListToErrorGrid()
 							If IsRegistered = True Then
 								If errorGridList.Count >= MAXTRIALVALIDATIONERRORS Then
 									MessageBox.Show("A maxium of " & MAXTRIALVALIDATIONERRORS.ToString & " validation errors are added to the list, there may be more.", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -726,9 +726,9 @@ Partial Public Class Form1
 
 							ElseIf Not IsRegistered Then
 								If IsTrialOver Then
-									ShowErrMess("Trial is limited to listing the first " + MAXTRIALERRORS.ToString + " validation errors." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+									ShowMessage("Trial is limited to listing the first " + MAXTRIALERRORS.ToString + " validation errors." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
 								Else
-									ShowErrMess("Trial is limited to validating the top " & Convert.ToString(maxTrialValidationFraction * 100) & " % of the file or " + MAXTRIALVALIDATIONERRORS.ToString + " validation errors, whichever is less." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+									ShowMessage("Trial is limited to validating the top " & Convert.ToString(maxTrialValidationFraction * 100) & " % of the file or " + MAXTRIALVALIDATIONERRORS.ToString + " validation errors, whichever is less." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
 								End If
 							End If
 						End If
@@ -755,7 +755,7 @@ Partial Public Class Form1
 		Dim nodeCount As Long = 0
 		Dim prevRowIndex As Integer = eh
 		Dim newTotalCount As Integer = 0
-		If ej < ᠵᙂ Then nodeCount += GetNodeCount(ej, ᠵᙂ)
+		If ej < ᠵᙂ Then nodeCount += FlushSegments(ej, ᠵᙂ)
 		'delete from beginning of node to candidate parent startelement
 		If currentSegment <> ej Then
 			currentSegment = ej
@@ -764,11 +764,11 @@ Partial Public Class Form1
 			Form1.topList.Items.Clear()
 			Form1.topList.Items.Add("xx") 'dummy row for prepending lines
 			errorTrace = "deleterange "
-			newTotalCount = LoadBufferFromSwapFiles(currentSegment, currentSegment, 1)
+			newTotalCount = FetchData(currentSegment, currentSegment, 1)
 			If newTotalCount > 0 Then Form1.topList.Items.RemoveAt(0)
 		End If
 		While True
-			nodeCount += DeleteEleWorker(True, False, prevRowIndex)
+			nodeCount += Delete(True, False, prevRowIndex)
 
 			prevRowIndex = el
 
@@ -787,7 +787,7 @@ Partial Public Class Form1
 					Form1.topList.Items.Clear()
 					Form1.topList.Items.Add("xx") 'dummy row for prepending lines
 					errorTrace = "deleterange2 "
-					newTotalCount = LoadBufferFromSwapFiles(currentSegment, currentSegment, 1)
+					newTotalCount = FetchData(currentSegment, currentSegment, 1)
 					If newTotalCount > 0 Then Form1.topList.Items.RemoveAt(0)
 					prevRowIndex = 0
 				End If
@@ -804,17 +804,17 @@ Partial Public Class Form1
 			Form1.topList.Items.Clear()
 			Form1.topList.Items.Add("xx") 'dummy row for prepending lines
 			errorTrace = "deleterange3 "
-			newTotalCount = LoadBufferFromSwapFiles(currentSegment, 0, 1)
+			newTotalCount = FetchData(currentSegment, 0, 1)
 			If newTotalCount > 0 Then Form1.topList.Items.RemoveAt(0)
 		End If
 
 		ᠨᙂ = False
 		ᠧᙂ = False
 
-		DoMoveUpDown(1, Keys.Home, 0)
+		NavigateList(1, Keys.Home, 0)
 
-		ShowErrMess(nodeCount.ToString & " nodes deleted.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-		UpdateNodeCounts()
+		ShowMessage(nodeCount.ToString & " nodes deleted.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+		ShowNodeCountInfo()
 		Return nodeCount
 	End Function
 
@@ -870,6 +870,91 @@ Partial Public Class Form1
 		Catch
 			'return and deliberately leave cache untouched
 		End Try
+	End Sub
+
+	''' <summary>
+	''' Ends the background scan of segment offsets that ProcessLoad started: the source now counts
+	''' as read, and the stop-loading item and wait cursor are turned off.
+	''' </summary>
+	Private Sub ReadOnlySegments()
+		sourceRead = True
+		backgroundReadStarted = False
+		If stopLoadToolStripMenuItem IsNot Nothing Then stopLoadToolStripMenuItem.Enabled = False
+		Me.Cursor = Cursors.Default
+	End Sub
+
+	''' <summary>
+	''' Rows from rowIndex on no longer sit at the byte offsets recorded when the file was read, so
+	''' their "&amp;b=" fields are dropped: "...&amp;p=5&amp;b=120&amp;" becomes "...&amp;p=5&amp;".
+	''' </summary>
+	Private Sub UpdateBytesArray(ByVal rowIndex As Integer)
+		For i As Integer = Math.Max(rowIndex, 0) To Form1.topList.Items.Count - 1
+			Dim row As String = Convert.ToString(Form1.topList.Items(i))
+			Dim start As Integer = row.IndexOf("&b=")
+			If start >= 0 Then
+				Dim finish As Integer = row.IndexOf("&", start + 1)
+				If finish > start Then
+					Form1.topList.Items(i) = row.Remove(start, finish - start)
+				End If
+			End If
+		Next
+	End Sub
+
+	''' <summary>
+	''' Lays the tree out again from the node now at its top, so rows changed in topList are shown.
+	''' </summary>
+	Private Sub RenderScreen()
+		Dim startKey As Integer = 0
+		If cv.TopNode IsNot Nothing Then startKey = DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey
+		If startKey < 0 Then startKey = 0
+		NavigateList(1, Keys.None, startKey)
+	End Sub
+
+	''' <summary>
+	''' After rows were added, segments buffered after the current one are written to their swap
+	''' files once topList holds more than twice the buffer size.
+	''' </summary>
+	Private Sub CheckForSwap()
+		If bufferedSegments.Count > 1 AndAlso bufferSize > 0 AndAlso Form1.topList.Items.Count > bufferSize * 2 Then
+			WriteSegmentSwapFiles(2, Form1.topList)
+		End If
+	End Sub
+
+	''' <summary>
+	''' Gives newRow the source line and position ("l=" and "p=" fields) of the row at rowIndex, so
+	''' a row inserted in front of that row points at the same place in the file.
+	''' </summary>
+	Private Function AddRowNumberHashKey(ByVal rowIndex As Integer, ByVal newRow As String) As String
+		If rowIndex < 0 OrElse rowIndex >= Form1.topList.Items.Count Then Return newRow
+		Dim row As String = Convert.ToString(Form1.topList.Items(rowIndex))
+		Dim key As String = String.Empty
+		For Each field As String In New String() {"&l=", "&p="}
+			Dim start As Integer = row.IndexOf(field)
+			If start >= 0 Then
+				Dim finish As Integer = row.IndexOf("&", start + 1)
+				If finish > start Then key &= row.Substring(start + 1, finish - start)
+			End If
+		Next
+		If key.Length = 0 Then Return newRow
+		If Not newRow.EndsWith("&") Then newRow &= "&"
+		Return newRow & key
+	End Function
+
+	''' <summary>
+	''' Rebuilds the start row at rowIndex from its element name. Without attributes, "&lt;doc x='1'&gt;"
+	''' becomes "&lt;doc&gt;" and the row's a= flag becomes false; the fields after &amp;v= stay.
+	''' </summary>
+	Private Sub BuildLine(ByVal rowIndex As Integer, ByVal withAttributes As Boolean)
+		If withAttributes OrElse rowIndex < 0 OrElse rowIndex >= Form1.topList.Items.Count Then Exit Sub
+		Dim row As String = Convert.ToString(Form1.topList.Items(rowIndex))
+		Dim tagStart As Integer = row.IndexOf("<")
+		Dim fields As Integer = row.IndexOf("&v=")
+		If tagStart < 0 OrElse fields < tagStart Then Exit Sub
+		Dim tag As String = row.Substring(tagStart, fields - tagStart)
+		Dim nameEnd As Integer = tag.IndexOfAny(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf, "/"c, ">"c}, 1)
+		If nameEnd < 0 Then Exit Sub
+		Dim newTag As String = tag.Substring(0, nameEnd) & If(tag.TrimEnd().EndsWith("/>"), "/>", ">")
+		Form1.topList.Items(rowIndex) = row.Substring(0, tagStart) & newTag & row.Substring(fields).Replace("&a=true&", "&a=false&")
 	End Sub
 
 End Class
