@@ -27,7 +27,7 @@ Partial Public Class Form1
 #Region "finaljob"
     Private Sub FinalizeTextSearch(ByVal lastKey As Long)
         If Me.InvokeRequired Then
-            Dim d As New finalizer(AddressOf FinalizeTextSearch)
+            Dim d As New PositionDelegate(AddressOf FinalizeTextSearch)
             ' If the form can no longer be invoked, the InvalidOperationException is swallowed and
             ' the call is dropped.
             Try
@@ -52,12 +52,12 @@ Partial Public Class Form1
                         ' The selected node's text may hold an unsaved replacement preview, so it
                         ' is redrawn from the stored node text.
                         Dim oldKey As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-                        CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = formatNodeText(getNodeText(oldKey), oldKey)
+                        CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
                     End If
                     statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                     textSearchPosition = -1
                     lastMatchKey = -1
-                    Msg("Search Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Search Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     queryState = 1
                     errorGrid.Columns(0).HeaderText = "Messages"
                     menuStrip1.Enabled = True
@@ -66,7 +66,7 @@ Partial Public Class Form1
                     fileToolStripMenuItem.Enabled = True
                     editToolStripMenuItem.Enabled = True
                     tsbNext.Enabled = True
-                    SearchCancel()
+                    CancelQueryOrXpath()
                     Exit Sub
                 End If
                 If Not findAll Then
@@ -91,7 +91,7 @@ Partial Public Class Form1
                         ' The segment that was current when the search started is reloaded, so the
                         ' view returns to where the user began.
                         If currentSegment <> searchStartSegment Then
-                            loadSegment(searchStartSegment)
+                            EnsureSegmentLoaded(searchStartSegment)
                         End If
                         If errorGrid.Rows.Count > 0 Then
                             errorGrid.Columns(0).HeaderText = Convert.ToString(errorGrid.Rows.Count) & " matches"
@@ -105,7 +105,7 @@ Partial Public Class Form1
                     If CType(textQuery.NodeCount, Long) >= totalNodeCount OrElse textQuery.NodeCount = -1 Then
                         If textReplace Then
                             Dim oldKey As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-                            CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = formatNodeText(getNodeText(oldKey), oldKey)
+                            CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
                         End If
                         statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                         textSearchPosition = -1
@@ -131,7 +131,7 @@ Partial Public Class Form1
                         editToolStripMenuItem.Enabled = True
                         tsbNext.Enabled = True
                         If currentSegment <> searchStartSegment Then
-                            loadSegment(searchStartSegment)
+                            EnsureSegmentLoaded(searchStartSegment)
                         End If
                         Exit Sub
                     End If
@@ -139,7 +139,7 @@ Partial Public Class Form1
                 If Not findAll Then
                     ' queryState 6 is reported as an error and shown in ErrorReport.
                     If queryState = 6 Then
-                        Throw_Error(New Exception("FinalizeTextSearch; FinalAll false."))
+                        WriteErrorFile(New Exception("FinalizeTextSearch; FinalAll false."))
                         Dim eR As New ErrorReport
                         eR.ShowDialog()
                         menuStrip1.Enabled = True
@@ -217,7 +217,7 @@ Partial Public Class Form1
                     editToolStripMenuItem.Enabled = True
                     tsbNext.Enabled = True
                     If queryState = 6 Then
-                        Throw_Error(New Exception("FinalizeTextSearch: " & findAll.ToString & ", " & findAllCountOnly.ToString & ", " & textReplace.ToString))
+                        WriteErrorFile(New Exception("FinalizeTextSearch: " & findAll.ToString & ", " & findAllCountOnly.ToString & ", " & textReplace.ToString))
                         Dim eR As New ErrorReport
                         eR.ShowDialog()
                         Exit Sub
@@ -230,8 +230,8 @@ Partial Public Class Form1
                         End If
                         statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                     ElseIf findAll AndAlso queryState = 4 Then
-                        Msg("Search cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                        SearchCancel()
+                        ShowMessage("Search cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        CancelQueryOrXpath()
                         resultList.Clear()
                         ' A result of -1 keeps both the match-count message and the "No matches"
                         ' message from appearing after a cancel.
@@ -259,7 +259,7 @@ Partial Public Class Form1
                         End If
                     End If
                     If Not findAll OrElse (findAll AndAlso result = 0) Then
-                        Msg("No matches.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        ShowMessage("No matches.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                         errorGrid.Columns(0).HeaderText = "Messages"
                     End If
 FinalAll:
@@ -276,38 +276,38 @@ FinalAll:
                         ' read instead.
                         topList.Items.Add("xx")
                         errorTrace = "finalizetextsearch1 "
-                        Dim retVal As Integer = ReadSegmentSwapFiles(i, i, 1)
+                        Dim retVal As Integer = FetchData(i, i, 1)
                         If retVal > 0 Then
                             topList.Items.RemoveAt(0)
                         End If
                         If retVal = 0 Then
                             errorTrace = "finalizetextsearch2 "
-                            ReadSegmentSwapFiles(0, 0, 1)
+                            FetchData(0, 0, 1)
                         End If
                         ' startSegment is never changed from 0 in this method, so these lines
                         ' position the view at node 0.
                         Dim visibleCtl As Integer = startSegment
                         visibleCtl = getDisplayStartNode(startSegment)
-                        selectVisibleControl(visibleCtl)
+                        NavigateList(1, Keys.PageDown, visibleCtl)
                         If visibleCtl <> startSegment Then
                             'show the node selected
-                            Dim f As Integer = getVisibleTreeNode(startSegment)
+                            Dim f As Integer = GetTreeViewIndexForLinkedNode(startSegment)
                             If f >= 0 Then
                                 xmlTree.SelectedNode = xmlTree.Controls(f)
                             End If
-                            labelNodes()
+                            ShowNodeCountInfo()
                         End If
                     ElseIf textReplace Then
                         Dim visibleCtl As Integer = startSegment
                         visibleCtl = getDisplayStartNode(startSegment)
-                        selectVisibleControl(visibleCtl)
+                        NavigateList(1, Keys.PageDown, visibleCtl)
                         If visibleCtl <> startSegment Then
                             'show the node selected
-                            Dim f As Integer = getVisibleTreeNode(startSegment)
+                            Dim f As Integer = GetTreeViewIndexForLinkedNode(startSegment)
                             If f >= 0 Then
                                 xmlTree.SelectedNode = xmlTree.Controls(f)
                             End If
-                            labelNodes()
+                            ShowNodeCountInfo()
                         End If
                     End If '; findAll
                     Exit Sub
@@ -316,7 +316,7 @@ FinalAll:
 
                     Dim resultSegment As Integer = findSegment(textQuery.NodeCount)
                     If resultSegment <> currentSegment Then
-                        loadSegment(resultSegment)
+                        EnsureSegmentLoaded(resultSegment)
                     End If
                     Dim nextCtl As Integer = textQuery.LastMatchKey
                     lastMatchKey = nextCtl
@@ -326,17 +326,17 @@ FinalAll:
                         selectControl(nextCtl, True)
                         scrollDowncontrols(nextCtl, True)
                     End If
-                    scrollToControl(nextCtl)
+                    ShowNode(nextCtl)
                     Dim visibleCtl As Integer = nextCtl
                     visibleCtl = getDisplayStartNode(nextCtl)
-                    selectVisibleControl(visibleCtl)
+                    NavigateList(1, Keys.PageDown, visibleCtl)
                     If visibleCtl <> nextCtl Then
                         'show the node selected
-                        Dim f As Integer = getVisibleTreeNode(nextCtl)
+                        Dim f As Integer = GetTreeViewIndexForLinkedNode(nextCtl)
                         If f >= 0 Then
                             xmlTree.SelectedNode = xmlTree.Controls(f)
                         End If
-                        labelNodes()
+                        ShowNodeCountInfo()
                     End If
                     tsbRedo.BackColor = Color.FromKnownColor(KnownColor.Control)
                     If textSearchPosition > 0 Then tsbUndo.BackColor = Color.DeepSkyBlue
@@ -365,7 +365,7 @@ FinalAll:
                                 End If
                             End If
                             scrollToTextMatch()
-                            setControldisplay(Nothing, Nothing)
+                            ShowNodeDetail(Nothing, Nothing)
                             Dim question As String = "Replace " & textSearchString & " with " & textReplaceString & "?"
                             ' The replace dialog is placed just below the selected node. For
                             ' example, Top 100, menu 24 (counted twice), toolstrip 25, node top 40
@@ -393,11 +393,11 @@ FinalAll:
                         ' ReplaceOption is read after the dialog closes: 3 cancels, 2 skips to the
                         ' next match, 1 replaces all. Any other value replaces only this match.
                         If ReplaceOption = 3 Then
-                            SearchCancel()
+                            CancelQueryOrXpath()
                             errorGrid.Columns(0).HeaderText &= " (Cancelled)"
                             Exit Sub
                         ElseIf ReplaceOption = 2 Then
-                            searchNextText(textSearchString, textSearchCase)
+                            StartSearch(textSearchString, textSearchCase)
                             Exit Sub
                         ElseIf ReplaceOption = 1 Then
                             replaceAll = True
@@ -439,14 +439,14 @@ FinalAll:
                             Next
                             FinalizeTextSearch(textQuery.NodeCount)
                         Else
-                            searchNextText(textSearchString, textSearchCase)
+                            StartSearch(textSearchString, textSearchCase)
                         End If
                     End If 'replacing
 
                 End If 'found
             Catch ex As Exception
                 errorTrace = errorTrace & " FinalizeTextSearch"
-                Throw_Error(ex)
+                WriteErrorFile(ex)
                 Dim EF As New ErrorReport
                 EF.ShowDialog()
                 Me.Cursor = Cursors.Default
@@ -459,7 +459,7 @@ FinalAll:
                 editToolStripMenuItem.Enabled = True
                 tsbNext.Enabled = True
             Finally
-                setControldisplay(Nothing, Nothing)
+                ShowNodeDetail(Nothing, Nothing)
             End Try
         End If
     End Sub
@@ -467,7 +467,7 @@ FinalAll:
     Private Function replaceText(ByVal searchKey As Integer) As Integer
         Dim tx As String = String.Empty
         Dim stxt As String = textSearchString
-        tx = getNodeText(searchKey)
+        tx = getnodeValue(searchKey)
         Dim ntext As String = tx
         If Not textSearchCase Then
             stxt = stxt.ToLower
@@ -504,7 +504,7 @@ FinalAll:
             End If
             topList.Items(searchKey) = textval
             ' With no link value, the entry's "&t=true" flag is switched to "&t=false".
-            If getLinkValue(searchKey) = String.Empty Then
+            If GetParentText(searchKey) = String.Empty Then
                 textval = topList.Items(searchKey).ToString.Replace("&t=true", "&t=false")
                 topList.Items(searchKey) = textval
             End If
@@ -618,7 +618,7 @@ FinalAll:
                     textEditor.ShowDialog()
                 End If
                 Exit Sub
-            ElseIf treenodePosition.X + textSearchString.Length + xmlTree.Left + 11 + nodeDepth(CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey) * 7 < xmlTree.Width Then
+            ElseIf treenodePosition.X + textSearchString.Length + xmlTree.Left + 11 + getNodeCount(CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey) * 7 < xmlTree.Width Then
                 Exit Sub
             End If
             hScrollBar1.Value = treenodePosition.X
@@ -627,7 +627,7 @@ FinalAll:
                 If ndx = 0 Then
                     ctl.Left = xmlTree.Left + 11
                     If ctl.GetType.Name = "TalteNexTreeNode" Then
-                        ctl.Left += nodeDepth(CType(ctl, TalteNexTreeNode).linkedXmlKey) * 7
+                        ctl.Left += getNodeCount(CType(ctl, TalteNexTreeNode).linkedXmlKey) * 7
                     End If
                 Else
                     ' All nodes are shifted left together so the match comes into view.
@@ -651,7 +651,7 @@ FinalAll:
         Dim i As Integer
         For i = 0 To bufferedSegments.Count - 1
             segment = bufferedSegments(i)
-            Dim retVal As Integer = ReadSegmentSwapFiles(segment, segment, 1)
+            Dim retVal As Integer = FetchData(segment, segment, 1)
             If i = 0 AndAlso retVal > 0 Then
                 topList.Items.RemoveAt(0)
             End If
@@ -670,7 +670,7 @@ FinalAll:
         trialDialog.Close()
         Me.ControlBox = True
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
-        If xmlTree.Controls.Count > 0 Then lockControls(False)
+        If xmlTree.Controls.Count > 0 Then SetMenuState(False)
         fileToolStripMenuItem.Enabled = True
         editToolStripMenuItem.Enabled = True
         cboSearch.Enabled = True
@@ -683,13 +683,13 @@ FinalAll:
             If e.Error.GetType.FullName = "System.Xml.XmlException" Then
                 errorMessage = errorMessage & Environment.NewLine & "Xml is not well-formed. " & e.Error.Message
             End If
-            Msg(errorMessage, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage(errorMessage, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
             indexingCancelled = True
             If xmlTree.Controls.Count = 0 Then
                 xmlfile = String.Empty
             End If
         ElseIf e.Error Is Nothing AndAlso indexingCancelled Then
-            Msg("Processing Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Processing Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
             queryState = 0
             indexingCancelled = False
             If xmlTree.Controls.Count = 0 Then
@@ -814,5 +814,45 @@ FinalAll:
         Return bufferPos
     End Function 'find text offset
 #End Region
+
+    ''' <summary>
+    ''' Selects the tree row linked to key when it is on screen. With focus, the row also gets the
+    ''' focus. alreadySelectedControl tells whether the row was found.
+    ''' </summary>
+    Private Sub selectControl(ByVal key As Integer, ByVal focus As Boolean)
+        Dim index As Integer = GetTreeViewIndexForLinkedNode(key)
+        alreadySelectedControl = index >= 0
+        If index < 0 Then Exit Sub
+        xmlTree.SelectedNode = CType(xmlTree.Controls(index), RichTextBox)
+        If focus Then xmlTree.SelectedNode.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' True when no tree row shows key yet, so the view has to be moved before it can be seen.
+    ''' </summary>
+    Private Function isFirstViewed(ByVal key As Integer) As Boolean
+        Return GetTreeViewIndexForLinkedNode(key) < 0
+    End Function
+
+    ''' <summary>
+    ''' Pages the tree so that key is shown, placed as getDisplayStartNode places it, and optionally
+    ''' selects its row.
+    ''' </summary>
+    Private Sub scrollDowncontrols(ByVal key As Integer, ByVal selectRow As Boolean)
+        NavigateList(1, Keys.PageDown, Math.Max(0, getDisplayStartNode(key)))
+        If selectRow Then selectControl(key, True)
+    End Sub
+
+    ''' <summary>
+    ''' Finds text in the selected row, from replaceStartIndex during a replace and from the start
+    ''' otherwise, and sets lastMatchKeyOffset just past the match. No match leaves it unchanged.
+    ''' </summary>
+    Private Sub selectTextMatch(ByVal text As String, ByVal matchCase As Boolean)
+        If xmlTree.SelectedNode Is Nothing OrElse String.IsNullOrEmpty(text) Then Exit Sub
+        Dim nodeText As String = xmlTree.SelectedNode.Text
+        Dim startIndex As Integer = If(textReplace, Math.Min(Math.Max(replaceStartIndex, 0), nodeText.Length), 0)
+        Dim ndx As Integer = nodeText.IndexOf(text, startIndex, If(matchCase, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase))
+        If ndx >= 0 Then lastMatchKeyOffset = ndx + text.Length
+    End Sub
 
 End Class
