@@ -466,7 +466,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub DisplayAboutDialog(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        MessageBox.Show(GetAboutMessage(), "About TalteNex", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        MessageBox.Show(GetVersionText(), "About TalteNex", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     Private Sub TrialFeedback(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -476,7 +476,10 @@ Partial Public Class Form1
         Process.Start("http://www.vendor.example/Order.aspx")
     End Sub
     Private Sub AlreadyRegistered(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        MessageBox.Show("The licensed version is obtained during the purchase or upgrade process. The trial cannot be converted to a licensed product.", programTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        ' Help > License opens the licence-key entry form.
+        Using licenseForm As New RegForm()
+            licenseForm.ShowDialog(Me)
+        End Using
     End Sub
 
     ''' <summary>
@@ -519,7 +522,7 @@ Partial Public Class Form1
         Dim MaxNode As Integer = topList.Items.Count
         x = startNode
         Do While x < MaxNode
-            If getNodeLevel(x) = startLvl Then ' if level is same exit loop
+            If getNodeCount(x) = startLvl Then ' if level is same exit loop
                 found = True
                 Exit Do
             End If
@@ -542,7 +545,7 @@ Partial Public Class Form1
         Dim x As Integer = 0
         x = startNode
         Do While x >= 0
-            If getNodeLevel(x) = startLvl Then ' if level is same exit loop
+            If getNodeCount(x) = startLvl Then ' if level is same exit loop
                 found = True
                 Exit Do
             End If
@@ -576,7 +579,7 @@ Partial Public Class Form1
         End If
         Dim SaveCurrentSegment As Integer = currentSegment ' save segment
         Dim i_nodeIndex As Integer = i_startingNode
-        Dim StartNodeLvl As Integer = getNodeLevel(i_startingNode)
+        Dim StartNodeLvl As Integer = getNodeCount(i_startingNode)
         Dim i_tvIndex As Integer = i_startingNode - 1
         i_tvIndex = PrevSameLvlNdx(i_tvIndex, StartNodeLvl)
 
@@ -606,7 +609,7 @@ Partial Public Class Form1
                     topList.Items.Add("xx")
                     errorTrace = "showprecedingpath "
                     ' fill buffer with next x segments
-                    Dim lastNodeIndex As Integer = FillBufferForward(x, x, 1)
+                    Dim lastNodeIndex As Integer = FetchData(x, x, 1)
                     If lastNodeIndex <= 0 Then
                         Exit Do
                     End If
@@ -639,12 +642,12 @@ Partial Public Class Form1
                 ' segment 0.
                 If i_tvIndex < 0 Then ' fill buffer with cs -1 segments
                     bufferedSegments.Clear()
-                    Dim rslt As Boolean = FillBuffer(lastSegmentSearched + 1)
+                    Dim rslt As Boolean = EnsureSegmentLoaded(lastSegmentSearched + 1)
                     If rslt Then
                         i_tvIndex = i_startingNode
                         currentSegment = SaveCurrentSegment
                     Else
-                        rslt = FillBuffer(0)
+                        rslt = EnsureSegmentLoaded(0)
                         i_tvIndex = 0
                         currentSegment = 0
                     End If
@@ -661,23 +664,23 @@ Partial Public Class Form1
             ' The display is reloaded only when the target lies above the visible top node or the
             ' buffered segment changed.
             If i_tvIndex < CType(tvXmlData.TopNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
-                LoadSourceFile(1, Keys.Next, i_tvIndex)
+                NavigateList(1, Keys.Next, i_tvIndex)
             End If
 
-            Dim i_controlindx As Integer = GetControlIndex(i_tvIndex)
+            Dim i_controlindx As Integer = GetTreeViewIndexForLinkedNode(i_tvIndex)
             If i_controlindx >= 0 And i_controlindx < tvXmlData.Controls.Count Then
                 tvXmlData.SelectedNode = CType(tvXmlData.Controls(i_controlindx), RichTextBox)
             Else
                 tvXmlData.SelectedNode = CType(tvXmlData.Controls(0), RichTextBox) ' default
             End If
-            mnuXmlData_PopupOpening(Nothing, Nothing)
+            EditMenu_Opened(Nothing, Nothing)
             ' update scroll bar position
             vScrollQty = getCurrentPosition() + If(tvXmlData.SelectedNode Is Nothing, 0, CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             ' ScrollBar.Value throws when it is set above Maximum, so the position is clamped
             ' first.
             If vScrollQty > vScrollBar.Maximum Then vScrollQty = vScrollBar.Maximum
             vScrollBar.Value = vScrollQty
-            UpdatePositionStatus()
+            ShowNodeCountInfo()
         Catch
             MessageBox.Show("Unable to locate path")
         End Try
@@ -703,7 +706,7 @@ Partial Public Class Form1
         End If
         Dim SaveCurrentSegment As Integer = currentSegment ' save segment
         Dim i_nodeIndex As Integer = i_startingNode ' i_nodeIndex is an absolute reference to the node position 
-        Dim StartNodeLvl As Integer = getNodeLevel(i_startingNode)
+        Dim StartNodeLvl As Integer = getNodeCount(i_startingNode)
         Dim i_tvIndex As Integer = i_startingNode + 1 ' i_tvIndex is the relative display position in the current buffer
 
         i_tvIndex = NextSameLvlNdx(i_tvIndex, StartNodeLvl)
@@ -730,7 +733,7 @@ Partial Public Class Form1
                     topList.Items.Add("xx")
                     errorTrace = "shownextpath "
                     ' fill buffer with next x segments
-                    Dim lastNodeIndex As Integer = FillBufferForward(x, x, 1)
+                    Dim lastNodeIndex As Integer = FetchData(x, x, 1)
                     If lastNodeIndex <= 0 Then
                         Exit Do
                     End If
@@ -760,12 +763,12 @@ Partial Public Class Form1
                 ' load fails.
                 If i_tvIndex < 0 Then ' fill buffer with cs -1 segments
                     bufferedSegments.Clear()
-                    Dim rslt As Boolean = FillBuffer(SaveCurrentSegment)
+                    Dim rslt As Boolean = EnsureSegmentLoaded(SaveCurrentSegment)
                     If rslt Then
                         i_tvIndex = i_startingNode
                         currentSegment = SaveCurrentSegment
                     Else
-                        rslt = FillBuffer(0)
+                        rslt = EnsureSegmentLoaded(0)
                         i_tvIndex = 0
                         currentSegment = 0
                     End If
@@ -778,21 +781,21 @@ Partial Public Class Form1
 
             vScroll_AtLimit = False
             If i_tvIndex > CType(tvXmlData.BottomNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
-                LoadSourceFile(1, Keys.Next, i_tvIndex)
+                NavigateList(1, Keys.Next, i_tvIndex)
             End If
 
-            Dim i_controlindx As Integer = GetControlIndex(i_tvIndex)
+            Dim i_controlindx As Integer = GetTreeViewIndexForLinkedNode(i_tvIndex)
             If i_controlindx >= 0 And i_controlindx < tvXmlData.Controls.Count Then
                 tvXmlData.SelectedNode = CType(tvXmlData.Controls(i_controlindx), RichTextBox)
             Else
                 tvXmlData.SelectedNode = CType(tvXmlData.Controls(0), RichTextBox) ' default
             End If
-            mnuXmlData_PopupOpening(Nothing, Nothing)
+            EditMenu_Opened(Nothing, Nothing)
             ' update scroll bar position
             vScrollQty = getCurrentPosition() + If(tvXmlData.SelectedNode Is Nothing, 0, CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             If vScrollQty > vScrollBar.Maximum Then vScrollQty = vScrollBar.Maximum
             vScrollBar.Value = vScrollQty
-            UpdatePositionStatus()
+            ShowNodeCountInfo()
         Catch
             MessageBox.Show("Unable to locate path")
         End Try
@@ -824,7 +827,7 @@ Partial Public Class Form1
             errorTrace = sender.ToString
         End If
 
-        If Not UserReadyForInputFile() Then
+        If Not IsCloseTraversable() Then
             Exit Sub
         End If
 
@@ -834,7 +837,7 @@ Partial Public Class Form1
         If DataIsDirty Then
             response = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", programTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                DoSaveChanges(Nothing, Nothing)
+                SaveXMLFile(Nothing, Nothing)
             End If
         End If
         If response = Windows.Forms.DialogResult.Cancel Then
@@ -844,7 +847,7 @@ Partial Public Class Form1
         ' An empty directory, or the system Recent folder, is replaced by the last reported
         ' directory when one exists.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-            recentDirectory = GetXmlLastRptDir()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then
                 recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
             End If
@@ -867,7 +870,7 @@ Partial Public Class Form1
                 xmlFileToEdit = xmlfile
                 xmlfile = ofd.FileName
                 recentDirectory = (New IO.FileInfo(xmlfile)).DirectoryName
-                FormatXmlDocument()
+                OpenFile()
             Else
                 ShowMessage(ofd.FileName & " not found.", programTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
@@ -876,7 +879,7 @@ Partial Public Class Form1
 
     Private Sub SaveChangesToFile(ByVal sender As Object, ByVal e As EventArgs)
         ' sender=nothing as well as e as eventargs required to allow this event handler to be called in other functions.
-        SaveAsNewFile(Nothing, Nothing)
+        SaveXMLFile(Nothing, Nothing)
     End Sub
 
     Private Sub CreateNewFile(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -884,7 +887,7 @@ Partial Public Class Form1
             errorTrace = sender.ToString
         End If
 
-        If Not UserReadyForInputFile() Then
+        If Not IsCloseTraversable() Then
             Exit Sub
         End If
 
@@ -893,7 +896,7 @@ Partial Public Class Form1
 
             response = MessageBox.Show("The text has changed. Save changes?", programTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                DoSaveChanges(Nothing, Nothing)
+                SaveXMLFile(Nothing, Nothing)
             End If
             If response = Windows.Forms.DialogResult.Cancel Then
                 Exit Sub
@@ -902,10 +905,10 @@ Partial Public Class Form1
         DataIsDirty = False
         Try
             ClearDisplay()
-            Dim strResponse As String = InputBoxEx("Root element name:", "", "", 300, tvXmlData.Bounds.Top + 200)
+            Dim strResponse As String = ShowInputBox("Root element name:", "", "", 300, tvXmlData.Bounds.Top + 200)
             If String.IsNullOrEmpty(strResponse) Then
                 ClearDisplay()
-                ToggleMenus(True)
+                SetMenuState(True)
                 Exit Sub
             End If
             ' The name is parsed inside a wrapper document. An invalid element name makes
@@ -913,7 +916,7 @@ Partial Public Class Form1
             Dim str As String = "<root><" & strResponse & "/></root>"
 
             ' call readXmlString to parse the xml string
-            If Not ReadXmlString(str, False) Then
+            If Not ᡈ(str, False) Then
                 Exit Sub
             End If
             Dim tnode As TalteNexTreeNode = Nothing
@@ -921,7 +924,7 @@ Partial Public Class Form1
             ' The start item always begins with a newline, carries node count 0 and level 0, and
             ' becomes topList index 0.
             Dim rprtVal As String = vbLf & "<" & strResponse & ">&v=0&e=true&nodetype=Element&t=false&a=false&l=0&"
-            tnode = AddTalteNexTreeNode("<" & strResponse & ">", 0, False)
+            tnode = AddNewNode("<" & strResponse & ">", 0, False)
             topList.Items.Add(rprtVal)
             numQueued += 1
             ' docElemTreeNode gets its own node object keyed to item 0, not the display node
@@ -940,7 +943,7 @@ Partial Public Class Form1
             ' View 1 marks an unsaved new document. Refresh and collapse then save instead of
             ' reloading.
             filteredView = 1
-            tnode = AddTalteNexTreeNode("</" & strResponse & ">", 1, False)
+            tnode = AddNewNode("</" & strResponse & ">", 1, False)
             topList.Items.Add(rprtVal)
             sourceRead = True
             segmentCount = 0
@@ -970,7 +973,7 @@ Partial Public Class Form1
             menuOpenSchemaValidate.Enabled = False
             mnuSchemaSave.Enabled = True
             cmXmlDataSave.Enabled = False
-            mnuXmlData_PopupOpening(Nothing, Nothing)
+            EditMenu_Opened(Nothing, Nothing)
         Catch ex As NullReferenceException
             ShowMessage(ex.Message, programTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
@@ -997,7 +1000,7 @@ Partial Public Class Form1
             errorTrace = sender.ToString
         End If
 
-        If Not UserReadyForInputFile() Then
+        If Not IsCloseTraversable() Then
             Exit Sub
         End If
 
@@ -1005,7 +1008,7 @@ Partial Public Class Form1
             ' Only Yes and No are offered, so closing cannot be cancelled here.
             Dim response As DialogResult = ShowMessage("The text has changed. Save changes?", programTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                DoSaveChanges(Nothing, Nothing)
+                SaveXMLFile(Nothing, Nothing)
             End If
         End If
 
@@ -1024,7 +1027,7 @@ Partial Public Class Form1
             vScrollCount = 0
             filteredView = 0
             ClearDisplay()
-            ToggleMenus(True)
+            SetMenuState(True)
             xsdfile = ""
             schemaSet = Nothing
 
@@ -1054,14 +1057,14 @@ Partial Public Class Form1
             Try
                 Try
                     If Not IsRegistered Then
-                        EnforceClockConstraints()
+                        ᢄ()
                     End If
                     tvFilteredView.CloseSourceFile()
                     If openValidator IsNot Nothing Then
                         openValidator.CloseSourceFile()
                     End If
                     statusStrip1.Items("LoadingIndicator").BackColor = Color.Red
-                    PopulateTreeview(xmlfile, True)
+                    OpenFile()
                     statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                     If String.IsNullOrEmpty(xmlfile) Then
                         Exit Try
@@ -1072,13 +1075,13 @@ Partial Public Class Form1
                     ElseIf queryState = 6 Then
                         queryState = 0
                         Dim filenameHold As String = xmlfile
-                        CloseCurrentFile()
+                        CloseCurrentFile(Nothing, Nothing)
                         tvXmlData.Controls.Clear()
                         Dim response As DialogResult = MessageBox.Show(xmlfile & "Unable to update the treeview. The XML file needs to be closed and re-opened. Open now?", programTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         If response = Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = Cursors.WaitCursor
                             xmlfile = filenameHold
-                            FormatXmlDocument()
+                            OpenFile()
                         End If
                         Me.Cursor = Cursors.Default
                         Exit Sub
@@ -1104,7 +1107,7 @@ Partial Public Class Form1
             End Try
 
         ElseIf filteredView = 1 Then
-            DoSaveChanges(Nothing, Nothing)
+            SaveXMLFile(Nothing, Nothing)
         End If
     End Sub
 
@@ -1119,12 +1122,35 @@ Partial Public Class Form1
 
         If filteredView = 2 OrElse filteredView = 1 Then
             If Not String.IsNullOrEmpty(xmlfile) Then
-                DoSaveChanges(Nothing, Nothing)
+                SaveXMLFile(Nothing, Nothing)
             End If
         End If
 
     End Sub
 
 #End Region
+
+    ''' <summary>
+    ''' Nodes held by the segments before the first buffered one, so that adding a buffer key gives
+    ''' the node's position in the whole file, the scroll bar's scale.
+    ''' </summary>
+    Private Function getCurrentPosition() As Integer
+        If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 Then Return 0
+        Return CInt(Math.Min(CumNodeCount(CInt(bufferedSegments(0))), Integer.MaxValue))
+    End Function
+
+    ''' <summary>
+    ''' Shows a new, unsaved document in the status bar: its name, its node count and the encoding
+    ''' it will be saved in.
+    ''' </summary>
+    Private Sub AddFormatChoice()
+        statusStrip1.Items("Filename").Text = "temp.xml"
+        statusStrip1.Items("Filename").ToolTipText = "New document, not saved yet"
+        statusStrip1.Items("Nodes").Text = "1 of " & String.Format("{0:N0}", totalNodeCount) & " Nodes"
+        If defaultEnc IsNot Nothing Then
+            statusStrip1.Items("EncodingName").Text = defaultEnc.BodyName
+            statusStrip1.Items("EncodingName").ToolTipText = "Encoding: " & defaultEnc.EncodingName
+        End If
+    End Sub
 
 End Class

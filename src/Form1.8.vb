@@ -44,7 +44,7 @@ Partial Public Class Form1
 	Private ei As Integer
 	Private ᠮᙂ As String
 	Private ᡈᙂ As New SortedList(Of Long, Long)
-	Private ᡉᙂ As Integer
+	Private ᡉᙂ As Integer = 1 ' divisor of the scroll range; left at 0, FinalizeTree divided by zero
 
 	Private Sub InsertFragment()
 
