@@ -35,24 +35,25 @@ Partial Public Class Form1
   Private segmentElements As Integer
   Private Shared persistedWindowState As Integer
   Private Shared frmTitle As String
+  Private lastFocusedEditBox As Control
 #End Region
   Private Sub frmEditor_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     If e.Modifiers = Keys.Control AndAlso e.KeyCode = Keys.T Then
       e.SuppressKeyPress = True
       e.Handled = True
-      mni檢視顯示文字_Click(Nothing, Nothing)
+      ViewEditSourceClick(Nothing, Nothing)
       Exit Sub
     End If
     If e.Modifiers = Keys.Shift AndAlso e.KeyCode = Keys.P Then
       e.SuppressKeyPress = True
       e.Handled = True
-      搜尋下一個ToolStripMenuItem_Click(Nothing, Nothing)
+      ShowPrecedingPath(Nothing, Nothing)
       Exit Sub
     End If
     If e.Modifiers = Keys.Control AndAlso e.KeyCode = Keys.P Then
       e.SuppressKeyPress = True
       e.Handled = True
-      搜尋上一個ToolStripMenuItem_Click(Nothing, Nothing)
+      ShowNextPath(Nothing, Nothing)
       Exit Sub
     End If
     upArrowPush = False
@@ -68,7 +69,7 @@ Partial Public Class Form1
     End If
     If disableEvent = False Then
       If ((e.KeyCode = Keys.Up OrElse e.KeyCode = Keys.Down)) = False OrElse
-      (e.KeyCode = Keys.Down AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= dataLastNodeKey()) Then
+      (e.KeyCode = Keys.Down AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= lastBufferedKey()) Then
         e.Handled = True
         Return
       End If
@@ -80,7 +81,7 @@ Partial Public Class Form1
     If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.PageDown Then
       ' On the last node of the last segment there is nothing below, so Down and PageDown do
       ' nothing.
-      If currentSegment = segmentCount AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = dataLastNodeKey() Then
+      If currentSegment = segmentCount AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
         Return
       End If
     End If
@@ -92,15 +93,15 @@ Partial Public Class Form1
       If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter Then
         ' On the last visible row, when more nodes exist than fit, the view scrolls one line
         ' instead of moving the selection past the bottom.
-        If pageMove = False AndAlso cv.SelectedNodeIndex = getLastVisibleIndex() AndAlso totalNodeCount > cv.VisibleCount Then
+        If pageMove = False AndAlso cv.SelectedNodeIndex = GetLastTreeViewIndex() AndAlso totalNodeCount > cv.VisibleCount Then
           e.Handled = True
           'move view window down one line
-          scrollCV(1, Keys.PageDown, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          NavigateList(1, Keys.PageDown, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
           GoTo exitProc
         End If
       End If
       If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter Then
-        If cv.SelectedNodeIndex < getLastVisibleIndex() Then
+        If cv.SelectedNodeIndex < GetLastTreeViewIndex() Then
           'setting this to the same value again resets the text name
           cv.SelectedNode = CType(cv.Controls(cv.SelectedNodeIndex + 1), System.Windows.Forms.RichTextBox)
           e.Handled = True
@@ -138,7 +139,7 @@ exitProc:
       ' information box.
       If getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "DocumentType" Then
         Try
-          editNode(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          ᠱ(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         Catch
           MessageBox.Show(topList.Items(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString(), "DocumentType node may not be edited", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
@@ -148,7 +149,7 @@ exitProc:
         Me.pnlFooter.Controls(Me.pnlFooter.Controls.Count - 1).Focus()
         cv.SelectedNode.BackColor = Color.LightSkyBlue
         'revision 2006-01-10
-        xTextBox_KeyDown()
+        ᠲ()
         cv.SelectedNode.Focus()
         e.Handled = True
 
@@ -163,7 +164,7 @@ exitProc:
       Exit Sub
     End If
     'handles the end of the ui
-    If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.PageUp AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey = dataFirstNodeKey() OrElse e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control Then
+    If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.PageUp AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() OrElse e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control Then
       If (totalNodeCount <= cv.VisibleCount) Then
         e.Handled = True
         Exit Sub
@@ -188,7 +189,7 @@ exitProc:
     If Not disableEvent AndAlso Not (e.KeyCode = Keys.Tab OrElse e.KeyCode = Keys.Home OrElse e.KeyCode = Keys.PageUp OrElse e.KeyCode = Keys.Up OrElse
             e.KeyCode = Keys.PageDown) Then
       e.Handled = True
-      leftRightCtlbutton_Click(Nothing, Nothing)
+      ShowNodeDetail(Nothing, Nothing)
       Exit Sub
     End If
     ' Ctrl+End only beeps until sourceRead is set.
@@ -197,13 +198,13 @@ exitProc:
       Console.Beep()
       Exit Sub
     End If
-    If e.KeyCode = Keys.Down AndAlso cv.SelectedNode.Text = "</" & rootNode & ">" AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = rootEndNodeKey() Then
+    If e.KeyCode = Keys.Down AndAlso cv.SelectedNode.Text = "</" & rootNode & ">" AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
       Me.pnlFooter.Controls.Clear()
     End If
 
     If e.KeyCode = Keys.Up OrElse e.KeyCode = Keys.PageUp Then
-      If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = dataFirstNodeKey() Then
-        leftRightCtlbutton_Click(Nothing, Nothing)
+      If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
+        ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
     End If
@@ -240,7 +241,7 @@ exitProc:
      e.KeyCode = Keys.Home AndAlso e.Modifiers = Keys.Control OrElse
      e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control OrElse e.KeyCode = Keys.Up Then
       If e.KeyCode <> Keys.Up OrElse
-        (e.KeyCode = Keys.Up AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey > dataFirstNodeKey()) AndAlso Not upArrowPush AndAlso
+        (e.KeyCode = Keys.Up AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey > GetTopListStart()) AndAlso Not upArrowPush AndAlso
         (Not cv.TopNode Is Nothing AndAlso (cv.SelectedNode Is cv.TopNode AndAlso Not cv.SelectedNode Is nodeTemp)) Then
         trueValue = 0
         If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.Home AndAlso e.Modifiers = Keys.Control Then
@@ -256,12 +257,12 @@ exitProc:
         ' the scroll. Otherwise -1 is passed.
         If Not cv.SelectedNode Is Nothing AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey <> CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey Then
           nodeTemp = cv.SelectedNode
-          scrollCV(trueValue, e.KeyCode, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          NavigateList(trueValue, e.KeyCode, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         Else
           If cv.TopNode IsNot Nothing Then
             nodeTemp = cv.TopNode
           End If
-          scrollCV(trueValue, e.KeyCode, -1)
+          NavigateList(trueValue, e.KeyCode, -1)
         End If
       End If
     End If
@@ -277,9 +278,9 @@ exitProc:
         pageMove = False
         ' The page is rebuilt starting at the selected key so the row heights match the new font,
         ' and then the same node is reselected.
-        scrollCV(1, Keys.PageDown, Math.Max(0, key))
+        NavigateList(1, Keys.PageDown, Math.Max(0, key))
         cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
-        leftRightCtlbutton_Click(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
     ElseIf e.KeyCode = Keys.Subtract OrElse e.KeyCode = Keys.OemMinus Then
@@ -288,13 +289,13 @@ exitProc:
         headerHeight = getHeader()
         key = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         pageMove = False
-        scrollCV(1, Keys.PageDown, Math.Max(0, key))
+        NavigateList(1, Keys.PageDown, Math.Max(0, key))
         cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
-        leftRightCtlbutton_Click(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
     End If
-    leftRightCtlbutton_Click(Nothing, Nothing)
+    ShowNodeDetail(Nothing, Nothing)
     upArrowPush = False
     bookMarkColor()
     If CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = upArrowTextIndex AndAlso currentSegment = downArrowSegmentIndex Then
@@ -386,7 +387,7 @@ exitProc:
 
   Private Sub btnNextSegment_Click(ByVal sender As Object, ByVal e As System.EventArgs)
     If cv.Controls.Count > 0 AndAlso cv.TopNode IsNot Nothing Then
-      scrollCV(1, Keys.Down, CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+      NavigateList(1, Keys.Down, CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
     End If
   End Sub
 
@@ -404,14 +405,14 @@ exitProc:
   Private Sub cmbFiles_DropDown(ByVal sender As Object, ByVal e As System.EventArgs)
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
     If Not cmbFiles.DroppedDown Then Exit Sub
-    If Not isEdited() Then Exit Sub
+    If Not IsCloseTraversable() Then Exit Sub
     ' Abort is the default so that, when nothing is dirty, the Cancel test below passes and the
     ' switch goes ahead.
     Dim result As DialogResult = DialogResult.Abort
     If DataIsDirty Then
       result = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", frmTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
       If result = DialogResult.Yes Then
-        Save(Nothing, Nothing)
+        SaveXMLFile(Nothing, Nothing)
       End If
     End If
     If result = DialogResult.Cancel Then
@@ -428,13 +429,13 @@ exitProc:
     End If
     recentDirectory = New FileInfo(xmlfile).DirectoryName
     Me.Cursor = Cursors.WaitCursor
-    commonCode()
+    OpenFile()
     Me.Cursor = Cursors.Default
   End Sub
 
   Private Sub cmbFiles_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
-    If Not isEdited() Then Exit Sub
+    If Not IsCloseTraversable() Then Exit Sub
     If e.KeyCode = Keys.Escape Then
       cv.Focus()
     End If
@@ -443,7 +444,7 @@ exitProc:
       If DataIsDirty Then
         result = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", frmTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
         If result = DialogResult.Yes Then
-          Save(Nothing, Nothing)
+          SaveXMLFile(Nothing, Nothing)
         End If
       End If
       If result = DialogResult.Cancel Then
@@ -455,7 +456,7 @@ exitProc:
       xmlfile = Convert.ToString(cmbFiles.SelectedItem)
       recentDirectory = New FileInfo(xmlfile).DirectoryName
       Me.Cursor = Cursors.WaitCursor
-      commonCode()
+      OpenFile()
       Me.Cursor = Cursors.Default
     End If
   End Sub
@@ -506,6 +507,7 @@ exitProc:
       RemoveAttributeToolStripMenuItem.Enabled = False
     End If
     CType(sender, System.Windows.Forms.RichTextBox).BackColor = Color.Cornsilk
+    lastFocusedEditBox = CType(sender, Control)
   End Sub
 
   Private Sub xTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -534,7 +536,7 @@ exitProc:
   Private Sub xTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     'set shift key flag to false if either enter or up or down occurred
     If e.KeyCode = Keys.F2 Then
-      xTextBox_KeyDown()
+      ᠲ()
       Exit Sub
     End If
     If enterKeyDown Then
@@ -543,8 +545,8 @@ exitProc:
         If moveDownToNextNode AndAlso falseEntry = False AndAlso cv.SelectedNode Is cv.BottomNode Then
 
           'here is the question, do we scrollCV if we are at the end of the display?
-          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < dataLastNodeKey() Then
-            scrollCV(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
+            NavigateList(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
           End If
         End If
         cv.SelectedNode.Focus()
@@ -554,7 +556,7 @@ exitProc:
           Exit Sub
         Else
           Dim newkey As System.Windows.Forms.RichTextBox = Nothing
-          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < dataLastNodeKey() Then
+          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
             'always keep the current field in focus unless there is an error 
             'point properties to next textbox
             newkey = cv.SelectedNodeNextNode
@@ -562,8 +564,8 @@ exitProc:
               cv.SelectedNode = newkey
             Else
               'will only be called when data runs out and weve reached the end
-              If CType(cv.BottomNode, TalteNexTreeNode).linkedXmlKey < dataLastNodeKey() Then
-                scrollCV(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+              If CType(cv.BottomNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
+                NavigateList(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
                 newkey = cv.SelectedNodeNextNode
                 If Not newkey Is Nothing Then
                   cv.SelectedNode = newkey
@@ -571,7 +573,7 @@ exitProc:
               End If
             End If
           End If
-          leftRightCtlbutton_Click(Nothing, Nothing)
+          ShowNodeDetail(Nothing, Nothing)
           pnlFooter.Focus()
           shiftKeyDown = False
           Exit Sub
@@ -585,7 +587,7 @@ exitProc:
           Exit Sub
         End If
         ' At the first node of segment 0 there is nothing above, so focus stays in the edit box.
-        If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = dataFirstNodeKey() Then
+        If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
           CType(sender, System.Windows.Forms.RichTextBox).Focus()
           Exit Sub
         End If
@@ -605,7 +607,7 @@ exitProc:
           Dim tempsegment As Integer = currentSegment
           Dim cvtopkey As Integer = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
           'code is in scrollCV
-          scrollCV(2, Keys.Up, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          NavigateList(2, Keys.Up, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
           ' If the scroll stayed in segment 0, the row above the old top is reselected when it is
           ' still on screen, otherwise the top row. A segment change selects the bottom row
@@ -613,7 +615,7 @@ exitProc:
           If tempsegment = currentSegment AndAlso tempsegment = 0 Then
             If cvtopkey > CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey AndAlso cvtopkey <= CType(cv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
               'see if the selectedNode is on screen
-              cv.SelectedNode = CType(cv.Controls(ControlWithKey(cvtopkey)), System.Windows.Forms.RichTextBox)
+              cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(cvtopkey)), System.Windows.Forms.RichTextBox)
               'because key is in the bindings record, this sets selectedNode.KEY = oldkey.linkedXmlKey
               cv.SelectedNode = cv.SelectedNodePrevNode
             Else
@@ -625,7 +627,7 @@ exitProc:
           End If
         End If
 
-        leftRightCtlbutton_Click(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
 
         If pnlFooter.Controls.Count > 1 Then
           pnlFooter.Focus()
@@ -639,7 +641,7 @@ exitProc:
 
   Private Sub cb_ModifiedChanged(ByVal sender As Object, ByVal e As System.EventArgs)
     containsEditedData = True
-    UndoToolStripMenuItem.Enabled = False
+    If UndoToolStripMenuItem IsNot Nothing Then UndoToolStripMenuItem.Enabled = False
   End Sub
 
   Private Sub cb_Leave(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
@@ -670,7 +672,7 @@ exitProc:
       Dim nodeLastPane As String = pnlFooter.Controls(2).Tag.ToString()
       Dim ndContent As String = String.Empty
       If nodeLastPane.StartsWith("Attribute") Then
-        quotesType = getQuotesType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey, 1)
+        quotesType = GetEndTag(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey, 1)
       End If
       ndContent = textValue
       If nodeLastPane.StartsWith("Attribute") Then
@@ -750,7 +752,7 @@ exitProc:
     ' updateNodeValue runs only if ModifiedChanged fired since the last leave. The flag is reset
     ' so a later leave without edits does not write again.
     If containsEditedData Then
-      updateNodeValue()
+      UpdateNodeFromEditPanel()
     End If
     containsEditedData = False
   End Sub
@@ -762,5 +764,95 @@ exitProc:
     End If
   End Sub
 
+  ''' <summary>
+  ''' Height of one tree row in the current font size, measured in the tree's fixed-width font.
+  ''' </summary>
+  Private Function getHeader() As Integer
+    Using rowFont As New Font("Courier New", fontSize, FontStyle.Regular)
+      Return TextRenderer.MeasureText("Xg", rowFont).Height
+    End Using
+  End Function
+
+  ''' <summary>
+  ''' Colours the Delete Range begin and end marks (eh in segment ej, ei in segment ᠵᙂ) yellow
+  ''' among the rows shown, and returns rows that are no longer marks to white.
+  ''' </summary>
+  Private Sub bookMarkColor()
+    For Each ctl As Control In cv.Controls
+      Dim node As TalteNexTreeNode = TryCast(ctl, TalteNexTreeNode)
+      If node Is Nothing OrElse node.linkedXmlKey < 0 Then Continue For
+      If (node.linkedXmlKey = eh AndAlso currentSegment = ej) OrElse (node.linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ) Then
+        node.BackColor = Color.Yellow
+      ElseIf node.BackColor = Color.Yellow Then
+        node.BackColor = Color.White
+      End If
+    Next
+  End Sub
+
+  ''' <summary>
+  ''' Ctrl + Add: one point larger, up to 24, and the page is laid out again from the selected node.
+  ''' </summary>
+  Private Sub IncreaseFontSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    If fontSize < 24 Then
+      fontSize = fontSize + 1
+      RepageAfterFontChange()
+    End If
+  End Sub
+
+  ''' <summary>
+  ''' Ctrl + Subtract: one point smaller, down to 6, and the page is laid out again.
+  ''' </summary>
+  Private Sub DecreaseFontSizeToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    If fontSize > 6 Then
+      fontSize = fontSize - 1
+      RepageAfterFontChange()
+    End If
+  End Sub
+
+  ''' <summary>
+  ''' What the + and - keys do in frmEditor_KeyUp after a font change: rows are rebuilt from the
+  ''' selected key so their heights match, and the same node is selected again.
+  ''' </summary>
+  Private Sub RepageAfterFontChange()
+    headerHeight = getHeader()
+    If cv.Controls.Count = 0 OrElse cv.SelectedNode Is Nothing Then Exit Sub
+    Dim key As Integer = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+    pageMove = False
+    NavigateList(1, Keys.PageDown, Math.Max(0, key))
+    Dim index As Integer = cv.ControlWithKey(key)
+    If index >= 0 AndAlso index < cv.Controls.Count Then
+      cv.SelectedNode = CType(cv.Controls(index), System.Windows.Forms.RichTextBox)
+    End If
+    ShowNodeDetail(Nothing, Nothing)
+  End Sub
+
+  ''' <summary>
+  ''' Position of the first character XML 1.0 does not allow (a lone surrogate counts), or -1.
+  ''' </summary>
+  Private Function checkEmbeddedChars(ByVal text As String) As Integer
+    If String.IsNullOrEmpty(text) Then Return -1
+    Dim i As Integer = 0
+    While i < text.Length
+      Dim c As Char = text(i)
+      If Char.IsHighSurrogate(c) Then
+        If i + 1 < text.Length AndAlso Char.IsLowSurrogate(text(i + 1)) Then
+          i += 2
+          Continue While
+        End If
+        Return i
+      End If
+      If Not XmlConvert.IsXmlChar(c) Then Return i
+      i += 1
+    End While
+    Return -1
+  End Function
+
+  ''' <summary>
+  ''' Index in pnlFooter of the edit box that last had the focus (cb_Enter records it), or -1.
+  ''' </summary>
+  Private Function indexOfLastControlFocused() As Integer
+    If lastFocusedEditBox Is Nothing OrElse pnlFooter Is Nothing Then Return -1
+    Return pnlFooter.Controls.IndexOf(lastFocusedEditBox)
+  End Function
 
 End Class

@@ -40,8 +40,8 @@ Partial Public Class Form1
 	Private ᠤᙂ As Integer
 	Private ᠬᙂ As ValidateOpen
 	Private ᡃᙂ As Integer
-	Private eh As Integer
-	Private ei As Integer
+	Private eh As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
+	Private ei As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
 	Private ᠮᙂ As String
 	Private ᡈᙂ As New SortedList(Of Long, Long)
 	Private ᡉᙂ As Integer = 1 ' divisor of the scroll range; left at 0, FinalizeTree divided by zero
