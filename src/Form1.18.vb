@@ -457,29 +457,26 @@ Partial Public Class Form1
         ' The help file must sit in the application startup directory.
         Help.ShowHelp(New RichTextBox, Application.StartupPath & "\taltenex.chm")
     End Sub
-    Private Sub HelpUsingTalteNex(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub HelpContents_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Help.ShowHelp(New RichTextBox, Application.StartupPath & "\taltenex.chm")
     End Sub
-    Private Sub ViewTips(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub HelpTips_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Me.SendToBack()
         Help.ShowHelp(New RichTextBox, Application.StartupPath & "\taltenex.chm", HelpNavigator.Topic, "Tips.htm")
     End Sub
 
-    Private Sub DisplayAboutDialog(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub HelpAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         MessageBox.Show(GetVersionText(), "About TalteNex", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
-    Private Sub TrialFeedback(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub HelpFeedback_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Process.Start("http://www.vendor.example/trial-feedback.aspx")
     End Sub
-    Private Sub RegisterTaltenex(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub HelpPurchase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Process.Start("http://www.vendor.example/Order.aspx")
     End Sub
     Private Sub AlreadyRegistered(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        ' Help > License opens the licence-key entry form.
-        Using licenseForm As New RegForm()
-            licenseForm.ShowDialog(Me)
-        End Using
+        MessageBox.Show("The licensed version is obtained during the purchase or upgrade process. The trial cannot be converted to a licensed product.", programTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     ''' <summary>
@@ -562,7 +559,7 @@ Partial Public Class Form1
     ''' Requires the XML paths to have been processed and an Element to be selected. A node count of
     ''' 0 only beeps.
     ''' </summary>
-    Private Sub ShowPrecedingPath(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub PrecedingPath_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If PathList.Count = 0 Then
             MessageBox.Show("Not available. XML file must be opened with 'Process XML Paths' option checked.")
             Exit Sub
@@ -689,7 +686,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Mirrors ShowPrecedingPath but scans forward from currentSegment + 1 through segmentCount.
     ''' </summary>
-    Private Sub ShowNextPath(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub NextPath_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If PathList.Count = 0 Then
             MessageBox.Show("XML file must be opened with 'Process XML Paths' option checked.")
             Exit Sub
@@ -821,7 +818,7 @@ Partial Public Class Form1
         End Set
     End Property
 
-    Private Sub OpenNewFile(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub FileOpen_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
         If sender IsNot Nothing AndAlso sender IsNot Nothing Then
             errorTrace = sender.ToString
@@ -877,12 +874,12 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub SaveChangesToFile(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub FileSave_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' sender=nothing as well as e as eventargs required to allow this event handler to be called in other functions.
         SaveXMLFile(Nothing, Nothing)
     End Sub
 
-    Private Sub CreateNewFile(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub FileNew_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         If sender IsNot Nothing AndAlso sender IsNot Nothing Then
             errorTrace = sender.ToString
         End If
@@ -995,7 +992,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub CloseCurrentFile(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub FileClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If sender IsNot Nothing Then
             errorTrace = sender.ToString
         End If
@@ -1075,7 +1072,7 @@ Partial Public Class Form1
                     ElseIf queryState = 6 Then
                         queryState = 0
                         Dim filenameHold As String = xmlfile
-                        CloseCurrentFile(Nothing, Nothing)
+                        FileClose_Click(Nothing, Nothing)
                         tvXmlData.Controls.Clear()
                         Dim response As DialogResult = MessageBox.Show(xmlfile & "Unable to update the treeview. The XML file needs to be closed and re-opened. Open now?", programTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         If response = Windows.Forms.DialogResult.Yes Then

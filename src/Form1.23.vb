@@ -47,13 +47,13 @@ Partial Public Class Form1
     If e.Modifiers = Keys.Shift AndAlso e.KeyCode = Keys.P Then
       e.SuppressKeyPress = True
       e.Handled = True
-      ShowPrecedingPath(Nothing, Nothing)
+      PrecedingPath_Click(Nothing, Nothing)
       Exit Sub
     End If
     If e.Modifiers = Keys.Control AndAlso e.KeyCode = Keys.P Then
       e.SuppressKeyPress = True
       e.Handled = True
-      ShowNextPath(Nothing, Nothing)
+      NextPath_Click(Nothing, Nothing)
       Exit Sub
     End If
     upArrowPush = False
@@ -126,7 +126,7 @@ exitProc:
     Me.Cursor = Cursors.Default
   End Sub
 
-  Private Sub frmEditor_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+  Private Sub Form1_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     If cv.Controls.Count = 0 Then
       Exit Sub
     End If
@@ -391,18 +391,18 @@ exitProc:
     End If
   End Sub
 
-  Private Sub bindingDataGridView_Enter(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub recentFilesCombo_Enter(ByVal sender As Object, ByVal e As System.EventArgs)
     ' While the grid has focus, turning off KeyPreview stops the form's key handlers from taking
     ' its navigation keys.
     Me.KeyPreview = False
   End Sub
-  Private Sub bindingDataGridView_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub recentFilesCombo_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
     Me.KeyPreview = True
   End Sub
 
 #End Region
 
-  Private Sub cmbFiles_DropDown(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub recentFilesCombo_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs)
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
     If Not cmbFiles.DroppedDown Then Exit Sub
     If Not IsCloseTraversable() Then Exit Sub
@@ -433,7 +433,7 @@ exitProc:
     Me.Cursor = Cursors.Default
   End Sub
 
-  Private Sub cmbFiles_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+  Private Sub recentFilesCombo_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
     If Not IsCloseTraversable() Then Exit Sub
     If e.KeyCode = Keys.Escape Then
@@ -653,7 +653,7 @@ exitProc:
     Dim nodeType As String = getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
     Dim errorAt As Integer = -1
     If nodeType = "Element" OrElse nodeType = "Text" Then
-      errorAt = checkEmbeddedChars(textValue)
+      errorAt = FindIllegalXmlChar(textValue)
     End If
     If errorAt >= 0 Then
       If falseEntry = False Then
@@ -825,27 +825,6 @@ exitProc:
     End If
     ShowNodeDetail(Nothing, Nothing)
   End Sub
-
-  ''' <summary>
-  ''' Position of the first character XML 1.0 does not allow (a lone surrogate counts), or -1.
-  ''' </summary>
-  Private Function checkEmbeddedChars(ByVal text As String) As Integer
-    If String.IsNullOrEmpty(text) Then Return -1
-    Dim i As Integer = 0
-    While i < text.Length
-      Dim c As Char = text(i)
-      If Char.IsHighSurrogate(c) Then
-        If i + 1 < text.Length AndAlso Char.IsLowSurrogate(text(i + 1)) Then
-          i += 2
-          Continue While
-        End If
-        Return i
-      End If
-      If Not XmlConvert.IsXmlChar(c) Then Return i
-      i += 1
-    End While
-    Return -1
-  End Function
 
   ''' <summary>
   ''' Index in pnlFooter of the edit box that last had the focus (cb_Enter records it), or -1.

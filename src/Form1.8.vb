@@ -46,7 +46,7 @@ Partial Public Class Form1
 	Private ᡈᙂ As New SortedList(Of Long, Long)
 	Private ᡉᙂ As Integer = 1 ' divisor of the scroll range; left at 0, FinalizeTree divided by zero
 
-	Private Sub InsertFragment()
+	Private Sub InsertFragment_Click(ByVal sender As Object, ByVal e As EventArgs)
 
 
 		Dim currentRowIndex As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
@@ -169,7 +169,7 @@ Partial Public Class Form1
 		End Try
 	End Sub
 
-	Private Sub InsertRoot(ByVal sender As Object, ByVal e As EventArgs)
+	Private Sub InsertRoot_Click(ByVal sender As Object, ByVal e As EventArgs)
 		Try
 			ᠮᙂ = xmlfile
 
@@ -269,7 +269,7 @@ Partial Public Class Form1
 
 			Save_Loaded_File(xmlfile)
 			DataIsDirty = False
-			CloseCurrentFile(Nothing, Nothing)
+			FileClose_Click(Nothing, Nothing)
 			Dim out As DialogResult = MessageBox.Show("File saved OK. Reload it now?", "", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 			If out = Windows.Forms.DialogResult.Yes Then
 				' The path copied to ᠮᙂ at entry is what gets reopened.
