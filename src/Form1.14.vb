@@ -11,7 +11,7 @@ Partial Public Class Form1
 
     Private ᠩᙂ As Integer
     Private ᠭᙂ As RichTextBox
-    Private ᠪᙂ As ListBox
+    Private ᠪᙂ As New ListBox ' rows shown, as topList keys; never created before, so ShowNodes met Nothing
 
     ''' <summary>
     ''' Returns the segment holding the wanted end tag. Gives -1 when the segment offset is

@@ -461,7 +461,7 @@ exitProc:
     End If
   End Sub
 
-  Private Sub msctlVSplitContainer1_SplitterMoving(ByVal sender As Object, ByVal e As System.Windows.Forms.SplitterEventArgs)
+  Private Sub splitContainer2_SplitterMoved(ByVal sender As Object, ByVal e As System.Windows.Forms.SplitterEventArgs)
     Dim topObject As Control
     For Each topObject In pnlFooter.Controls
       ' Footer controls are kept 10 pixels narrower than the panel.

@@ -757,7 +757,8 @@ Partial Public Class Form1
 		Dim newTotalCount As Integer = 0
 		If ej < ᠵᙂ Then nodeCount += FlushSegments(ej, ᠵᙂ)
 		'delete from beginning of node to candidate parent startelement
-		If currentSegment <> ej Then
+		' FlushSegments empties topList when it blanks segments, so segment ej is then read again too.
+		If currentSegment <> ej OrElse Form1.topList.Items.Count = 0 Then
 			currentSegment = ej
 			bufferedSegments.Clear()
 			bufferedSegments.Add(currentSegment)
