@@ -232,7 +232,7 @@ Partial Public Class Form1
                     ElseIf findAll AndAlso queryState = 4 Then
                         ShowMessage("Search cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                         CancelQueryOrXpath()
-                        resultList.Clear()
+                        ew.Clear()
                         ' A result of -1 keeps both the match-count message and the "No matches"
                         ' message from appearing after a cancel.
                         result = -1
@@ -432,9 +432,9 @@ FinalAll:
                         ' end offset in Cells(1)) and calls this method again; findAll is now
                         ' True, so that second call takes the find-all branch.
                         If ReplaceOption = 1 Then
-                            resultList.Clear()
+                            ew.Clear()
                             For i As Integer = 0 To errorGrid.Rows.Count - 1
-                                resultList.Add(New SearchResults(errorGrid.Rows(i).Cells(0).Value.ToString, CType(errorGrid.Rows(i).Tag, Long),
+                                ew.Add(New SearchResults(errorGrid.Rows(i).Cells(0).Value.ToString, CType(errorGrid.Rows(i).Tag, Long),
                                 CType(errorGrid.Rows(i).Cells(1).Value, Integer)))
                             Next
                             FinalizeTextSearch(textQuery.NodeCount)
@@ -667,7 +667,7 @@ FinalAll:
         End If
         pBar.Value = 0
         pBar.Maximum = 0
-        trialDialog.Close()
+        ᡄᙂ.Close()
         Me.ControlBox = True
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
         If xmlTree.Controls.Count > 0 Then SetMenuState(False)

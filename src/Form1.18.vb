@@ -35,7 +35,7 @@ Partial Public Class Form1
     Private xmlFileToEdit As String
     Private nodeOffsetFactor As Integer
 #End Region
-    Private Shared programTitle As String
+    Private Shared programTitle As String = "TalteNex" ' message caption, as appTitle (Form1.25)
 
 #End Region
 #End Region

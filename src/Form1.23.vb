@@ -34,7 +34,7 @@ Partial Public Class Form1
   Private headerHeight As Integer
   Private segmentElements As Integer
   Private Shared persistedWindowState As Integer
-  Private Shared frmTitle As String
+  Private Shared frmTitle As String = "TalteNex" ' message caption, as appTitle (Form1.25)
   Private lastFocusedEditBox As Control
 #End Region
   Private Sub frmEditor_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
