@@ -244,7 +244,7 @@ Partial Public Class Form1
 				End While
 
 			Else
-				currentRowIndex = GetTopListEnd()
+				currentRowIndex = lastBufferedKey()
 			End If
 
 			newRowS = If(InsertNewline, vbLf, "") & newTabs & "</" & repsonse & ">" & "&v=" & ncol.ToString & "&e=true&nodetype=EndElement&t=false&a=false&&i&"
@@ -367,7 +367,7 @@ Partial Public Class Form1
 				' The root's end row becomes an empty start row: "</doc>" turns into "<doc/>" and
 				' EndElement into Element. Rows between the root start and this row are not
 				' copied, which removes the content.
-				indexOfEndElement = GetTopListEnd()
+				indexOfEndElement = lastBufferedKey()
 				newLine = topList.Items(indexOfEndElement).ToString
 				newLine = newLine.Replace("</", "<")
 				newLine = newLine.Replace(">", "/>")
@@ -419,7 +419,7 @@ Partial Public Class Form1
 				End If
 
 				'handle rootelement endelement
-				indexOfEndElement = GetTopListEnd()
+				indexOfEndElement = lastBufferedKey()
 				newLine = Form1.topList.Items(indexOfEndElement).ToString
 				newLine = newLine.Replace("</", "<")
 				newLine = newLine.Replace(">", "/>")
