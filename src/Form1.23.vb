@@ -252,7 +252,7 @@ exitProc:
         End If
         ' Integer division, so segmentElements must be nonzero. Example: 25,500 nodes at 1,000 per
         ' segment gives a Maximum of 25.
-        mscbScrollBar.Maximum = CInt(totalNodeCount \ segmentElements)
+        mscbScrollBar.Maximum = CInt(totalNodeCount \ ᡉᙂ) ' same divisor as FinalizeTree (Form1.8); segmentElements was never set
         ' When the selection is below the top row it is remembered in nodeTemp and its key anchors
         ' the scroll. Otherwise -1 is passed.
         If Not cv.SelectedNode Is Nothing AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey <> CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey Then
