@@ -1137,10 +1137,11 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Shows a new, unsaved document in the status bar: its name, its node count and the encoding
-    ''' it will be saved in.
+    ''' Shows a new, unsaved document in the status bar (its name, its node count and the encoding
+    ''' it will be saved in) and turns on the menus and buttons that work on a document.
     ''' </summary>
     Private Sub AddFormatChoice()
+        SetMenuState(False)
         statusStrip1.Items("Filename").Text = "temp.xml"
         statusStrip1.Items("Filename").ToolTipText = "New document, not saved yet"
         statusStrip1.Items("Nodes").Text = "1 of " & String.Format("{0:N0}", totalNodeCount) & " Nodes"
