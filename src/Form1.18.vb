@@ -26,7 +26,16 @@ Partial Public Class Form1
 #End Region
 #Region "Treeview - Filtered View"
     Private tvFilteredView As TreeViewEx
-    Private filteredView As Integer
+    ' 1 = new document not yet on disk, 2 = file read from disk, 0 = none: the load state that
+    ' OpenFile (Form1.11) keeps in processingState, so this name shares it.
+    Private Property filteredView As Integer
+        Get
+            Return processingState
+        End Get
+        Set(ByVal value As Integer)
+            processingState = value
+        End Set
+    End Property
 #End Region
 #Region "ReadXmlFile variables"
 #End Region

@@ -39,7 +39,16 @@ Partial Public Class Form1
 	Private ᠢᙂ As Boolean
 	Private ᠤᙂ As Integer
 	Private ᠬᙂ As ValidateOpen
-	Private ᡃᙂ As Integer
+	' Load state: 0 none, 1 new document held in the list only, 2 file read from disk. The same
+	' state is processingState (Form1.11), which OpenFile sets to 2, so both names share it.
+	Private Property ᡃᙂ As Integer
+		Get
+			Return processingState
+		End Get
+		Set(ByVal value As Integer)
+			processingState = value
+		End Set
+	End Property
 	Private eh As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
 	Private ei As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
 	Private ᠮᙂ As String
