@@ -42,7 +42,13 @@ Partial Public Class Form1
 #Region "Read XML Files"
     Private xmlFirstRead As Boolean
     Private xmlFileToEdit As String
-    Private nodeOffsetFactor As Integer
+    ' Nodes per scroll-bar step: FinalizeTree (Form1.8) sets the range to totalNodeCount \ ᡉᙂ, so
+    ' this factor is that same divisor.
+    Private ReadOnly Property nodeOffsetFactor As Integer
+        Get
+            Return ᡉᙂ
+        End Get
+    End Property
 #End Region
     Private Shared programTitle As String = "TalteNex" ' message caption, as appTitle (Form1.25)
 
