@@ -5,10 +5,26 @@ Partial Public Class Form1
     Private xmlTree As TreeViewEx
 
     Dim isLocationChanged, IsXmlNodeChanged, caretPlacement, ResetTreeStatus As Boolean
-    Dim insertCommentType As Integer
+    ' The Insert menu handlers set the mode in ᡂᙂ; this reads the same field.
+    Private Property insertCommentType As Integer
+        Get
+            Return ᡂᙂ
+        End Get
+        Set(ByVal value As Integer)
+            ᡂᙂ = value
+        End Set
+    End Property
     Private searchList As List(Of SearchResults)
 
-    Dim errorRow As Integer
+    ' The list index of the last inserted item, -1 when none; ᡇ and InsertNodeMode use it as fd.
+    Private Property errorRow As Integer
+        Get
+            Return fd
+        End Get
+        Set(ByVal value As Integer)
+            fd = value
+        End Set
+    End Property
     Dim textWidth As Integer
     Private Shared cdataTitle As String
 
@@ -118,6 +134,25 @@ Partial Public Class Form1
     End Sub
 
 
+    ''' <summary>
+    ''' True when an error in an edit is only logged: the error report has already been shown
+    ''' more than three times this session, after which ErrorReport sends nothing. False shows the
+    ''' error report and clears the tree.
+    ''' </summary>
+    Private Function ExceptionFilter() As Boolean
+        Return errorReportsSent > 3
+    End Function
+
+    ''' <summary>
+    ''' After a child element is appended to the element at key, its item is marked expanded so
+    ''' the new child shows under it. Nothing is done when the segment that held key is no longer
+    ''' the current one.
+    ''' </summary>
+    Private Sub UpdateElementTreeNode(ByVal key As Integer, ByVal segment As Integer)
+        If segment <> currentSegment OrElse key < 0 OrElse key >= topList.Items.Count Then Return
+        If getnodeType(key) = "Element" Then SetExpandedState(key, True)
+    End Sub
+
     Private Sub CheckSearchStatus()
         Try
             ' The warning is appended only once: the added text contains "Delete", so the
@@ -139,7 +174,7 @@ Partial Public Class Form1
     ''' selected node has no linked item.
     ''' </summary>
     Private Sub InsertCommentToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        If Not ckXmlDirty() Then Return
+        If Not IsEditable() Then Return
 
         If xmlTree.SelectedNode Is Nothing OrElse
             CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey < 0 Then Return
@@ -158,7 +193,7 @@ Partial Public Class Form1
             Dim nodename As String = String.Empty
             Dim preInserted As String = String.Empty
             Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-            Dim XNlevel As Integer = ExtractNodeLevel(XNIndex)
+            Dim XNlevel As Integer = getNodeCount(XNIndex)
             Dim whitespaces As Integer = 0
             Dim NodeType As String = getnodeType(XNIndex)
             Dim insertedText As String
@@ -171,24 +206,24 @@ Partial Public Class Form1
                         ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
                     End If
-                    nodename = ShowInputDialog("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(nodename) Then Return
 
                     Dim segmentCheck As String = vbLf & "<" & nodename & "/>"
                     rootedString = "<root>" & segmentCheck & "</root>"
                     ' The name is checked inside a throwaway root element. A False result
                     ' cancels before anything is inserted.
-                    If didItWork(rootedString, False) = False Then Return
+                    If ᡈ(rootedString, False) = False Then Return
                     ' tc is taken again right before PerformPendingInsert, so nodes it adds to
                     ' totalNodeCount are counted.
                     tc = totalNodeCount
-                    PerformPendingInsert(segmentCheck, "Element")
+                    ᡇ(segmentCheck, "Element")
 
                     If errorRow = -1 Then Return
                     UpdateElementTreeNode(XNIndex, currentIndex)
                     ' The +1 stands for the increment at the end of this method. If
                     ' PerformPendingInsert leaves totalNodeCount unchanged, the count is 1.
-                    BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), totalNodeCount - tc + 1)
+                    shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), totalNodeCount - tc + 1)
                     isLocationChanged = True
                     CheckSearchStatus()
                     If errorRow >= 0 Then IsXmlNodeChanged = True
@@ -200,24 +235,24 @@ Partial Public Class Form1
                         Return
                     End If
 
-                    nodename = ShowInputDialog("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                     ' An empty name leaves through Exit Select, so the code after the Try
                     ' still runs. It stops at the errorRow = -1 check, which holds once an
                     ' earlier insert has finished and reset errorRow.
                     If nodename = "" Then Exit Select
 
-                    preInserted = getPreInsertValue(XNIndex, XNlevel)
+                    preInserted = GetNodeSpaceIndent(XNIndex, XNlevel)
                     ' Each topList item is the node text followed by &-separated fields. v
                     ' holds the level, and a=false is switched to a=true when case 4 adds an
                     ' attribute.
                     insertedText = If(InsertNewline, vbLf, "") & preInserted & "<" & nodename & "/>&v=" & XNlevel.ToString & "&e=true&nodetype=Element&t=false&a=false&&i&"
 
                     rootedString = "<root><" & nodename & "/></root>"
-                    If didItWork(rootedString, False) = False Then Return
+                    If ᡈ(rootedString, False) = False Then Return
 
                     Dim savedIndex As Integer = currentSegment
 
-                    whitespaces = ExtractLevelIndex(XNlevel, XNIndex)
+                    whitespaces = congenitor(XNlevel, XNIndex)
                     Dim success As Integer = 0
                     Dim foundSegment As Integer = -1
 
@@ -226,7 +261,7 @@ Partial Public Class Form1
                     ' is then found and loaded alone, after the current buffer is written to
                     ' swap files.
                     If whitespaces >= topList.Items.Count Then
-                        foundSegment = LocateSegmentIndex(getnodeName(XNIndex), XNIndex)
+                        foundSegment = FindEndTagSegment(getnodeName(XNIndex), GetSegment(XNIndex))
                         If foundSegment >= 0 AndAlso foundSegment <= segmentCount Then
                             WriteSegmentSwapFiles(1, topList)
                             currentSegment = foundSegment
@@ -240,37 +275,37 @@ Partial Public Class Form1
                             topList.Items.Add("xx")
 
                             errorTrace = "insert "
-                            success = ReadSegmentFileToListbox(foundSegment, foundSegment, 1)
+                            success = FetchData(foundSegment, foundSegment, 1)
 
                             If success > 0 Then
                                 topList.Items.RemoveAt(0)
 
-                                whitespaces = ExtractLevelIndex(XNlevel, 0)
+                                whitespaces = congenitor(XNlevel, 0)
                             End If
                         End If
                         ' A failed lookup, read or position lookup restores the earlier buffer
                         ' set and tree, then cancels.
                         If success <= 0 OrElse foundSegment = -1 OrElse whitespaces = -1 Then
-                            RestorePreviousSegments(currentIndex, beforeIndexArray)
-                            ResetTreeView(XNIndex)
+                            rollback(currentIndex, beforeIndexArray)
+                            NavigateList(1, Keys.Next, XNIndex)
 
-                            WriteLine_large("Unable to insert.")
+                            ShowMessage("Unable to insert.")
                             Return
                         End If
                     Else
                         ' Several segments may be buffered, so the segment that owns this
                         ' position becomes currentSegment. The storage update below uses it.
-                        currentSegment = ComputeSegmentFromTL(whitespaces)
+                        currentSegment = GetSegment(whitespaces)
                     End If
 
                     XNIndex = whitespaces
                     ' When the item at the position is the closing tag at the selected level,
                     ' the insert goes after it, so the new element follows the whole selected
                     ' element. XNIndex keeps the position before this bump.
-                    If getnodeType(whitespaces) = "EndElement" AndAlso ExtractNodeLevel(whitespaces) = XNlevel Then
+                    If getnodeType(whitespaces) = "EndElement" AndAlso getNodeCount(whitespaces) = XNlevel Then
                         whitespaces += 1
                     End If
-                    insertedText = InsertTextContent(XNIndex, insertedText)
+                    insertedText = ᡆ(XNIndex, insertedText)
 
                     ' With no document element (key -1), the item goes right after XNIndex, or
                     ' is appended when XNIndex is the last item.
@@ -292,7 +327,7 @@ Partial Public Class Form1
                     ' Column 4 of the segment rises by one per inserted item. Column 7 is
                     ' updated separately in UpdateNodeCount.
                     storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + 1).ToString
-                    BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+                    shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
 
                     isLocationChanged = True
                     CheckSearchStatus()
@@ -301,12 +336,12 @@ Partial Public Class Form1
                     ' when the new item lies inside it and no segment was reloaded. Failing
                     ' that, it scrolls so the item sits one below the top, clamped at 0.
                     If totalNodeCount <= Me.xmlTree.VisibleCount Then
-                        pos(1, Keys.Home, 0)
+                        NavigateList(1, Keys.Home, 0)
                     Else
                         If foundSegment = -1 AndAlso CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = savedIndex Then
-                            pos(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                            NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
                         Else
-                            pos(1, Keys.Next, Math.Max(0, XNIndex - 1))
+                            NavigateList(1, Keys.Next, Math.Max(0, XNIndex - 1))
                         End If
                     End If
                     If errorRow = -1 Then Return
@@ -320,22 +355,22 @@ Partial Public Class Form1
                     End If
 
                     'insert a node
-                    nodename = ShowInputDialog("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
 
                     If nodename = "" Then Exit Select
                     rootedString = "<root><" & nodename & "/></root>"
-                    If didItWork(rootedString, False) = False Then Return
+                    If ᡈ(rootedString, False) = False Then Return
 
-                    preInserted = getPreInsertValue(XNIndex, XNlevel)
+                    preInserted = GetNodeSpaceIndent(XNIndex, XNlevel)
                     insertedText = If(InsertNewline, vbLf, "") & preInserted & "<" & nodename & "/>&v=" & XNlevel.ToString & "&e=true&nodetype=Element&t=false&a=false&&i&"
-                    insertedText = InsertTextContent(XNIndex, insertedText)
+                    insertedText = ᡆ(XNIndex, insertedText)
 
                     ' Inserting at the selected index places the new element before it and
                     ' pushes the selected item down one.
                     topList.Items.Insert(XNIndex, insertedText)
                     errorRow = XNIndex
                     If errorRow >= 0 Then storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + 1).ToString
-                    BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+                    shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
 
                     isLocationChanged = True
                     CheckSearchStatus()
@@ -343,11 +378,11 @@ Partial Public Class Form1
                     ResetTreeStatus = False
 
                     If totalNodeCount <= Me.xmlTree.VisibleCount Then
-                        pos(1, Keys.Home, 0)
+                        NavigateList(1, Keys.Home, 0)
                     ElseIf CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey Then
-                        pos(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                        NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
                     Else
-                        pos(1, Keys.Next, XNIndex)
+                        NavigateList(1, Keys.Next, XNIndex)
                     End If
                     If errorRow = -1 Then Return
 
@@ -356,7 +391,7 @@ Partial Public Class Form1
                         ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
                     End If
-                    Dim buffAttName As String = ShowInputDialog("Attribute name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    Dim buffAttName As String = ShowInputBox("Attribute name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(buffAttName) Then Return
 
                     IsXmlNodeChanged = True
@@ -375,7 +410,7 @@ Partial Public Class Form1
                         End If
                     Else
                         rootedString = "<root><" & buffAttName & "/></root>"
-                        If didItWork(rootedString, False) = False Then Return
+                        If ᡈ(rootedString, False) = False Then Return
                     End If
 
                     Dim attInsertedText As String = String.Empty
@@ -394,17 +429,17 @@ Partial Public Class Form1
                     Try
                         Dim clickedItemIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
                         Dim itemText As String = topList.Items(clickedItemIndex).ToString
-                        Dim pattern As String = getpattern(clickedItemIndex)
+                        Dim pattern As String = getnodeValue(clickedItemIndex)
 
                         Dim nodeText As String = xmlTree.SelectedNode.Text
                         Dim originalPattern As String = pattern
                         Dim j As Integer = 0
 
-                        If getnodeType(clickedItemIndex) <> "XmlDeclaration" AndAlso preInsertText(clickedItemIndex) <> String.Empty Then
+                        If getnodeType(clickedItemIndex) <> "XmlDeclaration" AndAlso GetParentText(clickedItemIndex) <> String.Empty Then
                             ' Searching only the part before preInsertText keeps the markers
                             ' below from matching inside it. Since only the tail is cut, j is
                             ' also valid in originalPattern.
-                            pattern = pattern.Substring(0, pattern.IndexOf(preInsertText(clickedItemIndex)))
+                            pattern = pattern.Substring(0, pattern.IndexOf(GetParentText(clickedItemIndex)))
                         End If
 
                         ' Markers are tried in this order: standalone (adding a space so the
@@ -427,11 +462,11 @@ Partial Public Class Form1
                         End If
                         pattern = originalPattern.Insert(j, attInsertedText)
 
-                        If preInsertText(clickedItemIndex) <> String.Empty Then
+                        If GetParentText(clickedItemIndex) <> String.Empty Then
                             ' The tree text shows entities expanded and CRLF as spaces, so the
                             ' leading text is converted the same way before the search. If it
                             ' is still not found, the text is cut at the first ">".
-                            Dim k As Integer = nodeText.IndexOf(ExpandGeneralEntities(preInsertText(clickedItemIndex)).Replace(vbCrLf, " "))
+                            Dim k As Integer = nodeText.IndexOf(ExpandGeneralEntities(GetParentText(clickedItemIndex)).Replace(vbCrLf, " "))
                             If k = -1 Then
                                 k = nodeText.IndexOf(">")
                             End If
@@ -473,15 +508,15 @@ Partial Public Class Form1
             ' ExceptionFilter decides between only logging, and showing the error report and
             ' clearing the tree.
             If ExceptionFilter() Then
-                logException("Insert " & insertCommentType.ToString)
+                WriteErrorFile(New Exception("Insert " & insertCommentType.ToString))
             Else
-                WriteErrorLine(New Exception("Insert " & insertCommentType.ToString & ":" & ex.Message))
+                WriteErrorFile(New Exception("Insert " & insertCommentType.ToString & ":" & ex.Message))
 
                 Dim form As New ErrorReport
                 form.ShowDialog()
 
                 Me.Cursor = Cursors.Default
-                ClearTreeView()
+                ClearDisplay()
             End If
         End Try
 
@@ -492,11 +527,11 @@ Partial Public Class Form1
 
         ' For case 0, the count is what PerformPendingInsert added plus one.
         UpdateNodeCount(errorRow, CInt(totalNodeCount - tc))
-        SetEventComment(True)
+        ShowNodeCountInfo()
 
         If errorRow >= 0 Then
             Dim tempIndex As Integer
-            tempIndex = BufferedIndexToTreeviewIndex(errorRow)
+            tempIndex = GetTreeViewIndexForLinkedNode(errorRow)
             ' Only a positive tree-control index is selected and highlighted.
             If tempIndex > 0 Then
                 xmlTree.SelectedNode = CType(xmlTree.Controls(tempIndex), TalteNexTreeNode)
@@ -504,7 +539,7 @@ Partial Public Class Form1
             End If
         End If
 
-        form1_DoubleClick(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
 
         If insertCommentType = 4 Then
             If Panel1.Controls.Count - 3 >= 2 Then
@@ -519,7 +554,7 @@ Partial Public Class Form1
         ' Resetting errorRow lets a later call that exits without inserting be seen as no
         ' insert.
         errorRow = -1
-        UpdateFocus()
+        Tree_Enter(xmlTree, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -530,11 +565,11 @@ Partial Public Class Form1
     ''' </summary>
     Private Function InsertNodeAfter(ByVal insertedComment As String) As Boolean
         InsertNodeAfter = True
-        If Not ckXmlDirty() Then Return False
+        If Not IsEditable() Then Return False
 
         Dim currentTreeIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        ExtractNodeLevel(currentTreeIndex)
-        Dim LevelIndex As Integer = ExtractNodeLevel(currentTreeIndex)
+        getNodeCount(currentTreeIndex)
+        Dim LevelIndex As Integer = getNodeCount(currentTreeIndex)
         Dim XNlevel As Integer = 0
         Dim index_state, foundXmlDeclaration As Integer
         Dim beforeIndexArray As Integer() = New Integer(bufferedSegments.Count - 1) {}
@@ -542,14 +577,14 @@ Partial Public Class Form1
 
         index_state = currentSegment
         Dim foundSegment As Integer = -1
-        XNlevel = ExtractLevelIndex(LevelIndex, currentTreeIndex)
+        XNlevel = congenitor(LevelIndex, currentTreeIndex)
         If XNlevel < topList.Items.Count Then
-            currentSegment = ComputeSegmentFromTL(XNlevel)
+            currentSegment = GetSegment(XNlevel)
         End If
         ' A position past the buffer triggers a lookup only while later segments exist.
         ' Otherwise it is clamped to the item count, which appends.
         If XNlevel >= topList.Items.Count AndAlso currentSegment < segmentCount Then
-            foundSegment = LocateSegmentIndex(getnodeName(currentTreeIndex), currentTreeIndex)
+            foundSegment = FindEndTagSegment(getnodeName(currentTreeIndex), GetSegment(currentTreeIndex))
             ' A failed lookup cancels before any swap file is written.
             If foundSegment = -1 Then
                 ShowMessage("Insert failed.", cdataTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -570,21 +605,21 @@ Partial Public Class Form1
                 topList.Items.Add("xx")
 
                 errorTrace = "insertafter "
-                foundXmlDeclaration = ReadSegmentFileToListbox(foundSegment, foundSegment, 1)
+                foundXmlDeclaration = FetchData(foundSegment, foundSegment, 1)
 
                 ' foundXmlDeclaration holds the read result here; a value above 0 means the
                 ' segment was read.
                 If foundXmlDeclaration > 0 Then
                     topList.Items.RemoveAt(0)
 
-                    XNlevel = ExtractLevelIndex(LevelIndex, 0)
+                    XNlevel = congenitor(LevelIndex, 0)
                 End If
             End If
             If foundXmlDeclaration <= 0 OrElse foundSegment = -1 OrElse XNlevel = -1 Then
-                RestorePreviousSegments(index_state, beforeIndexArray)
-                ResetTreeView(currentTreeIndex)
+                rollback(index_state, beforeIndexArray)
+                NavigateList(1, Keys.Next, currentTreeIndex)
 
-                WriteLine_large("Unable to insert.")
+                ShowMessage("Unable to insert.")
                 Return False
             End If
         ElseIf XNlevel >= topList.Items.Count Then
@@ -592,7 +627,7 @@ Partial Public Class Form1
         End If
 
         If XNlevel = -1 Then
-            WriteLine_large("Error inserting node. Operation cancelled. Try again")
+            ShowMessage("Error inserting node. Operation cancelled. Try again")
             Return False
         Else
             currentTreeIndex = XNlevel
@@ -601,11 +636,11 @@ Partial Public Class Form1
         ' Keeps docElemTreeNode on the same item when the insert lands at or before it in
         ' segment 0. The check uses the position before the closing-tag bump.
         If currentTreeIndex <= docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then docElemTreeNode.linkedXmlKey += 1
-        If getnodeType(XNlevel) = "EndElement" AndAlso ExtractNodeLevel(XNlevel) = LevelIndex Then
+        If getnodeType(XNlevel) = "EndElement" AndAlso getNodeCount(XNlevel) = LevelIndex Then
             XNlevel += 1
         End If
 
-        insertedComment = InsertTextContent(XNlevel, insertedComment)
+        insertedComment = ᡆ(XNlevel, insertedComment)
 
         If docElemTreeNode.linkedXmlKey = -1 Then
             If topList.Items.Count > currentTreeIndex + 1 Then
@@ -622,19 +657,19 @@ Partial Public Class Form1
 
         errorRow = currentTreeIndex
         If errorRow >= 0 Then storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + 1).ToString
-        BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+        shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
 
         isLocationChanged = True
         CheckSearchStatus()
         ResetTreeStatus = False
 
         If totalNodeCount <= Me.xmlTree.VisibleCount Then
-            pos(1, Keys.Home, 0)
+            NavigateList(1, Keys.Home, 0)
         Else
             If CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = index_state Then
-                pos(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
             Else
-                pos(1, Keys.Next, Math.Max(0, currentTreeIndex - 1))
+                NavigateList(1, Keys.Next, Math.Max(0, currentTreeIndex - 1))
             End If
         End If
         Return True
@@ -646,32 +681,32 @@ Partial Public Class Form1
     ''' </summary>
     Private Function InsertNodeBefore(ByVal insertedComment As String) As Boolean
         InsertNodeBefore = True
-        If Not ckXmlDirty() Then Return False
+        If Not IsEditable() Then Return False
 
         Dim currentTreeIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        ExtractNodeLevel(currentTreeIndex)
-        Dim LevelIndex As Integer = ExtractNodeLevel(currentTreeIndex)
+        getNodeCount(currentTreeIndex)
+        Dim LevelIndex As Integer = getNodeCount(currentTreeIndex)
 
-        insertedComment = InsertTextContent(currentTreeIndex, insertedComment)
+        insertedComment = ᡆ(currentTreeIndex, insertedComment)
         topList.Items.Insert(currentTreeIndex, insertedComment)
 
         If currentTreeIndex <= docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then docElemTreeNode.linkedXmlKey += 1
 
         errorRow = currentTreeIndex
         If errorRow >= 0 Then storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + 1).ToString
-        BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+        shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
 
         isLocationChanged = True
         CheckSearchStatus()
         ResetTreeStatus = False
 
         If totalNodeCount <= Me.xmlTree.VisibleCount Then
-            pos(1, Keys.Home, 0)
+            NavigateList(1, Keys.Home, 0)
         Else
             If CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey Then
-                pos(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
             Else
-                pos(1, Keys.Next, currentTreeIndex)
+                NavigateList(1, Keys.Next, currentTreeIndex)
             End If
         End If
         Return True
@@ -681,11 +716,11 @@ Partial Public Class Form1
         If xmlTree.SelectedNode Is Nothing Then Return
 
         Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        ExtractNodeLevel(XNIndex)
+        getNodeCount(XNIndex)
         Dim NodeType As String = getnodeType(XNIndex)
         Dim tagged As String = Nothing
         Dim insertedValue As String = String.Empty
-        Dim XNlevel As Integer = ExtractNodeLevel(XNIndex)
+        Dim XNlevel As Integer = getNodeCount(XNIndex)
 
         Select Case insertCommentType
             Case 2 'insert after elem node
@@ -698,21 +733,21 @@ Partial Public Class Form1
 
                 tagged = "<!---->"
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=Comment&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=Comment&t=false&a=false&"
                 If InsertNodeAfter(insertedValue) = False Then Return
 
             Case 1 'insert before
                 ' Nothing may go before the declaration, nor at the item prologEndTag returns
                 ' in segment 0.
                 If NodeType = "XmlDeclaration" OrElse
-                currentSegment = 0 AndAlso XNIndex = prologEndTag() Then
+                currentSegment = 0 AndAlso XNIndex = GetTopListStart() Then
                     ShowMessage("Operation not allowed before this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
 
                 tagged = "<!---->"
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=Comment&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=Comment&t=false&a=false&"
                 If InsertNodeBefore(insertedValue) = False Then Return
 
             Case 0 'insert right after
@@ -720,10 +755,10 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                PerformPendingInsert(vbLf & "<!---->", "Comment")
+                ᡇ(vbLf & "<!---->", "Comment")
                 If errorRow = -1 Then Return
 
-                BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+                shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
                 isLocationChanged = True
                 CheckSearchStatus()
         End Select
@@ -736,9 +771,9 @@ Partial Public Class Form1
         Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim NodeType As String = getnodeType(XNIndex)
         Dim tagged As String = String.Empty
-        ExtractNodeLevel(XNIndex)
+        getNodeCount(XNIndex)
         Dim insertedValue As String = String.Empty
-        Dim XNlevel As Integer = ExtractNodeLevel(XNIndex)
+        Dim XNlevel As Integer = getNodeCount(XNIndex)
         Dim nodename As String = String.Empty
         Dim rootedString As String = String.Empty
 
@@ -748,7 +783,7 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputDialog("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 ' "xml" is a reserved processing-instruction target in XML.
@@ -759,11 +794,11 @@ Partial Public Class Form1
 
                 ' The target is checked as an element name inside a throwaway root.
                 rootedString = "<root><" & nodename & "/></root>"
-                If didItWork(rootedString, False) = False Then Return
+                If ᡈ(rootedString, False) = False Then Return
 
                 tagged = "<?" & nodename & " ?>"
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=ProcessingInstruction&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=ProcessingInstruction&t=false&a=false&"
                 If InsertNodeAfter(insertedValue) = False Then Return
 
             Case 1
@@ -771,15 +806,15 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputDialog("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
-                If didItWork(rootedString, False) = False Then Return
+                If ᡈ(rootedString, False) = False Then Return
 
                 tagged = "<?" & nodename & " ?>"
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=ProcessingInstruction&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=ProcessingInstruction&t=false&a=false&"
                 If InsertNodeBefore(insertedValue) = False Then Return
 
             Case 0 'insert right after
@@ -787,18 +822,18 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputDialog("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
-                If didItWork(rootedString, False) = False Then Return
+                If ᡈ(rootedString, False) = False Then Return
 
                 tagged = vbLf & "<?" & nodename & " ?>"
 
-                PerformPendingInsert(tagged, "ProcessingInstruction")
+                ᡇ(tagged, "ProcessingInstruction")
                 If errorRow = -1 Then Return
 
-                BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+                shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
                 isLocationChanged = True
                 CheckSearchStatus()
         End Select
@@ -811,7 +846,7 @@ Partial Public Class Form1
         Dim NodeType As String = getnodeType(XNIndex)
         Dim TL_start As String = System.String.Empty
         Dim insertedValue As String = System.String.Empty
-        Dim XNlevel As Integer = ExtractNodeLevel(XNIndex)
+        Dim XNlevel As Integer = getNodeCount(XNIndex)
 
         ' Any non-blank item before the selected one sets XNlevel to 1, which blocks the
         ' insert. A declaration is allowed only in segment 0, at level 0, with nothing but
@@ -855,15 +890,15 @@ Partial Public Class Form1
         End If
 
         ResetTreeStatus = False
-        pos(1, Keys.Home, 0)
+        NavigateList(1, Keys.Home, 0)
 
         ' With one buffered segment, nodeTag 0 becomes CumNodeCount(currentSegment) - 1, so
         ' every tagged row from the segment start onward shifts by one. This also runs when a
         ' declaration is replaced.
         UpdateNodeCount(0, 1)
-        UpdateFocus()
+        Tree_Enter(xmlTree, EventArgs.Empty)
 
-        form1_DoubleClick(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         DataIsDirty = True
 
         ' Column 4 rises only when an item was inserted, not when one was replaced.
@@ -874,13 +909,13 @@ Partial Public Class Form1
         If xmlTree.SelectedNode Is Nothing Then Return
 
         Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        Dim XNlevel As Integer = ExtractNodeLevel(XNIndex)
+        Dim XNlevel As Integer = getNodeCount(XNIndex)
         Dim NodeType As String = getnodeType(XNIndex)
         ' The section holds a single space.
         Dim tagged As String = "<![CDATA[ ]]>"
 
         Dim insertedValue As String = String.Empty
-        Dim valueLevel As Integer = ExtractNodeLevel(XNIndex)
+        Dim valueLevel As Integer = getNodeCount(XNIndex)
 
         Select Case insertCommentType
             Case 2 'insert after
@@ -890,7 +925,7 @@ Partial Public Class Form1
                     Return
                 End If
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, valueLevel) & tagged & "&v=" & valueLevel.ToString & "&e=false&nodetype=CDATA&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, valueLevel) & tagged & "&v=" & valueLevel.ToString & "&e=false&nodetype=CDATA&t=false&a=false&"
                 If InsertNodeAfter(insertedValue) = False Then Return
 
             Case 1 'insert before
@@ -899,7 +934,7 @@ Partial Public Class Form1
                     Return
                 End If
 
-                insertedValue = If(InsertNewline, vbLf, "") & getPreInsertValue(XNIndex, valueLevel) & tagged & "&v=" & valueLevel.ToString & "&e=false&nodetype=CDATA&t=false&a=false&"
+                insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, valueLevel) & tagged & "&v=" & valueLevel.ToString & "&e=false&nodetype=CDATA&t=false&a=false&"
                 If InsertNodeBefore(insertedValue) = False Then Return
 
             Case 0 'insert right after
@@ -908,10 +943,10 @@ Partial Public Class Form1
                     Return
                 End If
 
-                PerformPendingInsert(vbLf & tagged, "CDATA")
+                ᡇ(vbLf & tagged, "CDATA")
                 If errorRow = -1 Then Return
 
-                BufferInsertedText(BufferedIndexToNodeTag(errorRow, currentSegment), 1)
+                shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
                 isLocationChanged = True
                 CheckSearchStatus()
         End Select
