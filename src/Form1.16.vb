@@ -43,7 +43,7 @@ Partial Public Class Form1
         ' Without the segment table there are no segments to reload after the dialog, so editing
         ' is refused up front.
         If storage Is Nothing Then
-            ft("Unable to edit.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Unable to edit.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -53,30 +53,30 @@ Partial Public Class Form1
             dialog = New XmlErrors(errorNodes, errorOffsets)
             If dialog.ShowDialog() = System.Windows.Forms.DialogResult.Yes Then
                 Me.Cursor = Cursors.WaitCursor
-                ᤀ()
+                ClearDisplay()
                 ' Clearing the buffered list and setting currentSegment to -1 before the reload
                 ' means no segment from before the edit is treated as already in memory.
                 bufferedSegments = Nothing
                 currentSegment = -1
-                ᡰ(xmlfile, False)
+                OpenFile()
             Else
                 result = False
             End If
 
         Catch ex As UnauthorizedAccessException
-            ft(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch IndexOutOfRangeException As IndexOutOfRangeException
-            ft("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch ArgumentException As ArgumentException
-            ft("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch DivideByZeroException As DivideByZeroException
-            ft("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch ioEx As IOException
-            ft(ioEx.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage(ioEx.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Finally
             ' The dialog's shared stream is closed and swap files are deleted on every path,
@@ -108,7 +108,7 @@ Partial Public Class Form1
         Try
             target = Convert.ToInt64(positionText)
         Catch ex As FormatException
-            ft("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End Try
 
@@ -155,7 +155,7 @@ Partial Public Class Form1
             ' only when the load reports success.
             topList.Items.Add("xx")
             errorTrace = "gotoposition "
-            loaded = ᢠ(currentSegment, currentSegment, 1)
+            loaded = FetchData(currentSegment, currentSegment, 1)
             If loaded > 0 Then
                 topList.Items.RemoveAt(0)
             End If
@@ -171,7 +171,7 @@ Partial Public Class Form1
             ' Attemps to recover gracefully are possible, but complicated as this buffering algorithm is complex
             ' when largeness/virtual memory is involved.
             If loaded = 0 Then
-                ᠬ("Segment loading error.")
+                ShowMessage("Segment loading error.")
                 Exit Sub
             End If
 
@@ -198,12 +198,12 @@ Partial Public Class Form1
         End If
 
         Try
-            If ᤃ(index) > 1 Then
-                If ᣱ(index) Then
-                    ᣅ(index, True)
-                    ᣘ(index, True)
+            If getNodeCount(index) > 1 Then
+                If HasChildNodes(index) Then
+                    SetExpandedState(index, True)
+                    SetEndTagState(index, True)
                 End If
-                ᣒ(index)
+                ShowChildren(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -219,11 +219,11 @@ Partial Public Class Form1
         ' A different scroll result means the requested node is not the one on screen, so its
         ' control is selected directly when one exists.
         If Not scrolled = index Then
-            Dim controlIndex As Integer = ᠠ(index)
+            Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(index)
             If Not controlIndex < 0 Then
                 cv.SelectedNode = cv.Controls.Item(controlIndex)
             End If
-            ᢙ()
+            Tree_Enter(cv, EventArgs.Empty)
         End If
     End Sub
 
@@ -239,7 +239,7 @@ Partial Public Class Form1
             ' Unparsable text leaves target at 0.
             Long.TryParse(position, target)
         Catch ex As FormatException
-            ft("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End Try
 
@@ -267,7 +267,7 @@ Partial Public Class Form1
             ' When column 8 equals column 4, every node counted in the segment is treated as
             ' deleted.
             If Convert.ToInt64(storage(segment, 4)) = Convert.ToInt64(storage(segment, 8)) Then
-                ft("The node has been deleted.", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowMessage("The node has been deleted.", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Exit Sub
             End If
         End If
@@ -292,7 +292,7 @@ Partial Public Class Form1
             topList.Items.Clear()
             topList.Items.Add("xx")
             errorTrace = "gotoposition2 "
-            loaded = ᢠ(currentSegment, currentSegment, 1)
+            loaded = FetchData(currentSegment, currentSegment, 1)
             If loaded > 0 Then
                 topList.Items.RemoveAt(0)
             End If
@@ -310,7 +310,7 @@ Partial Public Class Form1
             If loaded = 0 Then
                 message = "Error loading segment " + currentSegment.ToString + " of " + segmentCount.ToString
                 message += Environment.NewLine + "If XML has been edited, save, re-open and validate it again."
-                ft(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Try
                     ' Clearing, pausing and then setting the clipboard gives other processes time
                     ' to release it. ExternalException, which is raised when the clipboard is in
@@ -322,7 +322,7 @@ Partial Public Class Form1
                 End Try
 
                 'rebuffer previous segments
-                ᣰ(previousSegment, previousBuffered)
+                rollback(previousSegment, previousBuffered)
 
                 Exit Sub
             End If
@@ -347,12 +347,12 @@ Partial Public Class Form1
         End If
 
         Try
-            If ᤃ(index) > 1 Then
-                If ᣱ(index) Then
-                    ᣅ(index, True)
-                    ᣘ(index, True)
+            If getNodeCount(index) > 1 Then
+                If HasChildNodes(index) Then
+                    SetExpandedState(index, True)
+                    SetEndTagState(index, True)
                 End If
-                ᣒ(index)
+                ShowChildren(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -366,11 +366,11 @@ Partial Public Class Form1
         ScrollToNode(scrolled)
 
         If Not scrolled = index Then
-            Dim controlIndex As Integer = ᠠ(index)
+            Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(index)
             If Not controlIndex < 0 Then
                 cv.SelectedNode = cv.Controls.Item(controlIndex)
             End If
-            ᢙ()
+            Tree_Enter(cv, EventArgs.Empty)
         End If
 
         ' When the grid shows text-search matches, the match cursor is moved to this node and to
@@ -381,12 +381,30 @@ Partial Public Class Form1
             lastMatchKey = index
             Dim rowIndex As Integer = errorGrid.CurrentRow.Index
             lastMatchKeyOffset = Convert.ToInt32(errorGrid.Rows.Item(rowIndex).Cells(1).Value)
-            ᣯ()
+            scrollToTextMatch()
         End If
 
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
 
     End Sub
+
+    ''' <summary>
+    ''' Gives the key the tree shows for the node at key: key itself when every enclosing element
+    ''' is expanded, otherwise the outermost collapsed ancestor. Ancestors are found by walking
+    ''' back to the nearest item one level up, so only the buffered items are searched.
+    ''' </summary>
+    Private Function ᣮ(ByVal key As Integer) As Integer
+        Dim target As Integer = key
+        Dim level As Integer = getNodeCount(key)
+        Dim ancestor As Integer = key
+        While level > 0 AndAlso ancestor > 0
+            level -= 1
+            ancestor = findprecedingrealnode(level, ancestor)
+            If ancestor < 0 Then Exit While
+            If getnodeType(ancestor) = "Element" AndAlso Not ExpandedState(ancestor) Then target = ancestor
+        End While
+        Return target
+    End Function
 
 #End Region
 
@@ -462,7 +480,7 @@ Partial Public Class Form1
         ᠢᙂ = True
 
         'DoFind = async call
-        Dim finder As New k(AddressOf DoFind)
+        Dim finder As New TextSearchDelegate(AddressOf DoFind)
         ' DoFind runs on a thread-pool thread, and DoFindCallback is called there when it
         ' completes.
         finder.BeginInvoke(text, newSearch, matchCase, New AsyncCallback(AddressOf DoFindCallback), CType(nodeTotal, Object))
@@ -482,8 +500,8 @@ Partial Public Class Form1
         '  only jump to top of segment that contains the top of heap if not scrolling to
         ' a particular treenode
         ᠨᙂ = False
-        ᢡ(1, Keys.PageDown, Math.Max(0, nodeIndex))
-        Dim controlIndex As Integer = ᠠ(nodeIndex)
+        NavigateList(1, Keys.PageDown, Math.Max(0, nodeIndex))
+        Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
         If controlIndex > 0 Then
             cv.SelectedNode = cv.Controls(controlIndex)
         End If
@@ -494,14 +512,14 @@ Partial Public Class Form1
         '  only jump to top of segment that contains the top of heap if not scrolling to
         ' a particular treenode
         ᠨᙂ = False
-        ᢡ(1, Keys.PageDown, Math.Max(0, nodeIndex))
+        NavigateList(1, Keys.PageDown, Math.Max(0, nodeIndex))
 
-        Dim controlIndex As Integer = ᠠ(nodeIndex)
+        Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
         If controlIndex > 0 Then
             cv.SelectedNode = cv.Controls(controlIndex)
         End If
 
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
     End Sub
 
 #End Region
@@ -666,12 +684,12 @@ Partial Public Class Form1
         Try
             ' invoke the delegate's return value w/t the asynchronous result
             Dim asyncResult As System.Runtime.Remoting.Messaging.AsyncResult = CType(ar, System.Runtime.Remoting.Messaging.AsyncResult)
-            Dim finder As k = CType(asyncResult.AsyncDelegate, k)
+            Dim finder As TextSearchDelegate = CType(asyncResult.AsyncDelegate, TextSearchDelegate)
             findResult = finder.EndInvoke(ar)
 
             ᠢᙂ = False
         Finally
-            ᣪ(findResult)
+            FinalizeTextSearch(findResult)
         End Try
     End Sub
 
