@@ -22,10 +22,10 @@ Partial Public Class Form1
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
         End If
-        ' An unset directory, or one equal to the Recent folder default, is replaced by ᠤ() when
+        ' An unset directory, or one equal to the Recent folder default, is replaced by GetMRU() when
         ' that returns a path.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-            recentDirectory = ᠤ()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then
                 recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
             End If
@@ -40,7 +40,7 @@ Partial Public Class Form1
         End If
         ' The file currently open cannot be the conversion source.
         If xmlfile <> String.Empty AndAlso openDialog.FileName = xmlfile Then
-            ft("The selected file must be closed.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ShowMessage("The selected file must be closed.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
         ' The trial size limit applies only after the trial has ended and the program is
@@ -69,7 +69,7 @@ Partial Public Class Form1
         ' while the worker runs.
         ControlBox = False
         FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
-        ᡛ(True)
+        SetMenuState(True)
         ᝀᙂ.Enabled = False
         ᝡᙂ.Enabled = False
         bz.Enabled = False
@@ -90,7 +90,7 @@ Partial Public Class Form1
         bw.WorkerSupportsCancellation = True
         AddHandler bw.ProgressChanged, AddressOf ConvertDatesProgressChanged
         AddHandler bw.RunWorkerCompleted, AddressOf BackgroundWorkerDone
-        AddHandler bw.DoWork, AddressOf hw
+        AddHandler bw.DoWork, AddressOf ConvertDates
         bw.RunWorkerAsync()
     End Sub
 
@@ -105,7 +105,7 @@ Partial Public Class Form1
         Dim result As DialogResult
         If xmlfile = String.Empty Then
             If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-                recentDirectory = ᠤ()
+                recentDirectory = GetMRU()
                 If String.IsNullOrEmpty(recentDirectory) Then
                     recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
                 End If
@@ -140,15 +140,15 @@ Partial Public Class Form1
             Me.Cursor = Cursors.WaitCursor
             sourceDialog.ShowDialog()
         Catch ex As UnauthorizedAccessException
-            ft(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As IndexOutOfRangeException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As ArgumentException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As DivideByZeroException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As IOException
-            ft(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Finally
             ' xmlfile is cleared whenever ᡃᙂ is 0, including for a file picked in this method.
             If ᡃᙂ = 0 Then
@@ -168,7 +168,7 @@ Partial Public Class Form1
         ' Reset to -1 so that only a path chosen in the dialog (index 0 or more) starts
         ' navigation.
         textSearchPathIndex = -1
-        Dim pathsDialog As New XmlPaths(ᠳ(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
+        Dim pathsDialog As New XmlPaths(getUniqueElemKey(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
         pathsDialog.ShowDialog()
         If textSearchPathIndex >= 0 Then
             Me.Cursor = Cursors.WaitCursor
@@ -204,13 +204,13 @@ Partial Public Class Form1
                     ' loads, the previous segment is reloaded and currentSegment is restored.
                     topList.Items.Add("xx")
                     errorTrace = "pathnavigator1 "
-                    loaded = ᢠ(currentSegment, currentSegment, 1)
+                    loaded = FetchData(currentSegment, currentSegment, 1)
                     If loaded > 0 Then
                         topList.Items.RemoveAt(0)
                     End If
                     If loaded = 0 Then
                         errorTrace = "pathnavigator2 "
-                        ᢠ(savedSegment, savedSegment, 1)
+                        FetchData(savedSegment, savedSegment, 1)
                         currentSegment = savedSegment
                         Return
                     End If
@@ -226,7 +226,7 @@ Partial Public Class Form1
                     End If
                 Next
                 If foundIndex >= 0 Then
-                    ᣨ(foundIndex)
+                    ScrollToNode(foundIndex)
                 Else
                     MessageBox.Show("Unable to locate any node with selected path. Have they been deleted?", "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
                 End If
@@ -446,9 +446,9 @@ Partial Public Class Form1
                 ' During replace-all, a match in another segment loads that segment first and
                 ' resets the match key and offset, so offsets from the old segment are not reused.
                 If findAll AndAlso textReplace AndAlso ev Then
-                    segment = ᤆ(textQuery.NodeCount)
+                    segment = findSegment(textQuery.NodeCount)
                     If segment <> currentSegment Then
-                        fx(segment)
+                        EnsureSegmentLoaded(segment)
                         lastMatchKey = 0
                         lastMatchKeyOffset = 0
                         et = 0
@@ -461,7 +461,7 @@ Partial Public Class Form1
                     If lastMatchKeyOffset >= textSearchString.Length Then
                         lastMatchKeyOffset -= textSearchString.Length
                     End If
-                    fz(textSearchString, textSearchCase)
+                    StartSearch(textSearchString, textSearchCase)
                 End If
                 If Not findAllCountOnly Then
                     ' Long match text is cut to start at the search string before the match
@@ -474,7 +474,7 @@ Partial Public Class Form1
                         End If
                     End If
                     ' Result text is numbered from 1, so the fifth match starts with "5 ".
-                    ew.Add(New SearchResults(Convert.ToString(ew.Count + 1) & " " & ᣬ(textQuery.MatchValue), textQuery.NodeCount - 1L, lastMatchKeyOffset))
+                    ew.Add(New SearchResults(Convert.ToString(ew.Count + 1) & " " & displayNodeValue(textQuery.MatchValue), textQuery.NodeCount - 1L, lastMatchKeyOffset))
                 End If
                 matchCount += 1
                 ' Count-only searches run to the end without the per-page cap.
