@@ -15,7 +15,17 @@ Imports System.Text
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
+    ' Set while an XPath query runs.
+    Private xpathRunning As Boolean
+    ' Toolbar buttons the XPath run disables or colours; joined to the designer's buttons.
+    Private searchButton As ToolStripButton
+    Private LoadRestButton As ToolStripButton
+    Private FLButton As ToolStripButton
+    Private FindAllNodesButton As ToolStripButton
 
+
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+#If False Then
 #Region "Methods - initialization"
     Private Sub initAll()
         If topList IsNot Nothing Then
@@ -116,8 +126,11 @@ Partial Public Class Form1
 
 
 #End Region
+#End If
 
 #Region "Methods-Scroll and Buffer"
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+#If False Then
     Private Sub scrolltopbuffer(ByVal pos As Integer)
         ' Near the end of the scroll range the position is pushed forward one page so the last
         ' page fills the view.
@@ -319,6 +332,7 @@ Partial Public Class Form1
         Return itemNum
     End Function
 
+#End If
     Private Function NodeSegmentTest(ByVal segmentNumber As Integer) As Boolean
         Dim result As Boolean = False
         Dim startLevel = -1
@@ -338,6 +352,8 @@ Partial Public Class Form1
 #End Region
 
 
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+#If False Then
 #Region "Methods-Search"
     Private Function getSegmentSetIndex() As Integer
         ' count the items of the segments before the current one
@@ -351,6 +367,7 @@ Partial Public Class Form1
         Return CInt(totalItems \ setSize)
     End Function
 #End Region
+#End If
 
 #Region "Methods-General-static"
 
@@ -465,6 +482,8 @@ Partial Public Class Form1
 #End Region
 
 #Region "Actions - XPath Operations"
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+#If False Then
     Private Sub SelectLocation()
         If xpathRunning Then Exit Sub
 
@@ -481,6 +500,7 @@ Partial Public Class Form1
         End If
 
     End Sub
+#End If
 
     Private Function getNamespaceURIs() As Boolean
         NameSpaceURIs = New List(Of String)()
@@ -492,7 +512,7 @@ Partial Public Class Form1
         ' attributes read as plain attributes. docElemTreeNode must be set.
         Dim s As String = docElemTreeNode.Text
         Try
-            XTR2 = New XmlTextReader(s, XmlNodeType.Element, Nothing)
+            Dim XTR2 As XmlTextReader = New XmlTextReader(s, XmlNodeType.Element, Nothing)
             XTR2.Namespaces = False
             Using XTR2
                 While Not XTR2.EOF AndAlso XTR2.NodeType <> XmlNodeType.Element
@@ -518,6 +538,44 @@ Partial Public Class Form1
         Return True
     End Function
 
+
+    ''' <summary>
+    ''' Reads the document element of the file on disk, which the query runs against, and sets
+    ''' rootNode and rootNodeNamespace from it. A file that cannot be read leaves both as they were.
+    ''' </summary>
+    Private Sub updateRootNodeNamespace()
+        If String.IsNullOrEmpty(xmlfile) OrElse Not File.Exists(xmlfile) Then Return
+        Dim xs As New XmlReaderSettings()
+        xs.ProhibitDtd = False
+        xs.XmlResolver = Nothing
+        Try
+            Using xreader As XmlReader = XmlReader.Create(xmlfile, xs)
+                If xreader.MoveToContent() = XmlNodeType.Element Then
+                    rootNode = xreader.Name
+                    rootNodeNamespace = xreader.NamespaceURI
+                End If
+            End Using
+        Catch ex As XmlException
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Collapses every expanded element one level below the document element in the buffered
+    ''' items, start tag and end tag, the way a node's expand button does, then shows the tree
+    ''' from the top. Elements without a separate end-tag item are skipped. Deeper elements are
+    ''' hidden under them and keep their own state.
+    ''' </summary>
+    Private Sub collapseAllTreeViewNodes()
+        If topList Is Nothing OrElse topList.Items.Count = 0 OrElse cv.Controls.Count = 0 Then Return
+        For key As Integer = topList.Items.Count - 1 To 0 Step -1
+            If getnodeType(key) = "Element" AndAlso getNodeCount(key) = 1 AndAlso ExpandedState(key) AndAlso Not OpenElementNodeType(key) AndAlso Not getnodeValue(key).Contains("</") Then
+                SetEndTagState(key, False)
+                SetExpandedState(key, False)
+            End If
+        Next
+        NavigateList(1, Keys.Home, 0)
+    End Sub
 
     Private Sub dispQueryDialog()
         ' display XPath selection dialog
@@ -568,7 +626,7 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        deselectLeftRightNode()
+        If cv.SelectedNode IsNot Nothing Then Tree_Leave(cv, EventArgs.Empty)
 
 
         Try
@@ -576,7 +634,7 @@ Partial Public Class Form1
             errorTrace = "XPath query " + XPathExpr.Trim()
             FormatTree()
         Catch
-            MessageBoxEx("Error processing query.")
+            ShowMessage("Error processing query.")
         End Try
     End Sub
 
@@ -597,7 +655,7 @@ Partial Public Class Form1
         textSearchString = String.Empty
 
         Try
-            ss = New perfCounter()
+            perfTimer = New perfCounter()
         Catch
 
         End Try
@@ -617,16 +675,16 @@ Partial Public Class Form1
         ' disable other select nodes methods
         xpathRunning = True
         LoadRestButton.Enabled = False
-        menuStrip.Enabled = False
+        menuStrip1.Enabled = False
 
         aTimer.Enabled = True
 
 
         Dim check2 As Boolean = False
-        myAsyncQuery = New myQuery(AddressOf ProcessQuery)
+        Dim myAsyncQuery As XPathQueryDelegate = New XPathQueryDelegate(AddressOf ProcessQuery)
         ' The query runs on a thread-pool thread through the delegate's BeginInvoke. The UI thread
         ' polls every 100 ms and leaves the loop as soon as killAsync is set.
-        asyncResult = myAsyncQuery.BeginInvoke(XPathExpr, Nothing, Nothing)
+        Dim asyncResult As IAsyncResult = myAsyncQuery.BeginInvoke(XPathExpr, Nothing, Nothing)
 
         While Not asyncResult.IsCompleted
             asyncResult.AsyncWaitHandle.WaitOne(100, False)
@@ -652,7 +710,7 @@ Partial Public Class Form1
             Try
                 ' Waits in 3-second steps until the counter reads at least 500. Any exception from
                 ' the counter ends the application.
-                While ss.Ram() < 500
+                While perfTimer.Ram() < 500
                     System.Threading.Thread.Sleep(3000)
 
                 End While
@@ -680,7 +738,7 @@ Partial Public Class Form1
         killAsync = False
         xpathRunning = False
         searchButton.Enabled = True
-        menuStrip.Enabled = True
+        menuStrip1.Enabled = True
         LoadRestButton.Enabled = True
 
 
@@ -737,12 +795,12 @@ Partial Public Class Form1
             ShowNodeList.Focus()
 
 
-        ElseIf xpathTreeview AndAlso xpathTree IsNot Nothing Then
-            If xpathTree.MatchCount = 0 Then
+        ElseIf xpathTreeview AndAlso CurrentXpathNoIndex IsNot Nothing Then
+            If CurrentXpathNoIndex.MatchCount = 0 Then
                 If errorGrid.Rows(0).Cells(0).Value.ToString.Contains("Searching") Then
                     MessageBox.Show("Expression returned no Results.")
                 End If
-                xpathTree.Clear()
+                CurrentXpathNoIndex.Clear()
                 Return
             End If
             Try
@@ -765,10 +823,10 @@ Partial Public Class Form1
     Private Sub memoryException(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
         ' need to check memory demand to see if we should stop this query
-        If ss Is Nothing Then Exit Sub
+        If perfTimer Is Nothing Then Exit Sub
         ' Below 200 on the counter, the running query is asked to stop. If the counter could not
         ' be created, no check is made at all.
-        If ss.Ram() < 200 Then
+        If perfTimer.Ram() < 200 Then
             killAsync = True
 
         End If
@@ -778,7 +836,7 @@ Partial Public Class Form1
 
 
     Private Sub DisplayXPathResults()
-        Dim matchCount As Integer = xpathTree.MatchCount
+        Dim matchCount As Integer = CurrentXpathNoIndex.MatchCount
 
         If matchCount <= 0 Then
             Exit Sub
@@ -787,19 +845,19 @@ Partial Public Class Form1
             If IsTrialOver = False Then
                 ' Same trial limit as the node list, so both views show the same number of
                 ' matches.
-                matchCount = Math.Max(MAXTRIALERRORS, CInt(Fix(xpathTree.MatchCount * maxTrialValidationFraction)))
+                matchCount = Math.Max(MAXTRIALERRORS, CInt(Fix(CurrentXpathNoIndex.MatchCount * maxTrialValidationFraction)))
 
             ElseIf IsTrialOver Then
                 matchCount = MAXTRIALERRORS
             End If
-            If matchCount > xpathTree.MatchCount Then matchCount = xpathTree.MatchCount
+            If matchCount > CurrentXpathNoIndex.MatchCount Then matchCount = CurrentXpathNoIndex.MatchCount
         End If
 
         errorGrid.Rows.Clear()
 
         If Not IsRegistered Then
 
-            errorGrid.Columns(0).HeaderText = xpathTree.MatchCount.ToString() _
+            errorGrid.Columns(0).HeaderText = CurrentXpathNoIndex.MatchCount.ToString() _
                 & "  Total Matches (trial shows only the first " & Convert.ToString(maxTrialValidationFraction * 100) & "% (" & matchCount.ToString() & "). Double-click item to view it."
         Else
             errorGrid.Columns(0).HeaderText = matchCount.ToString + " Total Matches. Double-click item to view it. "
@@ -816,7 +874,7 @@ Partial Public Class Form1
             ' queryState 4 stops filling the grid part way.
             If queryState = 4 Then Exit For
             Try
-                nexta = xpathTree.Next
+                nexta = CurrentXpathNoIndex.Next
                 If nexta.Contains("&x=") = False Then Continue For
                 ' Each item has the form "key&x=value". Items without the marker or with a
                 ' non-numeric key are skipped. The row Tag keeps the key minus one.
@@ -907,7 +965,7 @@ Partial Public Class Form1
 
             Return False
         End If
-        xpathTree = New XPathNoIndex()
+        CurrentXpathNoIndex = New XPathNoIndex()
         ' save xpath to file if option is set to save it
         Dim sw As StreamWriter = Nothing
         Dim sv = trialComment
@@ -1000,7 +1058,7 @@ Partial Public Class Form1
             sw.Close()
         End If
         If (xpathTreeview) Then
-            Return xpathTree.MatchCount > 0
+            Return CurrentXpathNoIndex.MatchCount > 0
         End If
         Return selectIter.Count > 0
 
@@ -1046,7 +1104,7 @@ Partial Public Class Form1
                 nodeValue = node.Name
             End Try
 
-            xpathTree.AddItem(v.ToString() & "&x=" & nodeValue)
+            CurrentXpathNoIndex.AddItem(v.ToString() & "&x=" & nodeValue)
 
             ' Moves to the next match only while one remains, so the last match is never stepped
             ' past and later nodes are just counted.

@@ -203,7 +203,7 @@ Partial Public Class Form1
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If
-                ShowChildren(index)
+                ᣒ(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -352,7 +352,7 @@ Partial Public Class Form1
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If
-                ShowChildren(index)
+                ᣒ(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -386,6 +386,24 @@ Partial Public Class Form1
 
         ShowNodeDetail(Nothing, Nothing)
 
+    End Sub
+
+    ''' <summary>
+    ''' Makes the node at key reachable in the tree: every collapsed element that encloses it in the
+    ''' buffered items is expanded, start tag and end tag, as GotoPosition does for the node itself.
+    ''' </summary>
+    Private Sub ᣒ(ByVal key As Integer)
+        Dim level As Integer = getNodeCount(key)
+        Dim ancestor As Integer = key
+        While level > 0 AndAlso ancestor > 0
+            level -= 1
+            ancestor = findprecedingrealnode(level, ancestor)
+            If ancestor < 0 Then Exit While
+            If getnodeType(ancestor) = "Element" AndAlso Not ExpandedState(ancestor) Then
+                SetExpandedState(ancestor, True)
+                SetEndTagState(ancestor, True)
+            End If
+        End While
     End Sub
 
     ''' <summary>
