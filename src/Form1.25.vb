@@ -738,7 +738,7 @@ Partial Public Class Form1
         NONE = 2
     End Enum
 
-    Private Enum QueryStatus As Integer
+    Friend Enum QueryStatus As Integer
         INITIAL = 1
         [NEXT] = 2
         ALL = 3
