@@ -23,7 +23,7 @@ Partial Public Class Form1
 #End Region
 
 #Region "Search"
-    Private ew As List(Of SearchResults)
+    Private ew As New List(Of SearchResults)
 #End Region
 
 #Region "Trial"

@@ -14,7 +14,12 @@ Partial Public Class Form1
             ᡂᙂ = value
         End Set
     End Property
-    Private searchList As List(Of SearchResults)
+    ' The text-search results (ew in Form1.16); an insert shifts their keys.
+    Private ReadOnly Property searchList As List(Of SearchResults)
+        Get
+            Return ew
+        End Get
+    End Property
 
     ' The list index of the last inserted item, -1 when none; ᡇ and InsertNodeMode use it as fd.
     Private Property errorRow As Integer
