@@ -125,7 +125,7 @@ Partial Public Class Form1
                 Return
             End If
         End If
-        Dim sourceDialog As ViewEditSource
+        Dim sourceDialog As XmlErrors
         ' With no search text and no validation results, the grid is reset. The header reads
         ' "Messages (1)" because it is counted before the second blank row is added.
         If String.IsNullOrEmpty(textSearchString) AndAlso validateNodeCount = 0L Then
@@ -136,7 +136,10 @@ Partial Public Class Form1
         End If
         sourceDialog = Nothing
         Try
-            sourceDialog = New ViewEditSource(True, False)
+            ' The editor opens at errorByteOffset when it is set; with no parse error pending it opens
+            ' at the top.
+            If fatalXmlException Is Nothing Then errorByteOffset = 0
+            sourceDialog = New XmlErrors(New Long() {0L, 0L}, New Long() {0L, 0L})
             Me.Cursor = Cursors.WaitCursor
             sourceDialog.ShowDialog()
         Catch ex As UnauthorizedAccessException
