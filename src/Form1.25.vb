@@ -22,7 +22,7 @@ Partial Public Class Form1
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
         End If
-        ' An unset directory, or one equal to the Recent folder default, is replaced by GetMRU() when
+        ' An unset directory, or one equal to the Recent folder default, is replaced by ᠤ() when
         ' that returns a path.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
             recentDirectory = GetMRU()
@@ -464,7 +464,7 @@ Partial Public Class Form1
                     If lastMatchKeyOffset >= textSearchString.Length Then
                         lastMatchKeyOffset -= textSearchString.Length
                     End If
-                    StartSearch(textSearchString, textSearchCase)
+                    selectTextMatch(textSearchString, textSearchCase)
                 End If
                 If Not findAllCountOnly Then
                     ' Long match text is cut to start at the search string before the match
