@@ -563,13 +563,13 @@ Partial Public Class Form1
     ''' <summary>
     ''' Collapses every expanded element one level below the document element in the buffered
     ''' items, start tag and end tag, the way a node's expand button does, then shows the tree
-    ''' from the top. Elements without a separate end-tag item are skipped. Deeper elements are
+    ''' from the top. Elements without an end-tag item of their own are skipped. Deeper elements are
     ''' hidden under them and keep their own state.
     ''' </summary>
     Private Sub collapseAllTreeViewNodes()
         If topList Is Nothing OrElse topList.Items.Count = 0 OrElse cv.Controls.Count = 0 Then Return
         For key As Integer = topList.Items.Count - 1 To 0 Step -1
-            If getnodeType(key) = "Element" AndAlso getNodeCount(key) = 1 AndAlso ExpandedState(key) AndAlso Not OpenElementNodeType(key) AndAlso Not getnodeValue(key).Contains("</") Then
+            If getnodeType(key) = "Element" AndAlso getNodeCount(key) = 1 AndAlso ExpandedState(key) AndAlso NodeHasEndTag(key) Then
                 SetEndTagState(key, False)
                 SetExpandedState(key, False)
             End If

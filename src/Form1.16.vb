@@ -199,7 +199,7 @@ Partial Public Class Form1
 
         Try
             If getNodeCount(index) > 1 Then
-                If HasChildNodes(index) Then
+                If NodeHasEndTag(index) Then
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If
@@ -348,7 +348,7 @@ Partial Public Class Form1
 
         Try
             If getNodeCount(index) > 1 Then
-                If HasChildNodes(index) Then
+                If NodeHasEndTag(index) Then
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If

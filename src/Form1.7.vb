@@ -266,7 +266,7 @@ Partial Public Class Form1
                     ' is then found and loaded alone, after the current buffer is written to
                     ' swap files.
                     If whitespaces >= topList.Items.Count Then
-                        foundSegment = FindEndTagSegment(getnodeName(XNIndex), GetSegment(XNIndex))
+                        foundSegment = GetEndTagSegment(XNIndex)
                         If foundSegment >= 0 AndAlso foundSegment <= segmentCount Then
                             WriteSegmentSwapFiles(1, topList)
                             currentSegment = foundSegment
@@ -589,7 +589,7 @@ Partial Public Class Form1
         ' A position past the buffer triggers a lookup only while later segments exist.
         ' Otherwise it is clamped to the item count, which appends.
         If XNlevel >= topList.Items.Count AndAlso currentSegment < segmentCount Then
-            foundSegment = FindEndTagSegment(getnodeName(currentTreeIndex), GetSegment(currentTreeIndex))
+            foundSegment = GetEndTagSegment(currentTreeIndex)
             ' A failed lookup cancels before any swap file is written.
             If foundSegment = -1 Then
                 ShowMessage("Insert failed.", cdataTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
