@@ -25,7 +25,7 @@ Partial Public Class Form1
         ' An unset directory, or one equal to the Recent folder default, is replaced by ᠤ() when
         ' that returns a path.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-            recentDirectory = ᠤ()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then
                 recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
             End If
@@ -40,7 +40,7 @@ Partial Public Class Form1
         End If
         ' The file currently open cannot be the conversion source.
         If xmlfile <> String.Empty AndAlso openDialog.FileName = xmlfile Then
-            ft("The selected file must be closed.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ShowMessage("The selected file must be closed.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
         End If
         ' The trial size limit applies only after the trial has ended and the program is
@@ -69,7 +69,7 @@ Partial Public Class Form1
         ' while the worker runs.
         ControlBox = False
         FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
-        ᡛ(True)
+        SetMenuState(True)
         ᝀᙂ.Enabled = False
         ᝡᙂ.Enabled = False
         bz.Enabled = False
@@ -90,7 +90,7 @@ Partial Public Class Form1
         bw.WorkerSupportsCancellation = True
         AddHandler bw.ProgressChanged, AddressOf ConvertDatesProgressChanged
         AddHandler bw.RunWorkerCompleted, AddressOf BackgroundWorkerDone
-        AddHandler bw.DoWork, AddressOf hw
+        AddHandler bw.DoWork, AddressOf ConvertDates
         bw.RunWorkerAsync()
     End Sub
 
@@ -105,7 +105,7 @@ Partial Public Class Form1
         Dim result As DialogResult
         If xmlfile = String.Empty Then
             If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-                recentDirectory = ᠤ()
+                recentDirectory = GetMRU()
                 If String.IsNullOrEmpty(recentDirectory) Then
                     recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
                 End If
@@ -125,7 +125,7 @@ Partial Public Class Form1
                 Return
             End If
         End If
-        Dim sourceDialog As ViewEditSource
+        Dim sourceDialog As XmlErrors
         ' With no search text and no validation results, the grid is reset. The header reads
         ' "Messages (1)" because it is counted before the second blank row is added.
         If String.IsNullOrEmpty(textSearchString) AndAlso validateNodeCount = 0L Then
@@ -136,19 +136,22 @@ Partial Public Class Form1
         End If
         sourceDialog = Nothing
         Try
-            sourceDialog = New ViewEditSource(True, False)
+            ' The editor opens at errorByteOffset when it is set; with no parse error pending it opens
+            ' at the top.
+            If fatalXmlException Is Nothing Then errorByteOffset = 0
+            sourceDialog = New XmlErrors(New Long() {0L, 0L}, New Long() {0L, 0L})
             Me.Cursor = Cursors.WaitCursor
             sourceDialog.ShowDialog()
         Catch ex As UnauthorizedAccessException
-            ft(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As IndexOutOfRangeException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As ArgumentException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As DivideByZeroException
-            ft("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage("Internal error. Please report.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch ex As IOException
-            ft(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Finally
             ' xmlfile is cleared whenever ᡃᙂ is 0, including for a file picked in this method.
             If ᡃᙂ = 0 Then
@@ -168,7 +171,7 @@ Partial Public Class Form1
         ' Reset to -1 so that only a path chosen in the dialog (index 0 or more) starts
         ' navigation.
         textSearchPathIndex = -1
-        Dim pathsDialog As New XmlPaths(ᠳ(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
+        Dim pathsDialog As New XmlPaths(getUniqueElemKey(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
         pathsDialog.ShowDialog()
         If textSearchPathIndex >= 0 Then
             Me.Cursor = Cursors.WaitCursor
@@ -204,13 +207,13 @@ Partial Public Class Form1
                     ' loads, the previous segment is reloaded and currentSegment is restored.
                     topList.Items.Add("xx")
                     errorTrace = "pathnavigator1 "
-                    loaded = ᢠ(currentSegment, currentSegment, 1)
+                    loaded = FetchData(currentSegment, currentSegment, 1)
                     If loaded > 0 Then
                         topList.Items.RemoveAt(0)
                     End If
                     If loaded = 0 Then
                         errorTrace = "pathnavigator2 "
-                        ᢠ(savedSegment, savedSegment, 1)
+                        FetchData(savedSegment, savedSegment, 1)
                         currentSegment = savedSegment
                         Return
                     End If
@@ -226,7 +229,7 @@ Partial Public Class Form1
                     End If
                 Next
                 If foundIndex >= 0 Then
-                    ᣨ(foundIndex)
+                    ScrollToNode(foundIndex)
                 Else
                     MessageBox.Show("Unable to locate any node with selected path. Have they been deleted?", "", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
                 End If
@@ -446,9 +449,9 @@ Partial Public Class Form1
                 ' During replace-all, a match in another segment loads that segment first and
                 ' resets the match key and offset, so offsets from the old segment are not reused.
                 If findAll AndAlso textReplace AndAlso ev Then
-                    segment = ᤆ(textQuery.NodeCount)
+                    segment = findSegment(textQuery.NodeCount)
                     If segment <> currentSegment Then
-                        fx(segment)
+                        EnsureSegmentLoaded(segment)
                         lastMatchKey = 0
                         lastMatchKeyOffset = 0
                         et = 0
@@ -461,7 +464,7 @@ Partial Public Class Form1
                     If lastMatchKeyOffset >= textSearchString.Length Then
                         lastMatchKeyOffset -= textSearchString.Length
                     End If
-                    fz(textSearchString, textSearchCase)
+                    selectTextMatch(textSearchString, textSearchCase)
                 End If
                 If Not findAllCountOnly Then
                     ' Long match text is cut to start at the search string before the match
@@ -474,7 +477,7 @@ Partial Public Class Form1
                         End If
                     End If
                     ' Result text is numbered from 1, so the fifth match starts with "5 ".
-                    ew.Add(New SearchResults(Convert.ToString(ew.Count + 1) & " " & ᣬ(textQuery.MatchValue), textQuery.NodeCount - 1L, lastMatchKeyOffset))
+                    ew.Add(New SearchResults(Convert.ToString(ew.Count + 1) & " " & displayNodeValue(textQuery.MatchValue), textQuery.NodeCount - 1L, lastMatchKeyOffset))
                 End If
                 matchCount += 1
                 ' Count-only searches run to the end without the per-page cap.
@@ -738,7 +741,7 @@ Partial Public Class Form1
         NONE = 2
     End Enum
 
-    Private Enum QueryStatus As Integer
+    Friend Enum QueryStatus As Integer
         INITIAL = 1
         [NEXT] = 2
         ALL = 3
