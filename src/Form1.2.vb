@@ -182,7 +182,7 @@ Partial Public Class Form1
 		Me.File_New.Size = New System.Drawing.Size(179, 22)
 		Me.File_New.Text = "&New"
 		Me.File_New.ToolTipText = "Create a new XML file"
-		AddHandler Me.File_New.Click, AddressOf Me.FileNew_Click
+		AddHandler Me.File_New.Click, AddressOf Me.CreateNewFile
 		'
 		'File_OpenMenuItem
 		'
@@ -190,7 +190,7 @@ Partial Public Class Form1
 		Me.File_OpenMenuItem.Size = New System.Drawing.Size(179, 22)
 		Me.File_OpenMenuItem.Text = "&Open in TreeView"
 		Me.File_OpenMenuItem.ToolTipText = "Open XML in Writable TreeView"
-		AddHandler Me.File_OpenMenuItem.Click, AddressOf Me.FileOpen_Click
+		AddHandler Me.File_OpenMenuItem.Click, AddressOf Me.OpenNewFile
 		'
 		'File_OpenSourceView
 		'
@@ -198,7 +198,7 @@ Partial Public Class Form1
 		Me.File_OpenSourceView.Size = New System.Drawing.Size(179, 22)
 		Me.File_OpenSourceView.Text = "Open in Text &Viewer"
 		Me.File_OpenSourceView.ToolTipText = "Open in Read-only Viewer"
-		AddHandler Me.File_OpenSourceView.Click, AddressOf Me.FileOpenSourceView_Click
+		AddHandler Me.File_OpenSourceView.Click, AddressOf Me.ViewEditSourceClick
 		'
 		'File_Close
 		'
@@ -206,7 +206,7 @@ Partial Public Class Form1
 		Me.File_Close.Size = New System.Drawing.Size(179, 22)
 		Me.File_Close.Text = "&Close"
 		Me.File_Close.ToolTipText = "Close the current file"
-		AddHandler Me.File_Close.Click, AddressOf Me.FileClose_Click
+		AddHandler Me.File_Close.Click, AddressOf Me.CloseCurrentFile
 		'
 		'File_Save
 		'
@@ -214,7 +214,7 @@ Partial Public Class Form1
 		Me.File_Save.Size = New System.Drawing.Size(179, 22)
 		Me.File_Save.Text = "&Save"
 		Me.File_Save.ToolTipText = "Save the current file"
-		AddHandler Me.File_Save.Click, AddressOf Me.FileSave_Click
+		AddHandler Me.File_Save.Click, AddressOf Me.SaveChangesToFile
 		'
 		'File_SaveAs
 		'
@@ -222,7 +222,7 @@ Partial Public Class Form1
 		Me.File_SaveAs.Size = New System.Drawing.Size(179, 22)
 		Me.File_SaveAs.Text = "Save &As"
 		Me.File_SaveAs.ToolTipText = "Save the current file with a different name"
-		AddHandler Me.File_SaveAs.Click, AddressOf Me.FileSaveAs_Click
+		AddHandler Me.File_SaveAs.Click, AddressOf Me.SaveXMLFile
 		'
 		'File_Exit
 		'
@@ -230,7 +230,7 @@ Partial Public Class Form1
 		Me.File_Exit.Size = New System.Drawing.Size(179, 22)
 		Me.File_Exit.Text = "E&xit"
 		Me.File_Exit.ToolTipText = "Close the application"
-		AddHandler Me.File_Exit.Click, AddressOf Me.FileExit_Click
+		AddHandler Me.File_Exit.Click, AddressOf Me.New_Clicked
 		'
 		'EditMenuItem
 		'
@@ -248,7 +248,7 @@ Partial Public Class Form1
 		Me.Edit_Copy.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Copy.Text = "&Copy"
 		Me.Edit_Copy.ToolTipText = "Copy selected node"
-		AddHandler Me.Edit_Copy.Click, AddressOf Me.EditCopy_Click
+		AddHandler Me.Edit_Copy.Click, AddressOf Me.Close_Clicked
 		'
 		'Edit_Cut
 		'
@@ -257,7 +257,7 @@ Partial Public Class Form1
 		Me.Edit_Cut.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Cut.Text = "Cu&t"
 		Me.Edit_Cut.ToolTipText = "Delete selected node"
-		AddHandler Me.Edit_Cut.Click, AddressOf Me.EditCut_Click
+		AddHandler Me.Edit_Cut.Click, AddressOf Me.SelectAll_Clicked
 		'
 		'Edit_Paste
 		'
@@ -267,7 +267,7 @@ Partial Public Class Form1
 		Me.Edit_Paste.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Paste.Text = "&Paste"
 		Me.Edit_Paste.ToolTipText = "Paste the last copied node "
-		AddHandler Me.Edit_Paste.Click, AddressOf Me.EditPaste_Click
+		AddHandler Me.Edit_Paste.Click, AddressOf Me.SaveAs_Clicked
 		'
 		'Edit_PasteOption
 		'
@@ -279,7 +279,7 @@ Partial Public Class Form1
 		Me.Edit_PasteOption.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_PasteOption.Text = "Paste Overwrites"
 		Me.Edit_PasteOption.ToolTipText = "Indicates if paste operation appends to or repaces the selected item"
-		AddHandler Me.Edit_PasteOption.Click, AddressOf Me.EditPasteOption_Click
+		AddHandler Me.Edit_PasteOption.Click, AddressOf Me.RewriteOnSave_Clicked
 		'
 		'Edit_FindText
 		'
@@ -288,7 +288,7 @@ Partial Public Class Form1
 		Me.Edit_FindText.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_FindText.Text = "Text Search-Replace"
 		Me.Edit_FindText.ToolTipText = "Find  & replace text with XML options"
-		AddHandler Me.Edit_FindText.Click, AddressOf Me.FindText_Click
+		AddHandler Me.Edit_FindText.Click, AddressOf Me.Find_Click
 		'
 		'Edit_FindNext
 		'
@@ -297,7 +297,7 @@ Partial Public Class Form1
 		Me.Edit_FindNext.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_FindNext.Text = "Search-replace &Next "
 		Me.Edit_FindNext.ToolTipText = "Contine Last Text or XPATH Find"
-		AddHandler Me.Edit_FindNext.Click, AddressOf Me.FindNext_Click
+		AddHandler Me.Edit_FindNext.Click, AddressOf Me.FindNext_Clicked
 		'
 		'Edit_DeleteAttribute
 		'
@@ -332,7 +332,7 @@ Partial Public Class Form1
 		Me.Edit_GoTo.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_GoTo.Text = "Go To Start or End Tag"
 		Me.Edit_GoTo.ToolTipText = "Go to End Tag or Vice Versa"
-		AddHandler Me.Edit_GoTo.Click, AddressOf Me.GoToTag_Click
+		AddHandler Me.Edit_GoTo.Click, AddressOf Me.GotoStartEndTag
 		'
 		'Edit_GoToNode
 		'
@@ -341,7 +341,7 @@ Partial Public Class Form1
 		Me.Edit_GoToNode.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_GoToNode.Text = "Go to  tree node"
 		Me.Edit_GoToNode.ToolTipText = "Specify a tree node by its absolute sequence number"
-		AddHandler Me.Edit_GoToNode.Click, AddressOf Me.GoToNode_Click
+		AddHandler Me.Edit_GoToNode.Click, AddressOf Me.GoToNodeClick
 		'
 		'Edit_Xmldeclaration
 		'
@@ -349,7 +349,7 @@ Partial Public Class Form1
 		Me.Edit_Xmldeclaration.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Xmldeclaration.Text = "XmlDeclaration"
 		Me.Edit_Xmldeclaration.ToolTipText = "Modify XmlDeclaration node"
-		AddHandler Me.Edit_Xmldeclaration.Click, AddressOf Me.EditXmlDeclaration_Click
+		AddHandler Me.Edit_Xmldeclaration.Click, AddressOf Me.EditDeclaration_Click
 		'
 		'Edit_EolConversion
 		'
@@ -366,7 +366,7 @@ Partial Public Class Form1
 		Me.Edit_Eol_win.Size = New System.Drawing.Size(244, 22)
 		Me.Edit_Eol_win.Text = "Carriage return + line feed [\r\n]"
 		Me.Edit_Eol_win.ToolTipText = "Convert line endings to carriage return + line feed [Windows standard]"
-		AddHandler Me.Edit_Eol_win.Click, AddressOf Me.EolWin_Click
+		AddHandler Me.Edit_Eol_win.Click, AddressOf Me.WindowsLineEndingsClick
 		'
 		'Edit_Eol_unix
 		'
@@ -377,7 +377,7 @@ Partial Public Class Form1
 		Me.Edit_Eol_unix.Size = New System.Drawing.Size(244, 22)
 		Me.Edit_Eol_unix.Text = "Line Feed Only [\n]"
 		Me.Edit_Eol_unix.ToolTipText = "Convert line endings to line feed only [Unix, XML standard] -default setting"
-		AddHandler Me.Edit_Eol_unix.Click, AddressOf Me.EolUnix_Click
+		AddHandler Me.Edit_Eol_unix.Click, AddressOf Me.UnixLineEndingsClick
 		'
 		'Edit_Eol_remove
 		'
@@ -386,7 +386,7 @@ Partial Public Class Form1
 		Me.Edit_Eol_remove.Size = New System.Drawing.Size(244, 22)
 		Me.Edit_Eol_remove.Text = "Remove line endings"
 		Me.Edit_Eol_remove.ToolTipText = "Removes all carriage returns and line feeds"
-		AddHandler Me.Edit_Eol_remove.Click, AddressOf Me.EolRemove_Click
+		AddHandler Me.Edit_Eol_remove.Click, AddressOf Me.NoLineEndingsClick
 		'
 		'InsertMenuItem
 		'
@@ -409,21 +409,21 @@ Partial Public Class Form1
 		Me.Insert_Element_After.Name = "Insert_Element_After"
 		Me.Insert_Element_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_After.Text = "After"
-		AddHandler Me.Insert_Element_After.Click, AddressOf Me.InsertElementAfter_Click
+		AddHandler Me.Insert_Element_After.Click, AddressOf Me.InsertOpeningElement_Clicked
 		'
 		'Insert_Element_Before
 		'
 		Me.Insert_Element_Before.Name = "Insert_Element_Before"
 		Me.Insert_Element_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_Before.Text = "Before"
-		AddHandler Me.Insert_Element_Before.Click, AddressOf Me.InsertElementBefore_Click
+		AddHandler Me.Insert_Element_Before.Click, AddressOf Me.InsertSelfClosingElement_Clicked
 		'
 		'Insert_Element_Child
 		'
 		Me.Insert_Element_Child.Name = "Insert_Element_Child"
 		Me.Insert_Element_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_Child.Text = "Child"
-		AddHandler Me.Insert_Element_Child.Click, AddressOf Me.InsertElementChild_Click
+		AddHandler Me.Insert_Element_Child.Click, AddressOf Me.InsertClosingElement_Clicked
 		'
 		'Insert_Attribute
 		'
@@ -431,7 +431,7 @@ Partial Public Class Form1
 		Me.Insert_Attribute.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Attribute.Text = "Attri&bute"
 		Me.Insert_Attribute.ToolTipText = "Insert an attribute into the selected element"
-		AddHandler Me.Insert_Attribute.Click, AddressOf Me.InsertAttribute_Click
+		AddHandler Me.Insert_Attribute.Click, AddressOf Me.InsertText_Clicked
 		'
 		'Insert_Comment
 		'
@@ -445,21 +445,21 @@ Partial Public Class Form1
 		Me.Insert_Comment_After.Name = "Insert_Comment_After"
 		Me.Insert_Comment_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_After.Text = "After"
-		AddHandler Me.Insert_Comment_After.Click, AddressOf Me.InsertCommentAfter_Click
+		AddHandler Me.Insert_Comment_After.Click, AddressOf Me.InsertSingleComment_Clicked
 		'
 		'Insert_Comment_Before
 		'
 		Me.Insert_Comment_Before.Name = "Insert_Comment_Before"
 		Me.Insert_Comment_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_Before.Text = "Before"
-		AddHandler Me.Insert_Comment_Before.Click, AddressOf Me.InsertCommentBefore_Click
+		AddHandler Me.Insert_Comment_Before.Click, AddressOf Me.InsertBlockComment_Clicked
 		'
 		'Insert_Comment_Child
 		'
 		Me.Insert_Comment_Child.Name = "Insert_Comment_Child"
 		Me.Insert_Comment_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_Child.Text = "Child"
-		AddHandler Me.Insert_Comment_Child.Click, AddressOf Me.InsertCommentChild_Click
+		AddHandler Me.Insert_Comment_Child.Click, AddressOf Me.InsertMultipleComment_Clicked
 		'
 		'Insert_Cdata
 		'
@@ -473,21 +473,21 @@ Partial Public Class Form1
 		Me.Insert_Cdata_After.Name = "Insert_Cdata_After"
 		Me.Insert_Cdata_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_After.Text = "After"
-		AddHandler Me.Insert_Cdata_After.Click, AddressOf Me.InsertCdataAfter_Click
+		AddHandler Me.Insert_Cdata_After.Click, AddressOf Me.InsertSingleCDATA_Clicked
 		'
 		'Insert_Cdata_Before
 		'
 		Me.Insert_Cdata_Before.Name = "Insert_Cdata_Before"
 		Me.Insert_Cdata_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_Before.Text = "Before"
-		AddHandler Me.Insert_Cdata_Before.Click, AddressOf Me.InsertCdataBefore_Click
+		AddHandler Me.Insert_Cdata_Before.Click, AddressOf Me.InsertBlockCDATA_Clicked
 		'
 		'Insert_Cdata_Child
 		'
 		Me.Insert_Cdata_Child.Name = "Insert_Cdata_Child"
 		Me.Insert_Cdata_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_Child.Text = "Child"
-		AddHandler Me.Insert_Cdata_Child.Click, AddressOf Me.InsertCdataChild_Click
+		AddHandler Me.Insert_Cdata_Child.Click, AddressOf Me.InsertMultipleCDATA_Clicked
 		'
 		'Insert_ProcessingInstruction
 		'
@@ -501,21 +501,21 @@ Partial Public Class Form1
 		Me.Insert_PI_After.Name = "Insert_PI_After"
 		Me.Insert_PI_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_After.Text = "After"
-		AddHandler Me.Insert_PI_After.Click, AddressOf Me.InsertPIAfter_Click
+		AddHandler Me.Insert_PI_After.Click, AddressOf Me.InsertSinglePI_Clicked
 		'
 		'Insert_PI_Before
 		'
 		Me.Insert_PI_Before.Name = "Insert_PI_Before"
 		Me.Insert_PI_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_Before.Text = "Before"
-		AddHandler Me.Insert_PI_Before.Click, AddressOf Me.InsertPIBefore_Click
+		AddHandler Me.Insert_PI_Before.Click, AddressOf Me.InsertBlockPI_Clicked
 		'
 		'Insert_PI_Child
 		'
 		Me.Insert_PI_Child.Name = "Insert_PI_Child"
 		Me.Insert_PI_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_Child.Text = "Child"
-		AddHandler Me.Insert_PI_Child.Click, AddressOf Me.InsertPIChild_Click
+		AddHandler Me.Insert_PI_Child.Click, AddressOf Me.InsertMultiplePI_Clicked
 		'
 		'Insert_XmlDeclaration
 		'
@@ -523,14 +523,14 @@ Partial Public Class Form1
 		Me.Insert_XmlDeclaration.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_XmlDeclaration.Text = "XmlDeclaration"
 		Me.Insert_XmlDeclaration.ToolTipText = "Insert or Modify XmlDeclaration"
-		AddHandler Me.Insert_XmlDeclaration.Click, AddressOf Me.InsertXmlDeclaration_Click
+		AddHandler Me.Insert_XmlDeclaration.Click, AddressOf Me.InsertEntityRef_Clicked
 		'
 		'Insert_Fragment
 		'
 		Me.Insert_Fragment.Name = "Insert_Fragment"
 		Me.Insert_Fragment.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Fragment.Text = "Fragment"
-		AddHandler Me.Insert_Fragment.Click, AddressOf Me.InsertFragment_Click
+		AddHandler Me.Insert_Fragment.Click, AddressOf Me.InsertFragment
 		'
 		'Insert_Root
 		'
@@ -538,7 +538,7 @@ Partial Public Class Form1
 		Me.Insert_Root.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Root.Text = "Root"
 		Me.Insert_Root.ToolTipText = "Insert new root element; existing root becomes first child of new root."
-		AddHandler Me.Insert_Root.Click, AddressOf Me.InsertRoot_Click
+		AddHandler Me.Insert_Root.Click, AddressOf Me.InsertRoot
 		'
 		'SchemaMenuItem
 		'
@@ -555,7 +555,7 @@ Partial Public Class Form1
 		Me.Schema_File.Size = New System.Drawing.Size(175, 22)
 		Me.Schema_File.Text = "Select Schema File"
 		Me.Schema_File.ToolTipText = "Select a schema file for validating the xml and add it to an XmlSchemaSet"
-		AddHandler Me.Schema_File.Click, AddressOf Me.SchemaFile_Click
+		AddHandler Me.Schema_File.Click, AddressOf Me.AddSchema_Clicked
 		'
 		'Schema_Validate
 		'
@@ -563,7 +563,7 @@ Partial Public Class Form1
 		Me.Schema_Validate.Size = New System.Drawing.Size(175, 22)
 		Me.Schema_Validate.Text = "Validate Document"
 		Me.Schema_Validate.ToolTipText = "Validates entire xml using the selected schema"
-		AddHandler Me.Schema_Validate.Click, AddressOf Me.SchemaValidate_Click
+		AddHandler Me.Schema_Validate.Click, AddressOf Me.validateMnuBtn_Click
 		'
 		'Close_Schema
 		'
@@ -571,7 +571,7 @@ Partial Public Class Form1
 		Me.Close_Schema.Size = New System.Drawing.Size(175, 22)
 		Me.Close_Schema.Text = "Close Schema"
 		Me.Close_Schema.ToolTipText = "Closes the XmlSchemaSet and Disables Validation"
-		AddHandler Me.Close_Schema.Click, AddressOf Me.CloseSchema_Click
+		AddHandler Me.Close_Schema.Click, AddressOf Me.ClearSchema_Clicked
 		'
 		'Create_Schema
 		'
@@ -579,7 +579,7 @@ Partial Public Class Form1
 		Me.Create_Schema.Size = New System.Drawing.Size(175, 22)
 		Me.Create_Schema.Text = "Create Schema"
 		Me.Create_Schema.ToolTipText = "Create(infer) a Schema From the XML"
-		AddHandler Me.Create_Schema.Click, AddressOf Me.CreateSchema_Click
+		AddHandler Me.Create_Schema.Click, AddressOf Me.CreateXSDSchema_Clicked
 		'
 		'XpathMenuItem
 		'
@@ -593,7 +593,7 @@ Partial Public Class Form1
 		Me.mnuNewXpath.Name = "mnuNewXpath"
 		Me.mnuNewXpath.Size = New System.Drawing.Size(199, 22)
 		Me.mnuNewXpath.Text = "Start a new XPath query"
-		AddHandler Me.mnuNewXpath.Click, AddressOf Me.NewXpath_Click
+		AddHandler Me.mnuNewXpath.Click, AddressOf Me.dispQueryDialog
 		'
 		'ToolsMenuItem
 		'
@@ -609,7 +609,7 @@ Partial Public Class Form1
 		Me.Tools_RemoveIllegalChars.Size = New System.Drawing.Size(237, 22)
 		Me.Tools_RemoveIllegalChars.Text = "Remove Illegal XML Characters"
 		Me.Tools_RemoveIllegalChars.ToolTipText = "Removes all illegal XML characters"
-		AddHandler Me.Tools_RemoveIllegalChars.Click, AddressOf Me.RemoveIllegalChars_Click
+		AddHandler Me.Tools_RemoveIllegalChars.Click, AddressOf Me.OpenAndStripIllegalClick
 		'
 		'Tools_ConvertDateTime
 		'
@@ -617,7 +617,7 @@ Partial Public Class Form1
 		Me.Tools_ConvertDateTime.Size = New System.Drawing.Size(237, 22)
 		Me.Tools_ConvertDateTime.Text = "Convert DateTime"
 		Me.Tools_ConvertDateTime.ToolTipText = "Converts DateTime strings to XML DateTime"
-		AddHandler Me.Tools_ConvertDateTime.Click, AddressOf Me.ConvertDateTime_Click
+		AddHandler Me.Tools_ConvertDateTime.Click, AddressOf Me.ConvertDatesClick
 		'
 		'Tools_DeleteRange
 		'
@@ -633,7 +633,7 @@ Partial Public Class Form1
 		Me.Tools_DeleteRange_Begin.Size = New System.Drawing.Size(238, 22)
 		Me.Tools_DeleteRange_Begin.Text = "Begin Node [Ctrl + B]"
 		Me.Tools_DeleteRange_Begin.ToolTipText = "Mark the first node in the range to delete"
-		AddHandler Me.Tools_DeleteRange_Begin.Click, AddressOf Me.DeleteRangeBegin_Click
+		AddHandler Me.Tools_DeleteRange_Begin.Click, AddressOf Me.MarkRangeBeginClick
 		'
 		'Tools_DeleteRange_End
 		'
@@ -641,7 +641,7 @@ Partial Public Class Form1
 		Me.Tools_DeleteRange_End.Size = New System.Drawing.Size(238, 22)
 		Me.Tools_DeleteRange_End.Text = "End Node [Ctrl + E]"
 		Me.Tools_DeleteRange_End.ToolTipText = "Mark the last node in the range to delete"
-		AddHandler Me.Tools_DeleteRange_End.Click, AddressOf Me.DeleteRangeEnd_Click
+		AddHandler Me.Tools_DeleteRange_End.Click, AddressOf Me.MarkRangeEndClick
 		'
 		'Tools_DeleteRange_Delete
 		'
@@ -649,7 +649,7 @@ Partial Public Class Form1
 		Me.Tools_DeleteRange_Delete.Size = New System.Drawing.Size(238, 22)
 		Me.Tools_DeleteRange_Delete.Text = "Delete Marked Range [Ctrl + D}"
 		Me.Tools_DeleteRange_Delete.ToolTipText = "Delete all nodes in the marked range"
-		AddHandler Me.Tools_DeleteRange_Delete.Click, AddressOf Me.DeleteRangeDelete_Click
+		AddHandler Me.Tools_DeleteRange_Delete.Click, AddressOf Me.DeleteRangeClick
 		'
 		'Tools_DeleteRange_Clear
 		'
@@ -657,7 +657,7 @@ Partial Public Class Form1
 		Me.Tools_DeleteRange_Clear.Size = New System.Drawing.Size(238, 22)
 		Me.Tools_DeleteRange_Clear.Text = "Remove  Range Marks"
 		Me.Tools_DeleteRange_Clear.ToolTipText = "Removes the begin and end markers"
-		AddHandler Me.Tools_DeleteRange_Clear.Click, AddressOf Me.DeleteRangeClear_Click
+		AddHandler Me.Tools_DeleteRange_Clear.Click, AddressOf Me.ClearRangeMarksClick
 		'
 		'tools_ViewSource
 		'
@@ -665,7 +665,7 @@ Partial Public Class Form1
 		Me.tools_ViewSource.Size = New System.Drawing.Size(237, 22)
 		Me.tools_ViewSource.Text = "Text Viewer"
 		Me.tools_ViewSource.ToolTipText = "Open any text file read-only"
-		AddHandler Me.tools_ViewSource.Click, AddressOf Me.ViewSource_Click
+		AddHandler Me.tools_ViewSource.Click, AddressOf Me.ViewEditSourceClick
 		'
 		'tools_Xslt
 		'
@@ -673,7 +673,7 @@ Partial Public Class Form1
 		Me.tools_Xslt.Size = New System.Drawing.Size(237, 22)
 		Me.tools_Xslt.Text = "XSLT"
 		Me.tools_Xslt.ToolTipText = "Transform XML with XSL stylesheet"
-		AddHandler Me.tools_Xslt.Click, AddressOf Me.Xslt_Click
+		AddHandler Me.tools_Xslt.Click, AddressOf Me.XsltTransformClick
 		'
 		'toolsViewPaths
 		'
@@ -681,7 +681,7 @@ Partial Public Class Form1
 		Me.toolsViewPaths.ShortcutKeys = CType((System.Windows.Forms.Keys.Control Or System.Windows.Forms.Keys.T),System.Windows.Forms.Keys)
 		Me.toolsViewPaths.Size = New System.Drawing.Size(237, 22)
 		Me.toolsViewPaths.Text = "XML Path Navigator"
-		AddHandler Me.toolsViewPaths.Click, AddressOf Me.ViewPaths_Click
+		AddHandler Me.toolsViewPaths.Click, AddressOf Me.XmlPathsClick
 		'
 		'OptionsMenuItem
 		'
@@ -690,7 +690,7 @@ Partial Public Class Form1
 		Me.OptionsMenuItem.Size = New System.Drawing.Size(61, 20)
 		Me.OptionsMenuItem.Text = "&Options"
 		Me.OptionsMenuItem.ToolTipText = "Configure TalteNex Options"
-		AddHandler Me.OptionsMenuItem.Click, AddressOf Me.Options_Click
+		AddHandler Me.OptionsMenuItem.Click, AddressOf Me.SetOptionsMenuItemClick
 		'
 		'HelpMenuItem
 		'
@@ -707,14 +707,14 @@ Partial Public Class Form1
 		Me.HelpContents.Size = New System.Drawing.Size(219, 22)
 		Me.HelpContents.Text = "Contents"
 		Me.HelpContents.ToolTipText = "Contents"
-		AddHandler Me.HelpContents.Click, AddressOf Me.HelpContents_Click
+		AddHandler Me.HelpContents.Click, AddressOf Me.HelpUsingTalteNex
 		'
 		'HelpTips
 		'
 		Me.HelpTips.Name = "HelpTips"
 		Me.HelpTips.Size = New System.Drawing.Size(219, 22)
 		Me.HelpTips.Text = "Tips"
-		AddHandler Me.HelpTips.Click, AddressOf Me.HelpTips_Click
+		AddHandler Me.HelpTips.Click, AddressOf Me.ViewTips
 		'
 		'HelpAbout
 		'
@@ -722,7 +722,7 @@ Partial Public Class Form1
 		Me.HelpAbout.Size = New System.Drawing.Size(219, 22)
 		Me.HelpAbout.Text = "About"
 		Me.HelpAbout.ToolTipText = "About TalteNex"
-		AddHandler Me.HelpAbout.Click, AddressOf Me.HelpAbout_Click
+		AddHandler Me.HelpAbout.Click, AddressOf Me.DisplayAboutDialog
 		'
 		'Register
 		'
@@ -737,7 +737,7 @@ Partial Public Class Form1
 		Me.HelpFeedback.Size = New System.Drawing.Size(219, 22)
 		Me.HelpFeedback.Text = "Online Feedback"
 		Me.HelpFeedback.ToolTipText = "Garnolor Web Site Feedback Form"
-		AddHandler Me.HelpFeedback.Click, AddressOf Me.HelpFeedback_Click
+		AddHandler Me.HelpFeedback.Click, AddressOf Me.TrialFeedback
 		'
 		'helpPurchase
 		'
@@ -745,7 +745,7 @@ Partial Public Class Form1
 		Me.helpPurchase.Size = New System.Drawing.Size(219, 22)
 		Me.helpPurchase.Text = "Purchase or upgrade online"
 		Me.helpPurchase.ToolTipText = "Visit our online store"
-		AddHandler Me.helpPurchase.Click, AddressOf Me.HelpPurchase_Click
+		AddHandler Me.helpPurchase.Click, AddressOf Me.RegisterTaltenex
 		'
 		'mnuXpathQuery
 		'
@@ -796,7 +796,7 @@ Partial Public Class Form1
 		Me.splitContainer2.SplitterDistance = 452
 		Me.splitContainer2.TabIndex = 6
 		Me.splitContainer2.TabStop = false
-		AddHandler Me.splitContainer2.SplitterMoved, AddressOf Me.splitContainer2_SplitterMoved
+		AddHandler Me.splitContainer2.SplitterMoved, AddressOf Me.msctlVSplitContainer1_SplitterMoving
 		'
 		'splitContainer3
 		'
@@ -852,10 +852,10 @@ Partial Public Class Form1
 		Me.xtv.Size = New System.Drawing.Size(430, 296)
 		Me.xtv.TabIndex = 1
 		Me.xtv.TabStop = true
-		AddHandler Me.xtv.Leave, AddressOf Me.xtv_Leave
-		AddHandler Me.xtv.DragDrop, AddressOf Me.xtv_DragDrop
-		AddHandler Me.xtv.Enter, AddressOf Me.xtv_Enter
-		AddHandler Me.xtv.DragEnter, AddressOf Me.xtv_DragEnter
+		AddHandler Me.xtv.Leave, AddressOf Me.Tree_Leave
+		AddHandler Me.xtv.DragDrop, AddressOf Me.FormDragDrop
+		AddHandler Me.xtv.Enter, AddressOf Me.Tree_Enter
+		AddHandler Me.xtv.DragEnter, AddressOf Me.FormDragEnter
 		'
 		'hScroll
 		'
@@ -864,7 +864,7 @@ Partial Public Class Form1
 		Me.hScroll.Name = "hScroll"
 		Me.hScroll.Size = New System.Drawing.Size(430, 18)
 		Me.hScroll.TabIndex = 0
-		AddHandler Me.hScroll.Scroll, AddressOf Me.hScroll_Scroll
+		AddHandler Me.hScroll.Scroll, AddressOf Me.HorizontalScrollBarScroll
 		'
 		'vScroll
 		'
@@ -873,8 +873,8 @@ Partial Public Class Form1
 		Me.vScroll.Name = "vScroll"
 		Me.vScroll.Size = New System.Drawing.Size(18, 318)
 		Me.vScroll.TabIndex = 0
-		AddHandler Me.vScroll.ValueChanged, AddressOf Me.vScroll_ValueChanged
-		AddHandler Me.vScroll.Scroll, AddressOf Me.vScroll_Scroll
+		AddHandler Me.vScroll.ValueChanged, AddressOf Me.VerticalScrollBarValueChanged
+		AddHandler Me.vScroll.Scroll, AddressOf Me.VerticalScrollBarScroll
 		'
 		'gbx
 		'
@@ -886,7 +886,7 @@ Partial Public Class Form1
 		Me.gbx.Size = New System.Drawing.Size(245, 318)
 		Me.gbx.TabIndex = 0
 		Me.gbx.TabStop = true
-		AddHandler Me.gbx.Enter, AddressOf Me.gbx_Enter
+		AddHandler Me.gbx.Enter, AddressOf Me.NodePanelEnter
 		'
 		'splitHorz
 		'
@@ -923,7 +923,7 @@ Partial Public Class Form1
 		Me.newToolStripButton.Name = "newToolStripButton"
 		Me.newToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.newToolStripButton.ToolTipText = "Create a New    XML file"
-		AddHandler Me.newToolStripButton.Click, AddressOf Me.FileNew_Click
+		AddHandler Me.newToolStripButton.Click, AddressOf Me.CreateNewFile
 		'
 		'openToolStripButton
 		'
@@ -933,7 +933,7 @@ Partial Public Class Form1
 		Me.openToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.openToolStripButton.Text = "Open XML in TreeView"
 		Me.openToolStripButton.ToolTipText = "Open XML in Editable TreeView"
-		AddHandler Me.openToolStripButton.Click, AddressOf Me.FileOpen_Click
+		AddHandler Me.openToolStripButton.Click, AddressOf Me.OpenNewFile
 		'
 		'TextViewToolStripButton
 		'
@@ -944,7 +944,7 @@ Partial Public Class Form1
 		Me.TextViewToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.TextViewToolStripButton.Text = "Open in Text Viewer"
 		Me.TextViewToolStripButton.ToolTipText = "Open text or XML in read-only Text Viewer"
-		AddHandler Me.TextViewToolStripButton.Click, AddressOf Me.ViewSource_Click
+		AddHandler Me.TextViewToolStripButton.Click, AddressOf Me.ViewEditSourceClick
 		'
 		'saveToolStripButton
 		'
@@ -954,7 +954,7 @@ Partial Public Class Form1
 		Me.saveToolStripButton.Name = "saveToolStripButton"
 		Me.saveToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.saveToolStripButton.Text = "&Save"
-		AddHandler Me.saveToolStripButton.Click, AddressOf Me.FileSave_Click
+		AddHandler Me.saveToolStripButton.Click, AddressOf Me.SaveChangesToFile
 		'
 		'toolStripSeparator
 		'
@@ -969,7 +969,7 @@ Partial Public Class Form1
 		Me.cutToolStripButton.Name = "cutToolStripButton"
 		Me.cutToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.cutToolStripButton.Text = "C&ut"
-		AddHandler Me.cutToolStripButton.Click, AddressOf Me.cutToolStripButton_Click
+		AddHandler Me.cutToolStripButton.Click, AddressOf Me.SelectAll_Clicked
 		'
 		'copyToolStripButton
 		'
@@ -979,7 +979,7 @@ Partial Public Class Form1
 		Me.copyToolStripButton.Name = "copyToolStripButton"
 		Me.copyToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.copyToolStripButton.Text = "&Copy"
-		AddHandler Me.copyToolStripButton.Click, AddressOf Me.copyToolStripButton_Click
+		AddHandler Me.copyToolStripButton.Click, AddressOf Me.Close_Clicked
 		'
 		'pasteToolStripButton
 		'
@@ -989,7 +989,7 @@ Partial Public Class Form1
 		Me.pasteToolStripButton.Name = "pasteToolStripButton"
 		Me.pasteToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.pasteToolStripButton.Text = "&Paste"
-		AddHandler Me.pasteToolStripButton.Click, AddressOf Me.pasteToolStripButton_Click
+		AddHandler Me.pasteToolStripButton.Click, AddressOf Me.SaveAs_Clicked
 		'
 		'toolStripSeparator4
 		'
@@ -1005,7 +1005,7 @@ Partial Public Class Form1
 		Me.findStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.findStripButton.Text = "Xpath query"
 		Me.findStripButton.ToolTipText = "Start a new XPath query"
-		AddHandler Me.findStripButton.Click, AddressOf Me.findStripButton_Click
+		AddHandler Me.findStripButton.Click, AddressOf Me.dispQueryDialog
 		'
 		'FindTexttoolStripButton
 		'
@@ -1016,7 +1016,7 @@ Partial Public Class Form1
 		Me.FindTexttoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.FindTexttoolStripButton.Text = "Text Search"
 		Me.FindTexttoolStripButton.ToolTipText = "Text search-replace with XML options"
-		AddHandler Me.FindTexttoolStripButton.Click, AddressOf Me.FindText_Click
+		AddHandler Me.FindTexttoolStripButton.Click, AddressOf Me.Find_Click
 		'
 		'toolStripSeparator1
 		'
@@ -1032,7 +1032,7 @@ Partial Public Class Form1
 		Me.precedingPathtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.precedingPathtoolStripButton.ToolTipText = "Go to preceding element having same XML path.: Shift + P , if Process XML Paths o"& _ 
 		"ption was checked when file was opened."
-		AddHandler Me.precedingPathtoolStripButton.Click, AddressOf Me.PrecedingPath_Click
+		AddHandler Me.precedingPathtoolStripButton.Click, AddressOf Me.ShowPrecedingPath
 		'
 		'nextPathtoolStripButton
 		'
@@ -1043,7 +1043,7 @@ Partial Public Class Form1
 		Me.nextPathtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.nextPathtoolStripButton.ToolTipText = "Go to next element having same XML path: Ctrl + P, if Process XML Paths option wa"& _ 
 		" checked when file was opened."
-		AddHandler Me.nextPathtoolStripButton.Click, AddressOf Me.NextPath_Click
+		AddHandler Me.nextPathtoolStripButton.Click, AddressOf Me.ShowNextPath
 		'
 		'toolStripSeparator2
 		'
@@ -1059,7 +1059,7 @@ Partial Public Class Form1
 		Me.ExpandtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.ExpandtoolStripButton.Text = "Expand "
 		Me.ExpandtoolStripButton.ToolTipText = "Full depth expansion except on root"
-		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.Expand_Click
+		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.SelectNullNodeExpandBranch
 		'
 		'CollapsetoolStripButton
 		'
@@ -1070,7 +1070,7 @@ Partial Public Class Form1
 		Me.CollapsetoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.CollapsetoolStripButton.Text = "collapse"
 		Me.CollapsetoolStripButton.ToolTipText = "Full depth collapse except on root"
-		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.Collapse_Click
+		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.SelectNodeCollapseBranch
 		'
 		'toolStripSeparator3
 		'
@@ -1086,7 +1086,7 @@ Partial Public Class Form1
 		Me.SaveFragmenttoolStripButton.Name = "SaveFragmenttoolStripButton"
 		Me.SaveFragmenttoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.SaveFragmenttoolStripButton.ToolTipText = "Save Selected Fragment to a File"
-		AddHandler Me.SaveFragmenttoolStripButton.Click, AddressOf Me.SaveFragment_Click
+		AddHandler Me.SaveFragmenttoolStripButton.Click, AddressOf Me.InsertNodeAfter
 		'
 		'recentFilesCombo
 		'
@@ -1097,10 +1097,10 @@ Partial Public Class Form1
 		Me.recentFilesCombo.Size = New System.Drawing.Size(337, 21)
 		Me.recentFilesCombo.TabIndex = 0
 		Me.recentFilesCombo.TabStop = false
-		AddHandler Me.recentFilesCombo.SelectionChangeCommitted, AddressOf Me.recentFilesCombo_SelectionChangeCommitted
-		AddHandler Me.recentFilesCombo.Leave, AddressOf Me.recentFilesCombo_Leave
-		AddHandler Me.recentFilesCombo.Enter, AddressOf Me.recentFilesCombo_Enter
-		AddHandler Me.recentFilesCombo.KeyUp, AddressOf Me.recentFilesCombo_KeyUp
+		AddHandler Me.recentFilesCombo.SelectionChangeCommitted, AddressOf Me.cmbFiles_DropDown
+		AddHandler Me.recentFilesCombo.Leave, AddressOf Me.bindingDataGridView_Leave
+		AddHandler Me.recentFilesCombo.Enter, AddressOf Me.bindingDataGridView_Enter
+		AddHandler Me.recentFilesCombo.KeyUp, AddressOf Me.cmbFiles_KeyDown
 		'
 		'splitContainer4
 		'
@@ -1178,11 +1178,11 @@ Partial Public Class Form1
 		Me.errorGrid.Size = New System.Drawing.Size(701, 62)
 		Me.errorGrid.TabIndex = 8
 		Me.errorGrid.TabStop = false
-		AddHandler Me.errorGrid.CellDoubleClick, AddressOf Me.errorGrid_CellDoubleClick
-		AddHandler Me.errorGrid.CellClick, AddressOf Me.errorGrid_CellClick
-		AddHandler Me.errorGrid.KeyDown, AddressOf Me.errorGrid_KeyDown
+		AddHandler Me.errorGrid.CellDoubleClick, AddressOf Me.DataGridError_CellEnter
+		AddHandler Me.errorGrid.CellClick, AddressOf Me.ErrorGrid_RowEnter
+		AddHandler Me.errorGrid.KeyDown, AddressOf Me.ErrorGridKeyDown
 		AddHandler Me.errorGrid.Resize, AddressOf Me.errorGrid_Resize
-		AddHandler Me.errorGrid.SelectionChanged, AddressOf Me.errorGrid_SelectionChanged
+		AddHandler Me.errorGrid.SelectionChanged, AddressOf Me.ErrorGrid_CurrentCellChanged
 		'
 		'Column1
 		'
@@ -1261,7 +1261,7 @@ Partial Public Class Form1
 		Me.textBox1.Text = "textBox1"
 		Me.textBox1.Visible = false
 		AddHandler Me.textBox1.KeyUp, AddressOf Me.textBox1_KeyUp
-		AddHandler Me.textBox1.Enter, AddressOf Me.textBox1_Enter
+		AddHandler Me.textBox1.Enter, AddressOf Me.cb_Enter
 		'
 		'label1
 		'
@@ -1290,9 +1290,9 @@ Partial Public Class Form1
 		Me.textBox2.TabStop = false
 		Me.textBox2.Text = ""
 		Me.textBox2.Visible = false
-		AddHandler Me.textBox2.KeyDown, AddressOf Me.textBox2_KeyDown
-		AddHandler Me.textBox2.DoubleClick, AddressOf Me.textBox2_DoubleClick
-		AddHandler Me.textBox2.Leave, AddressOf Me.textBox2_Leave
+		AddHandler Me.textBox2.KeyDown, AddressOf Me.xTextBox_KeyDown
+		AddHandler Me.textBox2.DoubleClick, AddressOf Me.ᠲ
+		AddHandler Me.textBox2.Leave, AddressOf Me.cb_Leave
 		AddHandler Me.textBox2.KeyUp, AddressOf Me.textBox2_KeyUp
 		AddHandler Me.textBox2.Click, AddressOf Me.textBox2_Click
 		'
@@ -1313,12 +1313,12 @@ Partial Public Class Form1
 		Me.MainMenuStrip = Me.menuStrip1
 		Me.Name = "Form1"
 		AddHandler Me.Load, AddressOf Me.Form1_Load
-		AddHandler Me.SizeChanged, AddressOf Me.Form1_SizeChanged
+		AddHandler Me.SizeChanged, AddressOf Me.FormSizeChanged
 		AddHandler Me.Shown, AddressOf Me.Form1_Shown
-		AddHandler Me.KeyPress, AddressOf Me.Form1_KeyPress
-		AddHandler Me.KeyUp, AddressOf Me.Form1_KeyUp
+		AddHandler Me.KeyPress, AddressOf Me.FormKeyPress
+		AddHandler Me.KeyUp, AddressOf Me.frmEditor_KeyUp
 		AddHandler Me.FormClosing, AddressOf Me.Form1_FormClosing
-		AddHandler Me.ResizeEnd, AddressOf Me.Form1_ResizeEnd
+		AddHandler Me.ResizeEnd, AddressOf Me.FormResizeEnd
 		Me.menuStrip1.ResumeLayout(false)
 		Me.menuStrip1.PerformLayout
 		Me.splitContainer1.Panel1.ResumeLayout(false)
