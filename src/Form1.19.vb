@@ -49,15 +49,15 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
       ' before the reset below, and No discards the changes.
       If response = DialogResult.Yes Then
-        If cv.Visible = True Then : ᡩ(Nothing, Nothing)
-        Else : ᤚ(Nothing, Nothing)
+        If cv.Visible = True Then : SaveChangesToFile(Nothing, Nothing)
+        Else : SaveChangesToFile(Nothing, Nothing)
         End If
       ElseIf response = DialogResult.Cancel Then : Return 'Truncate execution.
       End If 'response=yes else do nothing
     End If 'DataIsDirty
 
-    ᡖ()
-    ᙊ()
+    ExitApplication()
+    DeleteSwapFiles()
 
   End Sub 'New_Clicked
 
@@ -83,7 +83,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     ' highlight.
     If cv.Controls.Count > 0 AndAlso cv.Controls.Count > 0 AndAlso cv.SelectedNode IsNot Nothing _
     AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
-      ᡠ(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+      Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
     End If
 
   End Sub 'SelectAll_Clicked
@@ -107,14 +107,14 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Catch ex As Exception
         ' ᡪ() decides whether the failure is only shown as a message or reported through
         ' ErrorReport followed by ᡬ().
-        If ᡪ() Then
-          Me.ᠬ(ex.Message)
+        If ExceptionFilter() Then
+          Me.ShowMessage(ex.Message)
         Else
-          ᢈ(New Exception(ex.Message))
+          WriteErrorFile(New Exception(ex.Message))
           Dim errorDialog As New ErrorReport
           errorDialog.ShowDialog()
           Me.Cursor = Cursors.Default
-          ᡬ()
+          ClearDisplay()
 
         End If
 
@@ -164,8 +164,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡂᙂ = 2
-    ᡘ(Nothing, Nothing)
+    insertCommentType = 2
+    InsertCommentToolStripMenuItem_Click(Nothing, Nothing)
 
     Me.Cursor = Cursors.Default
 
@@ -175,8 +175,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡂᙂ = 1
-    ᡘ(Nothing, Nothing)
+    insertCommentType = 1
+    InsertCommentToolStripMenuItem_Click(Nothing, Nothing)
 
     Me.Cursor = Cursors.Default
 
@@ -186,8 +186,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡂᙂ = 0
-    ᡘ(Nothing, Nothing)
+    insertCommentType = 0
+    InsertCommentToolStripMenuItem_Click(Nothing, Nothing)
 
     Me.Cursor = Cursors.Default
 
@@ -197,8 +197,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡂᙂ = 4
-    ᡘ(Nothing, Nothing)
+    insertCommentType = 4
+    InsertCommentToolStripMenuItem_Click(Nothing, Nothing)
 
   End Sub 'InsertText_Clicked
 
@@ -250,8 +250,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡂᙂ = 7
-    Me.ᡑ()
+    insertCommentType = 7
+    Me.InsertXmlDeclaration()
 
     Me.Cursor = Cursors.Default
 
@@ -259,24 +259,24 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
   'Inserts an empty comment, CDATA or processing instruction node in the chosen input mode.
   Private Sub InsertNodeMode(ByVal Status As String, ByVal mode As Integer)
-    ᡂᙂ = mode
+    insertCommentType = mode
     Dim fatal As Boolean = False
     Try
       Select Case Status
-        Case "InsertComment" : Me.ᡏ()
-        Case "InsertPI" : Me.gc()
-        Case "InsertCDATA" : Me.ᡒ()
+        Case "InsertComment" : Me.InsertComment()
+        Case "InsertPI" : Me.InsertProcessingInstruction()
+        Case "InsertCDATA" : Me.InsertCData()
         Case Else
       End Select
     Catch ex As Exception
-      If ᡪ() Then
-        Me.ᠬ("Insert " & Status & ": ")
+      If ExceptionFilter() Then
+        Me.ShowMessage("Insert " & Status & ": ")
       Else
-        ᢈ(New Exception("Insert " & Status & ":" & ex.Message))
+        WriteErrorFile(New Exception("Insert " & Status & ":" & ex.Message))
         Dim errorDialog As New ErrorReport
         errorDialog.ShowDialog()
         Me.Cursor = Cursors.Default
-        ᡬ()
+        ClearDisplay()
       End If
     Finally
       ' This block sits in Finally, so it also runs after an exception was caught above. Only fd =
@@ -285,25 +285,25 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         DataIsDirty = True
         totalNodeCount += 1
         xmlNodeCount += 1
-        ᡉ(CLng(fd), 1)
-        ᢛ(True)
+        UpdateNodeCount(CLng(fd), 1)
+        InitializeDataGrid(True)
         ' Index 0 is never selected and highlighted, only indexes above 0.
         If fd >= 0 Then
-          Dim flatIndex As Integer = ᠠ(fd)
+          Dim flatIndex As Integer = GetTreeViewIndexForLinkedNode(fd)
           If flatIndex > 0 Then
             cv.SelectedNode = DirectCast(cv.Controls(flatIndex), TalteNexTreeNode)
             cv.SelectedNode.BackColor = Color.Cornsilk
           End If
 
         End If
-        ᠯ(Nothing, Nothing)
+        ShowNodeDetail(Nothing, Nothing)
         ' Focus goes to the third control in ផᙂ, and only when that control exists.
         If fd >= 0 AndAlso ផᙂ.Controls.Count > 2 Then : ផᙂ.Controls(2).Focus()
         End If
         ' Setting fd back to -1 makes the next Finally a no-op unless an insert sets fd again.
         ' Without it, the counts would be raised a second time.
         fd = -1
-        fq()
+        ShowNodeCountInfo()
       End If
       Me.Cursor = Cursors.Default
     End Try
@@ -322,7 +322,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If sourceRead = False Then Return
     If cv.SelectedNode Is Nothing Then Return
 
-    Me.ᡓ()
+    Me.XsltTransformClick(sender, e)
 
   End Sub 'Transform_Clicked
 
@@ -342,7 +342,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Return
     End If
 
-    Me.ᣳ()
+    Me.SaveInferredSchema_Clicked(sender, e)
 
   End Sub 'CreateXSDSchema_Clicked
 
@@ -372,7 +372,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           Me.Cursor = Cursors.Default
           Return
         Else
-          Me.ᣥ(textSearchString, textSearchCase)
+          Me.StartSearch(textSearchString, textSearchCase)
           Me.Cursor = Cursors.Default
           Return
         End If
@@ -386,7 +386,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           ' percent. Fix truncates, so 0.333 shows as 33.
           Dim totalNumerator As Double = totalNodeCount * maxTrialValidationFraction
           If textQuery.NodeCount >= totalNumerator OrElse textQuery.ReaderState = ReadState.EndOfFile Then
-            ft(String.Concat("Trial version searches only the first ", CInt(Fix(maxTrialValidationFraction * 100)), " percent of the XML file."), ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage(String.Concat("Trial version searches only the first ", CInt(Fix(maxTrialValidationFraction * 100)), " percent of the XML file."), ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Me.Cursor = Cursors.Default
             Return
           End If
@@ -395,7 +395,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         ' The search is complete once the reader reaches the end of file or has visited every
         ' node.
         If textQuery.ReaderState = ReadState.EndOfFile OrElse textQuery.NodeCount >= totalNodeCount Then
-          ft("All matches were found: double-click a hit in the list to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+          ShowMessage("All matches were found: double-click a hit in the list to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
           Me.Cursor = Cursors.Default
           Return
         End If
@@ -406,7 +406,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           bv.Enabled = False
           dg.Enabled = False
           ងᙂ.Enabled = False
-          Dim ctrList As Integer = id(ew.Count)
+          Dim ctrList As Integer = AddSearchItemsToList(ew.Count)
           bv.Enabled = True
           dg.Enabled = True
           ងᙂ.Enabled = True
@@ -414,7 +414,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           ' id() leaves its outcome in queryState. A value of 6 is reported as an error, 4 returns
           ' quietly, and otherwise a positive count from id() leads to ᙲᙂ.
           If queryState = 6 Then
-            ᢈ(New Exception("FindNext: "))
+            WriteErrorFile(New Exception("FindNext: "))
             Dim errorDialog As New ErrorReport
             errorDialog.ShowDialog()
             Me.Cursor = Cursors.Default
@@ -423,14 +423,14 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
             Me.Cursor = Cursors.Default
             Return
           ElseIf ctrList > 0 Then
-            Me.ᙲᙂ(1, False, True)
+            Me.AddSearchGridRows(1, False, True)
             Me.Cursor = Cursors.Default
             Return
           End If
         End If
       End If 'findAll
     ElseIf String.IsNullOrEmpty(textSearchString) Then
-      ᥤ(Nothing, Nothing)
+      Find_Click(Nothing, Nothing)
     End If 'textSearchString
 
     ' The progress bar is left empty with Maximum 0.
@@ -483,11 +483,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       inference = New XmlSchemaInference
       schemaSet = inference.InferSchema(reader)
     Catch ex As XmlException
-      ft("Schema not created. " & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. " & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
     Catch ex As XmlSchemaInferenceException
-      ft("Schema not created. XmlSchemaInferenceException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. XmlSchemaInferenceException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
     Catch ex As ArgumentException
-      ft("Schema not created. ArgumentException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. ArgumentException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
 
     If schemaSet Is Nothing OrElse schemaSet.Count = 0 Then
@@ -528,7 +528,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       xsdfile = schemaDialog.FileName
     End If
 
-    ft(schemaSet.Count.ToString & " schema sile(s) created, added to a SchemaSet and ready for validation. One for each namespace" & fileList.ToString, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+    ShowMessage(schemaSet.Count.ToString & " schema sile(s) created, added to a SchemaSet and ready for validation. One for each namespace" & fileList.ToString, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
     statusStrip1.Items("Schemaname").Text = "Schema " & New FileInfo(xsdfile).Name
     statusStrip1.Items("Schemaname").ToolTipText = "SchemaSet:" & Environment.NewLine & fileList.ToString.Trim
 
@@ -555,7 +555,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     ' The Recent folder counts as having no directory, so ᠤ() is tried first and Recent is only a
     ' fallback.
     If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-      recentDirectory = ᠤ()
+      recentDirectory = GetMRU()
       If String.IsNullOrEmpty(recentDirectory) Then
         recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent)
       End If
@@ -602,19 +602,19 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         If ex.LinePosition > 0 Then
           message = message & "; position " & ex.LinePosition.ToString
         End If
-        ft(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       Catch ex As XmlException
         ' A DTD-related XmlException returns without setting failed, so xsdfile and the status
         ' text keep their previous values.
         If ex.Message.Contains("DTD") Then
-          ft("Do not select a schema for DTD validation.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+          ShowMessage("Do not select a schema for DTD validation.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
           Return
         End If
-        ft("Schema is not well-formed." & Environment.NewLine & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage("Schema is not well-formed." & Environment.NewLine & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       Catch ex As ArgumentNullException
-        ft(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       End Try
 
@@ -646,11 +646,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       If errorGrid.Rows.Count > 0 Then
         If errorGrid.CurrentRow.Tag IsNot Nothing Then
           Try
-            ᣤ(errorGrid.CurrentRow.Tag.ToString)
+            GotoPosition(errorGrid.CurrentRow.Tag.ToString)
           Catch ex As Exception
             errorTrace = ex.Message & Environment.NewLine
 
-            Me.ᠬ("Error positioning query result.")
+            Me.ShowMessage("Error positioning query result.")
           End Try
         End If
       End If
@@ -683,13 +683,13 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   Private Sub ErrorGridContextMenu_ItemClick(ByVal sender As Object, ByVal e As EventArgs)
 
     If sender.ToString = "Copy" Then
-      fu()
+      CopyToClipboard()
 
     ElseIf sender.ToString = "Go To" Then
       If (validateNodeCount > 0 OrElse findAllCount > 0 OrElse textSearchString <> String.Empty) _
         AndAlso errorGrid.Rows.Count > 0 Then
         If errorGrid.CurrentRow.Tag IsNot Nothing Then
-          ᣤ(errorGrid.CurrentRow.Tag.ToString)
+          GotoPosition(errorGrid.CurrentRow.Tag.ToString)
         End If
       End If
 
@@ -782,11 +782,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Case "Cut"
         If Not cv.Controls.Count <= 0 AndAlso cv.SelectedNode IsNot Nothing _
         AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
-          ᡠ(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
       ' Passing Nothing as sender keeps SaveAs_Clicked from overwriting errorTrace.
       Case "Paste" : SaveAs_Clicked(Nothing, Nothing)
-      Case "Copy Path" : ᤎ()
+      Case "Copy Path" : CopyNodePathToClipboard()
       Case Else
     End Select
 

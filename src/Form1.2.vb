@@ -306,7 +306,7 @@ Partial Public Class Form1
 		Me.Edit_DeleteAttribute.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_DeleteAttribute.Text = "&Delete Attribute"
 		Me.Edit_DeleteAttribute.ToolTipText = "Deletes Selected Attribute "
-		AddHandler Me.Edit_DeleteAttribute.Click, AddressOf Me.DeleteAttribute_Click
+		AddHandler Me.Edit_DeleteAttribute.Click, AddressOf Me.UpdateAttributeValue
 		'
 		'Edit_RenameAttribute
 		'
@@ -1260,7 +1260,7 @@ Partial Public Class Form1
 		Me.textBox1.Tag = ""
 		Me.textBox1.Text = "textBox1"
 		Me.textBox1.Visible = false
-		AddHandler Me.textBox1.KeyUp, AddressOf Me.textBox1_KeyUp
+		AddHandler Me.textBox1.KeyUp, AddressOf Me.Editor_KeyUp
 		AddHandler Me.textBox1.Enter, AddressOf Me.cb_Enter
 		'
 		'label1
@@ -1292,8 +1292,8 @@ Partial Public Class Form1
 		Me.textBox2.Visible = false
 		AddHandler Me.textBox2.KeyDown, AddressOf Me.xTextBox_KeyDown
 		AddHandler Me.textBox2.DoubleClick, AddressOf Me.ᠲ
-		AddHandler Me.textBox2.Leave, AddressOf Me.cb_Leave
-		AddHandler Me.textBox2.KeyUp, AddressOf Me.textBox2_KeyUp
+		AddHandler Me.textBox2.Leave, AddressOf Me.Editor_Leave
+		AddHandler Me.textBox2.KeyUp, AddressOf Me.Editor_KeyUp
 		AddHandler Me.textBox2.Click, AddressOf Me.textBox2_Click
 		'
 		'Form1

@@ -65,9 +65,9 @@ Partial Public Class Form1
 
             ᠨᙂ = False
 
-            ᢡ(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
             If selectedKey >= 0 Then
-                n = ᠠ(selectedKey)
+                n = GetTreeViewIndexForLinkedNode(selectedKey)
                 ' A restored index of 0 is never re-selected; only positive indices get the
                 ' selection colour.
                 If n > 0 Then
@@ -75,7 +75,7 @@ Partial Public Class Form1
                     cv.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
             End If
-            ᠯ(Nothing, Nothing)
+            ShowNodeDetail(Nothing, Nothing)
 
             For Each c As Control In ផᙂ.Controls
                 c.Width = ផᙂ.Width - 10
@@ -104,17 +104,17 @@ Partial Public Class Form1
             ᠡᙂ = cv.VisibleCount
             ᠨᙂ = False
 
-            ᢡ(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
 
             If selectedKey >= 0 Then
-                Dim n = ᠠ(selectedKey)
+                Dim n = GetTreeViewIndexForLinkedNode(selectedKey)
                 If n > 0 Then
                     cv.SelectedNode = DirectCast(cv.Controls(n), TalteNexTreeNode)
                     cv.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
             End If
 
-            ᠯ(Nothing, Nothing)
+            ShowNodeDetail(Nothing, Nothing)
 
             For Each c As Control In ផᙂ.Controls
                 c.Width = ផᙂ.Width - 10
@@ -165,7 +165,7 @@ Partial Public Class Form1
             ' Before a document is loaded, Escape goes through ᠫ(), and a False result leaves the
             ' key unhandled. After loading, it only sets queryState to 4.
             If Not sourceRead Then
-                If Not ᠫ() Then Return
+                If Not IsCloseTraversable() Then Return
             Else
                 queryState = 4
             End If
@@ -195,7 +195,7 @@ Partial Public Class Form1
         ' eh = -1 means no begin mark; the previous begin node loses its highlight before a new
         ' one is set.
         If eh >= 0 Then
-            Dim n As Integer = fw(eh)
+            Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
             If n >= 0 Then
                 cv.Controls(n).BackColor = Color.White
             End If
@@ -217,13 +217,13 @@ Partial Public Class Form1
         ' When an end mark is replaced, ek is rebuilt from the begin node's text so the old "End:"
         ' part is dropped.
         If ei >= 0 Then
-            Dim n As Integer = fw(ei)
+            Dim n As Integer = GetTreeViewIndexForLinkedNode(ei)
             If n >= 0 Then
                 cv.Controls(n).BackColor = Color.White
             End If
 
             If eh >= 0 Then
-                ek = cv.Controls(fw(eh)).Text + Environment.NewLine
+                ek = cv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
             Else
                 ek = String.Empty
 
@@ -242,7 +242,7 @@ Partial Public Class Form1
     Private Sub ClearRangeMarksClick(ByVal sender As Object, ByVal e As EventArgs)
         ' A mark made in another segment is not on screen, so only its key is reset.
         If eh >= 0 AndAlso ej = currentSegment Then
-            Dim n As Integer = ᠠ(eh)
+            Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
             If n >= 0 Then
                 ' The selected node keeps its selection colour instead of turning white.
                 If DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = n Then
@@ -256,7 +256,7 @@ Partial Public Class Form1
         eh = -1
 
         If ei >= 0 AndAlso ᠵᙂ = currentSegment Then
-            Dim m As Integer = ᠠ(ei)
+            Dim m As Integer = GetTreeViewIndexForLinkedNode(ei)
             If m >= 0 Then
                 If DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = m Then
                     DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
@@ -280,11 +280,11 @@ Partial Public Class Form1
             Dim n As DialogResult = DialogResult.Cancel
             n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, ᡊᙂ, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
             If n = DialogResult.OK Then
-                ᡙ()
+                DeleteRange()
                 ' In the trial, disabling db also blocks Ctrl+B, Ctrl+E and Ctrl+D, because
                 ' FormKeyDown checks db.Enabled.
                 If Not IsRegistered Then
-                    ft("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     db.Enabled = False
                 End If
             End If
@@ -316,7 +316,7 @@ Partial Public Class Form1
         ' under the same db.Enabled gate.
         If e.KeyCode = Keys.B AndAlso e.Modifiers = Keys.Control AndAlso db.Enabled Then
             If eh >= 0 Then
-                Dim n As Integer = fw(eh)
+                Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
                 If n >= 0 Then
                     cv.Controls(n).BackColor = Color.White
                 End If
@@ -330,13 +330,13 @@ Partial Public Class Form1
 
         If e.KeyCode = Keys.E AndAlso e.Modifiers = Keys.Control AndAlso db.Enabled Then
             If ei >= 0 Then
-                Dim n As Integer = fw(ei)
+                Dim n As Integer = GetTreeViewIndexForLinkedNode(ei)
                 If n >= 0 Then
                     cv.Controls(n).BackColor = Color.White
                 End If
 
                 If eh >= 0 Then
-                    ek = cv.Controls(fw(eh)).Text + Environment.NewLine
+                    ek = cv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
                 Else
                     ek = String.Empty
 
@@ -353,9 +353,9 @@ Partial Public Class Form1
             Dim n As DialogResult = DialogResult.Cancel
             n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, ᡊᙂ, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
             If (n = DialogResult.OK) Then
-                ᡙ()
+                DeleteRange()
                 If Not IsRegistered Then
-                    ft("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     db.Enabled = False
                 End If
             End If
@@ -410,7 +410,7 @@ Partial Public Class Form1
 
         ' Delete acts on the node only while it shows the LightSkyBlue selection colour.
         If e.KeyCode = Keys.Delete AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
-            ᡠ(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             e.Handled = True
             Return
         End If
@@ -498,7 +498,7 @@ Partial Public Class Form1
 
         ' The whole document is on screen: the top node has key ᠨ() and the bottom node is the
         ' last topList item. The bar is pinned to its minimum.
-        If DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = ᠨ() AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
+        If DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
             ឡᙂ.Value = ឡᙂ.Minimum
             ᠣᙂ = ឡᙂ.Minimum
             Return
@@ -518,42 +518,42 @@ Partial Public Class Form1
                 If ឡᙂ.LargeChange = ᠤᙂ Then
 
                     If ᠪᙂ.Items.Count = 0 Then
-                        ft("Internal error.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        ᢡ(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-                        ᠯ(Nothing, Nothing)
+                        ShowMessage("Internal error.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        NavigateList(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                        ShowNodeDetail(Nothing, Nothing)
                     Else
                         ' Segment 0 with the first key on top has nothing above it.
-                        If currentSegment = 0 AndAlso DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = ᠨ() Then
+                        If currentSegment = 0 AndAlso DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                             Return
                         End If
 
-                        ᢡ(2, Keys.Prior, CInt(ᠪᙂ.Items(0)))
-                        ᠯ(Nothing, Nothing)
+                        NavigateList(2, Keys.Prior, CInt(ᠪᙂ.Items(0)))
+                        ShowNodeDetail(Nothing, Nothing)
                     End If
 
                 ElseIf fl Then
-                    ᣑ(e.NewValue)
+                    scrolltopbuffer(e.NewValue)
                 End If
 
             ElseIf e.Type = ScrollEventType.LargeIncrement OrElse e.Type = ScrollEventType.SmallIncrement Then
                 If ឡᙂ.LargeChange = ᠤᙂ Then
-                    ᢡ(1, Keys.Next, DirectCast(cv.Controls(fv()), TalteNexTreeNode).linkedXmlKey)
-                    ᠯ(Nothing, Nothing)
+                    NavigateList(1, Keys.Next, DirectCast(cv.Controls(GetLastTreeViewIndex()), TalteNexTreeNode).linkedXmlKey)
+                    ShowNodeDetail(Nothing, Nothing)
                 ElseIf fl Then
-                    ᣑ(e.NewValue)
+                    scrolltopbuffer(e.NewValue)
                 End If
 
             ElseIf e.Type = ScrollEventType.ThumbPosition AndAlso fl Then
 
                 ' The thumb value is mapped through ᢨ; a negative result keeps the raw value.
-                Dim p As Integer = ᢨ(e.NewValue)
+                Dim p As Integer = getDisplayStartNode(e.NewValue)
                 If p >= 0 Then
                     e.NewValue = p
                 End If
 
                 If e.NewValue >= ឡᙂ.Maximum - ឡᙂ.LargeChange AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
 
-                ᣑ(e.NewValue)
+                scrolltopbuffer(e.NewValue)
             End If
 
         Else
@@ -561,10 +561,10 @@ Partial Public Class Form1
             If e.Type = ScrollEventType.ThumbPosition Then
 
                 If e.NewValue = ឡᙂ.Minimum Then
-                    ᢡ(2, Keys.Home, -1)
-                    ᠯ(Nothing, Nothing)
+                    NavigateList(2, Keys.Home, -1)
+                    ShowNodeDetail(Nothing, Nothing)
                 Else
-                    If fl Then ᣑ(e.NewValue)
+                    If fl Then scrolltopbuffer(e.NewValue)
                 End If
             End If
         End If
@@ -591,7 +591,7 @@ Partial Public Class Form1
     Private Sub FormDragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
         If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Return
 
-        If Not ᠫ() Then Return
+        If Not IsCloseTraversable() Then Return
 
         ' Only the first dropped file is used; the others are ignored.
         Dim files As String() = CType(e.Data.GetData(DataFormats.FileDrop), String())  ' Just deal with the first file.
@@ -605,7 +605,7 @@ Partial Public Class Form1
                 If DataIsDirty Then
                     n = MessageBox.Show("The text has changed in " + Form1.xmlfile + ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                     If n = DialogResult.Yes Then
-                        ᡩ(Nothing, Nothing)
+                        SaveChangesToFile(Nothing, Nothing)
                     End If
                 End If
 
@@ -615,7 +615,7 @@ Partial Public Class Form1
                 ᠮᙂ = xmlfile
                 xmlfile = droppedFile
                 recentDirectory = New FileInfo(xmlfile).DirectoryName
-                gd()
+                OpenFile()
             End If
         Catch loadError As Exception
             MessageBox.Show("Unable to load " & droppedFile & Environment.NewLine & loadError.Message, "", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -639,7 +639,7 @@ Partial Public Class Form1
             If e.NewValue = 0 Then
                 childControl.Left = cv.Left + 11
                 If childControl.GetType().Name = "TalteNexTreeNode" Then
-                    childControl.Left += ᤃ(DirectCast(childControl, TalteNexTreeNode).linkedXmlKey) * 7
+                    childControl.Left += getNodeCount(DirectCast(childControl, TalteNexTreeNode).linkedXmlKey) * 7
                 End If
             Else
                 childControl.Left = e.NewValue * -1
@@ -673,7 +673,7 @@ Partial Public Class Form1
             End If
         End If
 
-        ᣤ(CObj(candidateNode))
+        GotoPosition(CObj(candidateNode))
 
         ' The count itself is accepted as a node number and selects the bottom node.
         If candidateNode = totalNodeCount Then
@@ -688,7 +688,7 @@ Partial Public Class Form1
         ' The Recent folder is treated like an unset directory: ᠤ() is asked first, and Recent is
         ' used only if it returns nothing.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = System.Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
-            recentDirectory = ᠤ()
+            recentDirectory = GetMRU()
             If String.IsNullOrEmpty(recentDirectory) Then
                 recentDirectory = System.Environment.GetFolderPath(Environment.SpecialFolder.Recent)
             End If
@@ -702,7 +702,7 @@ Partial Public Class Form1
         If fd.ShowDialog() = DialogResult.OK Then
             ' The file that is currently loaded cannot be opened again through this command.
             If xmlfile <> String.Empty AndAlso fd.FileName = xmlfile Then
-                ft("The selected file must be closed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowMessage("The selected file must be closed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
         Else
@@ -735,7 +735,7 @@ Partial Public Class Form1
         Me.ControlBox = False
         Me.FormBorderStyle = FormBorderStyle.FixedSingle
 
-        ᡛ(True)
+        SetMenuState(True)
 
         ᝀᙂ.Enabled = False
         ᝡᙂ.Enabled = False
@@ -772,7 +772,7 @@ Partial Public Class Form1
         AddHandler bw.ProgressChanged, AddressOf IllegalCharsProgressChanged
         AddHandler bw.RunWorkerCompleted, AddressOf BackgroundWorkerDone
 
-        AddHandler bw.DoWork, AddressOf ᥒ
+        AddHandler bw.DoWork, AddressOf StripIllegalChars
         bw.RunWorkerAsync()
 
 
