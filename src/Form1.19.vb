@@ -26,7 +26,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
   Private ᡂᙂ As Integer
 
-  Private ᡵᙂ As Boolean
+  Private ᡵᙂ As Boolean = True ' Starts as Edit_PasteOption, which the designer checks; it started False, so Paste appended under a checked "Paste Overwrites".
 
 #End Region 'Main form class member variables
 
@@ -49,8 +49,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
       ' before the reset below, and No discards the changes.
       If response = DialogResult.Yes Then
-        If cv.Visible = True Then : SaveChangesToFile(Nothing, Nothing)
-        Else : SaveChangesToFile(Nothing, Nothing)
+        If cv.Visible = True Then : FileSave_Click(Nothing, Nothing)
+        Else : FileSave_Click(Nothing, Nothing)
         End If
       ElseIf response = DialogResult.Cancel Then : Return 'Truncate execution.
       End If 'response=yes else do nothing
@@ -309,6 +309,127 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     End Try
 
   End Sub 'InsertNodeMode
+
+  'Renames the selected element: its start tag and the matching end tag, which may sit in the
+  'same entry, later in the buffered list, or in a segment that is not buffered.
+  Private Sub RenameElement_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    If Not IsNothing(sender) Then errorTrace = sender.ToString
+
+    If cv.Controls.Count = 0 OrElse cv.SelectedNode Is Nothing Then Return
+    Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+    If key < 0 OrElse key >= topList.Items.Count Then Return
+    If getnodeType(key) <> "Element" Then
+      ShowMessage("Select the start tag of the element to rename.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+      Return
+    End If
+
+    Dim oldName As String = getnodeName(key)
+    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+    If String.IsNullOrEmpty(newName) OrElse newName.Trim() = oldName Then Return
+    newName = newName.Trim()
+    ' As for Rename Attribute, the name must parse inside a small test document, e.g.
+    ' "<root><item/></root>".
+    If Not ᡈ("<root><" & newName & "/></root>", False) Then Return
+
+    Try
+      ' The markup is the part of the entry before "&v="; the fields after it are kept as they are.
+      Dim line As String = topList.Items(key).ToString()
+      Dim fieldStart As Integer = line.IndexOf("&v=")
+      Dim tagStart As Integer = line.IndexOf("<")
+      If fieldStart < 0 OrElse tagStart < 0 OrElse tagStart > fieldStart Then Return
+      Dim markup As String = line.Substring(0, fieldStart)
+      Dim fields As String = line.Substring(fieldStart)
+      markup = markup.Substring(0, tagStart + 1) & newName & markup.Substring(tagStart + 1 + oldName.Length)
+
+      ' A self-closing element ("/>&v=") has no end tag, and an element without child entries keeps
+      ' its end tag in the same entry, e.g. "<a>text</a>".
+      Dim endTag As Integer = markup.LastIndexOf("</" & oldName)
+      Dim ownEndTag As Boolean = True
+      If markup.TrimEnd().EndsWith("/>") Then
+        ownEndTag = False
+      ElseIf endTag > tagStart Then
+        markup = markup.Substring(0, endTag + 2) & newName & markup.Substring(endTag + 2 + oldName.Length)
+        ownEndTag = False
+      End If
+      topList.Items(key) = markup & fields
+
+      If ownEndTag Then
+        ' The end tag is the first later entry on the element's own level; the entries between
+        ' are its descendants, one level deeper or more.
+        Dim level As Integer = getNodeCount(key)
+        Dim endKey As Integer = RenameEndTag(topList, key + 1, level, oldName, newName)
+        If endKey = -2 Then
+          ' Not in the buffered list: the following segments are read one at a time, and the
+          ' segment holding the end tag is written back to its swap file, as ReplaceInLastSegment
+          ' does for the last segment.
+          Dim lastBuffered As Integer = currentSegment
+          For Each buffered As Integer In bufferedSegments
+            If buffered > lastBuffered Then lastBuffered = buffered
+          Next
+          Dim segment As Integer = lastBuffered + 1
+          Do While endKey = -2 AndAlso segment <= segmentCount
+            Dim list As New ListBox()
+            If LoadSegmentList(list, segment) > 0 Then
+              endKey = RenameEndTag(list, 0, level, oldName, newName)
+              If endKey >= 0 Then
+                Dim fileName As String = SwapFileName(segment)
+                Dim savedSegment As Integer = currentSegment
+                currentSegment = segment
+                WriteTempFile(fileName, 0, list)
+                currentSegment = savedSegment
+              End If
+            End If
+            segment += 1
+          Loop
+        End If
+        If endKey < 0 Then
+          ShowMessage("The end tag of " & oldName & " was not found; only the start tag was renamed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        End If
+      End If
+
+      DataIsDirty = True
+
+      ' The rows on screen are rebuilt from the same top row, and the element is selected again.
+      Dim topKey As Integer = DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey
+      ᠨᙂ = False
+      NavigateList(1, Keys.Down, topKey)
+      Dim n As Integer = GetTreeViewIndexForLinkedNode(key)
+      If n >= 0 Then
+        cv.SelectedNode = DirectCast(cv.Controls(n), TalteNexTreeNode)
+        cv.SelectedNode.BackColor = Color.LightSkyBlue
+      End If
+      ShowNodeDetail(Nothing, Nothing)
+
+    Catch ex As IndexOutOfRangeException
+      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+    Catch ex As ArgumentOutOfRangeException
+      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+    Catch ex As NullReferenceException
+      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+    End Try
+
+  End Sub 'RenameElement_Click
+
+  'Looks in list from startIndex for the end tag on the given level and renames it. Returns its
+  'index, -1 when an entry on that level or above that is not the end tag comes first, and -2
+  'when the list ends before any such entry.
+  Private Function RenameEndTag(ByVal list As ListBox, ByVal startIndex As Integer, ByVal level As Integer, ByVal oldName As String, ByVal newName As String) As Integer
+    For i As Integer = startIndex To list.Items.Count - 1
+      Dim entryLevel As Integer = getNodeCount(i, list)
+      If entryLevel < 0 OrElse entryLevel > level Then Continue For
+      Dim line As String = list.Items(i).ToString()
+      If entryLevel = level AndAlso line.Contains("&nodetype=EndElement&") AndAlso getnodeName(i, list) = oldName Then
+        Dim fieldStart As Integer = line.IndexOf("&v=")
+        Dim tagStart As Integer = line.IndexOf("</" & oldName)
+        If tagStart < 0 OrElse tagStart > fieldStart Then Return -1
+        list.Items(i) = line.Substring(0, tagStart + 2) & newName & line.Substring(tagStart + 2 + oldName.Length)
+        Return i
+      End If
+      Return -1
+    Next
+    Return -2
+  End Function
 
 #End Region 'Edit menu
 

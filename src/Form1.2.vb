@@ -182,7 +182,7 @@ Partial Public Class Form1
 		Me.File_New.Size = New System.Drawing.Size(179, 22)
 		Me.File_New.Text = "&New"
 		Me.File_New.ToolTipText = "Create a new XML file"
-		AddHandler Me.File_New.Click, AddressOf Me.CreateNewFile
+		AddHandler Me.File_New.Click, AddressOf Me.FileNew_Click
 		'
 		'File_OpenMenuItem
 		'
@@ -190,7 +190,7 @@ Partial Public Class Form1
 		Me.File_OpenMenuItem.Size = New System.Drawing.Size(179, 22)
 		Me.File_OpenMenuItem.Text = "&Open in TreeView"
 		Me.File_OpenMenuItem.ToolTipText = "Open XML in Writable TreeView"
-		AddHandler Me.File_OpenMenuItem.Click, AddressOf Me.OpenNewFile
+		AddHandler Me.File_OpenMenuItem.Click, AddressOf Me.FileOpen_Click
 		'
 		'File_OpenSourceView
 		'
@@ -206,7 +206,7 @@ Partial Public Class Form1
 		Me.File_Close.Size = New System.Drawing.Size(179, 22)
 		Me.File_Close.Text = "&Close"
 		Me.File_Close.ToolTipText = "Close the current file"
-		AddHandler Me.File_Close.Click, AddressOf Me.CloseCurrentFile
+		AddHandler Me.File_Close.Click, AddressOf Me.FileClose_Click
 		'
 		'File_Save
 		'
@@ -214,7 +214,7 @@ Partial Public Class Form1
 		Me.File_Save.Size = New System.Drawing.Size(179, 22)
 		Me.File_Save.Text = "&Save"
 		Me.File_Save.ToolTipText = "Save the current file"
-		AddHandler Me.File_Save.Click, AddressOf Me.SaveChangesToFile
+		AddHandler Me.File_Save.Click, AddressOf Me.FileSave_Click
 		'
 		'File_SaveAs
 		'
@@ -530,7 +530,7 @@ Partial Public Class Form1
 		Me.Insert_Fragment.Name = "Insert_Fragment"
 		Me.Insert_Fragment.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Fragment.Text = "Fragment"
-		AddHandler Me.Insert_Fragment.Click, AddressOf Me.InsertFragment
+		AddHandler Me.Insert_Fragment.Click, AddressOf Me.InsertFragment_Click
 		'
 		'Insert_Root
 		'
@@ -538,7 +538,7 @@ Partial Public Class Form1
 		Me.Insert_Root.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Root.Text = "Root"
 		Me.Insert_Root.ToolTipText = "Insert new root element; existing root becomes first child of new root."
-		AddHandler Me.Insert_Root.Click, AddressOf Me.InsertRoot
+		AddHandler Me.Insert_Root.Click, AddressOf Me.InsertRoot_Click
 		'
 		'SchemaMenuItem
 		'
@@ -707,14 +707,14 @@ Partial Public Class Form1
 		Me.HelpContents.Size = New System.Drawing.Size(219, 22)
 		Me.HelpContents.Text = "Contents"
 		Me.HelpContents.ToolTipText = "Contents"
-		AddHandler Me.HelpContents.Click, AddressOf Me.HelpUsingTalteNex
+		AddHandler Me.HelpContents.Click, AddressOf Me.HelpContents_Click
 		'
 		'HelpTips
 		'
 		Me.HelpTips.Name = "HelpTips"
 		Me.HelpTips.Size = New System.Drawing.Size(219, 22)
 		Me.HelpTips.Text = "Tips"
-		AddHandler Me.HelpTips.Click, AddressOf Me.ViewTips
+		AddHandler Me.HelpTips.Click, AddressOf Me.HelpTips_Click
 		'
 		'HelpAbout
 		'
@@ -722,7 +722,7 @@ Partial Public Class Form1
 		Me.HelpAbout.Size = New System.Drawing.Size(219, 22)
 		Me.HelpAbout.Text = "About"
 		Me.HelpAbout.ToolTipText = "About TalteNex"
-		AddHandler Me.HelpAbout.Click, AddressOf Me.DisplayAboutDialog
+		AddHandler Me.HelpAbout.Click, AddressOf Me.HelpAbout_Click
 		'
 		'Register
 		'
@@ -737,7 +737,7 @@ Partial Public Class Form1
 		Me.HelpFeedback.Size = New System.Drawing.Size(219, 22)
 		Me.HelpFeedback.Text = "Online Feedback"
 		Me.HelpFeedback.ToolTipText = "Garnolor Web Site Feedback Form"
-		AddHandler Me.HelpFeedback.Click, AddressOf Me.TrialFeedback
+		AddHandler Me.HelpFeedback.Click, AddressOf Me.HelpFeedback_Click
 		'
 		'helpPurchase
 		'
@@ -745,7 +745,7 @@ Partial Public Class Form1
 		Me.helpPurchase.Size = New System.Drawing.Size(219, 22)
 		Me.helpPurchase.Text = "Purchase or upgrade online"
 		Me.helpPurchase.ToolTipText = "Visit our online store"
-		AddHandler Me.helpPurchase.Click, AddressOf Me.RegisterTaltenex
+		AddHandler Me.helpPurchase.Click, AddressOf Me.HelpPurchase_Click
 		'
 		'mnuXpathQuery
 		'
@@ -923,7 +923,7 @@ Partial Public Class Form1
 		Me.newToolStripButton.Name = "newToolStripButton"
 		Me.newToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.newToolStripButton.ToolTipText = "Create a New    XML file"
-		AddHandler Me.newToolStripButton.Click, AddressOf Me.CreateNewFile
+		AddHandler Me.newToolStripButton.Click, AddressOf Me.FileNew_Click
 		'
 		'openToolStripButton
 		'
@@ -933,7 +933,7 @@ Partial Public Class Form1
 		Me.openToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.openToolStripButton.Text = "Open XML in TreeView"
 		Me.openToolStripButton.ToolTipText = "Open XML in Editable TreeView"
-		AddHandler Me.openToolStripButton.Click, AddressOf Me.OpenNewFile
+		AddHandler Me.openToolStripButton.Click, AddressOf Me.FileOpen_Click
 		'
 		'TextViewToolStripButton
 		'
@@ -954,7 +954,7 @@ Partial Public Class Form1
 		Me.saveToolStripButton.Name = "saveToolStripButton"
 		Me.saveToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.saveToolStripButton.Text = "&Save"
-		AddHandler Me.saveToolStripButton.Click, AddressOf Me.SaveChangesToFile
+		AddHandler Me.saveToolStripButton.Click, AddressOf Me.FileSave_Click
 		'
 		'toolStripSeparator
 		'
@@ -1032,7 +1032,7 @@ Partial Public Class Form1
 		Me.precedingPathtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.precedingPathtoolStripButton.ToolTipText = "Go to preceding element having same XML path.: Shift + P , if Process XML Paths o"& _ 
 		"ption was checked when file was opened."
-		AddHandler Me.precedingPathtoolStripButton.Click, AddressOf Me.ShowPrecedingPath
+		AddHandler Me.precedingPathtoolStripButton.Click, AddressOf Me.PrecedingPath_Click
 		'
 		'nextPathtoolStripButton
 		'
@@ -1043,7 +1043,7 @@ Partial Public Class Form1
 		Me.nextPathtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.nextPathtoolStripButton.ToolTipText = "Go to next element having same XML path: Ctrl + P, if Process XML Paths option wa"& _ 
 		" checked when file was opened."
-		AddHandler Me.nextPathtoolStripButton.Click, AddressOf Me.ShowNextPath
+		AddHandler Me.nextPathtoolStripButton.Click, AddressOf Me.NextPath_Click
 		'
 		'toolStripSeparator2
 		'
@@ -1097,10 +1097,10 @@ Partial Public Class Form1
 		Me.recentFilesCombo.Size = New System.Drawing.Size(337, 21)
 		Me.recentFilesCombo.TabIndex = 0
 		Me.recentFilesCombo.TabStop = false
-		AddHandler Me.recentFilesCombo.SelectionChangeCommitted, AddressOf Me.cmbFiles_DropDown
-		AddHandler Me.recentFilesCombo.Leave, AddressOf Me.bindingDataGridView_Leave
-		AddHandler Me.recentFilesCombo.Enter, AddressOf Me.bindingDataGridView_Enter
-		AddHandler Me.recentFilesCombo.KeyUp, AddressOf Me.cmbFiles_KeyDown
+		AddHandler Me.recentFilesCombo.SelectionChangeCommitted, AddressOf Me.recentFilesCombo_SelectionChangeCommitted
+		AddHandler Me.recentFilesCombo.Leave, AddressOf Me.recentFilesCombo_Leave
+		AddHandler Me.recentFilesCombo.Enter, AddressOf Me.recentFilesCombo_Enter
+		AddHandler Me.recentFilesCombo.KeyUp, AddressOf Me.recentFilesCombo_KeyUp
 		'
 		'splitContainer4
 		'
@@ -1316,7 +1316,7 @@ Partial Public Class Form1
 		AddHandler Me.SizeChanged, AddressOf Me.FormSizeChanged
 		AddHandler Me.Shown, AddressOf Me.Form1_Shown
 		AddHandler Me.KeyPress, AddressOf Me.FormKeyPress
-		AddHandler Me.KeyUp, AddressOf Me.frmEditor_KeyUp
+		AddHandler Me.KeyUp, AddressOf Me.Form1_KeyUp
 		AddHandler Me.FormClosing, AddressOf Me.Form1_FormClosing
 		AddHandler Me.ResizeEnd, AddressOf Me.FormResizeEnd
 		Me.menuStrip1.ResumeLayout(false)

@@ -605,7 +605,7 @@ Partial Public Class Form1
                 If DataIsDirty Then
                     n = MessageBox.Show("The text has changed in " + Form1.xmlfile + ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                     If n = DialogResult.Yes Then
-                        SaveChangesToFile(Nothing, Nothing)
+                        FileSave_Click(Nothing, Nothing)
                     End If
                 End If
 
@@ -778,6 +778,60 @@ Partial Public Class Form1
 
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' Index in the node panel of the control that has the focus, or -1 when none of its controls
+    ''' has it (for example while the tree has the focus).
+    ''' </summary>
+    Private Function hy() As Integer
+        If ផᙂ Is Nothing Then Return -1
+        For i As Integer = 0 To ផᙂ.Controls.Count - 1
+            If ផᙂ.Controls(i).Focused OrElse ផᙂ.Controls(i).ContainsFocus Then
+                Return i
+            End If
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' A click in a node-panel box makes it the box being edited, like entering it does: it gets the
+    ''' focus and the edit colour. Delete Attribute and Rename Attribute act on the focused box, so
+    ''' they are enabled only for an attribute box; attributes of the XmlDeclaration cannot be removed.
+    ''' </summary>
+    Private Sub textBox2_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Dim box As Control = TryCast(sender, Control)
+        If box Is Nothing Then Return
+        If Not box.Focused Then box.Focus()
+        box.BackColor = Color.Cornsilk
+
+        Dim isAttribute As Boolean = box.Tag IsNot Nothing AndAlso box.Tag.ToString().StartsWith("Attribute")
+        Edit_RenameAttribute.Enabled = isAttribute
+        If isAttribute AndAlso cv.SelectedNode IsNot Nothing AndAlso getnodeType(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
+            Edit_DeleteAttribute.Enabled = False
+        Else
+            Edit_DeleteAttribute.Enabled = isAttribute
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' After the message grid changes size, the current row is scrolled back into view when it no
+    ''' longer shows, e.g. when the grid is made smaller while a row near its bottom is selected.
+    ''' </summary>
+    Private Sub errorGrid_Resize(ByVal sender As Object, ByVal e As EventArgs)
+        If errorGrid.Rows.Count = 0 OrElse errorGrid.CurrentRow Is Nothing Then Return
+        Dim shownRows As Integer = errorGrid.DisplayedRowCount(False)
+        ' With no room for a whole row there is nothing to scroll to.
+        If shownRows <= 0 Then Return
+        Dim firstRow As Integer = errorGrid.FirstDisplayedScrollingRowIndex
+        Dim currentRow As Integer = errorGrid.CurrentRow.Index
+        If firstRow < 0 OrElse currentRow < firstRow OrElse currentRow >= firstRow + shownRows Then
+            Try
+                errorGrid.FirstDisplayedScrollingRowIndex = Math.Max(0, currentRow - shownRows + 1)
+            Catch ex As InvalidOperationException
+                ' The grid refuses to scroll while it has no displayable area.
+            End Try
+        End If
+    End Sub
 
 #Region "Member variables for the sake of completion"
 
