@@ -1317,6 +1317,7 @@ Partial Public Class Form1
 		AddHandler Me.Shown, AddressOf Me.Form1_Shown
 		AddHandler Me.KeyPress, AddressOf Me.FormKeyPress
 		AddHandler Me.KeyUp, AddressOf Me.Form1_KeyUp
+		AddHandler Me.KeyDown, AddressOf Me.FormKeyDown
 		AddHandler Me.FormClosing, AddressOf Me.Form1_FormClosing
 		AddHandler Me.ResizeEnd, AddressOf Me.FormResizeEnd
 		Me.menuStrip1.ResumeLayout(false)

@@ -409,7 +409,8 @@ Partial Public Class Form1
         End If
 
         ' Delete acts on the node only while it shows the LightSkyBlue selection colour.
-        If e.KeyCode = Keys.Delete AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
+        ' The selected node is checked first: with no file loaded there is none, and Delete typed anywhere else threw.
+        If e.KeyCode = Keys.Delete AndAlso cv.SelectedNode IsNot Nothing AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
             Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             e.Handled = True
             Return
