@@ -796,7 +796,7 @@ Partial Public Class Form1
 		Me.splitContainer2.SplitterDistance = 452
 		Me.splitContainer2.TabIndex = 6
 		Me.splitContainer2.TabStop = false
-		AddHandler Me.splitContainer2.SplitterMoved, AddressOf Me.msctlVSplitContainer1_SplitterMoving
+		AddHandler Me.splitContainer2.SplitterMoved, AddressOf Me.splitContainer2_SplitterMoved
 		'
 		'splitContainer3
 		'

@@ -533,7 +533,7 @@ Partial Public Class Form1
                     End If
 
                 ElseIf fl Then
-                    scrolltopbuffer(e.NewValue)
+                    GotoPosition(CObj(e.NewValue))
                 End If
 
             ElseIf e.Type = ScrollEventType.LargeIncrement OrElse e.Type = ScrollEventType.SmallIncrement Then
@@ -541,20 +541,21 @@ Partial Public Class Form1
                     NavigateList(1, Keys.Next, DirectCast(cv.Controls(GetLastTreeViewIndex()), TalteNexTreeNode).linkedXmlKey)
                     ShowNodeDetail(Nothing, Nothing)
                 ElseIf fl Then
-                    scrolltopbuffer(e.NewValue)
+                    GotoPosition(CObj(e.NewValue))
                 End If
 
             ElseIf e.Type = ScrollEventType.ThumbPosition AndAlso fl Then
 
                 ' The thumb value is mapped through ᢨ; a negative result keeps the raw value.
-                Dim p As Integer = getDisplayStartNode(e.NewValue)
+                ' (ᢨ, missing: the thumb value times the scroll divisor ᡉᙂ is the node number it stands for.)
+                Dim p As Integer = CInt(Math.Min(CLng(e.NewValue) * ᡉᙂ, CLng(Integer.MaxValue)))
                 If p >= 0 Then
                     e.NewValue = p
                 End If
 
                 If e.NewValue >= ឡᙂ.Maximum - ឡᙂ.LargeChange AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
 
-                scrolltopbuffer(e.NewValue)
+                GotoPosition(CObj(e.NewValue))
             End If
 
         Else
@@ -565,7 +566,7 @@ Partial Public Class Form1
                     NavigateList(2, Keys.Home, -1)
                     ShowNodeDetail(Nothing, Nothing)
                 Else
-                    If fl Then scrolltopbuffer(e.NewValue)
+                    If fl Then GotoPosition(CObj(e.NewValue))
                 End If
             End If
         End If
