@@ -337,7 +337,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Dim line As String = topList.Items(key).ToString()
       Dim fieldStart As Integer = line.IndexOf("&v=")
       Dim tagStart As Integer = line.IndexOf("<")
-      If fieldStart < 0 OrElse tagStart < 0 OrElse tagStart > fieldStart Then Return
+      If fieldStart < 0 OrElse tagStart < 0 OrElse tagStart > fieldStart OrElse Not line.Substring(tagStart + 1).StartsWith(oldName) Then Return
       Dim markup As String = line.Substring(0, fieldStart)
       Dim fields As String = line.Substring(fieldStart)
       markup = markup.Substring(0, tagStart + 1) & newName & markup.Substring(tagStart + 1 + oldName.Length)
