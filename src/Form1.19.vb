@@ -49,8 +49,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
       ' before the reset below, and No discards the changes.
       If response = DialogResult.Yes Then
-        If cv.Visible = True Then : FileSave_Click(Nothing, Nothing)
-        Else : FileSave_Click(Nothing, Nothing)
+        If cv.Visible = True Then : Save_Xml_File(Nothing, Nothing)
+        Else : Save_Xml_File(Nothing, Nothing)
         End If
       ElseIf response = DialogResult.Cancel Then : Return 'Truncate execution.
       End If 'response=yes else do nothing

@@ -607,7 +607,7 @@ Partial Public Class Form1
                 If DataIsDirty Then
                     n = MessageBox.Show("The text has changed in " + Form1.xmlfile + ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                     If n = DialogResult.Yes Then
-                        FileSave_Click(Nothing, Nothing)
+                        Save_Xml_File(Nothing, Nothing)
                     End If
                 End If
 
