@@ -1310,6 +1310,8 @@ Partial Public Class Form1
 		Me.Controls.Add(Me.splitContainer1)
 		Me.Controls.Add(Me.menuStrip1)
 		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+		'The form-level key handlers below (KeyPress, KeyUp, KeyDown) only see keys typed into child controls with KeyPreview; it was left off, and only leaving the recent-files combo turned it on.
+		Me.KeyPreview = true
 		Me.MainMenuStrip = Me.menuStrip1
 		Me.Name = "Form1"
 		AddHandler Me.Load, AddressOf Me.Form1_Load
