@@ -38,21 +38,21 @@ Partial Public Class Form1
         Dim nodedata As String = String.Empty
         Dim nodeindex As Integer = curNodeIndex
         Dim whileBreaker As Integer = 0
-        Dim [end] As Integer = getnodeEnd(nodeindex)
+        Dim [end] As Integer = getNodeCount(nodeindex)
 
         ' Nodes whose end value is -1 are skipped; the loop is capped at the list's item count so
         ' it always ends.
         While [end] = -1 And whileBreaker < treeView.Items.Count
             nodeindex += 1
-            [end] = getnodeEnd(nodeindex)
+            [end] = getNodeCount(nodeindex)
             whileBreaker += 1
         End While
         nodeindex += 1
-        Dim nextEnd As Integer = getnodeEnd(nodeindex)
+        Dim nextEnd As Integer = getNodeCount(nodeindex)
         whileBreaker = 0
         While nextEnd = -1 And whileBreaker < treeView.Items.Count
             nodeindex += 1
-            nextEnd = getnodeEnd(nodeindex)
+            nextEnd = getNodeCount(nodeindex)
             whileBreaker += 1
         End While
         ' Keeps walking only while the next node's end value is greater than [end] and the screen
@@ -80,7 +80,7 @@ Partial Public Class Form1
                     ' Substring throws.
                     nodedata = nodedata.Substring(0, nodedata.IndexOf("&v="))
                 End If
-                tr = createRichTextBox(nodedata, nodeindex, True)
+                tr = AddNewNode(nodedata, nodeindex, True)
                 loadedLineCount += 1
                 ' Keeps the text box of the queried node so the caller can focus or edit it.
                 If nodeindex = queryKey Then
@@ -94,14 +94,14 @@ Partial Public Class Form1
             End If
             ShowSwapIcons(nodeindex)
             nodeindex = getNextNodeIndex(nextEnd, nodeindex)
-            nextEnd = getnodeEnd(nodeindex)
+            nextEnd = getNodeCount(nodeindex)
         End While
         ' If the walk stopped on the end element that closes the starting node, its closing line
         ' is added when one line is still free.
-        If (getnodeEnd(curNodeIndex) > 0 AndAlso getnodeEnd(nodeindex) = [end] AndAlso
+        If (getNodeCount(curNodeIndex) > 0 AndAlso getNodeCount(nodeindex) = [end] AndAlso
             getnodeType(nodeindex) = "EndElement") Then
             If (loadedLineCount < mainTreeView.VisibleCount) Then
-                tr = creatNewEndNodeRichTextBox(nodeindex)
+                tr = DisplayNode(nodeindex)
                 tr.Visible = True
                 ShowSwapIcons(nodeindex, True)
                 loadedLineCount += 1
@@ -109,6 +109,70 @@ Partial Public Class Form1
         End If
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' Adds the expand/collapse button beside the row of key when that element has child nodes.
+    ''' The row of an end tag (isEndRow) gets none.
+    ''' </summary>
+    Private Sub ShowSwapIcons(ByVal key As Integer, Optional ByVal isEndRow As Boolean = False)
+        If isEndRow OrElse getnodeType(key) <> "Element" OrElse Not HasChildNodes(key) Then
+            Return
+        End If
+        Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(key)
+        If rowIndex < 0 Then
+            Return
+        End If
+        Dim row As Control = mainTreeView.Controls(rowIndex)
+        Dim button As Label = New ExpandButton(key)
+        button.Text = If(ExpandedState(key), "-", "+")
+        button.Tag = "icon"
+        button.Location = New Point(Math.Max(0, row.Left - 13), row.Top)
+        button.Height = row.Height
+        AddHandler button.Click, AddressOf MoreButtonClick
+        mainTreeView.Controls.Add(button)
+    End Sub
+
+    ''' <summary>
+    ''' Puts the entries of the selected node into listBox1: an element with all its descendants and
+    ''' its end tag, any other node alone. When the element's end tag is not in the buffered
+    ''' segments the list is left empty, as the node is too large to fragment.
+    ''' </summary>
+    Private Sub FragmentSelectedNode(ByVal sender As Object, ByVal e As EventArgs)
+        If listBox1 Is Nothing Then
+            listBox1 = New ListBox
+        End If
+        listBox1.Items.Clear()
+        If mainTreeView.SelectedNode Is Nothing Then
+            Return
+        End If
+        Dim key As Integer = CType(mainTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim nodeType As String = getnodeType(key)
+        If nodeType = String.Empty OrElse nodeType = "EndElement" Then
+            Return
+        End If
+        listBox1.Items.Add(topList.Items(key))
+        Dim markup As String = getnodeValue(key).TrimEnd()
+        ' A self-closing element or one whose end tag is in its own entry is complete.
+        If nodeType <> "Element" OrElse markup.EndsWith("/>") OrElse markup.Contains("</") Then
+            Return
+        End If
+        Dim level As Integer = getNodeCount(key)
+        For i As Integer = key + 1 To topList.Items.Count - 1
+            Dim entryLevel As Integer = getNodeCount(i)
+            ' Blank entries are rows of deleted nodes.
+            If entryLevel = -1 Then
+                Continue For
+            End If
+            listBox1.Items.Add(topList.Items(i))
+            If entryLevel <= level Then
+                If entryLevel = level AndAlso getnodeType(i) = "EndElement" Then
+                    Return
+                End If
+                Exit For
+            End If
+        Next
+        listBox1.Items.Clear()
+    End Sub
 
     Private Sub CreateFragmentFile(ByVal fragmentFileName As String)
         ' FragmentSelectedNode fills listBox1; an empty list is treated as a node too large to
@@ -148,7 +212,7 @@ Partial Public Class Form1
             Return
         End If
         If Not IsRegistered Then
-            TalteNexRevBox()
+            USShowDialog()
         End If
 
         ' Nothing is shown, so there is nothing to save.
@@ -210,13 +274,13 @@ Partial Public Class Form1
             If result = System.Windows.Forms.DialogResult.No Then
                 Return
             End If
-            ClearValidationGrid()
+            ResetErrorGrid()
         End If
 
         Me.Cursor = Cursors.WaitCursor
         ' Pending loads are cancelled and the source readers closed so no reader holds the file
         ' while it is copied or rewritten.
-        CancelTreeViewLoadRequests()
+        CancelQueryOrXpath()
         Try
             hiddenTreeView.CloseSourceFile()
             If Not validator Is Nothing Then
@@ -253,7 +317,7 @@ Partial Public Class Form1
                     If (queryState = 6) Then
                         queryState = 0
                         curDirty = xmlfile
-                        closeXMLFile_BtnClick()
+                        CloseCurrentFile(Nothing, Nothing)
 
                         mainTreeView.Controls.Clear()
                         restorePoint =
@@ -265,7 +329,7 @@ Partial Public Class Form1
                         If restorePoint = System.Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
                             xmlfile = curDirty
-                            loadFileBtnClick()
+                            OpenFile()
                         End If
                         Me.Cursor = Cursors.Default
                         Return
@@ -273,7 +337,7 @@ Partial Public Class Form1
                 End If
             End If
 
-            InitializeBackUpFileInfo()
+            InitializeBackUpFileInfo(fileDialog.FileName)
 
             'reset progress bar
             fileLoadProgressBar.Value = 0
@@ -292,7 +356,7 @@ Partial Public Class Form1
 
             statusStrip1.Items("Filename").ToolTipText = xmlfile
             ' update the status bar to show the total number of node 
-            UpdateTotalNodeCount()
+            ShowNodeCountInfo()
             statusStrip1.Items("EncodingName").Text = enc.BodyName
             statusStrip1.Items("Deleted").Text = String.Empty
 
@@ -306,7 +370,7 @@ Partial Public Class Form1
             'check file state then make a recovery file here
             If fileLoadState = 1 Then
                 fileLoadState = 2
-                LoadRecoveryFile(False)
+                reloadbuffer()
             End If
             fileLoadState = 2
         Catch ex As UnauthorizedAccessException
@@ -319,6 +383,150 @@ Partial Public Class Form1
             Me.Cursor = Cursors.Default
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Purpose:save the loaded document over its own file, with the line ending option applied.
+    ''' </summary>
+    Private Sub Save_Xml_File(ByVal sender As Object, ByVal e As EventArgs)
+        If String.IsNullOrEmpty(xmlfile) OrElse mainTreeView.Controls.Count <= 0 Then
+            Return
+        End If
+        If Not errorGrid.Rows.Count <= 0 AndAlso Not errorGrid.Rows(0).Tag Is Nothing AndAlso
+           validateNodeCount > 0 Then
+            If System.Windows.Forms.MessageBox.Show(
+                    "The validation results list is cleared when the file is saved. OK to proceed?", "",
+                    System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Exclamation) = System.Windows.Forms.DialogResult.No Then
+                Return
+            End If
+            ResetErrorGrid()
+        End If
+        Me.Cursor = Cursors.WaitCursor
+        CancelQueryOrXpath()
+        Try
+            hiddenTreeView.CloseSourceFile()
+            If Not validator Is Nothing Then
+                validator.CloseSourceFile()
+            End If
+            If fileLoadState = 1 Then
+                Save_Loaded_File(xmlfile)
+            Else
+                statusStrip1.Items("LoadingIndicator").BackColor = System.Drawing.Color.Red
+                Save_Entire_File(xmlfile, True)
+                statusStrip1.Items("LoadingIndicator").BackColor = System.Drawing.Color.LimeGreen
+            End If
+            InitializeBackUpFileInfo(xmlfile)
+            DataIsDirty = False
+            statusStrip1.Items("Filesize").Text = String.Format("{0:N0}", fileSize) & " bytes"
+            ShowNodeCountInfo()
+            statusStrip1.Items("Deleted").Text = String.Empty
+        Catch ex As UnauthorizedAccessException
+            ShowMessage(ex.Message, msgCaption, System.Windows.Forms.MessageBoxButtons.OK,
+                        System.Windows.Forms.MessageBoxIcon.Hand)
+        Catch ex As IOException
+            ShowMessage(ex.Message, msgCaption, System.Windows.Forms.MessageBoxButtons.OK,
+                        System.Windows.Forms.MessageBoxIcon.Exclamation)
+        Finally
+            Me.Cursor = Cursors.Default
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Purpose:write the whole document to full_pathname, segment by segment in file order: the
+    ''' buffered segments from the list, the others from their swap files. A segment still only in
+    ''' the source file is first read and written out to a swap file, so that after the save no
+    ''' segment is read from byte offsets of a file that may have been replaced. The output goes
+    ''' to a temp file that then replaces full_pathname; the meta file (.stb) of that path is
+    ''' removed. With showProgress the progress bar follows the segments.
+    ''' </summary>
+    Private Sub Save_Entire_File(ByVal full_pathname As String, ByVal showProgress As Boolean)
+        Dim tempFileName As String = tempFolder + "\taltenex.xml"
+        If System.IO.File.Exists(tempFileName) Then
+            System.IO.File.Delete(tempFileName)
+        End If
+        Dim lastSegment As Integer = If(storage Is Nothing, 0, Math.Min(segmentCount, storage.GetUpperBound(0)))
+        If showProgress Then
+            fileLoadProgressBar.Maximum = lastSegment + 1
+            fileLoadProgressBar.Value = 0
+        End If
+        For segment As Integer = 0 To lastSegment
+            If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
+               (lastSegment = 0 AndAlso bufferedSegments.Count = 1 AndAlso bufferedSegments(0) = 0) Then
+                WriteListBoxToFile(tempFileName, topList, -1)
+                Exit For
+            End If
+            If bufferedSegments.Contains(segment) Then
+                WriteListBoxToFile(tempFileName, topList, segment)
+            Else
+                If String.IsNullOrEmpty(storage(segment, 0)) OrElse Not System.IO.File.Exists(storage(segment, 0)) Then
+                    WriteSourceSegmentToSwapFile(segment)
+                End If
+                combineOneSwapFileIntoTempFile(storage(segment, 0), tempFileName, segment)
+            End If
+            If showProgress Then
+                fileLoadProgressBar.Value = segment + 1
+                Application.DoEvents()
+            End If
+        Next
+        ' An encoding none of the writers handles leaves no output; the file is then left as it is.
+        If Not System.IO.File.Exists(tempFileName) Then
+            Throw New IOException("Unable to save in encoding " & enc.BodyName & ".")
+        End If
+        If System.IO.File.Exists(full_pathname) Then
+            System.IO.File.Delete(full_pathname)
+        End If
+        System.IO.File.Move(tempFileName, full_pathname)
+        If System.IO.File.Exists(full_pathname & ".stb") Then
+            Dim stubInfo As New System.IO.FileInfo(full_pathname & ".stb")
+            stubInfo.IsReadOnly = False
+            System.IO.File.Delete(full_pathname & ".stb")
+        End If
+        fileSize = New System.IO.FileInfo(full_pathname).Length
+    End Sub
+
+    ''' <summary>
+    ''' Reads a segment that is neither buffered nor swapped from the source file, the way
+    ''' FetchData does, and writes its entries to the segment's swap file; column 0 then names that
+    ''' file and column 4 holds its entry count.
+    ''' </summary>
+    Private Sub WriteSourceSegmentToSwapFile(ByVal segment As Integer)
+        Dim segmentList As New ListBox
+        ' FetchData's callers keep a placeholder at the head of the list while a segment loads.
+        segmentList.Items.Add("xx")
+        Dim startByte As Long = Convert.ToInt64(storage(segment, 1))
+        Dim stopByte As Long = If(segment < segmentCount, Convert.ToInt64(storage(segment + 1, 1)), startByte)
+        If segment = 0 AndAlso segment < segmentCount AndAlso enc Is System.Text.Encoding.Unicode Then
+            stopByte += 1
+        End If
+        Dim preNodeCount As Integer = If(segment > 0, Convert.ToInt32(storage(segment, 3)), 0)
+        Using fs As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
+            mainTreeView.LoadBufferFromSource(enc, fs, segmentList, startByte, stopByte, Convert.ToInt32(storage(segment, 2)), preNodeCount)
+        End Using
+        segmentList.Items.RemoveAt(0)
+        Dim swapFile As String = SwapFileName(segment)
+        Using sw As New StreamWriter(swapFile)
+            For Each item As Object In segmentList.Items
+                sw.WriteLine(item.ToString.Replace(ControlChars.Lf, "\N"))
+            Next
+        End Using
+        storage(segment, 4) = CStr(segmentList.Items.Count)
+    End Sub
+
+    ''' <summary>
+    ''' The size kept for the open file is taken from the file just written, and the meta file
+    ''' (.stb) beside it, which describes content that was replaced, is removed so the next open
+    ''' reads the file afresh.
+    ''' </summary>
+    Private Sub InitializeBackUpFileInfo(ByVal savedFile As String)
+        If String.IsNullOrEmpty(savedFile) OrElse Not System.IO.File.Exists(savedFile) Then
+            Return
+        End If
+        fileSize = New System.IO.FileInfo(savedFile).Length
+        If System.IO.File.Exists(savedFile & ".stb") Then
+            Dim stubInfo As New System.IO.FileInfo(savedFile & ".stb")
+            stubInfo.IsReadOnly = False
+            System.IO.File.Delete(savedFile & ".stb")
+        End If
     End Sub
 
     ''' <summary>
@@ -478,7 +686,7 @@ Partial Public Class Form1
             errorTrace = "loadfirstsegment "
             ' LoadFileFragment returns the number of items added; 0 means the first segment could
             ' not be loaded.
-            Dim lastAdded As Integer = LoadFileFragment(segmentLoad, segmentLoad, 1)
+            Dim lastAdded As Integer = FetchData(segmentLoad, segmentLoad, 1)
             ' docElemTreeNode is set only for the duration of this load.
             docElemTreeNode = Nothing
             If lastAdded = 0 Then
@@ -509,10 +717,10 @@ Partial Public Class Form1
             topList.Items.Add("xx")
 
             errorTrace = "reloadbuffer "
-            Dim lastAdded As Integer = LoadFileFragment(segmentLoad, segmentLoad, 1)
+            Dim lastAdded As Integer = FetchData(segmentLoad, segmentLoad, 1)
             If lastAdded = 0 Then
                 Dim curDirty As String = xmlfile
-                closeXMLFile_BtnClick()
+                CloseCurrentFile(Nothing, Nothing)
 
                 mainTreeView.Controls.Clear()
                 Dim restorePoint As System.Windows.Forms.DialogResult =
@@ -524,7 +732,7 @@ Partial Public Class Form1
                 If restorePoint = System.Windows.Forms.DialogResult.Yes Then
                     Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
                     xmlfile = curDirty
-                    loadFileBtnClick()
+                    OpenFile()
                     Me.Cursor = Cursors.Default
                 End If
                 Return
@@ -537,9 +745,9 @@ Partial Public Class Form1
             ' a reload.
             DeletedNodes.Clear()
 
-            loadTree(1, Keys.Home, 0)
+            NavigateList(1, Keys.Home, 0)
 
-            UpdateTotalNodeCount()
+            ShowNodeCountInfo()
         Catch
         End Try
     End Sub
@@ -668,7 +876,7 @@ Partial Public Class Form1
                         If (Not (IsRegistered) AndAlso line.Contains("With TalteNex")) Then
                             alreadyAddedRestoreLine = True
                         End If
-                        If (isStartTag(line) OrElse isSelfClosedTag(line)) Then
+                        If line.Contains("&nodetype=Element&") Then
                             tagCount += 1
                         End If
 
@@ -687,7 +895,7 @@ Partial Public Class Form1
                         writer.Write(line)
                         nodeSize += 1
                     Else
-                        ChangeStorageValue(CLng(nodeSize), -1, currentSegment)
+                        UpdateNodeCount(CLng(nodeSize), -1, currentSegment)
                         curTagCount = Convert.ToInt32(storage(currentSegment, 4)) - 1
                         storage(currentSegment, 4) = curTagCount.ToString()
                     End If
@@ -698,7 +906,7 @@ Partial Public Class Form1
                 ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
                 If Not alreadyAddedRestoreLine AndAlso
                    currentSegment = segmentCount AndAlso Not lastline.Contains(trialComment.Trim()) Then
-                    ChangeStorageValue(CLng(nodeSize), 1, currentSegment)
+                    UpdateNodeCount(CLng(nodeSize), 1, currentSegment)
                     writer.Write(trialComment.Trim())
                     curTagCount = Convert.ToInt32(storage(currentSegment, 4)) + 1
                     storage(currentSegment, 4) = curTagCount.ToString()
@@ -808,17 +1016,20 @@ Partial Public Class Form1
                     If (Not alreadyAddedRestoreLine AndAlso counter < (startload + 10) AndAlso
                         tline.Contains("&v=0&e=true&nodetype=Element")) Then
                         ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
-                        ChangeStorageValue(CLng(counter), 1, curSegment)
+                        UpdateNodeCount(CLng(counter), 1, curSegment)
                         writer.Write(trialComment.Trim())
+                        ' A segment of -1 (a list that is not the buffer) has no storage row to count in.
+                        If curSegment >= 0 Then
                         Dim singleTagCntAlso As Integer = Convert.ToInt32(storage(curSegment, 4))
                         singleTagCntAlso += 1
                         singleTagCount = singleTagCntAlso
                         storage(curSegment, 4) = singleTagCntAlso.ToString()
                         totalNodeCount += 1
+                        End If
                         alreadyAddedRestoreLine = True
                     End If
 
-                    If (isStartTag(tline) OrElse isSelfClosedTag(tline)) Then
+                    If tline.Contains("&nodetype=Element&") Then
                         nodeSize += 1
                     End If
 
@@ -835,7 +1046,7 @@ Partial Public Class Form1
                     'save the line to output file.
                     writer.Write(tline)
                 Else
-                    ChangeStorageValue(CLng(counter), -1, curSegment)
+                    UpdateNodeCount(CLng(counter), -1, curSegment)
                     singleTagCount = Convert.ToInt32(storage(curSegment, 4))
                     singleTagCount -= 1
                     storage(curSegment, 4) = singleTagCount.ToString()

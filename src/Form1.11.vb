@@ -23,7 +23,8 @@ Partial Public Class Form1
     Private jsonDirectory As String
     Private maxNodeTextLength As Integer
     Private nodeCharWidth As Integer
-    Private verticalScrollMax As Integer
+    ' At least 1: OpenFile divides the node count by it.
+    Private verticalScrollMax As Integer = 1
     Private Shared rootName As String
 
     Private Function UpdateNodeFromEditPanel() As Boolean
@@ -60,8 +61,13 @@ Partial Public Class Form1
             ' Panel1.Tag holds the index into topList of the node being edited.
             nodeIndex = DirectCast(Panel1.Tag, Integer)
             nodeType = getnodeType(nodeIndex)
+            ' The row shown for the edited entry is the one whose text the edit rewrites.
+            Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
+            If rowIndex >= 0 Then
+                currentVisibleNode = CType(nodeTree.Controls(rowIndex), TalteNexTreeNode)
+            End If
             nodeString = topList.Items(nodeIndex).ToString()
-            nodeData = getNodeData(nodeIndex)
+            nodeData = getnodeValue(nodeIndex)
             originalData = nodeData
             newText = String.Empty
             oldText = String.Empty
@@ -128,7 +134,7 @@ Partial Public Class Form1
                     nodeData = nodeData.Replace(oldText, newText)
                     ' The stored entry keeps the raw text; only the tree line gets the escaped
                     ' form.
-                    newText = EscapeText(newText, nodeIndex)
+                    newText = ᡆ(nodeIndex, newText)
                     currentVisibleNode.Text = newText
                     If isEditActivated Then
                         DataIsDirty = True
@@ -262,12 +268,12 @@ Partial Public Class Form1
                                 End If
                                 attributeName = editTag.Substring(editTag.IndexOf(":") + 1)
                                 attributeText = editBox.Text
-                                quote = getAttributeQuote(nodeIndex, controlIndex \ 2)
+                                quote = GetEndTag(nodeIndex, controlIndex \ 2)
                                 If quote = String.Empty Then
                                     quote = quoteChr
                                 End If
                                 editValue = attributeText
-                                editValue = EscapeText(editValue, nodeIndex)
+                                editValue = ᡆ(nodeIndex, editValue)
                                 ' General entities are expanded only when there is no DTD subset
                                 ' text. If expansion yields an empty string, the escaped value is
                                 ' kept.
@@ -281,11 +287,11 @@ Partial Public Class Form1
                                 editValue = editValue.Replace(vbCrLf, "")
                                 editValue = editValue.Replace(vbLf, "")
                                 nodeText = currentVisibleNode.Text
-                                oldValue = getAttributeValue(nodeText, attributeName, Convert.ToChar(quote))
+                                oldValue = GetQuoteChar(nodeText, attributeName, Convert.ToChar(quote))
                                 ' The position of the old value is located so that only this
                                 ' attribute's value is swapped. Identical text elsewhere in the
                                 ' node line is left alone.
-                                valuePosition = getAttributeValuePosition(nodeText, attributeName, oldValue, quote)
+                                valuePosition = GetSubstringIndex(nodeText, attributeName, oldValue, quote)
                                 nodeText = nodeText.Remove(valuePosition, oldValue.Length)
                                 nodeText = nodeText.Insert(valuePosition, editValue)
                                 currentVisibleNode.Text = nodeText
@@ -303,18 +309,18 @@ Partial Public Class Form1
                             Case "Text"
                                 elementText = editBox.Text
                                 editValue = elementText
-                                editValue = EscapeText(elementText, nodeIndex)
+                                editValue = ᡆ(nodeIndex, elementText)
                                 editValue = editValue.Replace(vbCrLf, "")
                                 editValue = editValue.Replace(vbLf, "")
-                                getNodeText(nodeIndex)
-                                oldElementText = getNodeText(nodeIndex)
+                                GetParentText(nodeIndex)
+                                oldElementText = GetParentText(nodeIndex)
                                 oldElementText = oldElementText.Replace(vbCrLf, "")
                                 oldElementText = oldElementText.Replace(vbLf, "")
                                 If oldElementText <> String.Empty Then
-                                    oldElementText = EscapeText(oldElementText, nodeIndex)
+                                    oldElementText = ᡆ(nodeIndex, oldElementText)
                                 End If
                                 nodeText = currentVisibleNode.Text
-                                If hasChildElements(nodeIndex) Then
+                                If HasChildNodes(nodeIndex) Then
                                     If oldElementText <> String.Empty Then
                                         nodeText = nodeText.Replace(oldElementText, editValue)
                                     ElseIf editValue <> String.Empty Then
@@ -379,9 +385,9 @@ Partial Public Class Form1
             ' The tree line is cut to maxNodeTextLength characters and sized per character. For
             ' example, 200 characters with a maximum of 120 and a width of 7 give 120 characters
             ' and 840 pixels.
-            currentVisibleNode.Text = newText.Substring(0, If(newText.Length <= maxNodeTextLength, newText.Length, maxNodeTextLength))
-            currentVisibleNode.Width = currentVisibleNode.Text.Length * nodeCharWidth
-            UpdateTreeNode(nodeIndex, currentVisibleNode)
+            currentVisibleNode.Text = newText.Substring(0, If(newText.Length <= charDisplayLen, newText.Length, charDisplayLen))
+            currentVisibleNode.Width = currentVisibleNode.Text.Length * charLen
+            ColorSyntax(nodeIndex, currentVisibleNode)
         Catch xe As XmlException
             ' Exceptions whose message mentions "namespace" are dropped silently, and the method
             ' still returns True.
@@ -474,7 +480,7 @@ Partial Public Class Form1
                 End If
             End If
 
-            Me.AddFileEvents()
+            Me.UpdateMRU()
             errorTrace = String.Empty
             If Not Form1.IsRegistered Then
                 ' The limit is shown in thousands of bytes: a MAXFILESIZE of 5,000,000 shows
@@ -484,6 +490,9 @@ Partial Public Class Form1
                     Return
                 End If
             End If
+            ' The previous document's list, rows, segments and messages are reset before loading.
+            Me.initAll()
+            textBoxCount = 0
             ' The count is reset here because buildOutline fills it.
             totalNodeCount = 0
             Me.statusStrip1.Items("Filename").Text = New FileInfo(xmlfile).Name
@@ -515,13 +524,13 @@ Partial Public Class Form1
                 bufferSize = 20000
             End If
 
-            Dim nodeCount As Long = Me.buildOutline()
+            Dim nodeCount As Long = Me.ProcessLoad()
             ' A zero node count means the error is already shown, and the file is left open.
             If nodeCount = 0 Then
                 'error msg in status, do not close file
                 Me.errorGrid.Rows(0).Cells(0).Value = "            "
                 Me.statusStrip1.Items("Filename").Text = ""
-                AddFileEvents()
+                UpdateMRU()
                 Return
             End If
             ' Validation results are reported only once the whole source has been read.
@@ -530,7 +539,7 @@ Partial Public Class Form1
                 Me.errorGrid.Columns(0).HeaderText = "Messages"
                 If errorGridList.Count = 0 Then
                     If Form1.IsRegistered Then
-                        Me.ValidationCompleteFullOK("Document is valid.")
+                        Me.ShowMessage("Document is valid.")
                     Else
                         MessageBox.Show("Trial version validates only the first " _
                             & "half of the XML file: no validation errors occurred " _
@@ -538,7 +547,7 @@ Partial Public Class Form1
                     End If
 
                 Else
-                    Me.ValidationCompleteHasErrors()
+                    Me.loadStringListToErrorGrid()
                     Dim errText As String = "Select an error then right-click to go to it." _
                         & Environment.NewLine & "Note: reported line number may not correspond to treeview node number(see help file)."
                     If errorGridList.Count > 1000 Then
@@ -562,6 +571,11 @@ Partial Public Class Form1
                 Me.statusStrip1.Items("Schemaname").Text = ""
 
             End If
+            ' Remembered so that the next open can tell a reopen of the same file, and closes this
+            ' file's sources first.
+            Me.jsonDirectory = xmlfile
+            OpenState = TalteNexOpenState.openXml
+            Me.parser = Me.nodeTree
             Me.processingState = 2
             Me.deleteNodeToolStripMenuItem.Enabled = False
             Me.OpenFolderButton.ToolTipText = "Save " & New FileInfo(xmlfile).Name
@@ -570,7 +584,7 @@ Partial Public Class Form1
             Me.nodeTree.Focus()
             Me.nodeTree.SelectedNode = Me.nodeTree.Controls(0)
 
-            Me.TreeView1_Click(Nothing, Nothing)
+            Me.ShowNodeDetail(Nothing, Nothing)
             Me.topTreeNode = Me.nodeTree.TopNode
             If sourceRead AndAlso totalNodeCount > 0 Then
                 ' total nodes for validate on open can only be found when the
@@ -583,12 +597,12 @@ Partial Public Class Form1
                 End If
                 Me.statusStrip1.Items("Deleted").Text = String.Empty
 
-                Me.SetButtonStates(False)
+                Me.SetMenuState(False)
                 Me.deleteNodeToolStripMenuItem.Enabled = True
 
                 ' Paging forward and then back leaves the view on the first page.
-                Me.MoveToPageNext()
-                Me.MoveToPagePrev()
+                Me.NavigateList(1, Keys.Next, CType(Me.nodeTree.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                Me.NavigateList(2, Keys.Prior, CType(Me.nodeTree.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
 
                 If Me.errorGrid.Rows.Count > 0 AndAlso Me.errorGrid.Rows(0).Cells.Count > 0 _
@@ -619,7 +633,7 @@ Partial Public Class Form1
             Me.VScrollBar1.Enabled = True
             Me.VScrollBar1.Value = Me.VScrollBar1.Minimum
         Catch xme As XmlException
-            Me.handleXmlException(xme)
+            Me.LoadErrorInGrid(xme)
             ' The status bar is cleared only if loading never reached state 2.
             If Me.processingState <> 2 Then
                 Me.processingState = 0
@@ -647,13 +661,40 @@ Partial Public Class Form1
                 MessageBox.Show(messageBoxVB)
             Else
                 errorTrace = "fileOpen"
-                Me.ShowErrorMessage(ex.Message)
+                Me.ShowMessage(ex.Message)
             End If
             Exit Try
 
         Finally
             Me.Cursor = Cursors.Default
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Drops what was gathered from the previous document (its XML paths, namespace URIs, search
+    ''' offsets, element index and deleted-node list) so the next load fills them afresh.
+    ''' </summary>
+    Private Sub ReloadXMLDictionaries()
+        PathList.Clear()
+        If NameSpaceURIs IsNot Nothing Then
+            NameSpaceURIs.Clear()
+        End If
+        findAllOffsets.Clear()
+        bufferedElementIndex = New SortedList(Of Long, Long)
+        DeletedNodes = New SortedList(Of Long, Long)
+    End Sub
+
+    ''' <summary>
+    ''' Enables the navigation commands once the tree shows nodes, and disables them otherwise.
+    ''' </summary>
+    Private Sub ED_Menu_Navigation()
+        Dim hasNodes As Boolean = nodeTree.Controls.Count > 0
+        Edit_GoTo.Enabled = hasNodes
+        Edit_GoToNode.Enabled = hasNodes
+        precedingPathtoolStripButton.Enabled = hasNodes
+        nextPathtoolStripButton.Enabled = hasNodes
+        ExpandtoolStripButton.Enabled = hasNodes
+        CollapsetoolStripButton.Enabled = hasNodes
     End Sub
 
     Private Function IsDestroyStubFile() As Boolean

@@ -24,11 +24,20 @@ Partial Public Class Form1
     Private _dialog As ValidateOpen
     Private newNode As TalteNexTreeNode
     Private OpenState As Integer
-    Private approximatelineCount As Integer
+    ' At least 1: InitializeDataGrid divides the node count by it.
+    Private approximatelineCount As Integer = 1
     Private Shared messageCaption As String
 #End Region
 
 #Region "Shared Methods"
+
+    ''' <summary>
+    ''' Whether the main window holds an opened XML file or is in data entry with no file.
+    ''' </summary>
+    Friend Enum TalteNexOpenState
+        dataEntry = 0
+        openXml = 1
+    End Enum
 
     ''' <summary>
     ''' Write error log.
@@ -179,16 +188,16 @@ Environment.NewLine & Environment.NewLine
 
         If Not xe.SourceUri Is Nothing AndAlso xe.SourceUri.ToLower.Contains(".dtd") Then
 
-            XmlInformation(xe.Message & ". Error in " & xe.SourceUri, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            ShowMessage(xe.Message & ". Error in " & xe.SourceUri, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 
         ElseIf xe.LineNumber = 0 Then
             If xe.Message.ToLower.Contains("dtd") Then
-                XmlInformation(xe.Message & " Review the Option for ProhibitDTD.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                ShowMessage(xe.Message & " Review the Option for ProhibitDTD.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             ElseIf xe.Message.ToUpper.Contains("MEMORY") Then
-                XmlInformation(xe.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                ShowMessage(xe.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             ElseIf Not xe.Message.ToUpper.Contains("ILLEGAL") AndAlso Not xe.Message.ToUpper.Contains("UNDECLARED") Then
                 'in these 2 cases, there is a chance all/some nodes were created during the "parsing" so there will be no exception thrown
-                XmlInformation(" The file cannot be edited due to a problem in the file." + Environment.NewLine + xe.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                ShowMessage(" The file cannot be edited due to a problem in the file." + Environment.NewLine + xe.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
 
         ElseIf xe.GetType.Name = "XmlException" OrElse (Not xe.InnerException Is Nothing AndAlso xe.InnerException.GetType.Name = "XmlException") Then
@@ -239,25 +248,25 @@ Environment.NewLine & Environment.NewLine
                     ' Every other path clears the file, schema and grid state.
                     If CreatefileToEdit(lineNumber, linePosition) Then
                         treeview1.Controls.Clear()
-                        If XmlInformation(xmlfile & " Saved. Open now?", messageCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
+                        If ShowMessage(xmlfile & " Saved. Open now?", messageCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = Cursors.WaitCursor
-                            OpenxmlEdit()
+                            OpenFile()
                             Me.Cursor = Cursors.Default
                             Exit Sub
                         End If
                     End If
 
                 Catch ex As ArgumentException
-                    XmlInformation(ex.Message & Environment.NewLine & tempFolder, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    ShowMessage(ex.Message & Environment.NewLine & tempFolder, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
                 Catch ex As IndexOutOfRangeException
-                    XmlInformation(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    ShowMessage(ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
                 Catch ex As FormatException
-                    XmlInformation("Unable to Edit. " & ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    ShowMessage("Unable to Edit. " & ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
                 Catch ex As NullReferenceException
-                    XmlInformation("Unable to Edit. " & ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    ShowMessage("Unable to Edit. " & ex.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
                 End Try
 
@@ -271,17 +280,118 @@ Environment.NewLine & Environment.NewLine
         ' because QuickReset and CallBackStop run around the grid.
         xmlfile = String.Empty
         OpenState = TalteNexOpenState.dataEntry
-        CallBackStop()
+        ClearDisplay()
         errorGrid.Rows.Clear()
         errorGrid.Rows.Add(New String() {comment})
         errorGrid.Columns.Item(0).HeaderText = "Messages (" & System.Convert.ToString(errorGrid.Rows.Count) & ")"
         errorGrid.Rows.Add(New String() {""})
-        QuickReset(True)
+        InitializeDataGrid(True)
         xsdfile = ""
         schemaSet = Nothing
         statusStrip1.Items("Schemaname").Text = ""
 
     End Sub
+
+    ''' <summary>
+    ''' Shows the source lines from the first to the last reported error line in the text editor.
+    ''' When the user keeps an edit, the file is rewritten with those lines replaced, in its own
+    ''' encoding and line breaks, and True is returned. Lines are 1-based, as XmlException gives them.
+    ''' </summary>
+    Private Function CreatefileToEdit(ByVal lineNumber() As Long, ByVal linePosition() As Long) As Boolean
+
+        If String.IsNullOrEmpty(xmlfile) OrElse Not File.Exists(xmlfile) OrElse lineNumber(0) < 1 Then Return False
+        Dim firstLine As Long = lineNumber(0)
+        Dim lastLine As Long = If(lineNumber(1) > firstLine, lineNumber(1), firstLine)
+        Dim position As Long = If(linePosition(0) > 0, linePosition(0), linePosition(1))
+
+        ' The file keeps its encoding: a byte order mark decides for Unicode files, otherwise the
+        ' encoding the document declared, and UTF-8 without a mark when it declared none.
+        Dim fileEncoding As Encoding = New UTF8Encoding(False)
+        Dim head(3) As Byte
+        Dim headCount As Integer
+        Using fs As New FileStream(xmlfile, FileMode.Open, FileAccess.Read, FileShare.Read)
+            headCount = fs.Read(head, 0, head.Length)
+        End Using
+        If headCount >= 3 AndAlso head(0) = &HEF AndAlso head(1) = &HBB AndAlso head(2) = &HBF Then
+            fileEncoding = New UTF8Encoding(True)
+        ElseIf headCount >= 2 AndAlso head(0) = &HFF AndAlso head(1) = &HFE Then
+            fileEncoding = New UnicodeEncoding(False, True)
+        ElseIf headCount >= 2 AndAlso head(0) = &HFE AndAlso head(1) = &HFF Then
+            fileEncoding = New UnicodeEncoding(True, True)
+        ElseIf enc IsNot Nothing AndAlso enc.BodyName <> "utf-8" Then
+            fileEncoding = enc
+        End If
+
+        ' First pass: the lines to fix, and the line break the file uses.
+        Dim newLine As String = vbLf
+        Dim errorLines As New StringBuilder
+        Using sr As New StreamReader(xmlfile, fileEncoding, True)
+            Dim probe(4095) As Char
+            Dim probeCount As Integer = sr.Read(probe, 0, probe.Length)
+            If New String(probe, 0, probeCount).Contains(vbCrLf) Then newLine = vbCrLf
+        End Using
+        Using sr As New StreamReader(xmlfile, fileEncoding, True)
+            Dim lineNo As Long = 0
+            Dim line As String = sr.ReadLine()
+            While line IsNot Nothing
+                lineNo += 1
+                If lineNo >= firstLine Then
+                    If lineNo > firstLine Then errorLines.Append(vbLf)
+                    errorLines.Append(line)
+                End If
+                If lineNo >= lastLine Then Exit While
+                line = sr.ReadLine()
+            End While
+            If lineNo < firstLine Then Return False
+        End Using
+
+        Dim original As String = errorLines.ToString
+        Dim editor As New FormText(0)
+        editor.Text = "Line " & firstLine.ToString & If(position > 0, ", position " & position.ToString, "") & ": fix the error, then Save"
+        Dim editBox As RichTextBox = CType(editor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox)
+        editBox.Text = original
+        If position > 0 AndAlso firstLine = lastLine AndAlso position <= original.Length Then
+            editBox.SelectionStart = CInt(position) - 1
+        End If
+        Dim answer As DialogResult = editor.ShowDialog()
+        Dim fixedText As String = editBox.Text
+        editor.Dispose()
+        If answer <> Windows.Forms.DialogResult.Yes OrElse fixedText = original Then Return False
+
+        ' Second pass: copy the file to a temp file with the edited lines in place, then replace it.
+        Dim tempFile As String = Path.Combine(tempFolder, New FileInfo(xmlfile).Name & ".edit")
+        Using sr As New StreamReader(xmlfile, fileEncoding, True)
+            Using sw As New StreamWriter(tempFile, False, fileEncoding)
+                Dim lineNo As Long = 0
+                Dim line As String = sr.ReadLine()
+                Dim first As Boolean = True
+                While line IsNot Nothing
+                    lineNo += 1
+                    If lineNo < firstLine OrElse lineNo > lastLine Then
+                        If Not first Then sw.Write(newLine)
+                        sw.Write(line)
+                        first = False
+                    ElseIf lineNo = firstLine Then
+                        If Not first Then sw.Write(newLine)
+                        sw.Write(fixedText.Replace(vbCrLf, vbLf).Replace(vbLf, newLine))
+                        first = False
+                    End If
+                    line = sr.ReadLine()
+                End While
+                sw.Write(newLine)
+            End Using
+        End Using
+        File.Copy(tempFile, xmlfile, True)
+        File.Delete(tempFile)
+        ' The meta file describes the old content, so it is dropped and rebuilt on the next open.
+        If File.Exists(xmlfile & ".stb") Then
+            Dim stubInfo As New FileInfo(xmlfile & ".stb")
+            stubInfo.IsReadOnly = False
+            File.Delete(xmlfile & ".stb")
+        End If
+        Return True
+
+    End Function
 
 #End Region
 
@@ -326,7 +436,7 @@ Environment.NewLine & Environment.NewLine
     Private Function GetEndTag(ByVal key As Integer, ByVal position As Integer) As String
 
         Dim quote As String = String.Empty
-        Dim value As String = GetFullText(key)
+        Dim value As String = getnodeValue(key)
         Dim chars() As Char = value.ToCharArray
         Dim charCount As Integer = chars.Length
         Dim eqCount As Integer = 0
@@ -673,7 +783,7 @@ Environment.NewLine & Environment.NewLine
 
         If tmpVal.IndexOf(" ") >= 0 AndAlso tmpVal.IndexOf(" ") < tmpVal.IndexOf("<") Then
 
-            Dim diff As Integer = GetNodeTextLength(key)
+            Dim diff As Integer = getNodeCount(key)
             rtnVal = tmpVal.Substring(tmpVal.IndexOf(" "))
             rtnVal = rtnVal.Substring(0, rtnVal.IndexOf("<"))
             If count > diff Then
@@ -795,19 +905,21 @@ Environment.NewLine & Environment.NewLine
                 Dim text As String = String.Empty
 
                 If getnodeType(key) = "XmlDeclaration" Then
-                    text = GetFullText(key)
+                    text = getnodeValue(key)
                 Else
-                    text = GetElementTextNode(GetFullText(key), key)
-                    If text = String.Empty Then text = GetFullText(key)
+                    text = ShortenXml(getnodeValue(key), key)
+                    If text = String.Empty Then text = getnodeValue(key)
                     text = ExpandGeneralEntities(text).Replace(Chr(13) & Chr(10), " ")
                 End If
 
+                Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(key)
+                If rowIndex >= 0 Then newNode = CType(treeview1.Controls(rowIndex), TalteNexTreeNode)
                 newNode.Text = text
-                UpdateTextTag(key, newNode)
+                ColorSyntax(key, newNode)
                 DataIsDirty = True
                 memoEdit.Enabled = False
 
-                mnuSave_Click(Nothing, Nothing)
+                Save_Xml_File(Nothing, Nothing)
 
             End If
 
@@ -831,6 +943,21 @@ Environment.NewLine & Environment.NewLine
 
     End Sub
 
+    ''' <summary>
+    ''' Gives the 1-based number, counted over the whole file, of the selected node: the nodes of
+    ''' the segments before the buffer plus its place in the buffer. With nothing selected it is 1.
+    ''' </summary>
+    Private Function DEChildCounter() As Long
+        Dim position As Long = 1
+        If bufferedSegments IsNot Nothing AndAlso bufferedSegments.Count > 0 Then
+            position += CumNodeCount(bufferedSegments(0))
+        End If
+        If treeview1 IsNot Nothing AndAlso treeview1.SelectedNode IsNot Nothing Then
+            position += Math.Max(0, CType(treeview1.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        End If
+        Return position
+    End Function
+
     Private Sub ShowNodeCountInfo()
 
         ' The local shadows the shared DEChildCount, so the shared field is left unchanged here.
@@ -850,7 +977,7 @@ Environment.NewLine & Environment.NewLine
         Try
             SwWriter = New StreamWriter(source)
         Catch ex As IOException
-            XmlInformation("Unable to write a critical swap file: " & source & ". Application is shutting down.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Unable to write a critical swap file: " & source & ". Application is shutting down.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             validateNavigator.CloseSourceFile()
             If _dialog IsNot Nothing Then _dialog.CloseSourceFile()
             DeleteSwapFiles()

@@ -14,7 +14,7 @@ Partial Public Class Form1
     Private _endNode As RichTextBox
     Private eo As Boolean
     Private fl As Boolean
-    Private addNodes As ListBox
+    Private addNodes As New ListBox
     Private bufferedElementIndex As SortedList(Of Long, Long)
     Private databandSize As Integer
 
@@ -385,7 +385,7 @@ Partial Public Class Form1
                         Form1.errorTrace = "navigate1 "
                         dataCount = FetchData(currentSegment, 0, 1)
                         If dataCount = 0 Then
-                            ShowErrorMsg("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
+                            ShowMessage("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
                             haltNav = True
                             Me.Cursor = Cursors.Default
                             GoTo exit_sub
@@ -409,9 +409,9 @@ Partial Public Class Form1
                     topNodePos = 0
                     If collapsedKey > -1 Then
                         startNodeKey = CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey
-                        topNodePos = GetNodePosByLinkedXmlKey(startNodeKey)
+                        topNodePos = GetTreeViewIndexForLinkedNode(startNodeKey)
                     Else
-                        topNodePos = GetNodePosByLinkedXmlKey(startNodeKey)
+                        topNodePos = GetTreeViewIndexForLinkedNode(startNodeKey)
                     End If
                     If topNodePos >= 0 Then
                         cv.SelectedNode = CType(cv.Controls(topNodePos), RichTextBox)
@@ -461,7 +461,7 @@ Partial Public Class Form1
                                     If ep Then
                                         ShowMessage("Unable to collapse.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                                     End If
-                                    clearCollapsedAttribs(collapsedKey, True)
+                                    SetExpandedState(collapsedKey, True)
                                     ep = False
                                     collapsedKey = -1
                                     eo = False
@@ -512,7 +512,7 @@ Partial Public Class Form1
                     End If
 
                     'FindNextNonEmptyElement( to handle containers with no data (already fully displayed)
-                    While FindNextNonEmptyElement(currentSegment)
+                    While NodeSegmentTest(currentSegment)
                         currentSegment += 1
                     End While
 
@@ -528,7 +528,7 @@ Partial Public Class Form1
                         Form1.errorTrace = "navigate2 "
                         dataCount = FetchData(readSegment, currentSegment, 1)
                         If dataCount = 0 Then
-                            ShowErrorMsg("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
+                            ShowMessage("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
                             haltNav = True
                             Me.Cursor = Cursors.Default
                             GoTo exit_sub
@@ -542,7 +542,7 @@ Partial Public Class Form1
 
                             If Not eo AndAlso collapsedKey <> -1 Then
                                 'not collapsed and not collapsing
-                                clearCollapsedAttribs(collapsedKey, True)
+                                SetExpandedState(collapsedKey, True)
                                 ClearCollapsedFlag(collapsedKey)
                                 currentSegment = readSegment
                                 If ep Then
@@ -619,7 +619,7 @@ Partial Public Class Form1
                         dataCount = FetchData(currentSegment, segmentCount, 1)
                         If dataCount > 0 Then topList.Items.RemoveAt(0)
                         If dataCount = 0 Then
-                            ShowErrorMsg("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
+                            ShowMessage("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
                             haltNav = True
                             Me.Cursor = Cursors.Default
                             GoTo exit_sub
@@ -649,9 +649,9 @@ Partial Public Class Form1
                         Dim scrollBarMidPos As Integer = 0
                         If collapsedKey > -1 Then
                             'diff taking into account the collapsed node
-                            scrollBarMidPos = Me.GetNodePosByLinkedXmlKey(collapsedKey)
+                            scrollBarMidPos = Me.GetTreeViewIndexForLinkedNode(collapsedKey)
                         Else
-                            scrollBarMidPos = Me.GetNodePosByLinkedXmlKey(startNodeKey)
+                            scrollBarMidPos = Me.GetTreeViewIndexForLinkedNode(startNodeKey)
                         End If
                         If scrollBarMidPos >= 0 Then
                             cv.SelectedNode = CType(cv.Controls(scrollBarMidPos), RichTextBox)
@@ -724,7 +724,7 @@ Partial Public Class Form1
                     End If
 
                     'FindNextNonEmptyElement( to handle containers with no data (already fully displayed)
-                    While FindNextNonEmptyElement(currentSegment)
+                    While NodeSegmentTest(currentSegment)
                         currentSegment -= 1
                     End While
 
@@ -750,7 +750,7 @@ Partial Public Class Form1
                     topList.Items.AddRange(localTopList)
 
                     If dataCount = 0 Then
-                        ShowErrorMsg("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
+                        ShowMessage("Segment loading error." & If(DataIsDirty, " Save and reload the file, then try again.", ""))
                         haltNav = True
                         Me.Cursor = Cursors.Default
                         GoTo exit_sub
@@ -835,7 +835,7 @@ Partial Public Class Form1
                 cv.SelectedNode = cv.TopNode
             End If
 
-            vScrollOffset = GetNodeCount() + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            vScrollOffset = CInt(CumNodeCount(bufferedSegments(0))) + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             ' The value is clamped because setting a scroll bar Value above Maximum throws
             ' ArgumentOutOfRangeException.
             If vScrollOffset > vScroll.Maximum Then vScrollOffset = vScroll.Maximum
@@ -855,6 +855,201 @@ exit_sub:
     End Sub
 
 #Region " SegmentManager "
+
+    ''' <summary>
+    ''' Lays out tree rows for the entries of topList from startKey down, after the rowCount rows
+    ''' already shown, until the view is full or the list ends. A collapsed element's descendants and
+    ''' its end tag are passed over. The next entry to show is left in addNodes and the last row
+    ''' shown in _endNode; reaching the end of the last segment sets scrollToEOF. Returns the number
+    ''' of rows shown. direction is the navigation direction of the caller (-1 when none).
+    ''' </summary>
+    Private Function LoadTree(ByVal startKey As Integer, ByVal rowCount As Integer, ByVal direction As Integer) As Integer
+        Dim key As Integer = Math.Max(0, startKey)
+        Dim row As RichTextBox = Nothing
+        If rowCount = 0 Then
+            ' Expand buttons sit after the rows in cv.Controls; they go first so the rows keep
+            ' their positions.
+            RemoveIcons()
+        End If
+        While key < topList.Items.Count AndAlso rowCount < cv.VisibleCount
+            Dim nodeType As String = getnodeType(key)
+            If nodeType <> String.Empty AndAlso (nodeType <> "EndElement" OrElse ExpandedState(key)) Then
+                textBoxCount = rowCount
+                row = DisplayNode(key)
+                If row IsNot Nothing Then
+                    If key = queryKey Then
+                        eq = row
+                    End If
+                    rowCount += 1
+                End If
+            End If
+            key = getNextNodeIndex(getNodeCount(key), key)
+        End While
+        textBoxCount = rowCount
+        If row IsNot Nothing Then
+            _endNode = row
+        End If
+        addNodes.Items.Clear()
+        If key < topList.Items.Count Then
+            addNodes.Items.Add(key)
+        ElseIf bufferedSegments.Count > 0 AndAlso bufferedSegments(bufferedSegments.Count - 1) = segmentCount Then
+            scrollToEOF = True
+        End If
+        Return rowCount
+    End Function
+
+    ''' <summary>
+    ''' Lays out the view so that startKey is on the bottom row, with the shown entries before it
+    ''' above. When fewer than a screenful come before it and the list starts at the top of the file,
+    ''' scrollToTop is set and the view is filled downward from the first entry. Returns the number
+    ''' of rows up to startKey, which the caller compares with the visible count to decide whether
+    ''' to read the previous segment.
+    ''' </summary>
+    Private Function LoadTreeReverse(ByVal startKey As Integer, ByVal rowCount As Integer, ByVal direction As Integer) As Integer
+        Dim lastKey As Integer = Math.Min(startKey, topList.Items.Count - 1)
+        Dim shown As New List(Of Integer)
+        Dim key As Integer = 0
+        While key <= lastKey
+            Dim nodeType As String = getnodeType(key)
+            If nodeType <> String.Empty AndAlso (nodeType <> "EndElement" OrElse ExpandedState(key)) Then
+                shown.Add(key)
+            End If
+            key = getNextNodeIndex(getNodeCount(key), key)
+        End While
+        Dim visible As Integer = cv.VisibleCount
+        If shown.Count <= visible AndAlso bufferedSegments.Count > 0 AndAlso bufferedSegments(0) = 0 Then
+            scrollToTop = True
+        End If
+        If shown.Count = 0 Then
+            Return rowCount
+        End If
+        Dim laidOut As Integer = LoadTree(shown(Math.Max(0, shown.Count - visible)), 0, direction)
+        If scrollToTop Then
+            Return laidOut
+        End If
+        Return rowCount + Math.Min(shown.Count, visible)
+    End Function
+
+    ''' <summary>
+    ''' Finishes a layout: rows past the ones shown are blanked and unlinked (key -1), the view is
+    ''' moved down by offset rows when offset is above 0, and the expand buttons are redrawn.
+    ''' </summary>
+    Private Sub NavigateTree(ByVal offset As Integer)
+        If offset > 0 AndAlso offset < textBoxCount AndAlso offset < cv.Controls.Count Then
+            Dim firstKey As Integer = CType(cv.Controls(offset), TalteNexTreeNode).linkedXmlKey
+            If firstKey >= 0 Then
+                LoadTree(firstKey, 0, 1)
+            End If
+        End If
+        Dim row As Integer = 0
+        For i As Integer = 0 To cv.Controls.Count - 1
+            If TypeOf cv.Controls(i) Is TalteNexTreeNode Then
+                If row >= textBoxCount Then
+                    CType(cv.Controls(i), TalteNexTreeNode).linkedXmlKey = -1
+                    cv.Controls(i).Text = ""
+                    cv.Controls(i).BackColor = Color.White
+                End If
+                row += 1
+            End If
+        Next
+        AddExpandButtons()
+    End Sub
+
+    ''' <summary>
+    ''' Gives the next entry to visit after key (whose level is given): the following entry, or for
+    ''' a collapsed element the entry after its end tag, so its descendants are not shown. Blank
+    ''' entries (level -1) are passed over while looking for the end.
+    ''' </summary>
+    Private Function getNextNodeIndex(ByVal level As Integer, ByVal key As Integer) As Integer
+        Dim nextIndex As Integer = key + 1
+        If level >= 0 AndAlso getnodeType(key) = "Element" AndAlso Not ExpandedState(key) Then
+            While nextIndex < topList.Items.Count
+                Dim nextLevel As Integer = getNodeCount(nextIndex)
+                If nextLevel <> -1 AndAlso nextLevel <= level Then
+                    If nextLevel = level AndAlso getnodeType(nextIndex) = "EndElement" Then
+                        nextIndex += 1
+                    End If
+                    Exit While
+                End If
+                nextIndex += 1
+            End While
+        End If
+        Return nextIndex
+    End Function
+
+    ''' <summary>
+    ''' Position in cv.Controls of the row one line below the top row, or of the top row when it is
+    ''' the only one shown.
+    ''' </summary>
+    Private Function GetNextVisibleNodePos() As Integer
+        Dim firstRow As Integer = -1
+        For i As Integer = 0 To cv.Controls.Count - 1
+            If TypeOf cv.Controls(i) Is TalteNexTreeNode AndAlso cv.Controls(i).Text <> String.Empty Then
+                If firstRow >= 0 Then
+                    Return i
+                End If
+                firstRow = i
+            End If
+        Next
+        Return Math.Max(0, firstRow)
+    End Function
+
+    ''' <summary>
+    ''' Number of list entries after key, taken before a segment is appended, so the entries that
+    ''' came before the new segment can be told from those it brought.
+    ''' </summary>
+    Private Function GetListShift(ByVal key As Integer) As Integer
+        If key < 0 Then
+            Return 0
+        End If
+        Return Math.Max(0, topList.Items.Count - (key + 1))
+    End Function
+
+    ''' <summary>
+    ''' Checks that the collapsed element (collapsedKey) still runs on into the segment that starts
+    ''' at list index segmentStart, so its hidden descendants may continue there. listShift entries
+    ''' lay between the element and that segment; if one of them already closes the element, or the
+    ''' new segment leaves its level without its end tag, there is nothing to collapse and False is
+    ''' returned. When keepState is False the element is marked collapsed.
+    ''' </summary>
+    Private Function CollapseElement(ByVal segmentStart As Integer, ByVal listShift As Integer, ByVal keepState As Boolean, ByVal readSegment As Integer) As Boolean
+        If collapsedKey < 0 OrElse collapsedKey >= topList.Items.Count OrElse getnodeType(collapsedKey) <> "Element" Then
+            Return False
+        End If
+        Dim level As Integer = getNodeCount(collapsedKey)
+        Dim lastBefore As Integer = Math.Min(collapsedKey + listShift, topList.Items.Count - 1)
+        For i As Integer = collapsedKey + 1 To lastBefore
+            Dim entryLevel As Integer = getNodeCount(i)
+            If entryLevel <> -1 AndAlso entryLevel <= level Then
+                Return False
+            End If
+        Next
+        For i As Integer = Math.Max(segmentStart, lastBefore + 1) To topList.Items.Count - 1
+            Dim entryLevel As Integer = getNodeCount(i)
+            If entryLevel <> -1 AndAlso entryLevel <= level Then
+                If entryLevel < level OrElse getnodeType(i) <> "EndElement" Then
+                    Return False
+                End If
+                Exit For
+            End If
+        Next
+        If Not keepState Then
+            SetExpandedState(collapsedKey, False)
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Index of the last entry of topList that carries node fields, or -1 when there is none.
+    ''' </summary>
+    Private Function ProgressIndex() As Integer
+        Dim i As Integer = topList.Items.Count - 1
+        While i >= 0 AndAlso Not topList.Items(i).ToString.Contains("&v=")
+            i -= 1
+        End While
+        Return i
+    End Function
+
 
 
     ''' <summary>
@@ -1114,7 +1309,7 @@ exit_sub:
 
     Private Function GetCollapsedParentBufferIndex(ByVal sName As String, ByVal nIndex As Integer) As Integer
         'get collapsedParentNodeKey if not already buffered
-        Return FindParentBufferIndex(sName, nIndex)
+        Return FindEndTagSegment(sName, GetSegment(nIndex))
 
     End Function
 
