@@ -20,7 +20,16 @@ Partial Public Class Form1
     Private hiddenTreeView As TreeViewEx
     Private validator As ValidateOpen
     Private listBox1 As System.Windows.Forms.ListBox
-    Private fileLoadState As Integer
+    ' One load state with processingState (Form1.11): 0 none, 1 new document in the list only,
+    ' 2 file read from disk.
+    Private Property fileLoadState As Integer
+        Get
+            Return processingState
+        End Get
+        Set(ByVal value As Integer)
+            processingState = value
+        End Set
+    End Property
     Private DeletedNodes As SortedList(Of Long, Long)
 
 
@@ -133,9 +142,10 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Puts the entries of the selected node into listBox1: an element with all its descendants and
-    ''' its end tag, any other node alone. When the element's end tag is not in the buffered
-    ''' segments the list is left empty, as the node is too large to fragment.
+    ''' Puts the markup of the selected node, through the line that closes it, into listBox1 as one
+    ''' item (Form1.21's CreateFragmentFile builds it, reading on into the next segment when
+    ''' needed). When the closing line cannot be found the list is left empty, as the node is too
+    ''' large to fragment.
     ''' </summary>
     Private Sub FragmentSelectedNode(ByVal sender As Object, ByVal e As EventArgs)
         If listBox1 Is Nothing Then
@@ -145,33 +155,10 @@ Partial Public Class Form1
         If mainTreeView.SelectedNode Is Nothing Then
             Return
         End If
-        Dim key As Integer = CType(mainTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        Dim nodeType As String = getnodeType(key)
-        If nodeType = String.Empty OrElse nodeType = "EndElement" Then
-            Return
+        Dim fragment As String = CreateFragmentFile(CType(mainTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If Not String.IsNullOrEmpty(fragment) Then
+            listBox1.Items.Add(fragment)
         End If
-        listBox1.Items.Add(topList.Items(key))
-        Dim markup As String = getnodeValue(key).TrimEnd()
-        ' A self-closing element or one whose end tag is in its own entry is complete.
-        If nodeType <> "Element" OrElse markup.EndsWith("/>") OrElse markup.Contains("</") Then
-            Return
-        End If
-        Dim level As Integer = getNodeCount(key)
-        For i As Integer = key + 1 To topList.Items.Count - 1
-            Dim entryLevel As Integer = getNodeCount(i)
-            ' Blank entries are rows of deleted nodes.
-            If entryLevel = -1 Then
-                Continue For
-            End If
-            listBox1.Items.Add(topList.Items(i))
-            If entryLevel <= level Then
-                If entryLevel = level AndAlso getnodeType(i) = "EndElement" Then
-                    Return
-                End If
-                Exit For
-            End If
-        Next
-        listBox1.Items.Clear()
     End Sub
 
     Private Sub CreateFragmentFile(ByVal fragmentFileName As String)

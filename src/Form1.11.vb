@@ -11,7 +11,12 @@ Partial Public Class Form1
     Private OpenFolderButton As ToolStripButton
     Private nodeTree As TreeViewEx
     Private deleteNodeToolStripMenuItem As ToolStripMenuItem
-    Private isEditActivated As Boolean
+    ' The node panel's edit flag (containsEditedData, Form1.23) tells whether its text was changed.
+    Private ReadOnly Property isEditActivated As Boolean
+        Get
+            Return containsEditedData
+        End Get
+    End Property
     Private scrollValue As Integer
     Private reader As XmlTextReader
     Private parser As TreeViewEx
