@@ -427,6 +427,11 @@ Partial Public Class Form1
     ''' removed. With showProgress the progress bar follows the segments.
     ''' </summary>
     Private Sub Save_Entire_File(ByVal full_pathname As String, ByVal showProgress As Boolean)
+        ' While the source is still being read the segment table is not complete, and the file
+        ' would be cut short.
+        If Not sourceRead Then
+            Throw New IOException("The file is still being read. Save it once reading has finished.")
+        End If
         Dim tempFileName As String = tempFolder + "\taltenex.xml"
         If System.IO.File.Exists(tempFileName) Then
             System.IO.File.Delete(tempFileName)
@@ -891,7 +896,7 @@ Partial Public Class Form1
                 ' segment.
                 storage(currentSegment, 2) = tagCount.ToString()
                 ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
-                If Not alreadyAddedRestoreLine AndAlso
+                If Not IsRegistered AndAlso Not alreadyAddedRestoreLine AndAlso
                    currentSegment = segmentCount AndAlso Not lastline.Contains(trialComment.Trim()) Then
                     UpdateNodeCount(CLng(nodeSize), 1, currentSegment)
                     writer.Write(trialComment.Trim())
@@ -1000,7 +1005,7 @@ Partial Public Class Form1
                     ' Within the first ten lines of the range, the first line marked
                     ' "&v=0&e=true&nodetype=Element" gets the trial comment written before it,
                     ' once per call.
-                    If (Not alreadyAddedRestoreLine AndAlso counter < (startload + 10) AndAlso
+                    If (Not IsRegistered AndAlso Not alreadyAddedRestoreLine AndAlso counter < (startload + 10) AndAlso
                         tline.Contains("&v=0&e=true&nodetype=Element")) Then
                         ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
                         UpdateNodeCount(CLng(counter), 1, curSegment)

@@ -34,7 +34,7 @@ Partial Public Class Form1
 
     Private Function UpdateNodeFromEditPanel() As Boolean
         ' The well-formed status no longer holds once an edit is applied, so it is cleared.
-        If errorGrid.Rows.Count >= 0 AndAlso errorGrid.Rows(0).Cells(0).Value.ToString() = "XML is well-formed" Then
+        If errorGrid.Rows.Count > 0 AndAlso Convert.ToString(errorGrid.Rows(0).Cells(0).Value) = "XML is well-formed" Then
             errorGrid.Rows(0).Cells(0).Value = ""
         End If
         SaveToolStripMenuItem.Enabled = True

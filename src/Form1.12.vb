@@ -67,7 +67,7 @@ Partial Public Class Form1
         content.Append("depth 1 nodes= " & DEChildCount.ToString & Environment.NewLine)
         content.Append("dtdsubset=" & If(String.IsNullOrEmpty(dtdSubset), "N", "Y") & Environment.NewLine)
         ' This requires storage to be allocated with at least one row and five columns.
-        content.Append("storage= " & storage(0, 4) & Environment.NewLine)
+        content.Append("storage= " & If(storage Is Nothing, "", storage(0, 4)) & Environment.NewLine)
         content.Append("current segment= " & currentSegment.ToString & Environment.NewLine)
         content.Append("segments= " & segmentCount.ToString & Environment.NewLine)
         content.Append("Scroll Value= " & VScrollBar1.Value.ToString & Environment.NewLine)

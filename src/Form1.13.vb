@@ -860,8 +860,8 @@ exit_sub:
     ''' Lays out tree rows for the entries of topList from startKey down, after the rowCount rows
     ''' already shown, until the view is full or the list ends. A collapsed element's descendants and
     ''' its end tag are passed over. The next entry to show is left in addNodes and the last row
-    ''' shown in _endNode; reaching the end of the last segment sets scrollToEOF. Returns the number
-    ''' of rows shown. direction is the navigation direction of the caller (-1 when none).
+    ''' shown in _endNode. Returns the number of rows shown. direction is the navigation direction
+    ''' of the caller (-1 when none).
     ''' </summary>
     Private Function LoadTree(ByVal startKey As Integer, ByVal rowCount As Integer, ByVal direction As Integer) As Integer
         Dim key As Integer = Math.Max(0, startKey)
@@ -892,18 +892,16 @@ exit_sub:
         addNodes.Items.Clear()
         If key < topList.Items.Count Then
             addNodes.Items.Add(key)
-        ElseIf bufferedSegments.Count > 0 AndAlso bufferedSegments(bufferedSegments.Count - 1) = segmentCount Then
-            scrollToEOF = True
         End If
         Return rowCount
     End Function
 
     ''' <summary>
     ''' Lays out the view so that startKey is on the bottom row, with the shown entries before it
-    ''' above. When fewer than a screenful come before it and the list starts at the top of the file,
-    ''' scrollToTop is set and the view is filled downward from the first entry. Returns the number
-    ''' of rows up to startKey, which the caller compares with the visible count to decide whether
-    ''' to read the previous segment.
+    ''' above. When fewer than a screenful come before it, the view is filled downward from the first
+    ''' entry. Returns the number of rows up to startKey, which the caller compares with the visible
+    ''' count to decide whether to read the previous segment; at the top of the file, where there is
+    ''' none, the number of rows laid out.
     ''' </summary>
     Private Function LoadTreeReverse(ByVal startKey As Integer, ByVal rowCount As Integer, ByVal direction As Integer) As Integer
         Dim lastKey As Integer = Math.Min(startKey, topList.Items.Count - 1)
@@ -917,14 +915,12 @@ exit_sub:
             key = getNextNodeIndex(getNodeCount(key), key)
         End While
         Dim visible As Integer = cv.VisibleCount
-        If shown.Count <= visible AndAlso bufferedSegments.Count > 0 AndAlso bufferedSegments(0) = 0 Then
-            scrollToTop = True
-        End If
+        Dim atFileTop As Boolean = bufferedSegments.Count > 0 AndAlso bufferedSegments(0) = 0
         If shown.Count = 0 Then
             Return rowCount
         End If
         Dim laidOut As Integer = LoadTree(shown(Math.Max(0, shown.Count - visible)), 0, direction)
-        If scrollToTop Then
+        If atFileTop Then
             Return laidOut
         End If
         Return rowCount + Math.Min(shown.Count, visible)
