@@ -304,7 +304,7 @@ Partial Public Class Form1
                     If (queryState = 6) Then
                         queryState = 0
                         curDirty = xmlfile
-                        CloseCurrentFile(Nothing, Nothing)
+                        FileClose_Click(Nothing, Nothing)
 
                         mainTreeView.Controls.Clear()
                         restorePoint =
@@ -712,7 +712,7 @@ Partial Public Class Form1
             Dim lastAdded As Integer = FetchData(segmentLoad, segmentLoad, 1)
             If lastAdded = 0 Then
                 Dim curDirty As String = xmlfile
-                CloseCurrentFile(Nothing, Nothing)
+                FileClose_Click(Nothing, Nothing)
 
                 mainTreeView.Controls.Clear()
                 Dim restorePoint As System.Windows.Forms.DialogResult =

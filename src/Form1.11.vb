@@ -383,7 +383,7 @@ Partial Public Class Form1
                     ' "&v=". If the tail is missing, Substring(-1) throws
                     ' ArgumentOutOfRangeException, which is caught below and returns True.
                     topList.Items(nodeIndex) = nodeData & nodeString.Substring(nodeString.IndexOf("&v="))
-                    reader.Close()
+                    If reader IsNot Nothing Then reader.Close()
             End Select
 
             newText = currentVisibleNode.Text
