@@ -193,7 +193,7 @@ Partial Public Class Form1
     ''' </summary>
     ''' <remarks>
     ''' </remarks>
-    Private Sub SaveXMLFile(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub FileSaveAs_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' Saving does nothing while a managed or unmanaged debugger is attached.
         If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
             Return
@@ -420,13 +420,14 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Purpose:write the whole document to full_pathname, segment by segment in file order: the
-    ''' buffered segments from the list, the others from their swap files. A segment still only in
-    ''' the source file is first read and written out to a swap file, so that after the save no
-    ''' segment is read from byte offsets of a file that may have been replaced. The output goes
-    ''' to a temp file that then replaces full_pathname; the meta file (.stb) of that path is
-    ''' removed. With showProgress the progress bar follows the segments.
+    ''' buffered segments from the list, swapped ones from their swap files, and the rest read
+    ''' again from the source file. The output goes to a temp file that then replaces
+    ''' full_pathname, and the meta file (.stb) of that path is removed. Writing drops the blank
+    ''' rows of deleted nodes and recounts the segments, so the segment table no longer matches the
+    ''' written file: with reloadAfter the written file is opened again (from its top) at once;
+    ''' otherwise the caller must reopen it.
     ''' </summary>
-    Private Sub Save_Entire_File(ByVal full_pathname As String, ByVal showProgress As Boolean)
+    Private Sub Save_Entire_File(ByVal full_pathname As String, ByVal reloadAfter As Boolean)
         ' While the source is still being read the segment table is not complete, and the file
         ' would be cut short.
         If Not sourceRead Then
@@ -437,10 +438,8 @@ Partial Public Class Form1
             System.IO.File.Delete(tempFileName)
         End If
         Dim lastSegment As Integer = If(storage Is Nothing, 0, Math.Min(segmentCount, storage.GetUpperBound(0)))
-        If showProgress Then
-            fileLoadProgressBar.Maximum = lastSegment + 1
-            fileLoadProgressBar.Value = 0
-        End If
+        fileLoadProgressBar.Maximum = lastSegment + 1
+        fileLoadProgressBar.Value = 0
         For segment As Integer = 0 To lastSegment
             If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
                (lastSegment = 0 AndAlso bufferedSegments.Count = 1 AndAlso bufferedSegments(0) = 0) Then
@@ -449,16 +448,13 @@ Partial Public Class Form1
             End If
             If bufferedSegments.Contains(segment) Then
                 WriteListBoxToFile(tempFileName, topList, segment)
-            Else
-                If String.IsNullOrEmpty(storage(segment, 0)) OrElse Not System.IO.File.Exists(storage(segment, 0)) Then
-                    WriteSourceSegmentToSwapFile(segment)
-                End If
+            ElseIf Not String.IsNullOrEmpty(storage(segment, 0)) AndAlso System.IO.File.Exists(storage(segment, 0)) Then
                 combineOneSwapFileIntoTempFile(storage(segment, 0), tempFileName, segment)
+            Else
+                WriteListBoxToFile(tempFileName, ReadSourceSegment(segment), -1)
             End If
-            If showProgress Then
-                fileLoadProgressBar.Value = segment + 1
-                Application.DoEvents()
-            End If
+            fileLoadProgressBar.Value = segment + 1
+            Application.DoEvents()
         Next
         ' An encoding none of the writers handles leaves no output; the file is then left as it is.
         If Not System.IO.File.Exists(tempFileName) Then
@@ -474,14 +470,21 @@ Partial Public Class Form1
             System.IO.File.Delete(full_pathname & ".stb")
         End If
         fileSize = New System.IO.FileInfo(full_pathname).Length
+        If reloadAfter Then
+            ' The saved file is read as a new document. This reload is no user open, so it shows no
+            ' FormNag (OpenFile shows it when parser is set).
+            DataIsDirty = False
+            xmlfile = full_pathname
+            parser = Nothing
+            OpenFile()
+        End If
     End Sub
 
     ''' <summary>
     ''' Reads a segment that is neither buffered nor swapped from the source file, the way
-    ''' FetchData does, and writes its entries to the segment's swap file; column 0 then names that
-    ''' file and column 4 holds its entry count.
+    ''' FetchData does, into a list of its own.
     ''' </summary>
-    Private Sub WriteSourceSegmentToSwapFile(ByVal segment As Integer)
+    Private Function ReadSourceSegment(ByVal segment As Integer) As ListBox
         Dim segmentList As New ListBox
         ' FetchData's callers keep a placeholder at the head of the list while a segment loads.
         segmentList.Items.Add("xx")
@@ -495,14 +498,8 @@ Partial Public Class Form1
             mainTreeView.LoadBufferFromSource(enc, fs, segmentList, startByte, stopByte, Convert.ToInt32(storage(segment, 2)), preNodeCount)
         End Using
         segmentList.Items.RemoveAt(0)
-        Dim swapFile As String = SwapFileName(segment)
-        Using sw As New StreamWriter(swapFile)
-            For Each item As Object In segmentList.Items
-                sw.WriteLine(item.ToString.Replace(ControlChars.Lf, "\N"))
-            Next
-        End Using
-        storage(segment, 4) = CStr(segmentList.Items.Count)
-    End Sub
+        Return segmentList
+    End Function
 
     ''' <summary>
     ''' The size kept for the open file is taken from the file just written, and the meta file
