@@ -6,7 +6,16 @@ Partial Public Class Form1
     Private vScroll As VScrollBar
     Private ep As Boolean
     Private eq As RichTextBox
-    Private vScrollOffset As Integer
+    ' The tree scroll bar's position is one value with ᠣᙂ (Form1.22), to which the bar's
+    ' ValueChanged handler snaps it back.
+    Private Property vScrollOffset As Integer
+        Get
+            Return ᠣᙂ
+        End Get
+        Set(ByVal value As Integer)
+            ᠣᙂ = value
+        End Set
+    End Property
     Private scrollToTop As Boolean
     Private scrollToEOF As Boolean
     Private keyCount As Integer
@@ -835,10 +844,11 @@ Partial Public Class Form1
                 cv.SelectedNode = cv.TopNode
             End If
 
-            vScrollOffset = CInt(CumNodeCount(bufferedSegments(0))) + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            vScrollOffset = CInt(If(bufferedSegments.Count > 0, CumNodeCount(bufferedSegments(0)), 0)) + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             ' The value is clamped because setting a scroll bar Value above Maximum throws
             ' ArgumentOutOfRangeException.
             If vScrollOffset > vScroll.Maximum Then vScrollOffset = vScroll.Maximum
+            If vScrollOffset < vScroll.Minimum Then vScrollOffset = vScroll.Minimum
             vScroll.Value = vScrollOffset
 
         Else
