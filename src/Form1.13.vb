@@ -1012,25 +1012,20 @@ exit_sub:
     End Function
 
     ''' <summary>
-    ''' Checks that the collapsed element (collapsedKey) still runs on into the segment that starts
-    ''' at list index segmentStart, so its hidden descendants may continue there. listShift entries
-    ''' lay between the element and that segment; if one of them already closes the element, or the
-    ''' new segment leaves its level without its end tag, there is nothing to collapse and False is
-    ''' returned. When keepState is False the element is marked collapsed.
+    ''' Checks, once a segment has been read for the collapsed element (collapsedKey), that the
+    ''' list still nests under it: the first entry after it that is back at its level must be its
+    ''' end tag. The end tag may also lie in a later segment, in which case the element simply goes
+    ''' on. A list that does not nest returns False and the caller expands the element again. The
+    ''' whole list after the element is checked, so where the new segment starts (segmentStart),
+    ''' how many entries came before it (listShift) and which segment was current (readSegment)
+    ''' do not change the result. When keepState is False the element is marked collapsed.
     ''' </summary>
     Private Function CollapseElement(ByVal segmentStart As Integer, ByVal listShift As Integer, ByVal keepState As Boolean, ByVal readSegment As Integer) As Boolean
         If collapsedKey < 0 OrElse collapsedKey >= topList.Items.Count OrElse getnodeType(collapsedKey) <> "Element" Then
             Return False
         End If
         Dim level As Integer = getNodeCount(collapsedKey)
-        Dim lastBefore As Integer = Math.Min(collapsedKey + listShift, topList.Items.Count - 1)
-        For i As Integer = collapsedKey + 1 To lastBefore
-            Dim entryLevel As Integer = getNodeCount(i)
-            If entryLevel <> -1 AndAlso entryLevel <= level Then
-                Return False
-            End If
-        Next
-        For i As Integer = Math.Max(segmentStart, lastBefore + 1) To topList.Items.Count - 1
+        For i As Integer = collapsedKey + 1 To topList.Items.Count - 1
             Dim entryLevel As Integer = getNodeCount(i)
             If entryLevel <> -1 AndAlso entryLevel <= level Then
                 If entryLevel < level OrElse getnodeType(i) <> "EndElement" Then
