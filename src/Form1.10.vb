@@ -379,6 +379,11 @@ Partial Public Class Form1
         If String.IsNullOrEmpty(xmlfile) OrElse mainTreeView.Controls.Count <= 0 Then
             Return
         End If
+        ' A new document (still "temp.xml", in no folder) has never been written: it gets a name.
+        If fileLoadState = 1 AndAlso Not System.IO.Path.IsPathRooted(xmlfile) Then
+            FileSaveAs_Click(sender, e)
+            Return
+        End If
         If Not errorGrid.Rows.Count <= 0 AndAlso Not errorGrid.Rows(0).Tag Is Nothing AndAlso
            validateNodeCount > 0 Then
             If System.Windows.Forms.MessageBox.Show(
