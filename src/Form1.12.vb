@@ -332,9 +332,11 @@ Environment.NewLine & Environment.NewLine
         End Using
         Using sr As New StreamReader(xmlfile, fileEncoding, True)
             Dim lineNo As Long = 0
+            Dim lastRead As String = String.Empty
             Dim line As String = sr.ReadLine()
             While line IsNot Nothing
                 lineNo += 1
+                lastRead = line
                 If lineNo >= firstLine Then
                     If lineNo > firstLine Then errorLines.Append(vbLf)
                     errorLines.Append(line)
@@ -342,7 +344,15 @@ Environment.NewLine & Environment.NewLine
                 If lineNo >= lastLine Then Exit While
                 line = sr.ReadLine()
             End While
-            If lineNo < firstLine Then Return False
+            ' An error reported past the last line (an unexpected end of file) is fixed on the last
+            ' line.
+            If lineNo = 0 Then Return False
+            If lineNo < firstLine Then
+                firstLine = lineNo
+                lastLine = lineNo
+                position = 0
+                errorLines.Append(lastRead)
+            End If
         End Using
 
         Dim original As String = errorLines.ToString
