@@ -876,6 +876,11 @@ exit_sub:
     Private Function LoadTree(ByVal startKey As Integer, ByVal rowCount As Integer, ByVal direction As Integer) As Integer
         Dim key As Integer = Math.Max(0, startKey)
         Dim row As RichTextBox = Nothing
+        ' A start past the end of the last segment shows the last screenful instead of nothing.
+        If rowCount = 0 AndAlso key >= topList.Items.Count AndAlso topList.Items.Count > 0 AndAlso
+           bufferedSegments.Count > 0 AndAlso bufferedSegments(bufferedSegments.Count - 1) >= segmentCount Then
+            Return LoadTreeReverse(topList.Items.Count - 1, 0, direction)
+        End If
         If rowCount = 0 Then
             ' Expand buttons sit after the rows in cv.Controls; they go first so the rows keep
             ' their positions.
