@@ -28,8 +28,16 @@ Partial Public Class Form1
     Private jsonDirectory As String
     Private maxNodeTextLength As Integer
     Private nodeCharWidth As Integer
-    ' At least 1: OpenFile divides the node count by it.
-    Private verticalScrollMax As Integer = 1
+    ' The nodes per scroll bar unit, one value with ᡉᙂ (Form1.8 FinalizeTree); at least 1, as the
+    ' node count is divided by it.
+    Private Property verticalScrollMax As Integer
+        Get
+            Return Math.Max(1, ᡉᙂ)
+        End Get
+        Set(ByVal value As Integer)
+            ᡉᙂ = value
+        End Set
+    End Property
     Private Shared rootName As String
 
     Private Function UpdateNodeFromEditPanel() As Boolean

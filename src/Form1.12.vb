@@ -24,8 +24,16 @@ Partial Public Class Form1
     Private _dialog As ValidateOpen
     Private newNode As TalteNexTreeNode
     Private OpenState As Integer
-    ' At least 1: InitializeDataGrid divides the node count by it.
-    Private approximatelineCount As Integer = 1
+    ' The nodes per scroll bar unit, one value with ᡉᙂ (Form1.8 FinalizeTree); at least 1, as the
+    ' node count is divided by it.
+    Private Property approximatelineCount As Integer
+        Get
+            Return Math.Max(1, ᡉᙂ)
+        End Get
+        Set(ByVal value As Integer)
+            ᡉᙂ = value
+        End Set
+    End Property
     Private Shared messageCaption As String
 #End Region
 
