@@ -30,7 +30,7 @@ Partial Public Class Form1
             processingState = value
         End Set
     End Property
-    Private DeletedNodes As SortedList(Of Long, Long)
+    Private DeletedNodes As New SortedList(Of Long, Long)
 
 
     Private Shared msgCaption As String
