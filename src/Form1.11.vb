@@ -552,7 +552,9 @@ Partial Public Class Form1
                 Me.errorGrid.Columns(0).HeaderText = "Messages"
                 If errorGridList.Count = 0 Then
                     If Form1.IsRegistered Then
-                        Me.ShowMessage("Document is valid.")
+                        ' The result goes into the message grid, as FinalizeTree (Form1.8) reports it.
+                        Me.errorGrid.Rows.Add(New String() {"Document is valid."})
+                        Me.errorGrid.Rows.Add(New String() {""})
                     Else
                         MessageBox.Show("Trial version validates only the first " _
                             & "half of the XML file: no validation errors occurred " _
