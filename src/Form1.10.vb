@@ -443,28 +443,46 @@ Partial Public Class Form1
             System.IO.File.Delete(tempFileName)
         End If
         Dim lastSegment As Integer = If(storage Is Nothing, 0, Math.Min(segmentCount, storage.GetUpperBound(0)))
+        ' Segments are read from the source in its own encoding and written in the declared one.
+        Dim sourceEncoding As System.Text.Encoding = enc
+        Dim outputEncoding As System.Text.Encoding = DeclaredOutputEncoding()
         fileLoadProgressBar.Maximum = lastSegment + 1
         fileLoadProgressBar.Value = 0
-        For segment As Integer = 0 To lastSegment
-            If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
-               (lastSegment = 0 AndAlso bufferedSegments.Count = 1 AndAlso bufferedSegments(0) = 0) Then
-                WriteListBoxToFile(tempFileName, topList, -1)
-                Exit For
-            End If
-            If bufferedSegments.Contains(segment) Then
-                WriteListBoxToFile(tempFileName, topList, segment)
-            ElseIf Not String.IsNullOrEmpty(storage(segment, 0)) AndAlso System.IO.File.Exists(storage(segment, 0)) Then
-                combineOneSwapFileIntoTempFile(storage(segment, 0), tempFileName, segment)
-            Else
-                WriteListBoxToFile(tempFileName, ReadSourceSegment(segment), -1)
-            End If
-            fileLoadProgressBar.Value = segment + 1
-            Application.DoEvents()
-        Next
+        Try
+            For segment As Integer = 0 To lastSegment
+                If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
+                   (lastSegment = 0 AndAlso bufferedSegments.Count = 1 AndAlso bufferedSegments(0) = 0) Then
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, topList, -1)
+                    Exit For
+                End If
+                If bufferedSegments.Contains(segment) Then
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, topList, segment)
+                ElseIf Not String.IsNullOrEmpty(storage(segment, 0)) AndAlso System.IO.File.Exists(storage(segment, 0)) Then
+                    enc = outputEncoding
+                    combineOneSwapFileIntoTempFile(storage(segment, 0), tempFileName, segment)
+                Else
+                    enc = sourceEncoding
+                    Dim segmentList As ListBox = ReadSourceSegment(segment)
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, segmentList, -1)
+                End If
+                fileLoadProgressBar.Value = segment + 1
+                Application.DoEvents()
+            Next
+        Catch
+            ' A failed save leaves the document as it was read.
+            enc = sourceEncoding
+            Throw
+        End Try
         ' An encoding none of the writers handles leaves no output; the file is then left as it is.
         If Not System.IO.File.Exists(tempFileName) Then
-            Throw New IOException("Unable to save in encoding " & enc.BodyName & ".")
+            enc = sourceEncoding
+            Throw New IOException("Unable to save in encoding " & outputEncoding.BodyName & ".")
         End If
+        ' From here on the written file is the one read.
+        enc = outputEncoding
         If System.IO.File.Exists(full_pathname) Then
             System.IO.File.Delete(full_pathname)
         End If
@@ -484,6 +502,50 @@ Partial Public Class Form1
             OpenFile()
         End If
     End Sub
+
+    ''' <summary>
+    ''' The encoding a save writes: the one the XmlDeclaration names (the node panel accepts utf-8,
+    ''' utf-16 and iso-8859-1 there), else the encoding the document was read in. The declaration is
+    ''' looked for among the first entries of segment 0 when that segment is at the head of the list.
+    ''' A name that only repeats the encoding read (utf-16 for a big-endian file too) keeps it.
+    ''' </summary>
+    Private Function DeclaredOutputEncoding() As System.Text.Encoding
+        Dim result As System.Text.Encoding = enc
+        If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse bufferedSegments(0) <> 0 Then
+            Return result
+        End If
+        For i As Integer = 0 To Math.Min(topList.Items.Count - 1, 5)
+            If getnodeType(i) = "XmlDeclaration" Then
+                Dim declaration As String = getnodeValue(i)
+                Dim at As Integer = declaration.IndexOf("encoding")
+                If at < 0 Then
+                    Exit For
+                End If
+                Dim value As String = declaration.Substring(at + 8).TrimStart()
+                If Not value.StartsWith("=") Then
+                    Exit For
+                End If
+                value = value.Substring(1).TrimStart()
+                If value.Length < 2 Then
+                    Exit For
+                End If
+                Dim closing As Integer = value.IndexOf(value(0), 1)
+                If closing < 0 Then
+                    Exit For
+                End If
+                Try
+                    Dim declared As System.Text.Encoding = System.Text.Encoding.GetEncoding(value.Substring(1, closing - 1).Trim())
+                    If result Is Nothing OrElse (declared.WebName <> result.WebName AndAlso
+                        Not (declared.BodyName = "utf-16" AndAlso result.BodyName.ToUpper().StartsWith("UNICODE"))) Then
+                        result = declared
+                    End If
+                Catch ex As ArgumentException
+                End Try
+                Exit For
+            End If
+        Next
+        Return result
+    End Function
 
     ''' <summary>
     ''' Reads a segment that is neither buffered nor swapped from the source file, the way
@@ -785,6 +847,9 @@ Partial Public Class Form1
         If System.IO.File.Exists(tempFileName) Then
             System.IO.File.Delete(tempFileName)
         End If
+        ' The whole document is in the list and is read back from the written file, so the
+        ' declared encoding becomes the document's.
+        enc = DeclaredOutputEncoding()
         WriteListBoxToFile(tempFileName, topList, 0)
         ' File.Move fails when the destination exists, so the target is deleted first.
         If System.IO.File.Exists(full_pathname) Then
