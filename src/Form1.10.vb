@@ -1104,7 +1104,7 @@ Partial Public Class Form1
                     End If
                     'save the line to output file.
                     writer.Write(tline)
-                Else
+                ElseIf curSegment >= 0 Then
                     UpdateNodeCount(CLng(counter), -1, curSegment)
                     singleTagCount = Convert.ToInt32(storage(curSegment, 4))
                     singleTagCount -= 1

@@ -881,7 +881,7 @@ Environment.NewLine & Environment.NewLine
                 If String.IsNullOrEmpty(substring) Then Exit Sub
                 Dim value As String = String.Empty
 
-                If pnlAttributes.Controls.Count >= i + 2 Then
+                If pnlAttributes.Controls.Count > i + 2 Then
                     If pnlAttributes.Controls.Item(i + 2).Tag.ToString.StartsWith("Attribute") Then
                         value = pnlAttributes.Controls.Item(i + 1).Text.Substring(2).Trim
                     ElseIf pnlAttributes.Controls.Item(i + 2).Tag.ToString.StartsWith("Text") Then 'delete value from previous attribute and the value of the text node of the acquired attribute or child node
