@@ -3,7 +3,7 @@ Imports System.IO
 Partial Public Class Form1
     Inherits Form
 
-    Private vScroll As VScrollBar
+    Private Shadows vScroll As VScrollBar
     Private ep As Boolean
     Private eq As RichTextBox
     ' The tree scroll bar's position is one value with ᠣᙂ (Form1.22), to which the bar's
