@@ -17,7 +17,14 @@ Partial Public Class Form1
     Private cancelFileLoad As Boolean
     Private RichTextEditControl As RichTextBox
     Private loadedLineCount As Integer
-    Private hiddenTreeView As TreeViewEx
+    ' The source reader is ᠫᙂ (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
+    ' read the tree stands in: its CloseSourceFile has nothing to close, and any TreeViewEx loads
+    ' a segment from the stream it is given.
+    Private ReadOnly Property hiddenTreeView As TreeViewEx
+        Get
+            Return If(ᠫᙂ, mainTreeView)
+        End Get
+    End Property
     Private validator As ValidateOpen
     Private listBox1 As System.Windows.Forms.ListBox
     ' One load state with processingState (Form1.11): 0 none, 1 new document in the list only,
@@ -562,7 +569,7 @@ Partial Public Class Form1
         End If
         Dim preNodeCount As Integer = If(segment > 0, Convert.ToInt32(storage(segment, 3)), 0)
         Using fs As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
-            mainTreeView.LoadBufferFromSource(enc, fs, segmentList, startByte, stopByte, Convert.ToInt32(storage(segment, 2)), preNodeCount)
+            hiddenTreeView.LoadBufferFromSource(enc, fs, segmentList, startByte, stopByte, Convert.ToInt32(storage(segment, 2)), preNodeCount)
         End Using
         segmentList.Items.RemoveAt(0)
         Return segmentList

@@ -445,6 +445,8 @@ Partial Public Class Form1
             If Me.parser IsNot Nothing Then
                 Me.parser.CloseSourceFile()
             End If
+            ' The source reader may still hold the previous file, which can be this one.
+            Me.hiddenTreeView.CloseSourceFile()
             If Me.parserValidate IsNot Nothing Then
                 Me.parserValidate.CloseSourceFile()
             End If

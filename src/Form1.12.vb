@@ -20,7 +20,14 @@ Partial Public Class Form1
     ''' </summary>
     Private singleTextReader As XmlTextReader
     Private indexRef As Integer
-    Private validateNavigator As TreeViewEx
+    ' The source reader is ᠫᙂ (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
+    ' read the tree stands in: its CloseSourceFile has nothing to close, and any TreeViewEx loads
+    ' a segment from the stream it is given.
+    Private ReadOnly Property validateNavigator As TreeViewEx
+        Get
+            Return If(ᠫᙂ, treeview1)
+        End Get
+    End Property
     Private _dialog As ValidateOpen
     Private newNode As TalteNexTreeNode
     Private OpenState As Integer

@@ -19,7 +19,14 @@ Partial Public Class Form1
     Private scrollToTop As Boolean
     Private scrollToEOF As Boolean
     Private keyCount As Integer
-    Private bufferView As TreeViewEx
+    ' The source reader is ᠫᙂ (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
+    ' read the tree stands in: its CloseSourceFile has nothing to close, and any TreeViewEx loads
+    ' a segment from the stream it is given.
+    Private ReadOnly Property bufferView As TreeViewEx
+        Get
+            Return If(ᠫᙂ, cv)
+        End Get
+    End Property
     Private _endNode As RichTextBox
     Private eo As Boolean
     Private fl As Boolean
