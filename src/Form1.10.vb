@@ -25,7 +25,13 @@ Partial Public Class Form1
             Return If(ᠫᙂ, mainTreeView)
         End Get
     End Property
-    Private validator As ValidateOpen
+    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' written or reopened.
+    Private ReadOnly Property validator As ValidateOpen
+        Get
+            Return ᠬᙂ
+        End Get
+    End Property
     Private listBox1 As System.Windows.Forms.ListBox
     ' One load state with processingState (Form1.11): 0 none, 1 new document in the list only,
     ' 2 file read from disk.

@@ -20,7 +20,13 @@ Partial Public Class Form1
     Private scrollValue As Integer
     Private reader As XmlTextReader
     Private parser As TreeViewEx
-    Private parserValidate As ValidateOpen
+    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' written or reopened.
+    Private ReadOnly Property parserValidate As ValidateOpen
+        Get
+            Return ᠬᙂ
+        End Get
+    End Property
     Private topTreeNode As RichTextBox
     Private currentVisibleNode As TalteNexTreeNode
     Private processingState As Integer

@@ -28,7 +28,13 @@ Partial Public Class Form1
             Return If(ᠫᙂ, treeview1)
         End Get
     End Property
-    Private _dialog As ValidateOpen
+    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' written or reopened.
+    Private ReadOnly Property _dialog As ValidateOpen
+        Get
+            Return ᠬᙂ
+        End Get
+    End Property
     Private newNode As TalteNexTreeNode
     Private OpenState As Integer
     ' The nodes per scroll bar unit, one value with ᡉᙂ (Form1.8 FinalizeTree); at least 1, as the
