@@ -17,11 +17,33 @@ Partial Public Class Form1
     Private cancelFileLoad As Boolean
     Private RichTextEditControl As RichTextBox
     Private loadedLineCount As Integer
-    Private hiddenTreeView As TreeViewEx
-    Private validator As ValidateOpen
+    ' The source reader is ᠫᙂ (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
+    ' read the tree stands in: its CloseSourceFile has nothing to close, and any TreeViewEx loads
+    ' a segment from the stream it is given.
+    Private ReadOnly Property hiddenTreeView As TreeViewEx
+        Get
+            Return If(ᠫᙂ, mainTreeView)
+        End Get
+    End Property
+    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' written or reopened.
+    Private ReadOnly Property validator As ValidateOpen
+        Get
+            Return ᠬᙂ
+        End Get
+    End Property
     Private listBox1 As System.Windows.Forms.ListBox
-    Private fileLoadState As Integer
-    Private DeletedNodes As SortedList(Of Long, Long)
+    ' One load state with processingState (Form1.11): 0 none, 1 new document in the list only,
+    ' 2 file read from disk.
+    Private Property fileLoadState As Integer
+        Get
+            Return processingState
+        End Get
+        Set(ByVal value As Integer)
+            processingState = value
+        End Set
+    End Property
+    Private DeletedNodes As New SortedList(Of Long, Long)
 
 
     Private Shared msgCaption As String
@@ -38,21 +60,21 @@ Partial Public Class Form1
         Dim nodedata As String = String.Empty
         Dim nodeindex As Integer = curNodeIndex
         Dim whileBreaker As Integer = 0
-        Dim [end] As Integer = getnodeEnd(nodeindex)
+        Dim [end] As Integer = getNodeCount(nodeindex)
 
         ' Nodes whose end value is -1 are skipped; the loop is capped at the list's item count so
         ' it always ends.
         While [end] = -1 And whileBreaker < treeView.Items.Count
             nodeindex += 1
-            [end] = getnodeEnd(nodeindex)
+            [end] = getNodeCount(nodeindex)
             whileBreaker += 1
         End While
         nodeindex += 1
-        Dim nextEnd As Integer = getnodeEnd(nodeindex)
+        Dim nextEnd As Integer = getNodeCount(nodeindex)
         whileBreaker = 0
         While nextEnd = -1 And whileBreaker < treeView.Items.Count
             nodeindex += 1
-            nextEnd = getnodeEnd(nodeindex)
+            nextEnd = getNodeCount(nodeindex)
             whileBreaker += 1
         End While
         ' Keeps walking only while the next node's end value is greater than [end] and the screen
@@ -80,7 +102,7 @@ Partial Public Class Form1
                     ' Substring throws.
                     nodedata = nodedata.Substring(0, nodedata.IndexOf("&v="))
                 End If
-                tr = createRichTextBox(nodedata, nodeindex, True)
+                tr = AddNewNode(nodedata, nodeindex, True)
                 loadedLineCount += 1
                 ' Keeps the text box of the queried node so the caller can focus or edit it.
                 If nodeindex = queryKey Then
@@ -94,14 +116,14 @@ Partial Public Class Form1
             End If
             ShowSwapIcons(nodeindex)
             nodeindex = getNextNodeIndex(nextEnd, nodeindex)
-            nextEnd = getnodeEnd(nodeindex)
+            nextEnd = getNodeCount(nodeindex)
         End While
         ' If the walk stopped on the end element that closes the starting node, its closing line
         ' is added when one line is still free.
-        If (getnodeEnd(curNodeIndex) > 0 AndAlso getnodeEnd(nodeindex) = [end] AndAlso
+        If (getNodeCount(curNodeIndex) > 0 AndAlso getNodeCount(nodeindex) = [end] AndAlso
             getnodeType(nodeindex) = "EndElement") Then
             If (loadedLineCount < mainTreeView.VisibleCount) Then
-                tr = creatNewEndNodeRichTextBox(nodeindex)
+                tr = DisplayNode(nodeindex)
                 tr.Visible = True
                 ShowSwapIcons(nodeindex, True)
                 loadedLineCount += 1
@@ -109,6 +131,48 @@ Partial Public Class Form1
         End If
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' Adds the expand/collapse button beside the row of key when that element has child nodes.
+    ''' The row of an end tag (isEndRow) gets none.
+    ''' </summary>
+    Private Sub ShowSwapIcons(ByVal key As Integer, Optional ByVal isEndRow As Boolean = False)
+        If isEndRow OrElse getnodeType(key) <> "Element" OrElse Not HasChildNodes(key) Then
+            Return
+        End If
+        Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(key)
+        If rowIndex < 0 Then
+            Return
+        End If
+        Dim row As Control = mainTreeView.Controls(rowIndex)
+        Dim button As Label = New ExpandButton(key)
+        button.Text = If(ExpandedState(key), "-", "+")
+        button.Tag = "icon"
+        button.Location = New Point(Math.Max(0, row.Left - 13), row.Top)
+        button.Height = row.Height
+        AddHandler button.Click, AddressOf MoreButtonClick
+        mainTreeView.Controls.Add(button)
+    End Sub
+
+    ''' <summary>
+    ''' Puts the markup of the selected node, through the line that closes it, into listBox1 as one
+    ''' item (Form1.21's CreateFragmentFile builds it, reading on into the next segment when
+    ''' needed). When the closing line cannot be found the list is left empty, as the node is too
+    ''' large to fragment.
+    ''' </summary>
+    Private Sub FragmentSelectedNode(ByVal sender As Object, ByVal e As EventArgs)
+        If listBox1 Is Nothing Then
+            listBox1 = New ListBox
+        End If
+        listBox1.Items.Clear()
+        If mainTreeView.SelectedNode Is Nothing Then
+            Return
+        End If
+        Dim fragment As String = CreateFragmentFile(CType(mainTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If Not String.IsNullOrEmpty(fragment) Then
+            listBox1.Items.Add(fragment)
+        End If
+    End Sub
 
     Private Sub CreateFragmentFile(ByVal fragmentFileName As String)
         ' FragmentSelectedNode fills listBox1; an empty list is treated as a node too large to
@@ -142,13 +206,13 @@ Partial Public Class Form1
     ''' </summary>
     ''' <remarks>
     ''' </remarks>
-    Private Sub SaveXMLFile(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub FileSaveAs_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' Saving does nothing while a managed or unmanaged debugger is attached.
         If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
             Return
         End If
         If Not IsRegistered Then
-            TalteNexRevBox()
+            USShowDialog()
         End If
 
         ' Nothing is shown, so there is nothing to save.
@@ -210,13 +274,13 @@ Partial Public Class Form1
             If result = System.Windows.Forms.DialogResult.No Then
                 Return
             End If
-            ClearValidationGrid()
+            ResetErrorGrid()
         End If
 
         Me.Cursor = Cursors.WaitCursor
         ' Pending loads are cancelled and the source readers closed so no reader holds the file
         ' while it is copied or rewritten.
-        CancelTreeViewLoadRequests()
+        CancelQueryOrXpath()
         Try
             hiddenTreeView.CloseSourceFile()
             If Not validator Is Nothing Then
@@ -253,7 +317,7 @@ Partial Public Class Form1
                     If (queryState = 6) Then
                         queryState = 0
                         curDirty = xmlfile
-                        closeXMLFile_BtnClick()
+                        FileClose_Click(Nothing, Nothing)
 
                         mainTreeView.Controls.Clear()
                         restorePoint =
@@ -265,7 +329,7 @@ Partial Public Class Form1
                         If restorePoint = System.Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
                             xmlfile = curDirty
-                            loadFileBtnClick()
+                            OpenFile()
                         End If
                         Me.Cursor = Cursors.Default
                         Return
@@ -273,7 +337,7 @@ Partial Public Class Form1
                 End If
             End If
 
-            InitializeBackUpFileInfo()
+            InitializeBackUpFileInfo(fileDialog.FileName)
 
             'reset progress bar
             fileLoadProgressBar.Value = 0
@@ -292,7 +356,7 @@ Partial Public Class Form1
 
             statusStrip1.Items("Filename").ToolTipText = xmlfile
             ' update the status bar to show the total number of node 
-            UpdateTotalNodeCount()
+            ShowNodeCountInfo()
             statusStrip1.Items("EncodingName").Text = enc.BodyName
             statusStrip1.Items("Deleted").Text = String.Empty
 
@@ -306,7 +370,7 @@ Partial Public Class Form1
             'check file state then make a recovery file here
             If fileLoadState = 1 Then
                 fileLoadState = 2
-                LoadRecoveryFile(False)
+                reloadbuffer()
             End If
             fileLoadState = 2
         Catch ex As UnauthorizedAccessException
@@ -319,6 +383,219 @@ Partial Public Class Form1
             Me.Cursor = Cursors.Default
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Purpose:save the loaded document over its own file, with the line ending option applied.
+    ''' </summary>
+    Private Sub Save_Xml_File(ByVal sender As Object, ByVal e As EventArgs)
+        If String.IsNullOrEmpty(xmlfile) OrElse mainTreeView.Controls.Count <= 0 Then
+            Return
+        End If
+        ' A new document (still "temp.xml", in no folder) has never been written: it gets a name.
+        If fileLoadState = 1 AndAlso Not System.IO.Path.IsPathRooted(xmlfile) Then
+            FileSaveAs_Click(sender, e)
+            Return
+        End If
+        If Not errorGrid.Rows.Count <= 0 AndAlso Not errorGrid.Rows(0).Tag Is Nothing AndAlso
+           validateNodeCount > 0 Then
+            If System.Windows.Forms.MessageBox.Show(
+                    "The validation results list is cleared when the file is saved. OK to proceed?", "",
+                    System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Exclamation) = System.Windows.Forms.DialogResult.No Then
+                Return
+            End If
+            ResetErrorGrid()
+        End If
+        Me.Cursor = Cursors.WaitCursor
+        CancelQueryOrXpath()
+        Try
+            hiddenTreeView.CloseSourceFile()
+            If Not validator Is Nothing Then
+                validator.CloseSourceFile()
+            End If
+            If fileLoadState = 1 Then
+                Save_Loaded_File(xmlfile)
+            Else
+                statusStrip1.Items("LoadingIndicator").BackColor = System.Drawing.Color.Red
+                Save_Entire_File(xmlfile, True)
+                statusStrip1.Items("LoadingIndicator").BackColor = System.Drawing.Color.LimeGreen
+            End If
+            InitializeBackUpFileInfo(xmlfile)
+            DataIsDirty = False
+            statusStrip1.Items("Filesize").Text = String.Format("{0:N0}", fileSize) & " bytes"
+            ShowNodeCountInfo()
+            statusStrip1.Items("Deleted").Text = String.Empty
+        Catch ex As UnauthorizedAccessException
+            ShowMessage(ex.Message, msgCaption, System.Windows.Forms.MessageBoxButtons.OK,
+                        System.Windows.Forms.MessageBoxIcon.Hand)
+        Catch ex As IOException
+            ShowMessage(ex.Message, msgCaption, System.Windows.Forms.MessageBoxButtons.OK,
+                        System.Windows.Forms.MessageBoxIcon.Exclamation)
+        Finally
+            Me.Cursor = Cursors.Default
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Purpose:write the whole document to full_pathname, segment by segment in file order: the
+    ''' buffered segments from the list, swapped ones from their swap files, and the rest read
+    ''' again from the source file. The output goes to a temp file that then replaces
+    ''' full_pathname, and the meta file (.stb) of that path is removed. Writing drops the blank
+    ''' rows of deleted nodes and recounts the segments, so the segment table no longer matches the
+    ''' written file: with reloadAfter the written file is opened again (from its top) at once;
+    ''' otherwise the caller must reopen it.
+    ''' </summary>
+    Private Sub Save_Entire_File(ByVal full_pathname As String, ByVal reloadAfter As Boolean)
+        ' While the source is still being read the segment table is not complete, and the file
+        ' would be cut short.
+        If Not sourceRead Then
+            Throw New IOException("The file is still being read. Save it once reading has finished.")
+        End If
+        Dim tempFileName As String = tempFolder + "\taltenex.xml"
+        If System.IO.File.Exists(tempFileName) Then
+            System.IO.File.Delete(tempFileName)
+        End If
+        Dim lastSegment As Integer = If(storage Is Nothing, 0, Math.Min(segmentCount, storage.GetUpperBound(0)))
+        ' Segments are read from the source in its own encoding and written in the declared one.
+        Dim sourceEncoding As System.Text.Encoding = enc
+        Dim outputEncoding As System.Text.Encoding = DeclaredOutputEncoding()
+        fileLoadProgressBar.Maximum = lastSegment + 1
+        fileLoadProgressBar.Value = 0
+        Try
+            For segment As Integer = 0 To lastSegment
+                If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
+                   (lastSegment = 0 AndAlso bufferedSegments.Count = 1 AndAlso bufferedSegments(0) = 0) Then
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, topList, -1)
+                    Exit For
+                End If
+                If bufferedSegments.Contains(segment) Then
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, topList, segment)
+                ElseIf Not String.IsNullOrEmpty(storage(segment, 0)) AndAlso System.IO.File.Exists(storage(segment, 0)) Then
+                    enc = outputEncoding
+                    combineOneSwapFileIntoTempFile(storage(segment, 0), tempFileName, segment)
+                Else
+                    enc = sourceEncoding
+                    Dim segmentList As ListBox = ReadSourceSegment(segment)
+                    enc = outputEncoding
+                    WriteListBoxToFile(tempFileName, segmentList, -1)
+                End If
+                fileLoadProgressBar.Value = segment + 1
+                Application.DoEvents()
+            Next
+        Catch
+            ' A failed save leaves the document as it was read.
+            enc = sourceEncoding
+            Throw
+        End Try
+        ' An encoding none of the writers handles leaves no output; the file is then left as it is.
+        If Not System.IO.File.Exists(tempFileName) Then
+            enc = sourceEncoding
+            Throw New IOException("Unable to save in encoding " & outputEncoding.BodyName & ".")
+        End If
+        ' From here on the written file is the one read.
+        enc = outputEncoding
+        If System.IO.File.Exists(full_pathname) Then
+            System.IO.File.Delete(full_pathname)
+        End If
+        System.IO.File.Move(tempFileName, full_pathname)
+        If System.IO.File.Exists(full_pathname & ".stb") Then
+            Dim stubInfo As New System.IO.FileInfo(full_pathname & ".stb")
+            stubInfo.IsReadOnly = False
+            System.IO.File.Delete(full_pathname & ".stb")
+        End If
+        fileSize = New System.IO.FileInfo(full_pathname).Length
+        If reloadAfter Then
+            ' The saved file is read as a new document. This reload is no user open, so it shows no
+            ' FormNag (OpenFile shows it when parser is set).
+            DataIsDirty = False
+            xmlfile = full_pathname
+            parser = Nothing
+            OpenFile()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The encoding a save writes: the one the XmlDeclaration names (the node panel accepts utf-8,
+    ''' utf-16 and iso-8859-1 there), else the encoding the document was read in. The declaration is
+    ''' looked for among the first entries of segment 0 when that segment is at the head of the list.
+    ''' A name that only repeats the encoding read (utf-16 for a big-endian file too) keeps it.
+    ''' </summary>
+    Private Function DeclaredOutputEncoding() As System.Text.Encoding
+        Dim result As System.Text.Encoding = enc
+        If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse bufferedSegments(0) <> 0 Then
+            Return result
+        End If
+        For i As Integer = 0 To Math.Min(topList.Items.Count - 1, 5)
+            If getnodeType(i) = "XmlDeclaration" Then
+                Dim declaration As String = getnodeValue(i)
+                Dim at As Integer = declaration.IndexOf("encoding")
+                If at < 0 Then
+                    Exit For
+                End If
+                Dim value As String = declaration.Substring(at + 8).TrimStart()
+                If Not value.StartsWith("=") Then
+                    Exit For
+                End If
+                value = value.Substring(1).TrimStart()
+                If value.Length < 2 Then
+                    Exit For
+                End If
+                Dim closing As Integer = value.IndexOf(value(0), 1)
+                If closing < 0 Then
+                    Exit For
+                End If
+                Try
+                    Dim declared As System.Text.Encoding = System.Text.Encoding.GetEncoding(value.Substring(1, closing - 1).Trim())
+                    If result Is Nothing OrElse (declared.WebName <> result.WebName AndAlso
+                        Not (declared.BodyName = "utf-16" AndAlso result.BodyName.ToUpper().StartsWith("UNICODE"))) Then
+                        result = declared
+                    End If
+                Catch ex As ArgumentException
+                End Try
+                Exit For
+            End If
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Reads a segment that is neither buffered nor swapped from the source file, the way
+    ''' FetchData does, into a list of its own.
+    ''' </summary>
+    Private Function ReadSourceSegment(ByVal segment As Integer) As ListBox
+        Dim segmentList As New ListBox
+        ' FetchData's callers keep a placeholder at the head of the list while a segment loads.
+        segmentList.Items.Add("xx")
+        Dim startByte As Long = Convert.ToInt64(storage(segment, 1))
+        Dim stopByte As Long = If(segment < segmentCount, Convert.ToInt64(storage(segment + 1, 1)), startByte)
+        If segment = 0 AndAlso segment < segmentCount AndAlso enc Is System.Text.Encoding.Unicode Then
+            stopByte += 1
+        End If
+        Dim preNodeCount As Integer = If(segment > 0, Convert.ToInt32(storage(segment, 3)), 0)
+        Using fs As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
+            hiddenTreeView.LoadBufferFromSource(enc, fs, segmentList, startByte, stopByte, Convert.ToInt32(storage(segment, 2)), preNodeCount)
+        End Using
+        segmentList.Items.RemoveAt(0)
+        Return segmentList
+    End Function
+
+    ''' <summary>
+    ''' The size kept for the open file is taken from the file just written, and the meta file
+    ''' (.stb) beside it, which describes content that was replaced, is removed so the next open
+    ''' reads the file afresh.
+    ''' </summary>
+    Private Sub InitializeBackUpFileInfo(ByVal savedFile As String)
+        If String.IsNullOrEmpty(savedFile) OrElse Not System.IO.File.Exists(savedFile) Then
+            Return
+        End If
+        fileSize = New System.IO.FileInfo(savedFile).Length
+        If System.IO.File.Exists(savedFile & ".stb") Then
+            Dim stubInfo As New System.IO.FileInfo(savedFile & ".stb")
+            stubInfo.IsReadOnly = False
+            System.IO.File.Delete(savedFile & ".stb")
+        End If
     End Sub
 
     ''' <summary>
@@ -478,7 +755,7 @@ Partial Public Class Form1
             errorTrace = "loadfirstsegment "
             ' LoadFileFragment returns the number of items added; 0 means the first segment could
             ' not be loaded.
-            Dim lastAdded As Integer = LoadFileFragment(segmentLoad, segmentLoad, 1)
+            Dim lastAdded As Integer = FetchData(segmentLoad, segmentLoad, 1)
             ' docElemTreeNode is set only for the duration of this load.
             docElemTreeNode = Nothing
             If lastAdded = 0 Then
@@ -509,10 +786,10 @@ Partial Public Class Form1
             topList.Items.Add("xx")
 
             errorTrace = "reloadbuffer "
-            Dim lastAdded As Integer = LoadFileFragment(segmentLoad, segmentLoad, 1)
+            Dim lastAdded As Integer = FetchData(segmentLoad, segmentLoad, 1)
             If lastAdded = 0 Then
                 Dim curDirty As String = xmlfile
-                closeXMLFile_BtnClick()
+                FileClose_Click(Nothing, Nothing)
 
                 mainTreeView.Controls.Clear()
                 Dim restorePoint As System.Windows.Forms.DialogResult =
@@ -524,7 +801,7 @@ Partial Public Class Form1
                 If restorePoint = System.Windows.Forms.DialogResult.Yes Then
                     Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
                     xmlfile = curDirty
-                    loadFileBtnClick()
+                    OpenFile()
                     Me.Cursor = Cursors.Default
                 End If
                 Return
@@ -537,9 +814,9 @@ Partial Public Class Form1
             ' a reload.
             DeletedNodes.Clear()
 
-            loadTree(1, Keys.Home, 0)
+            NavigateList(1, Keys.Home, 0)
 
-            UpdateTotalNodeCount()
+            ShowNodeCountInfo()
         Catch
         End Try
     End Sub
@@ -583,6 +860,9 @@ Partial Public Class Form1
         If System.IO.File.Exists(tempFileName) Then
             System.IO.File.Delete(tempFileName)
         End If
+        ' The whole document is in the list and is read back from the written file, so the
+        ' declared encoding becomes the document's.
+        enc = DeclaredOutputEncoding()
         WriteListBoxToFile(tempFileName, topList, 0)
         ' File.Move fails when the destination exists, so the target is deleted first.
         If System.IO.File.Exists(full_pathname) Then
@@ -668,7 +948,7 @@ Partial Public Class Form1
                         If (Not (IsRegistered) AndAlso line.Contains("With TalteNex")) Then
                             alreadyAddedRestoreLine = True
                         End If
-                        If (isStartTag(line) OrElse isSelfClosedTag(line)) Then
+                        If line.Contains("&nodetype=Element&") Then
                             tagCount += 1
                         End If
 
@@ -687,7 +967,7 @@ Partial Public Class Form1
                         writer.Write(line)
                         nodeSize += 1
                     Else
-                        ChangeStorageValue(CLng(nodeSize), -1, currentSegment)
+                        UpdateNodeCount(CLng(nodeSize), -1, currentSegment)
                         curTagCount = Convert.ToInt32(storage(currentSegment, 4)) - 1
                         storage(currentSegment, 4) = curTagCount.ToString()
                     End If
@@ -696,9 +976,9 @@ Partial Public Class Form1
                 ' segment.
                 storage(currentSegment, 2) = tagCount.ToString()
                 ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
-                If Not alreadyAddedRestoreLine AndAlso
+                If Not IsRegistered AndAlso Not alreadyAddedRestoreLine AndAlso
                    currentSegment = segmentCount AndAlso Not lastline.Contains(trialComment.Trim()) Then
-                    ChangeStorageValue(CLng(nodeSize), 1, currentSegment)
+                    UpdateNodeCount(CLng(nodeSize), 1, currentSegment)
                     writer.Write(trialComment.Trim())
                     curTagCount = Convert.ToInt32(storage(currentSegment, 4)) + 1
                     storage(currentSegment, 4) = curTagCount.ToString()
@@ -805,20 +1085,23 @@ Partial Public Class Form1
                     ' Within the first ten lines of the range, the first line marked
                     ' "&v=0&e=true&nodetype=Element" gets the trial comment written before it,
                     ' once per call.
-                    If (Not alreadyAddedRestoreLine AndAlso counter < (startload + 10) AndAlso
+                    If (Not IsRegistered AndAlso Not alreadyAddedRestoreLine AndAlso counter < (startload + 10) AndAlso
                         tline.Contains("&v=0&e=true&nodetype=Element")) Then
                         ' in case this long line has no end tag such as a text or comment, need to add at least one line back with restore data.
-                        ChangeStorageValue(CLng(counter), 1, curSegment)
+                        UpdateNodeCount(CLng(counter), 1, curSegment)
                         writer.Write(trialComment.Trim())
+                        ' A segment of -1 (a list that is not the buffer) has no storage row to count in.
+                        If curSegment >= 0 Then
                         Dim singleTagCntAlso As Integer = Convert.ToInt32(storage(curSegment, 4))
                         singleTagCntAlso += 1
                         singleTagCount = singleTagCntAlso
                         storage(curSegment, 4) = singleTagCntAlso.ToString()
                         totalNodeCount += 1
+                        End If
                         alreadyAddedRestoreLine = True
                     End If
 
-                    If (isStartTag(tline) OrElse isSelfClosedTag(tline)) Then
+                    If tline.Contains("&nodetype=Element&") Then
                         nodeSize += 1
                     End If
 
@@ -834,8 +1117,8 @@ Partial Public Class Form1
                     End If
                     'save the line to output file.
                     writer.Write(tline)
-                Else
-                    ChangeStorageValue(CLng(counter), -1, curSegment)
+                ElseIf curSegment >= 0 Then
+                    UpdateNodeCount(CLng(counter), -1, curSegment)
                     singleTagCount = Convert.ToInt32(storage(curSegment, 4))
                     singleTagCount -= 1
                     storage(curSegment, 4) = singleTagCount.ToString()
