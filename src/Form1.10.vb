@@ -150,7 +150,7 @@ Partial Public Class Form1
         button.Tag = "icon"
         button.Location = New Point(Math.Max(0, row.Left - 13), row.Top)
         button.Height = row.Height
-        AddHandler button.Click, AddressOf MoreButtonClick
+        AddHandler button.Click, AddressOf ToggleExpand_Click
         mainTreeView.Controls.Add(button)
     End Sub
 

@@ -53,7 +53,7 @@ Partial Public Class Form1
             dialog = New XmlErrors(errorNodes, errorOffsets)
             If dialog.ShowDialog() = System.Windows.Forms.DialogResult.Yes Then
                 Me.Cursor = Cursors.WaitCursor
-                ClearDisplay()
+                CancelQueryOrXpath()
                 ' Clearing the buffered list and setting currentSegment to -1 before the reload
                 ' means no segment from before the edit is treated as already in memory.
                 bufferedSegments = Nothing

@@ -849,7 +849,7 @@ Partial Public Class Form1
         If DataIsDirty Then
             response = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", programTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                SaveXMLFile(Nothing, Nothing)
+                Save_Xml_File(Nothing, Nothing)
             End If
         End If
         If response = Windows.Forms.DialogResult.Cancel Then
@@ -891,7 +891,7 @@ Partial Public Class Form1
 
     Private Sub FileSave_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' sender=nothing as well as e as eventargs required to allow this event handler to be called in other functions.
-        SaveXMLFile(Nothing, Nothing)
+        Save_Xml_File(Nothing, Nothing)
     End Sub
 
     Private Sub FileNew_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -908,7 +908,7 @@ Partial Public Class Form1
 
             response = MessageBox.Show("The text has changed. Save changes?", programTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                SaveXMLFile(Nothing, Nothing)
+                Save_Xml_File(Nothing, Nothing)
             End If
             If response = Windows.Forms.DialogResult.Cancel Then
                 Exit Sub
@@ -1020,7 +1020,7 @@ Partial Public Class Form1
             ' Only Yes and No are offered, so closing cannot be cancelled here.
             Dim response As DialogResult = ShowMessage("The text has changed. Save changes?", programTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If response = Windows.Forms.DialogResult.Yes Then
-                SaveXMLFile(Nothing, Nothing)
+                Save_Xml_File(Nothing, Nothing)
             End If
         End If
 
@@ -1119,7 +1119,7 @@ Partial Public Class Form1
             End Try
 
         ElseIf filteredView = 1 Then
-            SaveXMLFile(Nothing, Nothing)
+            Save_Xml_File(Nothing, Nothing)
         End If
     End Sub
 
@@ -1134,7 +1134,7 @@ Partial Public Class Form1
 
         If filteredView = 2 OrElse filteredView = 1 Then
             If Not String.IsNullOrEmpty(xmlfile) Then
-                SaveXMLFile(Nothing, Nothing)
+                Save_Xml_File(Nothing, Nothing)
             End If
         End If
 

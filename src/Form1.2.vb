@@ -222,7 +222,7 @@ Partial Public Class Form1
 		Me.File_SaveAs.Size = New System.Drawing.Size(179, 22)
 		Me.File_SaveAs.Text = "Save &As"
 		Me.File_SaveAs.ToolTipText = "Save the current file with a different name"
-		AddHandler Me.File_SaveAs.Click, AddressOf Me.SaveXMLFile
+		AddHandler Me.File_SaveAs.Click, AddressOf Me.FileSaveAs_Click
 		'
 		'File_Exit
 		'

@@ -96,7 +96,7 @@ Partial Public Class Form1
             errorGrid.Columns(0).HeaderText = "Searching..."
             errorGrid.Columns(0).HeaderCell.ToolTipText = "Double-click to go to selected item."
             errorGrid.Rows.Add(New String() {""})
-            ᤀ()
+            CancelQueryOrXpath()
             Me.Cursor = Cursors.WaitCursor
             textSearchPosition = 0
             តᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
@@ -282,7 +282,7 @@ Partial Public Class Form1
                         nodeText = getnodeValue(listIndex)
                     End If
                     ᠯᙂ.Text = nodeText
-                    ᡤ(listIndex, ᠯᙂ)
+                    ColorSyntax(listIndex, ᠯᙂ)
                     DataIsDirty = True
                     ShowNodeDetail(Nothing, Nothing)
                 Catch exc As IndexOutOfRangeException
@@ -299,6 +299,8 @@ Partial Public Class Form1
         Loop
     End Sub
 
+    ' Kept out of the build: nothing hooks or calls it, and the action it runs exists nowhere.
+#If False Then
     Private Sub RunAction_Click(sender As Object, e As EventArgs)
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
@@ -315,6 +317,7 @@ Partial Public Class Form1
             ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         End Try
     End Sub
+#End If
 
     Private Sub Form1_Load(sender As Object, e As EventArgs)
         If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
@@ -497,9 +500,9 @@ Partial Public Class Form1
                 If result = DialogResult.Yes Then
                     ' Saving goes through ᡩ when the tree is visible, otherwise through ᤚ.
                     If cv.Visible Then
-                        ᡩ(Nothing, Nothing)
+                        Save_Xml_File(Nothing, Nothing)
                     Else
-                        ᤚ(Nothing, Nothing)
+                        Save_Xml_File(Nothing, Nothing)
                     End If
                 ElseIf result = DialogResult.Cancel Then
                     e.Cancel = True
@@ -636,7 +639,7 @@ Partial Public Class Form1
             If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                 fl = True
             End If
-            ᢦ(key, ᢢ(key))
+            EnsureSegmentLoaded(GetSegment(key))
             SetExpandedState(key, True)
             eo = False
             SetEndTagState(key, True)

@@ -412,7 +412,7 @@ exitProc:
     If DataIsDirty Then
       result = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", frmTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
       If result = DialogResult.Yes Then
-        SaveXMLFile(Nothing, Nothing)
+        Save_Xml_File(Nothing, Nothing)
       End If
     End If
     If result = DialogResult.Cancel Then
@@ -444,7 +444,7 @@ exitProc:
       If DataIsDirty Then
         result = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", frmTitle, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
         If result = DialogResult.Yes Then
-          SaveXMLFile(Nothing, Nothing)
+          Save_Xml_File(Nothing, Nothing)
         End If
       End If
       If result = DialogResult.Cancel Then
