@@ -14,8 +14,8 @@ Partial Public Class Form1
         End If
         ' Every node in the tree must be an TalteNexTreeNode. This cast is outside the Try, so any
         ' other node type throws out of the handler.
-        selectedTreeNode = DirectCast(xmlTree.SelectedNode, TalteNexTreeNode)
-        Dim xmlKey As Integer = selectedTreeNode.linkedXmlKey
+        currentVisibleNode = DirectCast(xmlTree.SelectedNode, TalteNexTreeNode)
+        Dim xmlKey As Integer = currentVisibleNode.linkedXmlKey
         Dim illegalCharPos As Integer = 0
         Try
             Call PrepareEditPanel()
@@ -35,7 +35,7 @@ Partial Public Class Form1
             ' panel.
             Me.editPanel.Tag = xmlKey
             Dim listEntry As String = topList.Items(xmlKey).ToString
-            Dim nodeXml As String = GetNodeXml(xmlKey)
+            Dim nodeXml As String = getnodeValue(xmlKey)
             ' controlIndex is always the position of the last control added. Editing control
             ' properties through Controls(controlIndex) relies on the Clear above, and each new
             ' control is placed under Controls(controlIndex - 1). Starting at -1 makes the first
@@ -85,12 +85,12 @@ Partial Public Class Form1
                     Me.editPanel.Controls(controlIndex).Text = commentText
                     Me.editPanel.Controls(controlIndex).Tag = nodeType
                     AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                     AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
                 Case "Text"
                     ' Leading and trailing whitespace of the node is not shown or edited.
@@ -124,12 +124,12 @@ Partial Public Class Form1
                     Me.editPanel.Controls(controlIndex).Text = nodeText
                     Me.editPanel.Controls(controlIndex).Tag = nodeType
                     AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                     AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
+                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                     Call FitEditor(controlIndex)
                 Case "CDATA"
                     Dim cdataText As String = String.Empty
@@ -178,12 +178,12 @@ Partial Public Class Form1
                     Me.editPanel.Controls(controlIndex).Text = cdataText
                     Me.editPanel.Controls(controlIndex).Tag = nodeType
                     AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                     AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
                 Case "Element"
                     Dim elementXml As String = String.Empty
@@ -245,15 +245,14 @@ Partial Public Class Form1
                                 ' The attribute name in Tag ties this box to the attribute it
                                 ' edits.
                                 Me.editPanel.Controls(controlIndex).Tag = "Attribute:" & nodeReader.Name
-                                Me.editPanel.Controls(controlIndex).Text = ReadAttributeValue(nodeReader)
+                                Me.editPanel.Controls(controlIndex).Text = GetQuoteChar(nodeReader)
                                 AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                                AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                                AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                                 AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                                AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                                AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
-                                Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                                AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                                AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                                AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                                AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                                Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                                AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                             End While
                         Catch ex As XmlException
                             System.Media.SystemSounds.Beep.Play()
@@ -279,10 +278,10 @@ Partial Public Class Form1
                                     listEntry = listEntry.Replace(nodeXml, fixedXml)
                                     topList.Items(xmlKey) = listEntry
                                     nodeParsed = False
-                                    RefreshNode(xmlKey)
+                                    ScrollToNode(xmlKey)
                                     DataIsDirty = True
-                                    editPending = False
-                                    applyButton.Enabled = True
+                                    containsEditedData = False
+                                    UndoToolStripMenuItem.Enabled = True
                                     ' After a repair the method ends here. The Finally still runs,
                                     ' but the highlight and the reset at the end are skipped.
                                     Return
@@ -318,16 +317,16 @@ Partial Public Class Form1
                     Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
                     Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height)
                     Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    Me.editPanel.Controls(controlIndex).Text = GetElementText(xmlKey)
+                    Me.editPanel.Controls(controlIndex).Text = GetParentText(xmlKey)
                     ' The content box is tagged as Text, so it is treated like a text node.
                     Me.editPanel.Controls(controlIndex).Tag = "Text"
                     AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                     AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
+                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                     ' This reads on to the end of the element and collects text from every depth,
                     ' so the box shows the text of descendants run together. Entity references are
                     ' kept as &name; instead of being expanded. Without attributes the reader has
@@ -345,7 +344,7 @@ Partial Public Class Form1
                     ' Editor_TextChanged is already attached, so editPending is cleared again
                     ' here. Elsewhere in this method Text is assigned before the handlers are
                     ' added, so loading a box does not raise that event.
-                    editPending = False
+                    containsEditedData = False
                     Call FitEditor(controlIndex)
                 Case "XmlDeclaration"
                     ' Only the first Read is done, which stops on the declaration, so the appended
@@ -425,12 +424,12 @@ Partial Public Class Form1
                         Me.editPanel.Controls(controlIndex).Text = encodingValue
                         Me.editPanel.Controls(controlIndex).Tag = "Attribute" & ":encoding"
                         AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                         AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
                     End If
 
                     If nodeXml.Contains("standalone") Then
@@ -464,12 +463,12 @@ Partial Public Class Form1
                         Me.editPanel.Controls(controlIndex).Text = standaloneValue
                         Me.editPanel.Controls(controlIndex).Tag = "Attribute" & ":standalone"
                         AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                         AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
                     End If
                 Case "ProcessingInstruction"
                     Dim piValue As String = String.Empty
@@ -513,12 +512,12 @@ Partial Public Class Form1
                     Me.editPanel.Controls(controlIndex).Text = piValue
                     Me.editPanel.Controls(controlIndex).Tag = nodeType
                     AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf Editor_Enter
+                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
                     AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf Editor_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.editorMenu
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf Editor_TextChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf Editor_Validating
+                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
             End Select
         Catch ex As IndexOutOfRangeException
@@ -536,19 +535,136 @@ Partial Public Class Form1
         Finally
             ' This runs on every path, including the early Returns above.
             Me.editPanel.ResumeLayout()
-            UpdateEditState()
+            FinalizeReformatAndInsertNodeOptions()
         End Try
         ' The node turns yellow when both the key and the current segment match either stored
         ' highlight pair. The color is not reset here when they don't match.
-        If xmlKey = highlightKey AndAlso currentSegment = highlightSegment Then
+        If xmlKey = eh AndAlso currentSegment = ej Then
             xmlTree.SelectedNode.BackColor = Color.Yellow
-        ElseIf xmlKey = otherHighlightKey AndAlso currentSegment = otherHighlightSegment Then
+        ElseIf xmlKey = ei AndAlso currentSegment = ᠵᙂ Then
             xmlTree.SelectedNode.BackColor = Color.Yellow
         End If
 
         ' This is reached only when no Return was taken inside the Try.
-        editPending = False
-        applyButton.Enabled = True
+        containsEditedData = False
+        UndoToolStripMenuItem.Enabled = True
+    End Sub
+
+    ' The node panel's names for two designer controls: editPanel is gbx, the panel beside the
+    ' tree, and captionLabel is label1, the hidden template whose colours the caption labels take.
+    ' Both are joined to the designer's controls after InitializeComponent.
+    Private editPanel As System.Windows.Forms.Panel
+    Private captionLabel As System.Windows.Forms.Label
+    ' The editor that offers the markup of an element that does not parse for repair.
+    Private textForm As FormText
+    ' Cleared when a repaired entry has been written back to topList.
+    Private nodeParsed As Boolean
+
+    ' A box taller than this many lines gets a vertical scroll bar instead of more height.
+    Private Const MaxEditorLines As Integer = 10
+
+    ''' <summary>
+    ''' Empties the node panel for the boxes of the next node. The panel is scrolled back to its top
+    ''' first: Location is relative to the scrolled view, so boxes built in a panel scrolled down
+    ''' would land below their place. The labels and boxes of the node shown before are disposed
+    ''' once the current event is done, since one of them may be raising it.
+    ''' </summary>
+    Private Sub PrepareEditPanel()
+        Me.editPanel.AutoScrollPosition = New System.Drawing.Point(0, 0)
+        Dim oldControls As New List(Of System.Windows.Forms.Control)
+        For Each oldControl As System.Windows.Forms.Control In Me.editPanel.Controls
+            oldControls.Add(oldControl)
+        Next
+        Me.editPanel.Controls.Clear()
+        If oldControls.Count > 0 AndAlso Me.IsHandleCreated Then
+            Me.BeginInvoke(New MethodInvoker(Sub()
+                                                 For Each oldControl As System.Windows.Forms.Control In oldControls
+                                                     oldControl.Dispose()
+                                                 Next
+                                             End Sub))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Fits the node-panel box at controlIndex to the lines of its text: one line is the 22 pixels
+    ''' the box is built with, each further line adds a line of its font, and past MaxEditorLines
+    ''' lines the box scrolls. Every control placed below the box moves by the same change, so the
+    ''' captions and boxes under it keep their gaps. Any other control is left as it is.
+    ''' </summary>
+    Private Sub FitEditor(ByVal controlIndex As Integer)
+        If controlIndex < 0 OrElse controlIndex >= Me.editPanel.Controls.Count Then
+            Return
+        End If
+        Dim editor As System.Windows.Forms.RichTextBox = TryCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox)
+        If editor Is Nothing Then
+            Return
+        End If
+        Dim lineCount As Integer = Math.Max(1, editor.Lines.Length)
+        Dim shownLines As Integer = Math.Min(lineCount, MaxEditorLines)
+        If lineCount > MaxEditorLines Then
+            editor.ScrollBars = RichTextBoxScrollBars.Vertical
+        Else
+            editor.ScrollBars = RichTextBoxScrollBars.None
+        End If
+        Dim newHeight As Integer = 22 + (shownLines - 1) * editor.Font.Height
+        Dim change As Integer = newHeight - editor.Height
+        If change = 0 Then
+            Return
+        End If
+        editor.Height = newHeight
+        For index As Integer = controlIndex + 1 To Me.editPanel.Controls.Count - 1
+            Me.editPanel.Controls(index).Top += change
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Returns the 0-based position of the first character in text that XML 1.0 does not allow
+    ''' (a control character other than tab, line feed and carriage return, U+FFFE, U+FFFF, or an
+    ''' unpaired surrogate), or -1 when every character is allowed.
+    ''' </summary>
+    Private Function FindIllegalXmlChar(ByVal text As String) As Integer
+        If String.IsNullOrEmpty(text) Then
+            Return -1
+        End If
+        Dim position As Integer = 0
+        Do While position < text.Length
+            If Char.IsHighSurrogate(text(position)) AndAlso position + 1 < text.Length AndAlso Char.IsLowSurrogate(text(position + 1)) Then
+                position += 2
+            ElseIf XmlConvert.IsXmlChar(text(position)) Then
+                position += 1
+            Else
+                Return position
+            End If
+        Loop
+        Return -1
+    End Function
+
+    ''' <summary>
+    ''' After a key in a node-panel box the box is fitted to the lines it now holds (Enter adds a
+    ''' line, Delete or Backspace may take one away), so no line hides under the next caption.
+    ''' </summary>
+    Private Sub Editor_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+        Dim controlIndex As Integer = Me.editPanel.Controls.IndexOf(DirectCast(sender, System.Windows.Forms.Control))
+        If controlIndex >= 0 Then
+            Me.editPanel.SuspendLayout()
+            FitEditor(controlIndex)
+            Me.editPanel.ResumeLayout()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Leaving a node-panel box gives it back the white that cb_Enter turned Cornsilk, and fits it
+    ''' to text that came in without a key (a paste from its menu, the F2 editor).
+    ''' </summary>
+    Private Sub Editor_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim editor As System.Windows.Forms.Control = DirectCast(sender, System.Windows.Forms.Control)
+        editor.BackColor = Color.White
+        Dim controlIndex As Integer = Me.editPanel.Controls.IndexOf(editor)
+        If controlIndex >= 0 Then
+            Me.editPanel.SuspendLayout()
+            FitEditor(controlIndex)
+            Me.editPanel.ResumeLayout()
+        End If
     End Sub
 
 End Class
