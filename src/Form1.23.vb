@@ -7,7 +7,7 @@ Partial Public Class Form1
 
 #Region "Vars"
 
-  Private UndoToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+  Private UndoToolStripMenuItem As New System.Windows.Forms.ToolStripMenuItem
   Private msctlVSplitContainer1 As System.Windows.Forms.SplitContainer
   Private cmbFiles As System.Windows.Forms.ComboBox
   Private pnlFooter As System.Windows.Forms.Panel

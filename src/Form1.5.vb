@@ -535,7 +535,7 @@ Partial Public Class Form1
         Finally
             ' This runs on every path, including the early Returns above.
             Me.editPanel.ResumeLayout()
-            FinalizeReformatAndInsertNodeOptions()
+            EditMenu_Opened(Nothing, Nothing)
         End Try
         ' The node turns yellow when both the key and the current segment match either stored
         ' highlight pair. The color is not reset here when they don't match.

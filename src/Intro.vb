@@ -41,9 +41,12 @@ Public Partial Class Intro
         End If
         html = html & "  </div></body></html>"
         webBrowser1.DocumentText = html
+        ' A browser with no engine (Mono) has no Document; DocumentText is all it gets.
+        If webBrowser1.Document IsNot Nothing Then
         webBrowser1.Document.OpenNew(True)
         webBrowser1.Document.Write(html)
         webBrowser1.Document.BackColor = Color.Gainsboro
+        End If
     End Sub
 
     Private Sub testIntervalTimer_Tick(ByVal sender As Object, ByVal e As EventArgs)
