@@ -511,6 +511,8 @@ Partial Public Class Form1
                     Return
                 End If
             End If
+            ' The previous document's list, rows, segments and messages are reset before loading.
+            Me.initAll()
             textBoxCount = 0
             ' The count is reset here because buildOutline fills it.
             totalNodeCount = 0

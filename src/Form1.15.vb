@@ -24,8 +24,27 @@ Partial Public Class Form1
     Private FindAllNodesButton As ToolStripButton
 
 
-    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
-#If False Then
+    ' State that initAll resets for a new document.
+    Private searchDirection As Integer
+    Private bottomView As Boolean
+    Private topView As Boolean = True
+    Private selectionMode As Integer
+    Private allowWrites As Boolean = True
+    Private leftClicked As Boolean
+    Private rightClicked As Boolean
+    Private leftRightLocation As Integer = -1
+    Private postQueryView As Boolean
+    Private hideNSNodes As Boolean
+    Private leftRightButtonNodeKey As Integer = -1
+    Private leftRightSelectedCount As Integer
+    Private selectedLeftRightKey As Integer = -1
+    Private errorVisible As Integer
+    Private replaceCount As Integer
+    Private bufferManualEdit As Boolean
+    Private litems As New List(Of String)
+    Private letter As Boolean
+    Private visibleSetStartIndex As Integer
+
 #Region "Methods - initialization"
     Private Sub initAll()
         If topList IsNot Nothing Then
@@ -33,7 +52,7 @@ Partial Public Class Form1
             topList.Items.Clear()
         End If
 
-        ToolTip1.ToolTipText = String.Empty
+        ToolTip1.RemoveAll()
         queryState = 0
         rootNode = String.Empty
         rootNodeNamespace = String.Empty
@@ -46,15 +65,14 @@ Partial Public Class Form1
         topList = New ListBox()
         cv.Controls.Clear()
         ' The old tree view releases its source file before it is replaced.
-        If tv IsNot Nothing Then tv.CloseSourceFile()
-        tv = New TreeViewEx()
+        If ᠫᙂ IsNot Nothing Then ᠫᙂ.CloseSourceFile()
+        ᠫᙂ = New TreeViewEx()
         sourceRead = False
         currentSegment = 0
         segmentCount = 0
         bottomView = False
         topView = True
         docElemTreeNode = Nothing
-        ds = Nothing
         totalNodeCount = 0
         segmentOneStartByte = 0
         selectionMode = 0
@@ -71,7 +89,7 @@ Partial Public Class Form1
         ' Row 0 is where query status text such as "Searching..." is shown later.
         errorGrid.Rows.Add("")
         errorGrid.Rows.Add("")
-        PropPanel.Controls.Clear()
+        gbx.Controls.Clear()
         allowWrites = True
         leftClicked = False
         rightClicked = False
@@ -125,8 +143,15 @@ Partial Public Class Form1
     End Sub
 
 
+    ''' <summary>
+    ''' No node is selected any more: the node panel shows none and holds no pending edit.
+    ''' </summary>
+    Private Sub resetSelectionState()
+        currentVisibleNode = Nothing
+        containsEditedData = False
+    End Sub
+
 #End Region
-#End If
 
 #Region "Methods-Scroll and Buffer"
     ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).

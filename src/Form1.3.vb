@@ -95,6 +95,8 @@ Partial Public Class Form1
       cd = Edit_Cut
       cu = splitContainer5
       គᙂ = splitContainer1
+      editPanel = gbx
+      captionLabel = label1
       xmlTree = xtv
       Panel1 = gbx
       bv = menuStrip1
