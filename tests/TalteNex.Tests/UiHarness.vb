@@ -12,6 +12,9 @@ Imports TalteNex
 Friend NotInheritable Class UiHarness
     Private ReadOnly answers As New List(Of Func(Of Form, Boolean))
     Private ReadOnly answered As New HashSet(Of Form)
+    Private ReadOnly firstSeen As New Dictionary(Of Form, Date)
+    ''' <summary>Dialogs that no answer took within 3 seconds: closed with Cancel.</summary>
+    Friend ReadOnly Unanswered As New List(Of String)
     ''' <summary>Texts of the message boxes and dialogs that were answered, in order.</summary>
     Friend ReadOnly Seen As New List(Of String)
     Friend Main As Form1
@@ -118,6 +121,15 @@ Friend NotInheritable Class UiHarness
                     End If
                 Next
             End SyncLock
+            If Not answered.Contains(f) Then
+                If Not firstSeen.ContainsKey(f) Then firstSeen(f) = Date.Now
+                If Date.Now - firstSeen(f) > TimeSpan.FromSeconds(3) Then
+                    answered.Add(f)
+                    Unanswered.Add(text)
+                    Seen.Add("unanswered: " & text)
+                    f.DialogResult = DialogResult.Cancel
+                End If
+            End If
         Next
     End Sub
 
