@@ -154,7 +154,7 @@ Partial Public Class Form1
 #End Region
 
 #Region "Methods-Scroll and Buffer"
-    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (README, "Kept out of the build").
 #If False Then
     Private Sub scrolltopbuffer(ByVal pos As Integer)
         ' Near the end of the scroll range the position is pushed forward one page so the last
@@ -377,7 +377,7 @@ Partial Public Class Form1
 #End Region
 
 
-    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (README, "Kept out of the build").
 #If False Then
 #Region "Methods-Search"
     Private Function getSegmentSetIndex() As Integer
@@ -507,7 +507,7 @@ Partial Public Class Form1
 #End Region
 
 #Region "Actions - XPath Operations"
-    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (see report).
+    ' Kept out of the build: nothing calls this code, and it needs fields and helpers of another layout (README, "Kept out of the build").
 #If False Then
     Private Sub SelectLocation()
         If xpathRunning Then Exit Sub
