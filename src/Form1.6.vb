@@ -855,7 +855,7 @@ Partial Public Class Form1
             ' That tag is added back below as its own item after the new child.
             If (String.IsNullOrEmpty(GetParentText(nodeKey)) = False _
                 OrElse OpenElementNodeType(nodeKey) = False) Then
-                item = item.Replace(closeTag, "")
+                item = item.Replace(closeTag.TrimStart(ControlChars.Lf), "") ' the row holds the tag without the line feed added above
             Else
                 ' " />" is checked first so the space goes too: "<a />" becomes "<a>", not "<a >".
                 If item.Contains(" />") Then
@@ -872,7 +872,8 @@ Partial Public Class Form1
 
         Dim indent As String = GetNodeSpaceIndent(nodeKey, newDepth)
 
-        item = indent & nodeText + "&v=" + newDepth.ToString & "&e=true&nodetype=" + nodeType _
+        ' The indent goes after the callers' leading line feed, so the new row starts on its own indented line.
+        item = If(nodeText.StartsWith(ControlChars.Lf), ControlChars.Lf & indent & nodeText.Substring(1), indent & nodeText) + "&v=" + newDepth.ToString & "&e=true&nodetype=" + nodeType _
             & "&t=false&a=false&"
 
         item = ᡆ(nodeKey, item)
@@ -968,7 +969,7 @@ Partial Public Class Form1
         If Not isParent Then
             newDepth -= 1
 
-            item = parentIndent + closeTag + "&v=" + newDepth.ToString & "&e=true&nodetype=EndElement&t=false&a=false&"
+            item = If(closeTag.StartsWith(ControlChars.Lf), ControlChars.Lf & parentIndent & closeTag.Substring(1), parentIndent + closeTag) + "&v=" + newDepth.ToString & "&e=true&nodetype=EndElement&t=false&a=false&"
 
             If insertIndex >= topList.Items.Count Then
                 item = ᡆ(insertIndex, item)
