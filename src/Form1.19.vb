@@ -292,6 +292,10 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           Dim flatIndex As Integer = GetTreeViewIndexForLinkedNode(fd)
           If flatIndex > 0 Then
             cv.SelectedNode = DirectCast(cv.Controls(flatIndex), TalteNexTreeNode)
+            ' Rows the tree was re-paged to keep no highlight (focus coloured them as the tree was entered).
+            For Each row As Control In cv.Controls
+              If row IsNot cv.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
+            Next
             cv.SelectedNode.BackColor = Color.Cornsilk
           End If
 

@@ -540,6 +540,10 @@ Partial Public Class Form1
             ' Only a positive tree-control index is selected and highlighted.
             If tempIndex > 0 Then
                 xmlTree.SelectedNode = CType(xmlTree.Controls(tempIndex), TalteNexTreeNode)
+                ' Rows the tree was re-paged to keep no highlight (focus coloured them as the tree was entered).
+                For Each row As Control In xmlTree.Controls
+                  If row IsNot xmlTree.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
+                Next
                 xmlTree.SelectedNode.BackColor = Color.Cornsilk
             End If
         End If

@@ -32,6 +32,14 @@ Public Class InsertTests
         End Try
     End Sub
 
+    ''' <summary>The rows shown highlighted (selected): after an insert, the new node alone.</summary>
+    Private Shared Function Highlighted(h As UiHarness) As String()
+        ' As the user sees it, once the focus changes are handled.
+        Dim until As Date = Date.Now.AddMilliseconds(300)
+        h.WaitFor(Function() Date.Now > until)
+        Return h.Main.xtv.Controls.OfType(Of TalteNexTreeNode)().Where(Function(c) c.BackColor <> Drawing.Color.White).Select(Function(c) c.Text.Trim()).ToArray()
+    End Function
+
     Private Shared Function TreeRows(h As UiHarness) As List(Of String)
         Return h.Main.xtv.Controls.OfType(Of TalteNexTreeNode)().Select(Function(c) c.Text.Trim()).ToList()
     End Function
@@ -93,16 +101,18 @@ Public Class InsertTests
 
     <Fact>
     Public Sub ElementAfterGoesAfterTheSelectedElementsEndTag()
-        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing
+        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing, shown As String() = Nothing
         Dim file As String = UiHarness.TempXml(Sample)
         Open(file, Sub(h)
                                 SelectRow(h, 2)
                                 Type(h, "shelf")
                                 h.Main.Insert_Element_After.PerformClick()
                                 rows = TreeRows(h)
+                                shown = Highlighted(h)
                                 doc = Saved(h, file)
                             End Sub)
         Assert.Equal("<shelf/>", rows(rows.IndexOf("</book>") + 1))
+        Assert.Equal({"<shelf/>"}, shown)
         Assert.Equal({"book", "shelf", "book"}, doc.Root.Elements().Select(Function(x) x.Name.LocalName).ToArray())
     End Sub
 
@@ -167,15 +177,17 @@ Public Class InsertTests
     <InlineData("Insert_PI_Before", 3, "before", "pi1", "<?pi1 ?>", XmlNodeType.ProcessingInstruction)>
     <InlineData("Insert_PI_Child", 2, "child", "pi1", "<?pi1 ?>", XmlNodeType.ProcessingInstruction)>
     Public Sub NodeGoesAfterBeforeOrIntoTheSelectedNode(item As String, row As Integer, where As String, name As String, shown As String, kind As XmlNodeType)
-        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing
+        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing, marked As String() = Nothing
         Dim file As String = UiHarness.TempXml(Sample)
         Open(file, Sub(h)
                                 SelectRow(h, row)
                                 If name IsNot Nothing Then Type(h, name)
                                 MenuItem(h, item).PerformClick()
                                 rows = TreeRows(h)
+                                marked = Highlighted(h)
                                 doc = Saved(h, file)
                             End Sub)
+        Assert.DoesNotContain(marked, Function(r) r <> shown)
         Dim title As Integer = rows.IndexOf("<title>First</title>")
         Dim titleNode As XNode = Book1(doc).Element("title")
         Select Case where
