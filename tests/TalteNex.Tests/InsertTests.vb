@@ -314,6 +314,20 @@ Public Class InsertTests
     End Sub
 
     <Fact>
+    Public Sub CdataIsRefusedBesideTheRootElement()
+        Dim r = Refused(1, "Insert_Cdata_After", Nothing)
+        Assert.Equal({"Operation not allowed on this node"}, r.Item1)
+        Assert.Equal(r.Item2, r.Item3)
+    End Sub
+
+    <Fact>
+    Public Sub AnAttributeGoesOnlyIntoAStartTag()
+        Dim r = Refused(5, "Insert_Attribute", "year")
+        Assert.Equal({"Operation not allowed on this node"}, r.Item1)
+        Assert.DoesNotContain("year", Form1.topList.Items(5).ToString())
+    End Sub
+
+    <Fact>
     Public Sub NothingGoesBeforeTheXmlDeclaration()
         Dim r = Refused(0, "Insert_Comment_Before", Nothing)
         Assert.Equal({"Operation not allowed before this node"}, r.Item1)
