@@ -174,6 +174,7 @@ Partial Public Class Form1
 				UpdateNodeCount(GetParentRowIndex(currentRowIndex), newNodeCount)
 				eg = True
 				CheckForSwap()
+				ShowNodeCountInfo() ' the status bar's node count, as after the other inserts
 			End If
 		End Try
 	End Sub

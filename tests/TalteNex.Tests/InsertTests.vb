@@ -227,18 +227,20 @@ Public Class InsertTests
     <Fact>
     Public Sub FragmentFromAFileGoesInAtTheSelectedNode()
         Dim fragmentFile As String = UiHarness.TempXml(Fragment, "fragment.xml")
-        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing
+        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing, status As String = Nothing
         Dim file As String = UiHarness.TempXml(Sample)
         Open(file, Sub(h)
                                 SelectRow(h, 3)
                                 ChooseFile(h, fragmentFile)
                                 h.Main.Insert_Fragment.PerformClick()
                                 rows = TreeRows(h)
+                                status = h.Main.statusStrip1.Items("Nodes").Text
                                 doc = Saved(h, file)
                             End Sub)
         Assert.Equal({"<note kind=""x"">", "<p>hello</p>", "</note>", "<title>First</title>"}, rows.Skip(rows.IndexOf("<note kind=""x"">")).Take(4).ToArray())
         Assert.Equal({"note", "title", "price"}, Book1(doc).Elements().Select(Function(x) x.Name.LocalName).ToArray())
         Assert.Equal("hello", Book1(doc).Element("note").Element("p").Value)
+        Assert.EndsWith(" of 13 Nodes", status) ' 10 rows and the fragment's 3
     End Sub
 
     <Fact>
