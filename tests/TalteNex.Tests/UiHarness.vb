@@ -61,6 +61,8 @@ Friend NotInheritable Class UiHarness
                 AddHandler Application.ThreadException, onError
                 Try
                     Form1.xmlfile = If(file, String.Empty)
+                    ' The document state is shared: a window starts with none read.
+                    Form1.sourceRead = False
                     h.Main = New Form1()
                     Dim poll As New System.Windows.Forms.Timer() With {.Interval = 100}
                     AddHandler poll.Tick, Sub() h.AnswerOpenDialogs()
@@ -151,8 +153,10 @@ Friend NotInheritable Class UiHarness
 
     ''' <summary>Answers a file dialog (Mono's own form) with a path, as a user types it.</summary>
     Friend Shared Function ChooseFile(f As Form, path As String) As Boolean
-        Dim box As Control = AllControls(f).FirstOrDefault(Function(c) TypeOf c Is ComboBox AndAlso c.Name.ToLower().Contains("filename"))
-        If box Is Nothing Then box = AllControls(f).OfType(Of ComboBox)().FirstOrDefault()
+        ' Mono's file dialog: the box beside the "File name:" label.
+        Dim label As Control = AllControls(f).OfType(Of Label)().FirstOrDefault(Function(l) l.Text = "File name:")
+        If label Is Nothing Then Return False
+        Dim box As Control = AllControls(f).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.Top = label.Top)
         If box Is Nothing Then Return False
         box.Text = path
         For Each name As String In {"Open", "Save", "OK"}
