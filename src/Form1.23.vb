@@ -130,6 +130,11 @@ exitProc:
     If cv.Controls.Count = 0 Then
       Exit Sub
     End If
+    ' Keys typed in a node panel box reach the form through KeyPreview; they are the box's own
+    ' (its KeyUp/KeyDown handlers), and handling them here rebuilt the panel under the typing.
+    If sender Is Me AndAlso pnlFooter.ContainsFocus Then
+      Exit Sub
+    End If
     If e.KeyCode = Keys.F3 Then
       e.Handled = True
       Exit Sub
