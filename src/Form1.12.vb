@@ -951,6 +951,9 @@ Environment.NewLine & Environment.NewLine
                 memoEdit.Enabled = False
 
                 Save_Xml_File(Nothing, Nothing)
+                ' The save rebuilds the node panel, so the loop's count no longer holds; only one box
+                ' has the focus anyway.
+                Exit For
 
             End If
 

@@ -133,6 +133,13 @@ Partial Public Class Form1
 
         If ផᙂ.Controls.Count > 1 AndAlso Not fc Then
             If hy() > 2 Then Return
+            ' Mono raises Enter before the clicked box has the focus: the box being entered is the
+            ' form's active control, and a later box than the first keeps the focus it was given.
+            Dim entered As Control = Me.ActiveControl
+            While TypeOf entered Is ContainerControl AndAlso DirectCast(entered, ContainerControl).ActiveControl IsNot Nothing
+                entered = DirectCast(entered, ContainerControl).ActiveControl
+            End While
+            If ផᙂ.Controls.IndexOf(entered) > 2 Then Return
 
 
             ផᙂ.Controls(2).Focus()

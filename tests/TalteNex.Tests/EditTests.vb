@@ -42,11 +42,9 @@ Public Class EditTests
         Return row
     End Function
 
-    ''' <summary>The node panel's edit box under the caption <paramref name="caption"/>.</summary>
-    Private Shared Function PanelBox(h As UiHarness, caption As String) As RichTextBox
-        Dim controls As List(Of Control) = h.Main.gbx.Controls.Cast(Of Control)().ToList()
-        Dim label As Integer = controls.FindIndex(Function(c) TypeOf c Is Label AndAlso c.Text = caption)
-        Return controls.Skip(label + 1).OfType(Of RichTextBox)().First()
+    ''' <summary>The node panel's edit box of the attribute <paramref name="name"/>.</summary>
+    Private Shared Function PanelBox(h As UiHarness, name As String) As RichTextBox
+        Return h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Attribute:" & name))
     End Function
 
     Private Shared Sub Open(steps As Action(Of UiHarness), Optional content As String = Sample)
@@ -58,6 +56,7 @@ Public Class EditTests
         UiHarness.Run(UiHarness.TempXml(content), Sub(h)
                                                      steps(h)
                                                      last = LiveRows()
+                                                     IO.File.AppendAllText("/tmp/je/rows.txt", "seen: " & String.Join(" | ", h.Seen) & vbLf)
                                                      IO.File.AppendAllText("/tmp/je/rows.txt", "----" & vbLf & String.Join(vbLf, Form1.topList.Items.Cast(Of Object)()) & vbLf)
                                                  End Sub)
     End Sub
@@ -68,7 +67,7 @@ Public Class EditTests
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
                  captions.AddRange(h.Main.gbx.Controls.OfType(Of Label)().Select(Function(l) l.Text))
-                 Dim box As RichTextBox = PanelBox(h, "@ id")
+                 Dim box As RichTextBox = PanelBox(h, "id")
                  box.Focus()
                  box.Text = "b9"
                  SelectRow(h, "Second")
@@ -124,7 +123,7 @@ Public Class EditTests
     Public Sub DeleteAttributeRemovesTheAttributeWhoseBoxIsSelected()
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
-                 PanelBox(h, "@ lang").Focus()
+                 PanelBox(h, "lang").Focus()
                  Application.DoEvents()
                  h.Main.Edit_DeleteAttribute.PerformClick()
              End Sub)
@@ -136,7 +135,7 @@ Public Class EditTests
     Public Sub RenameAttributeRenamesTheSelectedAttribute()
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
-                 PanelBox(h, "@ lang").Focus()
+                 PanelBox(h, "lang").Focus()
                  Application.DoEvents()
                  h.Answer(Function(f) AnswerInBox(f, "language"))
                  h.Main.Edit_RenameAttribute.PerformClick()
@@ -208,7 +207,7 @@ Public Class EditTests
                 SelectRow(h, "id=""b1""")
                 h.Main.Edit_Eol_win.PerformClick()
                 Assert.False(h.Main.Edit_Eol_unix.Checked)
-                Dim box As RichTextBox = PanelBox(h, "@ id")
+                Dim box As RichTextBox = PanelBox(h, "id")
                 box.Focus()
                 box.Text = "b7"
                 SelectRow(h, "Second")
@@ -247,7 +246,7 @@ Public Class EditTests
     Public Sub NodePanelTextMenuCutsAndPastesTheSelectedText()
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
-                 Dim box As RichTextBox = PanelBox(h, "@ lang")
+                 Dim box As RichTextBox = PanelBox(h, "lang")
                  box.Focus()
                  box.SelectAll()
                  box.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Cut").PerformClick()
