@@ -339,7 +339,9 @@ Partial Public Class Form1
                                     oldElementText = ᡆ(nodeIndex, oldElementText)
                                 End If
                                 nodeText = currentVisibleNode.Text
-                                If HasChildNodes(nodeIndex) Then
+                                ' An element whose end tag is a row of its own has children too; only
+                                ' inserted rows carry the "&i&" flag HasChildNodes reads.
+                                If HasChildNodes(nodeIndex) OrElse NodeHasEndTag(nodeIndex) Then
                                     If oldElementText <> String.Empty Then
                                         nodeText = nodeText.Replace(oldElementText, editValue)
                                     ElseIf editValue <> String.Empty Then

@@ -73,7 +73,7 @@ Public Class EditTests
                  SelectRow(h, "Second")
              End Sub)
         Assert.Contains("@ lang", captions)
-        Assert.Equal(1, Count("id=""b9"""))
+        Assert.Equal(1, Count("<book id=""b9"" lang=""en"">&"))
         Assert.Equal(0, Count("id=""b1"""))
     End Sub
 
