@@ -31,6 +31,8 @@ Partial Public Class Form1
             ' resumes it.
             Me.editPanel.SuspendLayout()
             Dim nodeType As String = getnodeType(xmlKey)
+            ' Rename Element acts on the selected start tag; nothing else enabled it.
+            Edit_RenameElement.Enabled = (nodeType = "Element")
             ' The panel carries the key of the entry it shows, so the entry can be found from the
             ' panel.
             Me.editPanel.Tag = xmlKey

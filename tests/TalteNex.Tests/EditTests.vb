@@ -47,8 +47,15 @@ Public Class EditTests
         Return h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Attribute:" & name))
     End Function
 
-    Private Shared Sub Open(steps As Action(Of UiHarness), Optional content As String = Sample)
+    Private Shared Sub Open(steps As Action(Of UiHarness), Optional content As String = Sample, Optional paths As Boolean = False)
         UiHarness.CleanHome()
+        If paths Then
+            ' Options > "display XML paths" as the program saves it: the paths are gathered on open.
+            Dim config As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & (AppConstants.LocalDataFolder & TalteNexConfig.ConfigFile).Replace("\", "/")
+            Dim x As XDocument = XDocument.Load(config)
+            x.Root.Add(New XElement(TalteNexConfig.ProcessXmlPaths, AppConstants.ProcessXmlPathsOn))
+            x.Save(config)
+        End If
         last = Nothing
         ' A window of an earlier test leaves the shared "file read" flag set, and the next window's
         ' resize handler then runs before its controls are joined.
@@ -233,13 +240,16 @@ Public Class EditTests
     <Fact>
     Public Sub TreeContextMenuCopyPathPutsTheNodesPathOnTheClipboard()
         Dim path As String = Nothing
+        Dim enabled As Boolean
         Open(Sub(h)
                  Dim row As RichTextBox = SelectRow(h, "Second")
-                 row.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Copy Path").PerformClick()
+                 Dim item As ToolStripItem = row.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Copy Path")
+                 enabled = item.Enabled
+                 item.PerformClick()
                  path = Clipboard.GetText()
-             End Sub)
-        Assert.Contains("/library/book", path)
-        Assert.Contains("title", path)
+             End Sub, paths:=True)
+        Assert.True(enabled)
+        Assert.Equal("/library/book/title", path)
     End Sub
 
     <Fact>
