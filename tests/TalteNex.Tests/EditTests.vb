@@ -226,15 +226,18 @@ Public Class EditTests
     End Sub
 
     <Fact>
-    Public Sub TreeContextMenuCopiesAndPastesTheNode()
+    Public Sub TreeContextMenuCopiesPastesAndCutsTheNode()
         Open(Sub(h)
                  Dim row As RichTextBox = SelectRow(h, "id=""b1""")
-                 row.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Copy").PerformClick()
+                 MenuItem(row, "Copy").PerformClick()
                  row = SelectRow(h, "id=""b2""")
-                 row.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Paste").PerformClick()
+                 MenuItem(row, "Paste").PerformClick()
+                 row = SelectRow(h, "<price>")
+                 MenuItem(row, "Cut").PerformClick()
              End Sub)
         Assert.Equal(2, Count("id=""b1"""))
         Assert.Equal(0, Count("id=""b2"""))
+        Assert.Equal(1, Count("<price>"))
     End Sub
 
     <Fact>
@@ -243,7 +246,7 @@ Public Class EditTests
         Dim enabled As Boolean
         Open(Sub(h)
                  Dim row As RichTextBox = SelectRow(h, "Second")
-                 Dim item As ToolStripItem = row.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Copy Path")
+                 Dim item As ToolStripItem = MenuItem(row, "Copy Path")
                  enabled = item.Enabled
                  item.PerformClick()
                  path = Clipboard.GetText()
@@ -253,20 +256,238 @@ Public Class EditTests
     End Sub
 
     <Fact>
-    Public Sub NodePanelTextMenuCutsAndPastesTheSelectedText()
+    Public Sub NodePanelTextMenuCopiesCutsAndPastesTheSelectedText()
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
                  Dim box As RichTextBox = PanelBox(h, "lang")
                  box.Focus()
                  box.SelectAll()
-                 box.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Cut").PerformClick()
+                 MenuItem(box, "Copy").PerformClick()
+                 MenuItem(box, "Cut").PerformClick()
                  Assert.Equal("", box.Text)
-                 box.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Paste").PerformClick()
-                 box.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Paste").PerformClick()
+                 MenuItem(box, "Paste").PerformClick()
+                 box.SelectionStart = box.TextLength
+                 MenuItem(box, "Paste").PerformClick()
                  SelectRow(h, "Second")
              End Sub)
         Assert.Equal(1, Count("lang=""enen"""))
     End Sub
+
+    ' ---- the harmless mistakes the jobs' code checks for ----
+
+    <Fact>
+    Public Sub CopyOfTheDocumentElementIsRefused()
+        Dim pasteEnabled As Boolean = True
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "<library>")
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_Copy.PerformClick()
+                 pasteEnabled = h.Main.Edit_Paste.Enabled
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Unable to copy selected node"))
+        Assert.False(pasteEnabled)
+    End Sub
+
+    <Fact>
+    Public Sub PasteOverTheDocumentElementIsRefused()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "id=""b1""")
+                 h.Main.Edit_Copy.PerformClick()
+                 SelectRow(h, "<library>")
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_Paste.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Operation not allowed on this node"))
+        Assert.Equal(1, Count("id=""b1"""))
+        Assert.Equal(1, Count("id=""b2"""))
+    End Sub
+
+    <Fact>
+    Public Sub CutOfTheDocumentElementAsksAndNoKeepsIt()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "<library>")
+                 Reply(h, "No", seen)
+                 h.Main.Edit_Cut.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Xml must have a root element"))
+        Assert.Equal(10, Rows().Count)
+    End Sub
+
+    <Fact>
+    Public Sub CutOfAnEndTagIsRefused()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "</book>")
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_Cut.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Cannot delete this node"))
+        Assert.Equal(10, Rows().Count)
+    End Sub
+
+    <Fact>
+    Public Sub RenameElementToAnIllegalNameIsRefused()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "id=""b2""")
+                 h.Answer(Function(f) AnswerInBox(f, "1bad"))
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_RenameElement.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Illegal character in tag name"))
+        Assert.Equal(2, Count("<book id="))
+        Assert.Equal(0, Count("1bad"))
+    End Sub
+
+    <Fact>
+    Public Sub RenameAttributeToAnIllegalNameIsRefused()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "id=""b1""")
+                 PanelBox(h, "lang").Focus()
+                 Application.DoEvents()
+                 h.Answer(Function(f) AnswerInBox(f, "a b"))
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_RenameAttribute.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Illegal character in tag name"))
+        Assert.Equal(1, Count("lang=""en"""))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteAndRenameAttributeAreOffOutsideAnAttributeBox()
+        Dim deleteOn, renameOn, deleteOnDeclaration As Boolean
+        Open(Sub(h)
+                 SelectRow(h, "id=""b1""")
+                 h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Text")).Focus()
+                 Application.DoEvents()
+                 deleteOn = h.Main.Edit_DeleteAttribute.Enabled
+                 renameOn = h.Main.Edit_RenameAttribute.Enabled
+                 SelectRow(h, "<?xml")
+                 PanelBox(h, "encoding").Focus()
+                 Application.DoEvents()
+                 deleteOnDeclaration = h.Main.Edit_DeleteAttribute.Enabled
+             End Sub)
+        Assert.False(deleteOn)
+        Assert.False(renameOn)
+        Assert.False(deleteOnDeclaration)
+    End Sub
+
+    <Fact>
+    Public Sub GoToTreeNodePastTheLastNodeStaysPut()
+        Dim selected As String = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "id=""b2""")
+                 h.Answer(Function(f) AnswerInBox(f, "99"))
+                 h.Main.Edit_GoToNode.PerformClick()
+                 Application.DoEvents()
+                 selected = h.Main.xtv.SelectedNode.Text
+             End Sub)
+        Assert.Contains("id=""b2""", selected)
+    End Sub
+
+    <Fact>
+    Public Sub XmlDeclarationWithAnotherNodeSelectedIsRefused()
+        Dim seen As New List(Of String)
+        Open(Sub(h)
+                 SelectRow(h, "id=""b1""")
+                 Reply(h, "OK", seen)
+                 h.Main.Edit_Xmldeclaration.PerformClick()
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("The selected node must be XmlDeclaration"))
+        Assert.Equal(1, Count("<?xml version=""1.0"" encoding=""utf-8""?>&"))
+    End Sub
+
+    <Fact>
+    Public Sub NodePanelTextThatIsNotWellFormedIsRefused()
+        Dim seen As New List(Of String)
+        Dim refused As List(Of String) = Nothing
+        Dim keptFocus As Boolean
+        Open(Sub(h)
+                 SelectRow(h, "Second")
+                 Dim box As RichTextBox = h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Text"))
+                 box.Focus()
+                 box.Text = "a<b"
+                 Reply(h, "Ignore", seen)
+                 h.Main.xtv.Controls.OfType(Of RichTextBox)().First(Function(r) r.Text.Contains("id=""b1""")).Focus()
+                 h.WaitFor(Function() seen.Count > 0)
+                 Application.DoEvents()
+                 keptFocus = box.Focused
+                 refused = LiveRows()
+                 ' The box keeps the focus until its text is well-formed again.
+                 box.Text = "Second"
+                 SelectRow(h, "id=""b1""")
+             End Sub)
+        Assert.Contains(seen, Function(t) t.Contains("Position"))
+        Assert.True(keptFocus)
+        Assert.Contains(refused, Function(r) r.Contains("<title>Second</title>"))
+        Assert.DoesNotContain(refused, Function(r) r.Contains("a<b"))
+    End Sub
+
+    ' ---- the rules the jobs rest on ----
+
+    <Fact>
+    Public Sub PasteAfterANodeOfAnotherDepthTakesThatDepth()
+        Open(Sub(h)
+                 h.Main.Edit_PasteOption.PerformClick()
+                 SelectRow(h, "id=""b2""")
+                 h.Main.Edit_Copy.PerformClick()
+                 SelectRow(h, "First")
+                 h.Main.Edit_Paste.PerformClick()
+             End Sub)
+        Dim r As List(Of String) = Rows()
+        Dim at As Integer = r.FindIndex(Function(x) x.Contains("First")) + 1
+        Assert.StartsWith("  <book id=""b2"">&v=2&", r(at))
+        Assert.Contains("&v=3&", r(at + 1))
+        Assert.StartsWith("  </book>&v=2&", r(at + 2))
+        Assert.Contains("<price>", r(at + 3))
+    End Sub
+
+    <Fact>
+    Public Sub EolConversionLineFeedOnlyIsTheDefaultAndNoneJoinsTheLines()
+        Dim unixFile As String = UiHarness.TempXml(Sample.Replace(vbLf, vbCrLf))
+        Dim noneFile As String = UiHarness.TempXml(Sample)
+        For Each file As String In {unixFile, noneFile}
+            Dim target As String = file
+            UiHarness.CleanHome()
+            Form1.sourceRead = False
+            UiHarness.Run(target,
+                Sub(h)
+                    Assert.True(h.Main.Edit_Eol_unix.Checked)
+                    If target = noneFile Then h.Main.Edit_Eol_remove.PerformClick()
+                    SelectRow(h, "id=""b1""")
+                    Dim box As RichTextBox = PanelBox(h, "id")
+                    box.Focus()
+                    box.Text = "b7"
+                    SelectRow(h, "Second")
+                    h.Main.File_Save.PerformClick()
+                End Sub)
+        Next
+        Dim unixText As String = IO.File.ReadAllText(unixFile)
+        Assert.Contains("</title>" & vbLf, unixText)
+        Assert.DoesNotContain(vbCr, unixText)
+        Dim noneText As String = IO.File.ReadAllText(noneFile)
+        Assert.Contains("b7", noneText)
+        Assert.DoesNotContain(vbLf, noneText)
+        Assert.DoesNotContain(vbCr, noneText)
+    End Sub
+
+    ''' <summary>Answers the next message box by <paramref name="button"/>, keeping its text in <paramref name="texts"/>.</summary>
+    Private Shared Sub Reply(h As UiHarness, button As String, texts As List(Of String))
+        h.Answer(Function(f)
+                     Dim field As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                     If field Is Nothing OrElse Not UiHarness.ClickButton(f, button) Then Return False
+                     texts.Add(CStr(field.GetValue(f)))
+                     Return True
+                 End Function)
+    End Sub
+
+    Private Shared Function MenuItem(owner As Control, text As String) As ToolStripItem
+        Return owner.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = text)
+    End Function
 
     Private Shared Function AnswerInBox(f As Form, text As String) As Boolean
         If Not TypeOf f Is InBox Then Return False
