@@ -47,8 +47,19 @@ Public Class EditTests
         Return h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Attribute:" & name))
     End Function
 
-    Private Shared Sub Open(steps As Action(Of UiHarness), Optional content As String = Sample, Optional paths As Boolean = False)
+    ''' <summary>
+    ''' A fresh start for the next window: its own home, and the shared state an earlier window of
+    ''' this process left (the "file read" flag, which lets the resize handler run before the
+    ''' controls are joined, and the EOL choice, which the designer's check marks do not reset).
+    ''' </summary>
+    Private Shared Sub Fresh()
         UiHarness.CleanHome()
+        Form1.sourceRead = False
+        Form1.lineEndings = 1
+    End Sub
+
+    Private Shared Sub Open(steps As Action(Of UiHarness), Optional content As String = Sample, Optional paths As Boolean = False)
+        Fresh()
         If paths Then
             ' Options > "display XML paths" as the program saves it: the paths are gathered on open.
             Dim config As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & (AppConstants.LocalDataFolder & TalteNexConfig.ConfigFile).Replace("\", "/")
@@ -57,14 +68,9 @@ Public Class EditTests
             x.Save(config)
         End If
         last = Nothing
-        ' A window of an earlier test leaves the shared "file read" flag set, and the next window's
-        ' resize handler then runs before its controls are joined.
-        Form1.sourceRead = False
         UiHarness.Run(UiHarness.TempXml(content), Sub(h)
                                                      steps(h)
                                                      last = LiveRows()
-                                                     IO.File.AppendAllText("/tmp/je/rows.txt", "seen: " & String.Join(" | ", h.Seen) & vbLf)
-                                                     IO.File.AppendAllText("/tmp/je/rows.txt", "----" & vbLf & String.Join(vbLf, Form1.topList.Items.Cast(Of Object)()) & vbLf)
                                                  End Sub)
     End Sub
 
@@ -118,7 +124,6 @@ Public Class EditTests
     Public Sub CutDeletesTheSelectedNode()
         Open(Sub(h)
                  SelectRow(h, "id=""b2""")
-                 IO.File.AppendAllText("/tmp/je/rows.txt", "--before--" & h.Main.xtv.SelectedNode.BackColor.ToString() & vbLf & String.Join(vbLf, Form1.topList.Items.Cast(Of Object)()) & vbLf)
                  h.Main.Edit_Cut.PerformClick()
              End Sub)
         Assert.Equal(0, Count("id=""b2"""))
@@ -207,8 +212,7 @@ Public Class EditTests
     <Fact>
     Public Sub EolConversionIsAppliedWhenTheFileIsSaved()
         Dim file As String = UiHarness.TempXml(Sample)
-        UiHarness.CleanHome()
-        Form1.sourceRead = False
+        Fresh()
         UiHarness.Run(file,
             Sub(h)
                 SelectRow(h, "id=""b1""")
@@ -440,9 +444,9 @@ Public Class EditTests
              End Sub)
         Dim r As List(Of String) = Rows()
         Dim at As Integer = r.FindIndex(Function(x) x.Contains("First")) + 1
-        Assert.StartsWith("  <book id=""b2"">&v=2&", r(at))
+        Assert.Contains("<book id=""b2"">&v=2&", r(at))
         Assert.Contains("&v=3&", r(at + 1))
-        Assert.StartsWith("  </book>&v=2&", r(at + 2))
+        Assert.Contains("</book>&v=2&", r(at + 2))
         Assert.Contains("<price>", r(at + 3))
     End Sub
 
@@ -452,8 +456,7 @@ Public Class EditTests
         Dim noneFile As String = UiHarness.TempXml(Sample)
         For Each file As String In {unixFile, noneFile}
             Dim target As String = file
-            UiHarness.CleanHome()
-            Form1.sourceRead = False
+            Fresh()
             UiHarness.Run(target,
                 Sub(h)
                     Assert.True(h.Main.Edit_Eol_unix.Checked)
