@@ -908,6 +908,8 @@ exit_sub:
             key = getNextNodeIndex(getNodeCount(key), key)
         End While
         textBoxCount = rowCount
+        ' ClearUnusedNodes (after a delete) blanks the rows past ᠩᙂ, ShowNodes' count of rows shown.
+        ᠩᙂ = rowCount
         If row IsNot Nothing Then
             _endNode = row
         End If

@@ -896,6 +896,15 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   End Sub 'CutCopyPaste_Clicked
 
 
+  'A right click leaves the focus where it was under Mono, so the menu's items would act on the node
+  'selected before: the row the menu opens on is selected first, as a left click selects it.
+  Private Sub TreeContextMenu_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Dim row As Control = popupMenuStrip.SourceControl
+    If row Is Nothing OrElse row Is cv.SelectedNode Then Return
+    row.Focus()
+    If row.Focused Then Tree_SelectionChanged(row, EventArgs.Empty)
+  End Sub
+
   Private Sub TreeContextMenu_ItemClick(ByVal sender As Object, ByVal e As System.EventArgs)
 
     Select Case sender.ToString

@@ -389,6 +389,7 @@ Partial Public Class Form1
         ex.Items.Add(fa)
         ' The tree rows (AddNewNode) take their context menu from popupMenuStrip.
         popupMenuStrip = ex
+        AddHandler ex.Opening, AddressOf TreeContextMenu_Opening
         textCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         textCutItem = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))
         textPasteItem = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf CutCopyPaste_Clicked))

@@ -122,13 +122,18 @@ Public Class EditTests
 
     <Fact>
     Public Sub CutDeletesTheSelectedNode()
+        Dim shown As List(Of String) = Nothing
         Open(Sub(h)
                  SelectRow(h, "id=""b2""")
                  h.Main.Edit_Cut.PerformClick()
+                 shown = h.Main.xtv.Controls.OfType(Of RichTextBox)().Select(Function(r) r.Text.Trim()).Where(Function(t) t.Length > 0).ToList()
              End Sub)
         Assert.Equal(0, Count("id=""b2"""))
         Assert.Equal(0, Count("Second"))
         Assert.Equal(1, Count("First"))
+        ' The tree shows what is left, down to the end of the document.
+        Assert.Equal(7, shown.Count)
+        Assert.Equal("</library>", shown.Last())
     End Sub
 
     <Fact>
