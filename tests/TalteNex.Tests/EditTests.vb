@@ -237,16 +237,28 @@ Public Class EditTests
     <Fact>
     Public Sub TreeContextMenuCopiesPastesAndCutsTheNode()
         Open(Sub(h)
-                 Dim row As RichTextBox = SelectRow(h, "id=""b1""")
-                 MenuItem(row, "Copy").PerformClick()
-                 row = SelectRow(h, "id=""b2""")
-                 MenuItem(row, "Paste").PerformClick()
-                 row = SelectRow(h, "<price>")
-                 MenuItem(row, "Cut").PerformClick()
+                 SelectRow(h, "<?xml")
+                 RightClickItem(h, "id=""b1""", "Copy")
+                 RightClickItem(h, "id=""b2""", "Paste")
+                 RightClickItem(h, "<price>", "Cut")
              End Sub)
         Assert.Equal(2, Count("id=""b1"""))
         Assert.Equal(0, Count("id=""b2"""))
         Assert.Equal(1, Count("<price>"))
+        Assert.Equal(1, Count("<?xml"))
+    End Sub
+
+    ''' <summary>Opens the context menu of the row holding <paramref name="part"/>, as a right click does, and picks an item.</summary>
+    Private Shared Sub RightClickItem(h As UiHarness, part As String, item As String)
+        Dim row As RichTextBox = h.Main.xtv.Controls.OfType(Of RichTextBox)().First(Function(r) r.Visible AndAlso r.Text.Contains(part))
+        ' The window message of a right click (WM_CONTEXTMENU) at the row's top left corner.
+        Dim at As Drawing.Point = row.PointToScreen(New Drawing.Point(5, 5))
+        Dim message As Message = Message.Create(row.Handle, &H7B, row.Handle, New IntPtr((at.Y << 16) Or at.X))
+        GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(row, New Object() {message})
+        Application.DoEvents()
+        MenuItem(row, item).PerformClick()
+        row.ContextMenuStrip.Close()
+        Application.DoEvents()
     End Sub
 
     <Fact>
