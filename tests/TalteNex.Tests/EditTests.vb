@@ -398,6 +398,18 @@ Public Class EditTests
     End Sub
 
     <Fact>
+    Public Sub GoToStartOrEndTagOnAnElementClosedOnItsOwnLineStaysPut()
+        Dim selected As String = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "Second")
+                 h.Main.Edit_GoTo.PerformClick()
+                 Application.DoEvents()
+                 selected = h.Main.xtv.SelectedNode.Text
+             End Sub)
+        Assert.Contains("<title>Second</title>", selected)
+    End Sub
+
+    <Fact>
     Public Sub GoToTreeNodePastTheLastNodeStaysPut()
         Dim selected As String = Nothing
         Open(Sub(h)
