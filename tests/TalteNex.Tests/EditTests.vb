@@ -4,6 +4,7 @@ Imports TalteNex
 
 ' The Edit menu, the tree's context menu and the node panel beside the tree.
 Public Class EditTests
+    Implements IDisposable
 
     Private Const Sample As String = "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf &
         "<library>" & vbLf &
@@ -54,6 +55,13 @@ Public Class EditTests
     ''' </summary>
     Private Shared Sub Fresh()
         UiHarness.CleanHome()
+        Form1.sourceRead = False
+        Form1.lineEndings = 1
+    End Sub
+
+    ' xunit disposes the class after each test: the shared state goes back as well, so that a window
+    ' of another test class, started next, does not meet it.
+    Public Sub Dispose() Implements IDisposable.Dispose
         Form1.sourceRead = False
         Form1.lineEndings = 1
     End Sub
