@@ -63,6 +63,7 @@ Friend NotInheritable Class UiHarness
                     Form1.xmlfile = If(file, String.Empty)
                     ' The document state is shared: a window starts with none read.
                     Form1.sourceRead = False
+                    Form1.lineEndings = 1
                     h.Main = New Form1()
                     Dim poll As New System.Windows.Forms.Timer() With {.Interval = 100}
                     AddHandler poll.Tick, Sub() h.AnswerOpenDialogs()
@@ -112,7 +113,7 @@ Friend NotInheritable Class UiHarness
     Private Sub AnswerOpenDialogs()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
             If f Is Main OrElse Not f.Visible OrElse answered.Contains(f) Then Continue For
-            Dim text As String = f.Text & ": " & String.Join(" ", AllControls(f).Where(Function(c) TypeOf c Is Label OrElse TypeOf c Is TextBoxBase).Select(Function(c) c.Text))
+            Dim text As String = f.Text & ": " & MessageText(f) & String.Join(" ", AllControls(f).Where(Function(c) TypeOf c Is Label OrElse TypeOf c Is TextBoxBase).Select(Function(c) c.Text))
             SyncLock answers
                 For i As Integer = 0 To answers.Count - 1
                     If answers(i)(f) Then
@@ -134,6 +135,12 @@ Friend NotInheritable Class UiHarness
             End If
         Next
     End Sub
+
+    ''' <summary>The text of a message box: Mono's message box form draws it from a private field.</summary>
+    Friend Shared Function MessageText(f As Form) As String
+        Dim field As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Return If(field Is Nothing, String.Empty, CStr(field.GetValue(f)))
+    End Function
 
     Friend Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
         Dim all As New List(Of Control)
