@@ -477,7 +477,8 @@ Partial Public Class Form1
     End Sub
     Private Sub HelpTips_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Me.SendToBack()
-        Help.ShowHelp(New RichTextBox, Application.StartupPath & "\taltenex.chm", HelpNavigator.Topic, "Tips.htm")
+        ' The keyword overload opens the same topic (HelpNavigator.Topic); Mono's navigator overload is an empty stub.
+        Help.ShowHelp(New RichTextBox, Application.StartupPath & "\taltenex.chm", "Tips.htm")
     End Sub
 
     Private Sub HelpAbout_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

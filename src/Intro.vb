@@ -73,8 +73,9 @@ Public Partial Class Intro
                 Form1.isSandBoxed = True
                 Form1.IsRegistered = False
             Else
-                Form1.MAXFILESIZE = 500000000000
-                Form1.IsRegistered = True
+                ' The intro registers no one and lifts no expired trial's limits: only a valid licence
+                ' key sets IsRegistered, and Form1_Load has set an expired trial's limits.
+                If Not Form1.IsTrialOver Then Form1.MAXFILESIZE = 500000000000
             End If
         End If
     End Sub
