@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports System.Windows.Forms
 Imports TalteNex
 
@@ -23,6 +24,105 @@ Public Class StartTests
         Assert.Contains("Day Trial", title)
         Assert.Contains(rows, Function(r) r.Contains("book") AndAlso r.Contains("b1"))
         Assert.Contains(rows, Function(r) r.Contains("Second"))
+    End Sub
+
+    <Fact>
+    Public Sub PlainStartThroughProgramShowsTheIntroThenTheTrialWindowAndClosingSavesTheTrialStart()
+        HelpTests.Fresh(showIntro:=True)
+        Form1.xmlfile = String.Empty
+        Dim introShown As Boolean = False
+        Dim title As String = Nothing
+        Dim registered As Boolean = True
+        RunProgram(New String() {},
+            Function(f)
+                If TypeOf f Is Intro Then introShown = True
+                If TypeOf f IsNot Form1 OrElse Application.OpenForms.Count > 1 OrElse Not f.Text.Contains("Trial") Then Return False
+                title = f.Text
+                registered = Form1.IsRegistered
+                f.Close()
+                Return True
+            End Function)
+        Assert.True(introShown)
+        Assert.Contains("30 Day Trial: for evaluation use only.", title)
+        ' The intro registers no one.
+        Assert.False(registered)
+        ' Closing saved the settings: the trial starts today.
+        Assert.Equal(TalteNexConfig.StartDate & Date.Now.ToShortDateString() & " ", StoredTrialStart())
+    End Sub
+
+    <Fact>
+    Public Sub SlashDOnACleanMachineCannotExtendTheTrial()
+        HelpTests.Fresh()
+        Dim answer As String = Nothing
+        Try
+            RunProgram(New String() {"/D"},
+                Function(f)
+                    If HelpTests.MessageText(f) IsNot Nothing Then
+                        answer = HelpTests.MessageText(f)
+                        UiHarness.ClickButton(f, "OK")
+                    ElseIf TypeOf f Is Form1 AndAlso Application.OpenForms.Count = 1 AndAlso f.Text.Contains("Trial") Then
+                        f.Close()
+                        Return True
+                    End If
+                    Return False
+                End Function)
+        Finally
+            Form1.extendTrial = False
+        End Try
+        Assert.Equal(TalteNexConfig.ExtendUnsuccess, answer)
+    End Sub
+
+    <Fact>
+    Public Sub ASecondStartReadsTheStoredTrialStartAndKeepsIt()
+        HelpTests.Fresh()
+        HelpTests.WriteTrialStart(Date.Now.AddDays(-10))
+        Dim daysLeft As Integer = -1
+        Dim title As String = Nothing
+        UiHarness.Run(Nothing,
+            Sub(h)
+                daysLeft = Form1.daysLeft
+                title = h.Main.Text
+            End Sub)
+        Assert.Equal(20, daysLeft)
+        Assert.Contains("30 Day Trial: for evaluation use only.", title)
+        Assert.Equal(TalteNexConfig.StartDate & Date.Now.AddDays(-10).ToShortDateString() & " ", StoredTrialStart())
+    End Sub
+
+    ''' <summary>The trial start tag of the settings file, decrypted.</summary>
+    Private Shared Function StoredTrialStart() As String
+        Dim settings As New Xml.XmlDocument()
+        settings.Load(Form1.LocalAppDataFolder.Replace("\", "/") & TalteNexConfig.ConfigFile.Replace("\", "/"))
+        Return New ErrorContainer().TextDecrypt(settings.DocumentElement(TalteNexConfig.trialStartDate).InnerText)
+    End Function
+
+    ''' <summary>
+    ''' Runs Program.Main with <paramref name="args"/> on a thread of its own, as the program starts;
+    ''' every 100 ms each open window is handed to <paramref name="look"/> on that thread until it
+    ''' returns True. Main must return (the program ends) within the time allowed.
+    ''' </summary>
+    Private Shared Sub RunProgram(args As String(), look As Func(Of Form, Boolean), Optional seconds As Integer = 40)
+        Dim done As Boolean = False
+        Dim t As New Thread(
+            Sub()
+                Dim poll As New System.Windows.Forms.Timer() With {.Interval = 100}
+                AddHandler poll.Tick,
+                    Sub()
+                        If done Then Return
+                        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                            If f.Visible AndAlso look(f) Then
+                                done = True
+                                Exit For
+                            End If
+                        Next
+                    End Sub
+                poll.Start()
+                Program.Main(args)
+                poll.Stop()
+            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        If Not t.Join(seconds * 1000) Then Throw New TimeoutException("the program did not end")
+        Assert.True(done)
     End Sub
 
 End Class
