@@ -431,6 +431,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs)
+        ' Application.Exit in Form1_Load (the intro closed early, FormExit) has already closed the
+        ' window; Mono raises Shown on it all the same.
+        If IsDisposed Then Return
         If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then
             Return
         End If

@@ -36,7 +36,7 @@ Public Class StartTests
         RunProgram(New String() {},
             Function(f)
                 If TypeOf f Is Intro Then introShown = True
-                If TypeOf f IsNot Form1 OrElse Application.OpenForms.Count > 1 OrElse Not f.Text.Contains("Trial") Then Return False
+                If TypeOf f IsNot Form1 OrElse Application.OpenForms.Cast(Of Form)().Count(Function(x) x.Visible) > 1 OrElse Not f.Text.Contains("Trial") Then Return False
                 title = f.Text
                 registered = Form1.IsRegistered
                 f.Close()
@@ -51,6 +51,30 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub ClosingTheIntroShowsFormExitWhoseCloseEndsTheProgram()
+        HelpTests.Fresh(showIntro:=True)
+        Form1.xmlfile = String.Empty
+        Dim exitText As String = Nothing
+        Dim mainShown As Boolean = False
+        RunProgram(New String() {},
+            Function(f)
+                If TypeOf f Is Intro Then
+                    ' Closed by the user before its time, as a window's close box does.
+                    f.DialogResult = DialogResult.Cancel
+                ElseIf TypeOf f Is FormExit Then
+                    exitText = String.Join(" ", UiHarness.AllControls(f).OfType(Of Label)().Select(Function(c) c.Text))
+                    UiHarness.ClickButton(f, "Close")
+                    Return True
+                ElseIf TypeOf f Is Form1 AndAlso f.Text.Contains("Trial") Then
+                    mainShown = True
+                End If
+                Return False
+            End Function)
+        Assert.Contains("We welcome your comments and suggestions.", exitText)
+        Assert.False(mainShown)
+    End Sub
+
+    <Fact>
     Public Sub SlashDOnACleanMachineCannotExtendTheTrial()
         HelpTests.Fresh()
         Dim answer As String = Nothing
@@ -60,7 +84,7 @@ Public Class StartTests
                     If HelpTests.MessageText(f) IsNot Nothing Then
                         answer = HelpTests.MessageText(f)
                         UiHarness.ClickButton(f, "OK")
-                    ElseIf TypeOf f Is Form1 AndAlso Application.OpenForms.Count = 1 AndAlso f.Text.Contains("Trial") Then
+                    ElseIf TypeOf f Is Form1 AndAlso Application.OpenForms.Cast(Of Form)().Count(Function(x) x.Visible) = 1 AndAlso f.Text.Contains("Trial") Then
                         f.Close()
                         Return True
                     End If
