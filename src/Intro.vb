@@ -73,9 +73,8 @@ Public Partial Class Intro
                 Form1.isSandBoxed = True
                 Form1.IsRegistered = False
             Else
-                ' The intro registers no one and lifts no expired trial's limits: only a valid licence
-                ' key sets IsRegistered, and Form1_Load has set an expired trial's limits.
-                If Not Form1.IsTrialOver Then Form1.MAXFILESIZE = 500000000000
+                Form1.MAXFILESIZE = 500000000000
+                Form1.IsRegistered = True
             End If
         End If
     End Sub

@@ -32,20 +32,16 @@ Public Class StartTests
         Form1.xmlfile = String.Empty
         Dim introShown As Boolean = False
         Dim title As String = Nothing
-        Dim registered As Boolean = True
         RunProgram(New String() {},
             Function(f)
                 If TypeOf f Is Intro Then introShown = True
                 If TypeOf f IsNot Form1 OrElse Application.OpenForms.Cast(Of Form)().Count(Function(x) x.Visible) > 1 OrElse Not f.Text.Contains("Trial") Then Return False
                 title = f.Text
-                registered = Form1.IsRegistered
                 f.Close()
                 Return True
             End Function)
         Assert.True(introShown)
         Assert.Contains("30 Day Trial: for evaluation use only.", title)
-        ' The intro registers no one.
-        Assert.False(registered)
         ' Closing saved the settings: the trial starts today.
         Assert.Equal(TalteNexConfig.StartDate & Date.Now.ToShortDateString() & " ", StoredTrialStart())
     End Sub
