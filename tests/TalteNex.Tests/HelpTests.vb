@@ -237,16 +237,8 @@ Public Class HelpTests
     ''' settings file the intro shows.
     ''' </summary>
     Friend Shared Sub Fresh(Optional showIntro As Boolean = False)
-        ' Mono takes the home folder once per process, so the settings folder is the same for every
-        ' test: it is emptied here.
-        Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & AppConstants.LocalDataFolder.Replace("\", "/")
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
         UiHarness.CleanHome(showIntro)
         Form1.sourceRead = False
-        Form1.IsTrialOver = False
-        Form1.IsRegistered = False
-        Form1.extendTrial = False
-        Form1.showIntro = True
     End Sub
 
     ''' <summary>The text of a message box (Mono's own form draws it, without a label).</summary>

@@ -31,20 +31,25 @@ Friend NotInheritable Class UiHarness
         Answer(Function(f) ClickButton(f, buttonText))
     End Sub
 
-    ''' <summary>The home folder a run starts from: the program keeps its settings there.</summary>
+    ''' <summary>
+    ''' The program's settings folder, emptied (Mono takes the home folder once per process; tests/run.sh
+    ''' gives the run a home of its own), with the trial state of a first start.
+    ''' </summary>
     Friend Shared Function CleanHome(Optional showIntro As Boolean = False) As String
-        Dim home As String = IO.Path.Combine(IO.Path.GetTempPath(), "taltenex-home-" & Guid.NewGuid().ToString("N"))
-        Environment.SetEnvironmentVariable("HOME", home)
-        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Nothing)
         Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & AppConstants.LocalDataFolder.Replace("\", "/")
+        If IO.Directory.Exists(folder) Then IO.Directory.Delete(folder, True)
         IO.Directory.CreateDirectory(folder)
+        Form1.IsTrialOver = False
+        Form1.IsRegistered = False
+        Form1.extendTrial = False
+        Form1.showIntro = True
         If Not showIntro Then
             ' The program's own settings file, as SaveConfiguration writes it, with the intro off.
             IO.File.WriteAllText(folder & TalteNexConfig.ConfigFile.Replace("\", "/"),
                 "<?xml version=""1.0"" encoding=""utf-8""?><" & TalteNexConfig.RootDocNode & "><" & TalteNexConfig.introValue &
                 ">False</" & TalteNexConfig.introValue & "></" & TalteNexConfig.RootDocNode & ">")
         End If
-        Return home
+        Return folder
     End Function
 
     ''' <summary>
