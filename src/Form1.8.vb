@@ -780,7 +780,9 @@ Partial Public Class Form1
 		While True
 			nodeCount += Delete(True, False, prevRowIndex)
 
-			prevRowIndex = el
+			' el was never set: Delete leaves the last row it blanked in lastOpenDeletedNode (0 when it deleted nothing,
+			' so the range goes on after the row tried rather than starting over at the root).
+			prevRowIndex = Math.Max(lastOpenDeletedNode, prevRowIndex)
 
 			prevRowIndex = prevRowIndex + 1 'advance to the next row below the end node
 			If currentSegment = ᠵᙂ AndAlso prevRowIndex > ei Then Exit While 'done

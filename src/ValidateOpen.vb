@@ -473,7 +473,7 @@ Public Class ValidateOpen
 
                                 ElseIf Not currentNode.Contains("/>&v=") Then
                                     xn += 1
-                                    currentNode = "</" & sr.Name & ">&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                                    currentNode = "</" & sr.Name & ">&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                                 End If
                             End If
                             IsBadElement = False
@@ -519,14 +519,14 @@ Public Class ValidateOpen
                             xmlNodeCount += 1
                             ' CDATA and comment values are written as read, without
                             ' ContractEntities.
-                            currentNode = "<![CDATA[" & sr.Value & "]]>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                            currentNode = "<![CDATA[" & sr.Value & "]]>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                             IsBadElement = False
 
                         Case XmlNodeType.ProcessingInstruction
                             If Form1.IsValidateOnOpen Then Form1.validateNodeCount += 1
                             xn += 1
                             xmlNodeCount += 1
-                            currentNode = "<?" & sr.Name & " " & sr.Value & "?>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                            currentNode = "<?" & sr.Name & " " & sr.Value & "?>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                             'processing instructions are separate nodes and do not concatenate to text or attributes
                             IsBadElement = False
 
@@ -535,14 +535,14 @@ Public Class ValidateOpen
                             If Form1.IsValidateOnOpen Then Form1.validateNodeCount += 1
                             xn += 1
                             xmlNodeCount += 1
-                            currentNode = "<!--" & sr.Value & "-->&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                            currentNode = "<!--" & sr.Value & "-->&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                             IsBadElement = False
 
                         Case XmlNodeType.XmlDeclaration
                             If Form1.IsValidateOnOpen Then Form1.validateNodeCount += 1
                             xn += 1
                             xmlNodeCount += 1
-                            currentNode = "<?xml " & sr.Value & "?>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                            currentNode = "<?xml " & sr.Value & "?>&v=" & Convert.ToString(nodeLevelCounter) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                             IsBadElement = False
 
                         Case XmlNodeType.Entity
@@ -896,7 +896,7 @@ Public Class ValidateOpen
                                 End If
                             ElseIf Not nextNode.Contains("/>&v=") Then
                                 xn += 1
-                                nextNode = "</" & sr.Name & ">&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                                nextNode = "</" & sr.Name & ">&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
                             End If
                         End If
                         IsBadElement = False
@@ -928,7 +928,7 @@ Public Class ValidateOpen
                         xn += 1
                         xmlNodeCount += 1
 
-                        nextNode = "<![CDATA[" & sr.Value & "]]>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                        nextNode = "<![CDATA[" & sr.Value & "]]>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
 
                         IsBadElement = False
                     Case XmlNodeType.ProcessingInstruction
@@ -936,7 +936,7 @@ Public Class ValidateOpen
                         xn += 1
                         xmlNodeCount += 1
 
-                        nextNode = "<?" & sr.Name & " " & sr.Value & "?>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                        nextNode = "<?" & sr.Name & " " & sr.Value & "?>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
 
                         IsBadElement = False
 
@@ -945,7 +945,7 @@ Public Class ValidateOpen
                         xn += 1
                         xmlNodeCount += 1
 
-                        nextNode = "<!--" & sr.Value & "-->&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                        nextNode = "<!--" & sr.Value & "-->&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
 
                         IsBadElement = False
 
@@ -953,7 +953,7 @@ Public Class ValidateOpen
                         If Form1.IsValidateOnOpen Then Form1.validateNodeCount += 1
                         xn += 1
                         xmlNodeCount += 1
-                        nextNode = "<?xml " & sr.Value & "?>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & Convert.ToString(sr.NodeType) & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
+                        nextNode = "<?xml " & sr.Value & "?>&v=" & Convert.ToString(DepthAtCurrentNode) & "&e=true&nodetype=" & sr.NodeType.ToString & "&t=false&a=" & sr.HasAttributes.ToString.ToLower & "&l=1&"
 
                         IsBadElement = False
 
