@@ -23,6 +23,11 @@ Partial Public Class Form1
     Private currentNode As TalteNexTreeNode
     Private trialDialog As IndexDialog
     Private resultList As List(Of SearchResults)
+    ' The open document's file, node count and encoding while Remove Illegal XML Characters or Convert DateTime
+    ' works on another file through xmlfile; BackgroundWorkerDone puts them back.
+    Private toolOpenDocument As String = String.Empty
+    Private toolNodeCount As Long
+    Private toolEncoding As System.Text.Encoding
 
 #Region "finaljob"
     Private Sub FinalizeTextSearch(ByVal lastKey As Long)
@@ -715,6 +720,16 @@ FinalAll:
         If xmlTree.Controls.Count = 0 Then
             xmlfile = String.Empty
         End If
+        ' With a document open, the tool's file had taken its place in xmlfile (and its node count and
+        ' encoding): a later save would have written the document over the tool's file.
+        If xmlTree.Controls.Count > 0 AndAlso Not String.IsNullOrEmpty(toolOpenDocument) Then
+            xmlfile = toolOpenDocument
+            totalNodeCount = toolNodeCount
+            enc = toolEncoding
+            statusStrip1.Items("Filename").Text = New System.IO.FileInfo(xmlfile).Name
+            statusStrip1.Items("Filesize").Text = String.Format("{0:N0}", New System.IO.FileInfo(xmlfile).Length) + " bytes"
+        End If
+        toolOpenDocument = String.Empty
         If xmlTree.Controls.Count > 1 AndAlso xmlTree.SelectedNode IsNot Nothing Then
             xmlTree.SelectedNode.Focus()
         End If

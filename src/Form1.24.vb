@@ -726,6 +726,7 @@ Partial Public Class Form1
         ' point.
         If sir <> DialogResult.OK Then Return
 
+        toolOpenDocument = xmlfile : toolNodeCount = totalNodeCount : toolEncoding = enc
         xmlfile = fd.FileName
         Me.cy.Enabled = False
         Me.Cursor = Cursors.WaitCursor

@@ -61,6 +61,7 @@ Partial Public Class Form1
         cy.Enabled = False
         Me.Cursor = Cursors.WaitCursor
         ' xmlfile is set only after every check has passed.
+        toolOpenDocument = xmlfile : toolNodeCount = totalNodeCount : toolEncoding = enc
         xmlfile = openDialog.FileName
         If errorGrid.Rows.Count > 0 Then
             errorGrid.Rows(0).Cells(0).Value = "Processing..."
@@ -135,11 +136,16 @@ Partial Public Class Form1
             errorGrid.Rows.Add(New String() {""})
         End If
         sourceDialog = Nothing
+        ' The viewer lays the file out in Form1.storage and segmentCount and sets enc for itself: the open
+        ' document's are kept here and put back when it closes.
+        Dim documentStorage As String(,) = storage
+        Dim documentSegmentCount As Integer = segmentCount
+        Dim documentEncoding As Encoding = enc
         Try
             ' The editor opens at errorByteOffset when it is set; with no parse error pending it opens
             ' at the top.
             If fatalXmlException Is Nothing Then errorByteOffset = 0
-            sourceDialog = New XmlErrors(New Long() {0L, 0L}, New Long() {0L, 0L})
+            sourceDialog = New XmlErrors(New Long() {0L, 0L}, New Long() {0L, 0L}, True)
             Me.Cursor = Cursors.WaitCursor
             sourceDialog.ShowDialog()
         Catch ex As UnauthorizedAccessException
@@ -153,6 +159,9 @@ Partial Public Class Form1
         Catch ex As IOException
             ShowMessage(ex.Message, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Finally
+            storage = documentStorage
+            segmentCount = documentSegmentCount
+            enc = documentEncoding
             ' xmlfile is cleared whenever ᡃᙂ is 0, including for a file picked in this method.
             If ᡃᙂ = 0 Then
                 xmlfile = String.Empty

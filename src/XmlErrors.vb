@@ -113,13 +113,14 @@ Partial Public Class XmlErrors
         InitializeComponent()
     End Sub
 
-    Friend Sub New(ByVal _lineNumbers As Int64(), ByVal _linePositions As Int64())
+    Friend Sub New(ByVal _lineNumbers As Int64(), ByVal _linePositions As Int64(), Optional ByVal readOnlyView As Boolean = False)
         InitializeComponent()
         Dim penIcon As Icon = My.Resources.pen
         Me.Icon = penIcon
         Form1.textSearchPosition = 0L
         txtError.WordWrap = False
-        txtError.ReadOnly = False
+        ' The Text Viewer (File, Tools, toolbar: "read-only") passes True; the error view stays editable.
+        txtError.ReadOnly = readOnlyView
         originalPositions.Add(0L)
         originalPositions.Add(0L)
         xmlLineNumbers(0) = _lineNumbers(0)
