@@ -707,7 +707,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Dim message As String
       Try
         For Each existing As XmlSchema In schemaSet.Schemas()
-          If existing.SourceUri.Replace("/", "\").Contains(openDialog.FileName) Then
+          ' Both sides with "\" separators: a path with "/" (Mono) never matched the converted URI. A schema
+          ' Create Schema inferred has no SourceUri.
+          If existing.SourceUri IsNot Nothing AndAlso existing.SourceUri.Replace("/", "\").Contains(openDialog.FileName.Replace("/", "\")) Then
             MessageBox.Show("SchemaSet already contains " & openDialog.FileName)
             Return
           End If
