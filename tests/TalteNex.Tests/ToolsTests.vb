@@ -106,6 +106,13 @@ Public Class ToolsTests
         Return UiHarness.ClickButton(f, "Open") OrElse UiHarness.ClickButton(f, "Save")
     End Function
 
+    ' Steps on a dialog that open a message box of their own: run from the dialog's message loop, not
+    ' from inside the harness's answering timer (Mono fires no timer tick while its last one runs, so a
+    ' message box opened there would never be answered).
+    Private Shared Sub Later(f As Form, steps As Action)
+        f.BeginInvoke(New MethodInvoker(Sub() steps()))
+    End Sub
+
     Private Shared Function FileDialogForm(f As Form) As Boolean
         Return f.GetType().FullName.StartsWith("System.Windows.Forms.") AndAlso Not f.GetType().FullName.Contains("MessageBox")
     End Function
@@ -471,6 +478,318 @@ Public Class ToolsTests
             Form1.quoteChr = """"
             Form1.defaultEnc = New Text.UTF8Encoding()
         End Try
+    End Sub
+
+#End Region
+
+#Region "rules and error paths"
+
+    <Fact>
+    Public Sub ValidateRefusesAModifiedDocument()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim xsd As String = Beside(file, "books.xsd", BooksXsd)
+        Dim said As New List(Of String), errors As Integer = -1
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                AddSchema(h, xsd)
+                SetMember(h.Main, "DataIsDirty", True)
+                Reply(h, "must be saved before validation", "OK", said)
+                h.Main.Schema_Validate.PerformClick()
+                errors = CInt(Member(h.Main, "validateNodeCount"))
+            End Sub)
+        Assert.Single(said)
+        Assert.Equal(0, errors)
+    End Sub
+
+    <Fact>
+    Public Sub SelectSchemaFileTakesADtdInPlaceOfTheSchemaSetAndValidatesByTheDoctype()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml("<?xml version=""1.0""?>" & vbLf &
+            "<!DOCTYPE library [<!ELEMENT library (book*)><!ELEMENT book (#PCDATA)>]>" & vbLf &
+            "<library><book>one</book><shelf/></library>")
+        Dim xsd As String = Beside(file, "books.xsd", BooksXsd)
+        Dim dtd As String = Beside(file, "library.dtd", "<!ELEMENT library (book*)>")
+        Dim said As New List(Of String), status As String = Nothing, schemaSet As Object = "?", errors As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                AddSchema(h, xsd)
+                AddSchema(h, dtd)
+                status = h.Main.Schemaname.Text
+                schemaSet = Member(h.Main, "schemaSet")
+                Reply(h, "Validation Errors", "OK", said)
+                h.Main.Schema_Validate.PerformClick()
+                errors.AddRange(h.Main.errorGrid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(0).Value)).Where(Function(t) t <> ""))
+            End Sub)
+        Assert.Equal("DTD: library.dtd", status)
+        Assert.Null(schemaSet)
+        Assert.Contains(errors, Function(t) t.Contains("shelf"))
+    End Sub
+
+    <Fact>
+    Public Sub SelectSchemaFileSaysWhenTheSetHasTheSchemaAlready()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim xsd As String = Beside(file, "books.xsd", BooksXsd)
+        Dim said As New List(Of String), count As Integer = -1
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                AddSchema(h, xsd)
+                Reply(h, "SchemaSet already contains", "OK", said)
+                AddSchema(h, xsd)
+                count = Form1.schemaSet.Count
+            End Sub)
+        Assert.Equal("SchemaSet already contains " & xsd, said.Single())
+        Assert.Equal(1, count)
+    End Sub
+
+    <Fact>
+    Public Sub SelectSchemaFileRefusesAFileThatIsNoSchema()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim broken As String = Beside(file, "broken.xsd", "<xs:schema xmlns:xs=""http://www.w3.org/2001/XMLSchema""><xs:element name=""a""></xs:schema>")
+        Dim said As New List(Of String), status As String = Nothing
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Reply(h, "Schema is not well-formed", "OK", said)
+                AddSchema(h, broken)
+                status = h.Main.Schemaname.Text
+            End Sub)
+        Assert.Single(said)
+        Assert.Equal("", status)
+    End Sub
+
+    <Fact>
+    Public Sub SelectSchemaFileAfterCreateSchemaAddsToTheInferredSet()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim inferred As String = IO.Path.Combine(IO.Path.GetDirectoryName(file), "inferred.xsd")
+        Dim other As String = Beside(file, "other.xsd", BooksXsd.Replace("elementFormDefault=""qualified""", "targetNamespace=""urn:other"" elementFormDefault=""qualified"""))
+        Dim status As String = Nothing, count As Integer = -1
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, inferred)
+                Reply(h, "created", "OK")
+                h.Main.Create_Schema.PerformClick()
+                AddSchema(h, other)
+                status = h.Main.Schemaname.Text
+                count = Form1.schemaSet.Count
+            End Sub)
+        Assert.Equal("Schema other.xsd", status)
+        Assert.Equal(2, count)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveIllegalXmlCharactersRefusesTheOpenFile()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, file)
+                Reply(h, "The selected file must be closed.", "OK", said)
+                h.Main.Tools_RemoveIllegalChars.PerformClick()
+            End Sub)
+        Assert.Single(said)
+        Assert.Equal(Books, IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveIllegalXmlCharactersPutsTheReplacementTextInTheirPlaceButNoMarkup()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim other As String = Beside(file, "illegal.xml", "<r>a" & ChrW(2) & "b&#x3;c</r>")
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, other)
+                h.Answer(Function(f)
+                             If Not TypeOf f Is StripIllegalDialog Then Return False
+                             Dim box As TextBox = UiHarness.AllControls(f).OfType(Of TextBox)().First()
+                             box.Text = "<"
+                             Reply(h, "printable ASCII characters other than < and &", "OK", said)
+                             Later(f, Sub()
+                                          UiHarness.ClickButton(f, "OK")
+                                          box.Text = "?"
+                                          UiHarness.ClickButton(f, "OK")
+                                      End Sub)
+                             Return True
+                         End Function)
+                Reply(h, "Done.", "OK", said)
+                h.Main.Tools_RemoveIllegalChars.PerformClick()
+                h.WaitFor(Function() said.Count > 1)
+            End Sub)
+        Assert.Contains("printable ASCII", said(0))
+        Assert.Equal("<r>a?b?c</r>", IO.File.ReadAllText(other))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertDateTimeRefusesTheOpenFile()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, file)
+                Reply(h, "The selected file must be closed.", "OK", said)
+                h.Main.Tools_ConvertDateTime.PerformClick()
+            End Sub)
+        Assert.Single(said)
+    End Sub
+
+    <Fact>
+    Public Sub ConvertDateTimeWontLeaveOutBothTheDateAndTheTime()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim other As String = Beside(file, "dates.xml", "<log><e>on 12/01/2022</e></log>")
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, other)
+                h.Answer(Function(f)
+                             If Not TypeOf f Is DateTimeDialog Then Return False
+                             Ctl(Of CheckBox)(f, "chkRemoveDate").Checked = True
+                             Ctl(Of CheckBox)(f, "chkRemoveTime").Checked = True
+                             Reply(h, "would leave nothing", "OK", said)
+                             Later(f, Sub()
+                                          UiHarness.ClickButton(f, "OK")
+                                          UiHarness.ClickButton(f, "Cancel")
+                                      End Sub)
+                             Return True
+                         End Function)
+                h.Main.Tools_ConvertDateTime.PerformClick()
+            End Sub)
+        Assert.Single(said)
+        Assert.Equal("<log><e>on 12/01/2022</e></log>", IO.File.ReadAllText(other))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRangeDeletesNothingOnceTheMarksAreRemoved()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim before As List(Of String) = Nothing, after As List(Of String) = Nothing, colour As Drawing.Color, asked As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                before = Rows()
+                SelectRow(h, 2)
+                h.Main.Tools_DeleteRange_Begin.PerformClick()
+                SelectRow(h, SecondBookEnd)
+                h.Main.Tools_DeleteRange_End.PerformClick()
+                h.Main.Tools_DeleteRange_Clear.PerformClick()
+                colour = h.Main.xtv.Controls.Cast(Of Control)().First(Function(c) CType(c, TalteNexTreeNode).linkedXmlKey = 2).BackColor
+                h.Main.Tools_DeleteRange_Delete.PerformClick()
+                after = Rows()
+                asked.AddRange(h.Seen)
+            End Sub)
+        Assert.Equal(before, after)
+        Assert.NotEqual(Drawing.Color.Yellow, colour)
+        Assert.Empty(asked)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRangeBegunOnAnEndTagGoesOnWithTheNodesAfterIt()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim said As New List(Of String), left As List(Of String) = Nothing
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                SelectRow(h, 5)
+                h.Main.Tools_DeleteRange_Begin.PerformClick()
+                SelectRow(h, SecondBookEnd)
+                h.Main.Tools_DeleteRange_End.PerformClick()
+                Reply(h, "Confirm delete range", "OK", said)
+                Reply(h, "Cannot delete this node", "OK", said)
+                Reply(h, "nodes deleted", "OK", said)
+                Reply(h, "Trial version executes this feature one time", "OK", said)
+                h.Main.Tools_DeleteRange_Delete.PerformClick()
+                left = Rows()
+            End Sub)
+        Assert.Equal("Cannot delete this node", said(1))
+        Assert.Equal("4 nodes deleted.", said(2))
+        Assert.Contains("</book>", left(5))
+        Assert.All(left.GetRange(SecondBook, 4), Sub(r) Assert.Equal("", r))
+        Assert.Contains("<library>", left(1))
+    End Sub
+
+    <Fact>
+    Public Sub XsltAsksForTheStylesheetAndReportsOneThatFails()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim bad As String = Beside(file, "bad.xsl", "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform""><xsl:template match=""/""><xsl:value-of select=""((""/></xsl:template></xsl:stylesheet>")
+        Dim output As String = IO.Path.Combine(IO.Path.GetDirectoryName(file), "out.xml")
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Dim dialog As Form = Nothing
+                h.Answer(Function(f)
+                             If Not TypeOf f Is XsltDialog Then Return False
+                             dialog = f
+                             Ctl(Of TextBox)(f, "txtXslfile").Text = ""
+                             Reply(h, "XSL file is required.", "OK", said)
+                             Later(f, Sub()
+                                          UiHarness.ClickButton(f, "OK")
+                                          Ctl(Of TextBox)(f, "txtXslfile").Text = bad
+                                          Ctl(Of TextBox)(f, "txtOutputfile").Text = output
+                                          UiHarness.ClickButton(f, "OK")
+                                      End Sub)
+                             Return True
+                         End Function)
+                h.Answer(Function(f)
+                             If Not MessageText(f).StartsWith("Error: ") OrElse Not UiHarness.ClickButton(f, "OK") Then Return False
+                             said.Add(MessageText(f))
+                             dialog.BeginInvoke(New MethodInvoker(AddressOf dialog.Close))
+                             Return True
+                         End Function)
+                h.Main.tools_Xslt.PerformClick()
+            End Sub)
+        Assert.Equal("XSL file is required.", said(0))
+        Assert.StartsWith("Error: ", said(1))
+        Assert.False(IO.File.Exists(output))
+    End Sub
+
+    <Fact>
+    Public Sub XmlPathNavigatorNeedsThePathsOptionAtOpen()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Reply(h, "Path list not created", "OK", said)
+                h.Main.toolsViewPaths.PerformClick()
+            End Sub)
+        Assert.Single(said)
+    End Sub
+
+    <Fact>
+    Public Sub OptionsCancelKeepsTheSettings()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim paths As Boolean = True
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                h.Answer(Function(f)
+                             If Not TypeOf f Is Options Then Return False
+                             Ctl(Of CheckBox)(f, "chkDisplayXmlPaths").Checked = True
+                             Return UiHarness.ClickButton(f, "Cancel")
+                         End Function)
+                h.Main.OptionsMenuItem.PerformClick()
+                paths = Form1.ProcessXmlPaths
+            End Sub)
+        Assert.False(paths)
     End Sub
 
 #End Region
