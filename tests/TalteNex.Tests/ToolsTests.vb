@@ -41,10 +41,28 @@ Public Class ToolsTests
         Try
             UiHarness.Run(file, Sub(h)
                                     ThisWindowRunsWorkerEnds(h.Main)
-                                    steps(h)
+                                    ' The program leaves the dialogs it shows with ShowDialog undisposed; their
+                                    ' finalizers, run when the test domain unloads, throw in Mono's Form.Dispose
+                                    ' and stop the runner. The dialogs of this run are disposed here.
+                                    Dim dialogs As New HashSet(Of Form)
+                                    h.Answer(Function(f)
+                                                 dialogs.Add(f)
+                                                 Return False
+                                             End Function)
+                                    Try
+                                        steps(h)
+                                    Finally
+                                        For Each f As Form In dialogs
+                                            If Not f.Visible Then f.Dispose()
+                                        Next
+                                    End Try
                                 End Sub)
         Finally
             WindowsFormsSynchronizationContext.AutoInstall = True
+            ' and leaves them as it found them for the tests that follow
+            Form1.sourceRead = False
+            Form1.schemaSet = Nothing
+            Form1.xsdfile = String.Empty
         End Try
     End Sub
 
