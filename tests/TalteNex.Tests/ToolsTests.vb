@@ -795,19 +795,21 @@ Public Class ToolsTests
     Public Sub OptionsCancelKeepsTheSettings()
         UiHarness.CleanHome()
         Dim file As String = UiHarness.TempXml(Books)
-        Dim paths As Boolean = True
+        Dim before As Boolean
+        Dim paths As Boolean
         Run(file,
             Sub(h)
                 h.WaitFor(Function() Opened(h))
+                before = Form1.ProcessXmlPaths
                 h.Answer(Function(f)
                              If Not TypeOf f Is Options Then Return False
-                             Ctl(Of CheckBox)(f, "chkDisplayXmlPaths").Checked = True
+                             Ctl(Of CheckBox)(f, "chkDisplayXmlPaths").Checked = Not before
                              Return UiHarness.ClickButton(f, "Cancel")
                          End Function)
                 h.Main.OptionsMenuItem.PerformClick()
                 paths = Form1.ProcessXmlPaths
             End Sub)
-        Assert.False(paths)
+        Assert.Equal(before, paths)
     End Sub
 
 #End Region
