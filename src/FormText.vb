@@ -7,6 +7,9 @@ Public Partial Class FormText
 
     Public Sub New(ByVal _topLocation As Integer)
         InitializeComponent()
+        ' Callers reach the text box as splitContainer1.Controls(0).Controls("txtText"): Mono lists
+        ' Panel2 first, so Panel1 is put back at index 0.
+        splitContainer1.Controls.SetChildIndex(splitContainer1.Panel1, 0)
         topLocation = _topLocation
     End Sub
     #Region "Control/Button Clickevents"

@@ -136,7 +136,9 @@ Public Class QueryDialog
                 Dim newValue As String = txtXpath.Text
                 If Form1.XpathItems.Items.IndexOf(newValue) = -1 Then Form1.XpathItems.Items.Add(newValue)
             Else
-                If cboXPath.FindStringExact(cboXPath.Text, 0) = -1 Then
+                ' From the top (no start index): Mono's FindStringExact(text, 0) never ends on a
+                ' list of one item, as the history is on a first query.
+                If cboXPath.FindStringExact(cboXPath.Text) = -1 Then
                     Form1.XpathItems.Items.Add(cboXPath.Text)
                     ' History holds at most 100 expressions; the oldest, at index 0, is dropped.
                     If Form1.XpathItems.Items.Count > 100 Then Form1.XpathItems.Items.RemoveAt(0)
