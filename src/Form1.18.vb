@@ -534,7 +534,7 @@ Partial Public Class Form1
         Dim MaxNode As Integer = topList.Items.Count
         x = startNode
         Do While x < MaxNode
-            If getNodeCount(x) = startLvl Then ' if level is same exit loop
+            If getUniqueElemKey(x) = startLvl Then ' if level is same exit loop
                 found = True
                 Exit Do
             End If
@@ -557,7 +557,7 @@ Partial Public Class Form1
         Dim x As Integer = 0
         x = startNode
         Do While x >= 0
-            If getNodeCount(x) = startLvl Then ' if level is same exit loop
+            If getUniqueElemKey(x) = startLvl Then ' if level is same exit loop
                 found = True
                 Exit Do
             End If
@@ -591,7 +591,8 @@ Partial Public Class Form1
         End If
         Dim SaveCurrentSegment As Integer = currentSegment ' save segment
         Dim i_nodeIndex As Integer = i_startingNode
-        Dim StartNodeLvl As Integer = getNodeCount(i_startingNode)
+        ' The path number (&p=) of the element, not its level: the preceding element with the same path is sought.
+        Dim StartNodeLvl As Integer = getUniqueElemKey(i_startingNode)
         Dim i_tvIndex As Integer = i_startingNode - 1
         i_tvIndex = PrevSameLvlNdx(i_tvIndex, StartNodeLvl)
 
@@ -718,7 +719,8 @@ Partial Public Class Form1
         End If
         Dim SaveCurrentSegment As Integer = currentSegment ' save segment
         Dim i_nodeIndex As Integer = i_startingNode ' i_nodeIndex is an absolute reference to the node position 
-        Dim StartNodeLvl As Integer = getNodeCount(i_startingNode)
+        ' The path number (&p=) of the element, not its level: the next element with the same path is sought.
+        Dim StartNodeLvl As Integer = getUniqueElemKey(i_startingNode)
         Dim i_tvIndex As Integer = i_startingNode + 1 ' i_tvIndex is the relative display position in the current buffer
 
         i_tvIndex = NextSameLvlNdx(i_tvIndex, StartNodeLvl)

@@ -245,6 +245,12 @@ Partial Public Class Form1
         If errorGrid.FirstDisplayedScrollingRowIndex < 0 OrElse errorGrid.CurrentRow Is Nothing Then
             Return
         End If
+        ' Enter goes to the current row's node, as a double click does.
+        If e.KeyCode = Keys.Enter Then
+            e.Handled = True
+            DataGridError_CellEnter(errorGrid, Nothing)
+            Return
+        End If
         Dim visibleRows As Integer = errorGrid.DisplayedRowCount(False)
         ' Ctrl+PageUp jumps to the first page and Ctrl+PageDown to the last. Plain PageDown or
         ' Down past the bottom, and PageUp or Up past the top, load the next or previous page. Any
