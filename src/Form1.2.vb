@@ -1059,7 +1059,7 @@ Partial Public Class Form1
 		Me.ExpandtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.ExpandtoolStripButton.Text = "Expand "
 		Me.ExpandtoolStripButton.ToolTipText = "Full depth expansion except on root"
-		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.SelectNullNodeExpandBranch
+		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.SelectNodeCollapseBranch
 		'
 		'CollapsetoolStripButton
 		'
@@ -1070,7 +1070,7 @@ Partial Public Class Form1
 		Me.CollapsetoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.CollapsetoolStripButton.Text = "collapse"
 		Me.CollapsetoolStripButton.ToolTipText = "Full depth collapse except on root"
-		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.SelectNodeCollapseBranch
+		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.SelectNullNodeExpandBranch
 		'
 		'toolStripSeparator3
 		'

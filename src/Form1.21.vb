@@ -817,6 +817,16 @@ IllegalXml:
 
 
         SetExpandedState(key, True)
+        ' Full depth: the collapsed elements below the node are expanded too.
+        Dim branchLevel As Integer = getNodeCount(key)
+        Dim below As Integer = key + 1
+        While below < topList.Items.Count AndAlso (getNodeCount(below) > branchLevel OrElse getNodeCount(below) < 0)
+            If getnodeType(below) = "Element" AndAlso Not ExpandedState(below) Then
+                SetExpandedState(below, True)
+                SetEndTagState(below, True)
+            End If
+            below += 1
+        End While
 
         SetEndTagStateAt(key, getNodeCount(key), False, currentSegment)
         forcedCollapse = True
