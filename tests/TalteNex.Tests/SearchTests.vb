@@ -84,7 +84,9 @@ Public Class SearchTests
                      Named(Of ComboBox)(f, "cboTextStrings").Text = text
                      Named(Of CheckBox)(f, "chkCaseSensitive").Checked = matchCase
                      Named(Of TextBox)(f, "txtMaxResults").Text = maxRows
-                     Named(Of Button)(f, button).PerformClick()
+                     ' Clicked after the answer returns: a message box the click opens is answered in turn.
+                     Dim b As Button = Named(Of Button)(f, button)
+                     f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
                      Return True
                  End Function)
     End Sub
@@ -300,8 +302,14 @@ Public Class SearchTests
                  h.Main.Edit_FindText.PerformClick()
                  ' an XPath query with no expression
                  Reply(h, "OK", texts)
-                 h.Answer(Function(f) TypeOf f Is QueryDialog AndAlso UiHarness.ClickButton(f, "OK"))
-                 h.Answer(Function(f) TypeOf f Is QueryDialog AndAlso UiHarness.ClickButton(f, "Close"))
+                 h.Answer(Function(f)
+                              If Not TypeOf f Is QueryDialog Then Return False
+                              f.BeginInvoke(New MethodInvoker(Sub()
+                                                                  UiHarness.ClickButton(f, "OK")
+                                                                  UiHarness.ClickButton(f, "Close")
+                                                              End Sub))
+                              Return True
+                          End Function)
                  h.Main.mnuNewXpath.PerformClick()
                  ' the path buttons without XML paths gathered
                  Reply(h, "OK", texts)
