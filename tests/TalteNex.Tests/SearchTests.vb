@@ -204,14 +204,15 @@ Public Class SearchTests
                  h.Main.Edit_FindText.PerformClick()
                  WaitSearched(h)
                  firstPage = GridRows(h)
-                 h.Main.errorGrid.CurrentCell = h.Main.errorGrid.Rows(0).Cells(0)
-                 Key(h.Main.errorGrid, Keys.Control Or Keys.PageDown)
+                 ' Down on the last row of the page reads the next page.
+                 h.Main.errorGrid.CurrentCell = h.Main.errorGrid.Rows(2).Cells(0)
+                 Key(h.Main.errorGrid, Keys.Down)
                  lastPage = GridRows(h)
              End Sub, doc)
         Assert.Equal(3, firstPage.Count)
         Assert.Contains("hit1<", firstPage(0))
         Assert.DoesNotContain(lastPage, Function(r) r.Contains("hit1<"))
-        Assert.Contains(lastPage, Function(r) r.Contains("hit8"))
+        Assert.Contains(lastPage, Function(r) r.Contains("hit4<"))
     End Sub
 
     <Fact>
