@@ -13,6 +13,9 @@ Friend NotInheritable Class UiHarness
     Private ReadOnly answers As New List(Of Func(Of Form, Boolean))
     Private ReadOnly answered As New HashSet(Of Form)
     Private ReadOnly firstSeen As New Dictionary(Of Form, Date)
+    ' Every dialog seen: the program leaves the ones it shows with ShowDialog undisposed, and their
+    ' finalizers throw in Mono's Form.Dispose when the test domain unloads; they are disposed after the run.
+    Private ReadOnly shown As New HashSet(Of Form)
     ''' <summary>Dialogs that no answer took within 3 seconds: closed with Cancel.</summary>
     Friend ReadOnly Unanswered As New List(Of String)
     ''' <summary>Texts of the message boxes and dialogs that were answered, in order.</summary>
@@ -89,6 +92,9 @@ Friend NotInheritable Class UiHarness
                         End Sub
                     Application.Run(h.Main)
                     poll.Stop()
+                    For Each f As Form In h.shown
+                        If Not f.IsDisposed AndAlso Not f.Visible Then f.Dispose()
+                    Next
                 Catch ex As Exception
                     If failure Is Nothing Then failure = ex
                 Finally
@@ -117,7 +123,9 @@ Friend NotInheritable Class UiHarness
 
     Private Sub AnswerOpenDialogs()
         For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If f Is Main OrElse Not f.Visible OrElse answered.Contains(f) Then Continue For
+            If f Is Main OrElse Not f.Visible Then Continue For
+            shown.Add(f)
+            If answered.Contains(f) Then Continue For
             Dim text As String = f.Text & ": " & MessageText(f) & String.Join(" ", AllControls(f).Where(Function(c) TypeOf c Is Label OrElse TypeOf c Is TextBoxBase).Select(Function(c) c.Text))
             SyncLock answers
                 For i As Integer = 0 To answers.Count - 1
