@@ -936,7 +936,11 @@ Partial Public Class Form1
             ' The start item always begins with a newline, carries node count 0 and level 0, and
             ' becomes topList index 0.
             Dim rprtVal As String = vbLf & "<" & strResponse & ">&v=0&e=true&nodetype=Element&t=false&a=false&l=0&"
+            ' The two rows go at the top of the emptied tree, one under the other (AddNewNode places
+            ' a row at textBoxCount, which the previous document left at its own row count).
+            textBoxCount = 0
             tnode = AddNewNode("<" & strResponse & ">", 0, False)
+            textBoxCount = 1
             topList.Items.Add(rprtVal)
             numQueued += 1
             ' docElemTreeNode gets its own node object keyed to item 0, not the display node

@@ -38,7 +38,13 @@ Partial Public Class Form1
 	Private fa As ToolStripMenuItem
 	Private ᠢᙂ As Boolean
 	Private ᠤᙂ As Integer
-	Private ᠬᙂ As ValidateOpen
+	' The validating reader is openValidator (Form1.vb), which ProcessLoad creates; closing it here
+	' releases the file it read, which a later open of that file needs.
+	Private ReadOnly Property ᠬᙂ As ValidateOpen
+		Get
+			Return openValidator
+		End Get
+	End Property
 	' Load state: 0 none, 1 new document held in the list only, 2 file read from disk. The same
 	' state is processingState (Form1.11), which OpenFile sets to 2, so both names share it.
 	Private Property ᡃᙂ As Integer
