@@ -25,7 +25,8 @@ Partial Public Class Form1
 #End Region
 #Region "Form1 Declarations"
 
-    Friend Shared topList As ListBox
+    ' The row list exists from the start: File > New fills it before any file was opened.
+    Friend Shared topList As New ListBox
     Private Shared trialPeriod As Integer
     Friend Shared bufferedSegments As List(Of Integer)
     Private Shared configFileTag As String

@@ -23,7 +23,7 @@ Public Class FileTests
     ''' <summary>The texts of the tree's rows, top to bottom.</summary>
     Private Shared Function TreeRows(h As UiHarness) As List(Of String)
         Return h.Main.xtv.Controls.Cast(Of Control)().Where(Function(c) TypeOf c Is RichTextBox).
-            OrderBy(Function(c) c.Top).Select(Function(c) c.Text).ToList()
+            OrderBy(Function(c) c.Top).Select(Function(c) c.Text.TrimEnd(ChrW(10), ChrW(13))).ToList()
     End Function
 
     ''' <summary>Answers the next file dialog (open or save) with <paramref name="path"/>.</summary>
