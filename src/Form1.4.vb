@@ -25,10 +25,11 @@ Partial Public Class Form1
 #End Region
 #Region "Form1 Declarations"
 
-    ' The row list exists from the start: File > New fills it before any file was opened.
+    ' The row list and the buffered segment list exist from the start: File > New fills them
+    ' before any file was opened.
     Friend Shared topList As New ListBox
     Private Shared trialPeriod As Integer
-    Friend Shared bufferedSegments As List(Of Integer)
+    Friend Shared bufferedSegments As New List(Of Integer)
     Private Shared configFileTag As String
     Private Shared ErrorCaption As String
 
