@@ -11,6 +11,10 @@ Public Class FileTests
     ' window's designer code re-page a tree it has not made yet. Each test starts and ends without one.
     Public Sub New()
         Form1.sourceRead = False
+        Form1.topList.Items.Clear()
+        Form1.bufferedSegments.Clear()
+        Form1.segmentCount = 0
+        Form1.IsTrialOver = False
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
