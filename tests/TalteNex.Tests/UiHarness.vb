@@ -71,6 +71,7 @@ Friend NotInheritable Class UiHarness
                     Form1.xmlfile = If(file, String.Empty)
                     ' The document state is shared: a window starts with none read.
                     Form1.sourceRead = False
+                    Form1._DataIsDirty = False
                     Form1.lineEndings = 1
                     h.Main = New Form1()
                     Dim poll As New System.Windows.Forms.Timer() With {.Interval = 100}
