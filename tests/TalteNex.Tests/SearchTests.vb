@@ -140,6 +140,35 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub TextReplaceReplacesTheMatchInTheDocument()
+        Dim rows As List(Of String) = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "<library>")
+                 h.Answer(Function(f)
+                              If Not TypeOf f Is SearchDlg Then Return False
+                              Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
+                              Named(Of ComboBox)(f, "cboTextStrings").Text = "Apple"
+                              Named(Of ComboBox)(f, "cboReplaceStrings").Text = "Pear"
+                              Named(Of CheckBox)(f, "chkCaseSensitive").Checked = True
+                              Dim b As Button = Named(Of Button)(f, "btnFind")
+                              f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
+                              Return True
+                          End Function)
+                 h.Answer(Function(f)
+                              If Not TypeOf f Is ReplaceDlg Then Return False
+                              Dim b As Button = Named(Of Button)(f, "btnReplace")
+                              f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
+                              Return True
+                          End Function)
+                 h.Main.Edit_FindText.PerformClick()
+                 h.WaitFor(Function() Form1.topList.Items.Cast(Of Object)().Any(Function(i) i.ToString().Contains("First Pear")))
+                 rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
+             End Sub)
+        Assert.Contains(rows, Function(r) r.Contains("First Pear"))
+        Assert.Contains(rows, Function(r) r.Contains("Second apple"))
+    End Sub
+
+    <Fact>
     Public Sub SearchNextGoesFromMatchToMatch()
         Dim first As String = Nothing, second As String = Nothing
         Open(Sub(h)
