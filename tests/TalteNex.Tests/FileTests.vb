@@ -137,6 +137,23 @@ Public Class FileTests
         Assert.Equal(2, items)
     End Sub
 
+    <Theory>
+    <InlineData("")>
+    <InlineData("1 bad")>
+    Public Sub NewRefusesAnEmptyOrIllegalRootName(name As String)
+        UiHarness.CleanHome()
+        Dim rows As List(Of String) = Nothing
+        UiHarness.Run(Nothing,
+            Sub(h)
+                h.Click("OK")
+                NewDocument(h, name)
+                h.WaitFor(Function() h.Seen.Count > 0 OrElse name = "", 5)
+                rows = TreeRows(h)
+            End Sub)
+        Assert.Empty(rows)
+        Assert.NotEqual("temp.xml", IO.Path.GetFileName(Form1.xmlfile))
+    End Sub
+
     <Fact>
     Public Sub OpenInTreeViewShowsTheChosenFileWithItsAttributes()
         UiHarness.CleanHome()
