@@ -233,6 +233,29 @@ Public Class ToolsTests
     End Sub
 
     <Fact>
+    Public Sub MessageGridContextMenuCopiesAndSavesAllTheValidationErrors()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim xsd As String = Beside(file, "books.xsd", BooksXsd)
+        Dim saved As String = IO.Path.Combine(IO.Path.GetDirectoryName(file), "errors.txt")
+        Dim said As New List(Of String), copied As String = Nothing
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                AddSchema(h, xsd)
+                Reply(h, "Validation Errors", "OK", said)
+                h.Main.Schema_Validate.PerformClick()
+                Choose(h, saved)
+                h.Main.errorGrid.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "SaveAll").PerformClick()
+                h.Main.errorGrid.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Copy").PerformClick()
+                copied = Clipboard.GetText()
+            End Sub)
+        Assert.Contains("'price' element is invalid", IO.File.ReadAllText(saved))
+        ' a trial copy holds the first row only
+        Assert.Contains("'price' element is invalid", copied)
+    End Sub
+
+    <Fact>
     Public Sub ValidateDocumentSaysAValidDocumentIsValid()
         UiHarness.CleanHome()
         Dim file As String = UiHarness.TempXml(Books.Replace("abc", "12"))
