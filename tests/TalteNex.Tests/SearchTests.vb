@@ -147,8 +147,8 @@ Public Class SearchTests
                  h.Answer(Function(f)
                               If Not TypeOf f Is SearchDlg Then Return False
                               Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
-                              Named(Of ComboBox)(f, "cboTextStrings").Text = "Apple"
-                              Named(Of ComboBox)(f, "cboReplaceStrings").Text = "Pear"
+                              Named(Of ComboBox)(f, "cboTextStrings").Text = "First"
+                              Named(Of ComboBox)(f, "cboReplaceStrings").Text = "Primo"
                               Named(Of CheckBox)(f, "chkCaseSensitive").Checked = True
                               Dim b As Button = Named(Of Button)(f, "btnFind")
                               f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
@@ -161,10 +161,10 @@ Public Class SearchTests
                               Return True
                           End Function)
                  h.Main.Edit_FindText.PerformClick()
-                 h.WaitFor(Function() Form1.topList.Items.Cast(Of Object)().Any(Function(i) i.ToString().Contains("First Pear")))
+                 h.WaitFor(Function() Form1.topList.Items.Cast(Of Object)().Any(Function(i) i.ToString().Contains("Primo Apple")))
                  rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
              End Sub)
-        Assert.Contains(rows, Function(r) r.Contains("First Pear"))
+        Assert.Contains(rows, Function(r) r.Contains("Primo Apple"))
         Assert.Contains(rows, Function(r) r.Contains("Second apple"))
     End Sub
 

@@ -42,10 +42,18 @@ Friend NotInheritable Class UiHarness
         Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & AppConstants.LocalDataFolder.Replace("\", "/")
         If IO.Directory.Exists(folder) Then IO.Directory.Delete(folder, True)
         IO.Directory.CreateDirectory(folder)
-        Form1.IsTrialOver = False
-        Form1.IsRegistered = False
-        Form1.extendTrial = False
-        Form1.showIntro = True
+        ' Form1 keeps its settings and document state in Shared fields: a new process starts them at
+        ' their first values, so each test does too.
+        If firstValues Is Nothing Then
+            firstValues = New Dictionary(Of Reflection.FieldInfo, Object)
+            For Each field As Reflection.FieldInfo In SharedScalars()
+                firstValues(field) = field.GetValue(Nothing)
+            Next
+        Else
+            For Each pair As KeyValuePair(Of Reflection.FieldInfo, Object) In firstValues
+                pair.Key.SetValue(Nothing, pair.Value)
+            Next
+        End If
         If Not showIntro Then
             ' The program's own settings file, as SaveConfiguration writes it, with the intro off.
             IO.File.WriteAllText(folder & TalteNexConfig.ConfigFile.Replace("\", "/"),
@@ -149,6 +157,13 @@ Friend NotInheritable Class UiHarness
             End If
         Next
     End Sub
+
+    Private Shared firstValues As Dictionary(Of Reflection.FieldInfo, Object)
+
+    Private Shared Function SharedScalars() As IEnumerable(Of Reflection.FieldInfo)
+        Return GetType(Form1).GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic).
+            Where(Function(f) Not f.IsLiteral AndAlso Not f.IsInitOnly AndAlso (f.FieldType.IsPrimitive OrElse f.FieldType.IsEnum OrElse f.FieldType Is GetType(String) OrElse f.FieldType Is GetType(Date)))
+    End Function
 
     ''' <summary>The text of a message box: Mono's message box form draws it from a private field.</summary>
     Friend Shared Function MessageText(f As Form) As String
