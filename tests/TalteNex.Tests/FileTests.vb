@@ -43,21 +43,8 @@ Public Class FileTests
 
     ''' <summary>Answers the next file dialog (open or save) with <paramref name="path"/>.</summary>
     Private Shared Sub ChooseNext(h As UiHarness, path As String)
-        h.Answer(Function(f) FileDialogForm(f) AndAlso ChooseFile(f, path))
+        h.Answer(Function(f) FileDialogForm(f) AndAlso UiHarness.ChooseFile(f, path))
     End Sub
-
-    ''' <summary>
-    ''' Types <paramref name="path"/> into the file name box of Mono's file dialog (the combo box on
-    ''' the line of the "File name" label; the first combo box is the file type) and confirms it.
-    ''' </summary>
-    Private Shared Function ChooseFile(f As Form, path As String) As Boolean
-        Dim label As Control = UiHarness.AllControls(f).FirstOrDefault(Function(c) TypeOf c Is Label AndAlso c.Text.Replace("&", "").StartsWith("File name"))
-        If label Is Nothing Then Return False
-        Dim box As ComboBox = UiHarness.AllControls(f).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.Top = label.Top)
-        If box Is Nothing Then Return False
-        box.Text = path
-        Return UiHarness.ClickButton(f, "Open") OrElse UiHarness.ClickButton(f, "Save")
-    End Function
 
     Private Shared Function FileDialogForm(f As Form) As Boolean
         Return UiHarness.AllControls(f).OfType(Of ComboBox)().Any() AndAlso

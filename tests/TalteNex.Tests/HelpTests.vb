@@ -41,7 +41,7 @@ Public Class HelpTests
             Sub(h)
                 h.Answer(Function(f)
                              caption = f.Text
-                             text = MessageText(f)
+                             text = UiHarness.MessageText(f)
                              Return UiHarness.ClickButton(f, "OK")
                          End Function)
                 h.Main.HelpAbout.PerformClick()
@@ -62,7 +62,7 @@ Public Class HelpTests
                 ' A well-formed key (Base64, ten digits at its end): no key validates here.
                 h.Answer(Function(f) EnterKey(f, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("TalteNex key 1234567890")), regForms))
                 h.Answer(Function(f)
-                             refusal = MessageText(f)
+                             refusal = UiHarness.MessageText(f)
                              Return UiHarness.ClickButton(f, "OK")
                          End Function)
                 h.Main.Register.PerformClick()
@@ -166,10 +166,10 @@ Public Class HelpTests
         ' Form1_Shown, both before the harness takes answers: FormTrial is closed by its Close
         ' button, which shows once the dialog is on screen, the refusal by its OK.
         Dim watcher As Thread = CloseWhenShown(
-            {Function(f As Form) TypeOf f Is FormTrial, Function(f As Form) MessageText(f) IsNot Nothing},
+            {Function(f As Form) TypeOf f Is FormTrial, Function(f As Form) UiHarness.MessageText(f) IsNot Nothing},
             {"Close", "OK"},
             {Sub(f As Form) trialText = String.Join(" ", UiHarness.AllControls(f).OfType(Of TextBox)().Select(Function(c) c.Text)),
-             Sub(f As Form) limit = MessageText(f)})
+             Sub(f As Form) limit = UiHarness.MessageText(f)})
         Try
             UiHarness.Run(file,
                 Sub(h)
@@ -240,12 +240,6 @@ Public Class HelpTests
         UiHarness.CleanHome(showIntro)
         Form1.sourceRead = False
     End Sub
-
-    ''' <summary>The text of a message box (Mono's own form draws it, without a label).</summary>
-    Friend Shared Function MessageText(f As Form) As String
-        Dim field As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-        Return If(field Is Nothing, Nothing, CStr(field.GetValue(f)))
-    End Function
 
     ''' <summary>The settings file as SaveConfiguration leaves it: this version, the trial start tag of <paramref name="start"/>, the intro off.</summary>
     Friend Shared Sub WriteTrialStart(start As Date)

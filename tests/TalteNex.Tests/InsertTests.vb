@@ -73,15 +73,8 @@ Public Class InsertTests
         Next
     End Sub
 
-    ''' <summary>Mono's file dialog: the file name box is the combo box beside the "File name:" label.</summary>
     Private Shared Sub ChooseFile(h As UiHarness, path As String)
-        h.Answer(Function(f)
-                     Dim all = UiHarness.AllControls(f)
-                     Dim label As Control = all.OfType(Of Label)().FirstOrDefault(Function(l) l.Text = "File name:")
-                     If label Is Nothing Then Return False
-                     all.OfType(Of ComboBox)().First(Function(c) c.Top = label.Top).Text = path
-                     Return UiHarness.ClickButton(f, "Open")
-                 End Function)
+        h.Answer(Function(f) UiHarness.ChooseFile(f, path))
     End Sub
 
     Private Shared Function Saved(h As UiHarness, file As String) As XDocument

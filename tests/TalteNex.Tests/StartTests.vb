@@ -77,8 +77,8 @@ Public Class StartTests
         Try
             RunProgram(New String() {"/D"},
                 Function(f)
-                    If HelpTests.MessageText(f) IsNot Nothing Then
-                        answer = HelpTests.MessageText(f)
+                    If UiHarness.MessageText(f) IsNot Nothing Then
+                        answer = UiHarness.MessageText(f)
                         UiHarness.ClickButton(f, "OK")
                     ElseIf TypeOf f Is Form1 AndAlso Application.OpenForms.Cast(Of Form)().Count(Function(x) x.Visible) = 1 AndAlso f.Text.Contains("Trial") Then
                         f.Close()

@@ -109,20 +109,8 @@ Public Class ToolsTests
 
     ''' <summary>Answers the next file dialog with <paramref name="path"/>.</summary>
     Private Shared Sub Choose(h As UiHarness, path As String)
-        h.Answer(Function(f) FileDialogForm(f) AndAlso ChooseFile(f, path))
+        h.Answer(Function(f) FileDialogForm(f) AndAlso UiHarness.ChooseFile(f, path))
     End Sub
-
-    ''' <summary>
-    ''' Types the path into the file name box of Mono's file dialog and presses Open or Save.
-    ''' (UiHarness.ChooseFile takes the first ComboBox, in this dialog "Files of type"; no box is named
-    ''' after the file name: it is the plain ComboBox above that one.)
-    ''' </summary>
-    Private Shared Function ChooseFile(f As Form, path As String) As Boolean
-        Dim box As Control = UiHarness.AllControls(f).Where(Function(c) c.GetType() Is GetType(ComboBox)).OrderBy(Function(c) c.Top).FirstOrDefault()
-        If box Is Nothing Then Return False
-        box.Text = path
-        Return UiHarness.ClickButton(f, "Open") OrElse UiHarness.ClickButton(f, "Save")
-    End Function
 
     ' Steps on a dialog that open a message box of their own: run from the dialog's message loop, not
     ' from inside the harness's answering timer (Mono fires no timer tick while its last one runs, so a

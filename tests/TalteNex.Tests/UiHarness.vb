@@ -165,10 +165,10 @@ Friend NotInheritable Class UiHarness
             Where(Function(f) Not f.IsLiteral AndAlso Not f.IsInitOnly AndAlso (f.FieldType.IsPrimitive OrElse f.FieldType.IsEnum OrElse f.FieldType Is GetType(String) OrElse f.FieldType Is GetType(Date)))
     End Function
 
-    ''' <summary>The text of a message box: Mono's message box form draws it from a private field.</summary>
+    ''' <summary>The text of a message box (Mono's message box form draws it from a private field); Nothing for another form.</summary>
     Friend Shared Function MessageText(f As Form) As String
         Dim field As Reflection.FieldInfo = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Return If(field Is Nothing, String.Empty, CStr(field.GetValue(f)))
+        Return If(field Is Nothing, Nothing, CStr(field.GetValue(f)))
     End Function
 
     Friend Shared Function AllControls(parent As Control) As IEnumerable(Of Control)
