@@ -281,6 +281,7 @@ Partial Public Class Form1
                     If nodeText = String.Empty Then
                         nodeText = getnodeValue(listIndex)
                     End If
+                    ᠯᙂ = CType(cv.Controls(GetTreeViewIndexForLinkedNode(listIndex)), TalteNexTreeNode)
                     ᠯᙂ.Text = nodeText
                     ColorSyntax(listIndex, ᠯᙂ)
                     DataIsDirty = True

@@ -577,6 +577,9 @@ Partial Public Class Form1
         For Each oldControl As System.Windows.Forms.Control In Me.editPanel.Controls
             oldControls.Add(oldControl)
         Next
+        ' Mono validates the focused box while Clear takes the panel apart, and cb_Leave then reads a
+        ' panel half gone: the focus goes back to the node first, as a click on it does.
+        If Me.editPanel.Controls.Count > 0 Then xmlTree.SelectedNode.Select()
         Me.editPanel.Controls.Clear()
         If oldControls.Count > 0 AndAlso Me.IsHandleCreated Then
             Me.BeginInvoke(New MethodInvoker(Sub()

@@ -158,15 +158,25 @@ Public Class EditTests
 
     <Fact>
     Public Sub RenameAttributeRenamesTheSelectedAttribute()
-        Open(Sub(h)
-                 SelectRow(h, "id=""b1""")
-                 PanelBox(h, "lang").Focus()
-                 Application.DoEvents()
-                 h.Answer(Function(f) AnswerInBox(f, "language"))
-                 h.Main.Edit_RenameAttribute.PerformClick()
-             End Sub)
-        Assert.Equal(1, Count("language=""en"""))
-        Assert.Equal(0, Count(" lang="))
+        Dim file As String = UiHarness.TempXml(Sample)
+        Dim row As String = Nothing, unanswered As List(Of String) = Nothing
+        Fresh()
+        UiHarness.Run(file,
+            Sub(h)
+                SelectRow(h, "id=""b1""")
+                PanelBox(h, "lang").Focus()
+                Application.DoEvents()
+                h.Answer(Function(f) AnswerInBox(f, "language"))
+                h.Main.Edit_RenameAttribute.PerformClick()
+                row = h.Main.xtv.Controls.OfType(Of RichTextBox)().First(Function(r) r.Text.Contains("b1")).Text
+                unanswered = h.Unanswered
+                h.Main.File_Save.PerformClick()
+            End Sub)
+        Assert.Empty(unanswered)
+        Assert.Contains("language=", row)
+        Dim saved As String = IO.File.ReadAllText(file)
+        Assert.Contains("<book id=""b1"" language=""en"">", saved)
+        Assert.DoesNotContain(" lang=", saved)
     End Sub
 
     <Fact>
