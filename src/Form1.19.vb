@@ -879,7 +879,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
             Clipboard.SetText(CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
           Catch ex As ExternalException
           End Try
-          CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Replace(str, String.Empty)
+          CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Remove(CType(ផᙂ.Controls(hy()), RichTextBox).SelectionStart, str.Length)
 
         Case "Paste"
           Dim pos As Integer = CType(ផᙂ.Controls(hy()), RichTextBox).SelectionStart
@@ -889,7 +889,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           If CType(ផᙂ.Controls(hy()), RichTextBox).SelectionLength = 0 Then
             CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Insert(pos, pasted)
           Else
-            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Replace(str, pasted)
+            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Remove(pos, str.Length).Insert(pos, pasted)
 
           End If
 

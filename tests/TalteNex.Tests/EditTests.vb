@@ -300,16 +300,20 @@ Public Class EditTests
                  SelectRow(h, "id=""b1""")
                  Dim box As RichTextBox = PanelBox(h, "lang")
                  box.Focus()
-                 box.SelectAll()
+                 box.Text = "abab"
+                 ' Cut and Paste over a selection act on the selected characters, not on every "a" or "b".
+                 box.Select(0, 1)
                  MenuItem(box, "Copy").PerformClick()
                  MenuItem(box, "Cut").PerformClick()
-                 Assert.Equal("", box.Text)
+                 Assert.Equal("bab", box.Text)
+                 box.Select(0, 1)
                  MenuItem(box, "Paste").PerformClick()
+                 Assert.Equal("aab", box.Text)
                  box.SelectionStart = box.TextLength
                  MenuItem(box, "Paste").PerformClick()
                  SelectRow(h, "Second")
              End Sub)
-        Assert.Equal(1, Count("lang=""enen"""))
+        Assert.Equal(1, Count("lang=""aaba"""))
     End Sub
 
     ' ---- the harmless mistakes the jobs' code checks for ----
