@@ -852,9 +852,9 @@ Partial Public Class Form1
             End If
 
             vScrollOffset = CInt(If(bufferedSegments.Count > 0, CumNodeCount(bufferedSegments(0)), 0)) + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-            ' The value is clamped because setting a scroll bar Value above Maximum throws
-            ' ArgumentOutOfRangeException.
-            If vScrollOffset > vScroll.Maximum Then vScrollOffset = vScroll.Maximum
+            ' The value is clamped to Maximum - LargeChange + 1, the last one the bar keeps: Mono's bar
+            ' moves a higher value down when its range changes, and the ValueChanged handler's snap back never ends.
+            If vScrollOffset > vScroll.Maximum - vScroll.LargeChange + 1 Then vScrollOffset = vScroll.Maximum - vScroll.LargeChange + 1
             If vScrollOffset < vScroll.Minimum Then vScrollOffset = vScroll.Minimum
             vScroll.Value = vScrollOffset
 
