@@ -197,6 +197,27 @@ Public Class InsertTests
         If kind = XmlNodeType.ProcessingInstruction Then Assert.Equal(name, DirectCast(doc.Descendants().SelectMany(Function(x) x.Nodes()).First(Function(n) n.NodeType = kind), XProcessingInstruction).Target)
     End Sub
 
+    ' The three Child inserts on the middle book of a document longer than the window (23 rows).
+    <Fact>
+    Public Sub ChildNodesGoIntoAnElementOfADocumentLongerThanTheWindow()
+        Dim books As String = String.Concat(Enumerable.Range(1, 5).Select(Function(i) "  <book id=""b" & i & """>" & vbLf & "    <title>T" & i & "</title>" & vbLf & "    <author>A" & i & "</author>" & vbLf & "  </book>" & vbLf))
+        Dim file As String = UiHarness.TempXml("<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<library>" & vbLf & books & "</library>")
+        Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing, seen As List(Of String) = Nothing
+        Open(file, Sub(h)
+                       For Each item As String In {"Insert_Comment_Child", "Insert_Cdata_Child", "Insert_PI_Child"}
+                           SelectRow(h, 10) ' <book id="b3">
+                           If item = "Insert_PI_Child" Then Type(h, "pi1")
+                           MenuItem(h, item).PerformClick()
+                       Next
+                       rows = Form1.topList.Items.Cast(Of Object)().Select(Function(r) r.ToString().Split("&"c)(0).Trim()).ToList()
+                       doc = Saved(h, file)
+                       seen = h.Seen.ToList()
+                   End Sub)
+        Assert.Equal({"<!---->", "<![CDATA[ ]]>", "<?pi1 ?>", "</book>"}, rows.Skip(13).Take(4).ToArray())
+        Assert.Equal({XmlNodeType.Comment, XmlNodeType.CDATA, XmlNodeType.ProcessingInstruction}, doc.Root.Elements("book").ElementAt(2).Nodes().Skip(2).Select(Function(n) n.NodeType).ToArray())
+        Assert.Contains("Processing Instruction name:", Assert.Single(seen)) ' and no message box
+    End Sub
+
     <Fact>
     Public Sub XmlDeclarationIsModifiedThroughItsDialog()
         Dim doc As XDocument = Nothing, rows As List(Of String) = Nothing
