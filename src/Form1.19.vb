@@ -104,6 +104,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         Else
           Me.ᡄ()
         End If
+        ' The scroll bar and the status bar take the pasted rows, as after the other inserts.
+        InitializeDataGrid(True)
+        ShowNodeCountInfo()
       Catch ex As Exception
         ' ᡪ() decides whether the failure is only shown as a message or reported through
         ' ErrorReport followed by ᡬ().

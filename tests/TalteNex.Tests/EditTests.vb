@@ -114,6 +114,7 @@ Public Class EditTests
 
     <Fact>
     Public Sub PasteWithPasteOverwritesOffPastesAfterTheSelectedNode()
+        Dim status As String = Nothing
         Open(Sub(h)
                  h.Main.Edit_PasteOption.PerformClick()
                  Assert.False(h.Main.Edit_PasteOption.Checked)
@@ -121,7 +122,9 @@ Public Class EditTests
                  h.Main.Edit_Copy.PerformClick()
                  SelectRow(h, "id=""b2""")
                  h.Main.Edit_Paste.PerformClick()
+                 status = h.Main.statusStrip1.Items("Nodes").Text
              End Sub)
+        Assert.EndsWith(" of 14 Nodes", status) ' 10 rows and the 4 pasted
         Assert.Equal(2, Count("id=""b1"""))
         Assert.Equal(1, Count("Second"))
         Dim r As List(Of String) = Rows()
