@@ -579,7 +579,7 @@ Partial Public Class Form1
         Next
         ' Mono validates the focused box while Clear takes the panel apart, and cb_Leave then reads a
         ' panel half gone: the focus goes back to the node first, as a click on it does.
-        If Me.editPanel.Controls.Count > 0 Then xmlTree.SelectedNode.Select()
+        If Me.editPanel.Controls.Count > 0 Then xmlTree.SelectedNode.Focus()
         Me.editPanel.Controls.Clear()
         If oldControls.Count > 0 AndAlso Me.IsHandleCreated Then
             Me.BeginInvoke(New MethodInvoker(Sub()
