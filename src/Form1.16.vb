@@ -17,9 +17,7 @@ Partial Public Class Form1
 
 #Region "Class"
     Private es As Integer
-    Private et As Integer
     Private eu As Integer
-    Private ev As Boolean
 #End Region
 
 #Region "Search"
@@ -377,7 +375,7 @@ Partial Public Class Form1
         ' the byte offset in column 1 of the selected row, so the next match continues from here.
         If Not String.IsNullOrEmpty(textSearchString) AndAlso errorGrid.Columns(0).HeaderText.ToLower.Contains("matches") Then
             lastMatchKeyOffset = 0
-            et = 0
+            replaceStartIndex = 0
             lastMatchKey = index
             Dim rowIndex As Integer = errorGrid.CurrentRow.Index
             lastMatchKeyOffset = Convert.ToInt32(errorGrid.Rows.Item(rowIndex).Cells(1).Value)
@@ -454,7 +452,7 @@ Partial Public Class Form1
             textSearchPosition = 0
             lastMatchKey = -1
             lastMatchKeyOffset = 0
-            et = 0
+            replaceStartIndex = 0
         End If
 
         If Not (textQuery Is Nothing) Then
@@ -468,7 +466,7 @@ Partial Public Class Form1
         If newSearch Then
             'reset for new search
             eu = 0
-            ev = False
+            replaceAll = False
             errorGrid.Rows.Clear()
         End If
 

@@ -442,7 +442,7 @@ Partial Public Class Form1
             ' The read runs on the UI thread; pumping messages after each match lets a Cancel
             ' click set queryState before the check below.
             While textQuery.ReaderState <> ReadState.EndOfFile AndAlso textQuery.NodeCount < totalNodeCount
-                If findAll AndAlso Not textReplace AndAlso Not ev AndAlso loopCount Mod 100 = 0 Then
+                If findAll AndAlso Not textReplace AndAlso Not replaceAll AndAlso loopCount Mod 100 = 0 Then
                     Application.DoEvents()
                 End If
                 Dim previousSegment As Integer = currentSegment
@@ -462,24 +462,27 @@ Partial Public Class Form1
                 End If
                 Dim segment As Integer
                 ' During replace-all, a match in another segment loads that segment first and
-                ' resets the match key and offset, so offsets from the old segment are not reused.
-                If findAll AndAlso textReplace AndAlso ev Then
+                ' resets the match key and offset, so offsets from the old segment are not reused;
+                ' then the match is replaced in its row.
+                If findAll AndAlso textReplace AndAlso replaceAll Then
                     segment = findSegment(textQuery.NodeCount)
                     If segment <> currentSegment Then
                         EnsureSegmentLoaded(segment)
                         lastMatchKey = 0
                         lastMatchKeyOffset = 0
-                        et = 0
+                        replaceStartIndex = 0
                     End If
                     matchKey = textQuery.LastMatchKey
                     If lastMatchKey <> matchKey OrElse previousSegment <> currentSegment Then
-                        et = 0
+                        replaceStartIndex = 0
                     End If
                     lastMatchKey = matchKey
                     If lastMatchKeyOffset >= textSearchString.Length Then
                         lastMatchKeyOffset -= textSearchString.Length
                     End If
                     selectTextMatch(textSearchString, textSearchCase)
+                    replaceText(matchKey)
+                    DataIsDirty = True
                 End If
                 If Not findAllCountOnly Then
                     ' Long match text is cut to start at the search string before the match

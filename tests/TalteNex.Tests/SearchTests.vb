@@ -77,10 +77,14 @@ Public Class SearchTests
         Return UiHarness.AllControls(f).OfType(Of T)().First(Function(c) c.Name = name)
     End Function
 
-    ''' <summary>Answers the search dialog: the text, case, and the button (btnFind or btnFindAll).</summary>
-    Private Shared Sub Search(h As UiHarness, text As String, matchCase As Boolean, button As String, Optional maxRows As String = "100")
+    ''' <summary>Answers the search dialog: the text, case, and the button (btnFind or btnFindAll); on the Replace tab with <paramref name="replaceWith"/>.</summary>
+    Private Shared Sub Search(h As UiHarness, text As String, matchCase As Boolean, button As String, Optional maxRows As String = "100", Optional replaceWith As String = Nothing)
         h.Answer(Function(f)
                      If Not TypeOf f Is SearchDlg Then Return False
+                     If replaceWith IsNot Nothing Then
+                         Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
+                         Named(Of ComboBox)(f, "cboReplaceStrings").Text = replaceWith
+                     End If
                      Named(Of ComboBox)(f, "cboTextStrings").Text = text
                      Named(Of CheckBox)(f, "chkCaseSensitive").Checked = matchCase
                      Named(Of TextBox)(f, "txtMaxResults").Text = maxRows
@@ -144,16 +148,7 @@ Public Class SearchTests
         Dim rows As List(Of String) = Nothing
         Open(Sub(h)
                  SelectRow(h, "<library>")
-                 h.Answer(Function(f)
-                              If Not TypeOf f Is SearchDlg Then Return False
-                              Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
-                              Named(Of ComboBox)(f, "cboTextStrings").Text = "First"
-                              Named(Of ComboBox)(f, "cboReplaceStrings").Text = "Primo"
-                              Named(Of CheckBox)(f, "chkCaseSensitive").Checked = True
-                              Dim b As Button = Named(Of Button)(f, "btnFind")
-                              f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
-                              Return True
-                          End Function)
+                 Search(h, "First", True, "btnFind", replaceWith:="Primo")
                  h.Answer(Function(f)
                               If Not TypeOf f Is ReplaceDlg Then Return False
                               Dim b As Button = Named(Of Button)(f, "btnReplace")
@@ -166,6 +161,30 @@ Public Class SearchTests
              End Sub)
         Assert.Contains(rows, Function(r) r.Contains("Primo Apple"))
         Assert.Contains(rows, Function(r) r.Contains("Second apple"))
+    End Sub
+
+    <Fact>
+    Public Sub TextReplaceAllReplacesEveryMatchInTheDocumentAndTheFile()
+        Dim rows As List(Of String) = Nothing, file As String = Nothing, seen As List(Of String) = Nothing
+        Open(Sub(h)
+                 file = Form1.xmlfile
+                 SelectRow(h, "<r>")
+                 Search(h, "River", True, "btnFindAll", replaceWith:="Stream")
+                 h.Click("OK")
+                 h.Main.Edit_FindText.PerformClick()
+                 WaitSearched(h)
+                 rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
+                 h.Main.File_Save.PerformClick()
+                 seen = h.Seen
+             End Sub, "<r>" & vbLf & "<t>River</t>" & vbLf & "<t>Big River</t>" & vbLf & "<t>Lake</t>" &
+                 String.Concat(Enumerable.Range(1, 6).Select(Function(n) vbLf & "<u>" & n & "</u>")) & vbLf & "</r>")
+        Assert.DoesNotContain(rows, Function(r) r.Contains("River"))
+        Assert.Contains(rows, Function(r) r.Contains("Big Stream"))
+        Dim written As String = IO.File.ReadAllText(file)
+        Assert.DoesNotContain("River", written)
+        Assert.Equal(2, written.Split({"Stream"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains(seen, Function(t) t.Contains("2 Matches"))
+        Assert.DoesNotContain(seen, Function(t) t.StartsWith("unanswered"))
     End Sub
 
     <Fact>
