@@ -828,7 +828,7 @@ IllegalXml:
             below += 1
         End While
 
-        SetEndTagStateAt(key, getNodeCount(key), False, currentSegment)
+        SetEndTagStateAt(key, getNodeCount(key), True, currentSegment)
         forcedCollapse = True
         collapsingNode = False
 

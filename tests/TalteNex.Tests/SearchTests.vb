@@ -317,6 +317,7 @@ Public Class SearchTests
         Assert.Contains(expanded, Function(r) r.Contains("<b>"))
         Assert.Contains(expanded, Function(r) r.Contains("<c>x</c>"))
         Assert.Contains(expanded, Function(r) r.Contains("<e>z</e>"))
+        Assert.Contains(expanded, Function(r) r.Contains("</a>"))
     End Sub
 
     <Fact>
