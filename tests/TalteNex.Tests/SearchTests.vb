@@ -41,6 +41,16 @@ Public Class SearchTests
         Application.DoEvents()
     End Sub
 
+    ''' <summary>A mouse click on the toolbar where <paramref name="button"/> lies, as the user clicks it.</summary>
+    Private Shared Sub ClickOnStrip(button As ToolStripItem)
+        Dim at As New MouseEventArgs(MouseButtons.Left, 1, button.Bounds.X + button.Width \ 2, button.Bounds.Y + button.Height \ 2, 0)
+        Assert.True(button.Owner.ClientRectangle.Contains(at.Location), button.Name & " lies off the toolbar")
+        For Each name As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+            GetType(ToolStrip).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(button.Owner, New Object() {at})
+        Next
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>Answers Mono's save dialog with a path typed as its file name.</summary>
     Private Shared Function SaveTo(f As Form, path As String) As Boolean
         Dim names As List(Of ComboBox) = UiHarness.AllControls(f).OfType(Of ComboBox)().Where(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).ToList()
@@ -328,13 +338,27 @@ Public Class SearchTests
                  SelectRow(h, "id=""b1""")
                  h.Answer(Function(f) SaveTo(f, out))
                  Reply(h, "OK", texts)
-                 h.Main.SaveFragmenttoolStripButton.PerformClick()
+                 ClickOnStrip(h.Main.SaveFragmenttoolStripButton)
              End Sub)
         Dim written As XElement = XElement.Parse(IO.File.ReadAllText(out))
         Assert.Equal("b1", CStr(written.Attribute("id")))
         Assert.Equal("First Apple", CStr(written.Element("title")))
         Assert.Equal("10", CStr(written.Element("price")))
         Assert.Contains(texts, Function(t) t.Contains("Fragment File Created"))
+    End Sub
+
+    <Fact>
+    Public Sub ToolbarButtonsLieInsideTheStripClearOfEachOther()
+        Dim strip As Drawing.Rectangle, buttons As List(Of ToolStripButton) = Nothing
+        Open(Sub(h)
+                 strip = New Drawing.Rectangle(Drawing.Point.Empty, h.Main.SaveFragmenttoolStripButton.Owner.Size)
+                 buttons = h.Main.SaveFragmenttoolStripButton.Owner.Items.OfType(Of ToolStripButton)().ToList()
+             End Sub)
+        Assert.Equal(14, buttons.Count)
+        For Each b As ToolStripButton In buttons
+            Assert.True(strip.Contains(b.Bounds), b.Name & " " & b.Bounds.ToString())
+            Assert.DoesNotContain(buttons, Function(o) o IsNot b AndAlso o.Bounds.IntersectsWith(b.Bounds))
+        Next
     End Sub
 
 #End Region
