@@ -41,6 +41,16 @@ Public Class SearchTests
         Application.DoEvents()
     End Sub
 
+    ''' <summary>A mouse click on the toolbar where <paramref name="button"/> lies, as the user clicks it.</summary>
+    Private Shared Sub ClickOnStrip(button As ToolStripItem)
+        Dim at As New MouseEventArgs(MouseButtons.Left, 1, button.Bounds.X + button.Width \ 2, button.Bounds.Y + button.Height \ 2, 0)
+        Assert.True(button.Owner.ClientRectangle.Contains(at.Location), button.Name & " lies off the toolbar")
+        For Each name As String In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+            GetType(ToolStrip).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(button.Owner, New Object() {at})
+        Next
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>Answers Mono's save dialog with a path typed as its file name.</summary>
     Private Shared Function SaveTo(f As Form, path As String) As Boolean
         Dim names As List(Of ComboBox) = UiHarness.AllControls(f).OfType(Of ComboBox)().Where(Function(c) c.DropDownStyle <> ComboBoxStyle.DropDownList).ToList()
@@ -77,10 +87,14 @@ Public Class SearchTests
         Return UiHarness.AllControls(f).OfType(Of T)().First(Function(c) c.Name = name)
     End Function
 
-    ''' <summary>Answers the search dialog: the text, case, and the button (btnFind or btnFindAll).</summary>
-    Private Shared Sub Search(h As UiHarness, text As String, matchCase As Boolean, button As String, Optional maxRows As String = "100")
+    ''' <summary>Answers the search dialog: the text, case, and the button (btnFind or btnFindAll); on the Replace tab with <paramref name="replaceWith"/>.</summary>
+    Private Shared Sub Search(h As UiHarness, text As String, matchCase As Boolean, button As String, Optional maxRows As String = "100", Optional replaceWith As String = Nothing)
         h.Answer(Function(f)
                      If Not TypeOf f Is SearchDlg Then Return False
+                     If replaceWith IsNot Nothing Then
+                         Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
+                         Named(Of ComboBox)(f, "cboReplaceStrings").Text = replaceWith
+                     End If
                      Named(Of ComboBox)(f, "cboTextStrings").Text = text
                      Named(Of CheckBox)(f, "chkCaseSensitive").Checked = matchCase
                      Named(Of TextBox)(f, "txtMaxResults").Text = maxRows
@@ -144,16 +158,7 @@ Public Class SearchTests
         Dim rows As List(Of String) = Nothing
         Open(Sub(h)
                  SelectRow(h, "<library>")
-                 h.Answer(Function(f)
-                              If Not TypeOf f Is SearchDlg Then Return False
-                              Named(Of TabControl)(f, "tabControl1").SelectedIndex = 1
-                              Named(Of ComboBox)(f, "cboTextStrings").Text = "First"
-                              Named(Of ComboBox)(f, "cboReplaceStrings").Text = "Primo"
-                              Named(Of CheckBox)(f, "chkCaseSensitive").Checked = True
-                              Dim b As Button = Named(Of Button)(f, "btnFind")
-                              f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
-                              Return True
-                          End Function)
+                 Search(h, "First", True, "btnFind", replaceWith:="Primo")
                  h.Answer(Function(f)
                               If Not TypeOf f Is ReplaceDlg Then Return False
                               Dim b As Button = Named(Of Button)(f, "btnReplace")
@@ -166,6 +171,30 @@ Public Class SearchTests
              End Sub)
         Assert.Contains(rows, Function(r) r.Contains("Primo Apple"))
         Assert.Contains(rows, Function(r) r.Contains("Second apple"))
+    End Sub
+
+    <Fact>
+    Public Sub TextReplaceAllReplacesEveryMatchInTheDocumentAndTheFile()
+        Dim rows As List(Of String) = Nothing, file As String = Nothing, seen As List(Of String) = Nothing
+        Open(Sub(h)
+                 file = Form1.xmlfile
+                 SelectRow(h, "<r>")
+                 Search(h, "River", True, "btnFindAll", replaceWith:="Stream")
+                 h.Click("OK")
+                 h.Main.Edit_FindText.PerformClick()
+                 WaitSearched(h)
+                 rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
+                 h.Main.File_Save.PerformClick()
+                 seen = h.Seen
+             End Sub, "<r>" & vbLf & "<t>River</t>" & vbLf & "<t>Big River</t>" & vbLf & "<t>Lake</t>" &
+                 String.Concat(Enumerable.Range(1, 6).Select(Function(n) vbLf & "<u>" & n & "</u>")) & vbLf & "</r>")
+        Assert.DoesNotContain(rows, Function(r) r.Contains("River"))
+        Assert.Contains(rows, Function(r) r.Contains("Big Stream"))
+        Dim written As String = IO.File.ReadAllText(file)
+        Assert.DoesNotContain("River", written)
+        Assert.Equal(2, written.Split({"Stream"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains(seen, Function(t) t.Contains("2 Matches"))
+        Assert.DoesNotContain(seen, Function(t) t.StartsWith("unanswered"))
     End Sub
 
     <Fact>
@@ -298,6 +327,7 @@ Public Class SearchTests
         Assert.Contains(expanded, Function(r) r.Contains("<b>"))
         Assert.Contains(expanded, Function(r) r.Contains("<c>x</c>"))
         Assert.Contains(expanded, Function(r) r.Contains("<e>z</e>"))
+        Assert.Contains(expanded, Function(r) r.Contains("</a>"))
     End Sub
 
     <Fact>
@@ -308,13 +338,27 @@ Public Class SearchTests
                  SelectRow(h, "id=""b1""")
                  h.Answer(Function(f) SaveTo(f, out))
                  Reply(h, "OK", texts)
-                 h.Main.SaveFragmenttoolStripButton.PerformClick()
+                 ClickOnStrip(h.Main.SaveFragmenttoolStripButton)
              End Sub)
         Dim written As XElement = XElement.Parse(IO.File.ReadAllText(out))
         Assert.Equal("b1", CStr(written.Attribute("id")))
         Assert.Equal("First Apple", CStr(written.Element("title")))
         Assert.Equal("10", CStr(written.Element("price")))
         Assert.Contains(texts, Function(t) t.Contains("Fragment File Created"))
+    End Sub
+
+    <Fact>
+    Public Sub ToolbarButtonsLieInsideTheStripClearOfEachOther()
+        Dim strip As Drawing.Rectangle, buttons As List(Of ToolStripButton) = Nothing
+        Open(Sub(h)
+                 strip = New Drawing.Rectangle(Drawing.Point.Empty, h.Main.SaveFragmenttoolStripButton.Owner.Size)
+                 buttons = h.Main.SaveFragmenttoolStripButton.Owner.Items.OfType(Of ToolStripButton)().ToList()
+             End Sub)
+        Assert.Equal(14, buttons.Count)
+        For Each b As ToolStripButton In buttons
+            Assert.True(strip.Contains(b.Bounds), b.Name & " " & b.Bounds.ToString())
+            Assert.DoesNotContain(buttons, Function(o) o IsNot b AndAlso o.Bounds.IntersectsWith(b.Bounds))
+        Next
     End Sub
 
 #End Region
