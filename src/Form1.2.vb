@@ -911,7 +911,6 @@ Partial Public Class Form1
 		'toolStrip1
 		'
 		Me.toolStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.newToolStripButton, Me.openToolStripButton, Me.TextViewToolStripButton, Me.saveToolStripButton, Me.toolStripSeparator, Me.cutToolStripButton, Me.copyToolStripButton, Me.pasteToolStripButton, Me.toolStripSeparator4, Me.findStripButton, Me.FindTexttoolStripButton, Me.toolStripSeparator1, Me.precedingPathtoolStripButton, Me.nextPathtoolStripButton, Me.toolStripSeparator2, Me.ExpandtoolStripButton, Me.CollapsetoolStripButton, Me.toolStripSeparator3, Me.SaveFragmenttoolStripButton})
-		Me.toolStrip1.LayoutStyle = System.Windows.Forms.ToolStripLayoutStyle.Flow
 		Me.toolStrip1.Location = New System.Drawing.Point(0, 0)
 		Me.toolStrip1.Name = "toolStrip1"
 		Me.toolStrip1.Size = New System.Drawing.Size(360, 25)

@@ -464,6 +464,9 @@ Partial Public Class Form1
             End If
         Catch
         End Try
+        ' Mono laid the strip out before its buttons had their image sizes, and left the later ones
+        ' with the bounds of the overflow drop-down, under New and Open.
+        toolStrip1.PerformLayout()
         If Not IsTrialOver Then
             Me.Text = Application.ProductName & " " & Application.ProductVersion & "     " & maxTrialDays.ToString() & " Day Trial: for evaluation use only. "
         Else
