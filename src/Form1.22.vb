@@ -753,6 +753,8 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Tree_SelectionChanged(sender As Object, e As EventArgs)
+        ' Under Mono the first click after a dialog reaches the row before its focus does.
+        DirectCast(sender, Control).Focus()
         If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
             cv.SelectedNode.BackColor = Color.Yellow
         ElseIf DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then

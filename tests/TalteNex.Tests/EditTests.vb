@@ -99,6 +99,19 @@ Public Class EditTests
     End Sub
 
     <Fact>
+    Public Sub AClickSelectsItsRowThoughTheFocusHasNotArrived()
+        Dim selected As String = Nothing
+        Open(Sub(h)
+                 h.WaitFor(Function() h.Main.xtv.Controls.Count > 0)
+                 ' Under Mono the first click after a dialog reaches the row before its focus does.
+                 Dim row As RichTextBox = h.Main.xtv.Controls.OfType(Of RichTextBox)().First(Function(r) r.Text.Contains("Second"))
+                 GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(row, New Object() {EventArgs.Empty})
+                 selected = h.Main.xtv.SelectedNode.Text
+             End Sub)
+        Assert.Contains("Second", selected)
+    End Sub
+
+    <Fact>
     Public Sub CopyThenPasteOverwritesTheSelectedNode()
         Open(Sub(h)
                  SelectRow(h, "id=""b1""")
