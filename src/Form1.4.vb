@@ -531,6 +531,8 @@ Partial Public Class Form1
                 If comboFiles.Items.Count > mrucap Then
                     comboFiles.Items.RemoveAt(comboFiles.Items.Count - 1)
                 End If
+                ' Mono keeps index 0 after Insert(0, ...), so 0 alone would leave the old text.
+                comboFiles.SelectedIndex = -1
                 comboFiles.SelectedIndex = 0
             End If
         Catch

@@ -694,10 +694,11 @@ Partial Public Class Form1
                     ' The single selected item is blanked rather than removed, so later indexes
                     ' stay the same. ᡂ skips blank items when copying.
                     topList.Items(nodeKey) = String.Empty
-                    ' Net change for a single tag is the pasted count minus the one blanked item.
+                    ' Net change for a single tag is the pasted count minus the one blanked item, in column 4 and the total.
                     nodeTotal = Convert.ToInt32(storage(currentSegment, 4))
                     nodeTotal -= 1
                     storage(currentSegment, 4) = nodeTotal.ToString()
+                    totalNodeCount -= 1
 
                     shift_minusBI_updateEndRowForRemovedElement(xListKey2LinkedXMLKey(nodeKey, currentSegment), xListKey2LinkedXMLKey(endIndex, currentSegment), 1)
 

@@ -126,6 +126,21 @@ Public Class EditTests
     End Sub
 
     <Fact>
+    Public Sub PasteOverAOneRowNodeKeepsTheNodeCount()
+        Dim status As String = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "<price>")
+                 h.Main.Edit_Copy.PerformClick()
+                 SelectRow(h, "Second")
+                 h.Main.Edit_Paste.PerformClick()
+                 status = h.Main.statusStrip1.Items("Nodes").Text
+             End Sub)
+        Assert.Equal(0, Count("Second"))
+        Assert.Equal(2, Count("<price>"))
+        Assert.EndsWith(" of 10 Nodes", status)
+    End Sub
+
+    <Fact>
     Public Sub PasteWithPasteOverwritesOffPastesAfterTheSelectedNode()
         Dim status As String = Nothing
         Open(Sub(h)

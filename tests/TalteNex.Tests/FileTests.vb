@@ -269,6 +269,7 @@ Public Class FileTests
         Dim second As String = UiHarness.TempXml(Shop, "second.xml")
         Dim listed As List(Of String) = Nothing
         Dim rows As List(Of String) = Nothing
+        Dim shown As New List(Of String)
         Dim nags As New List(Of Date)
         UiHarness.Run(Nothing,
             Sub(h)
@@ -276,12 +277,15 @@ Public Class FileTests
                 LetNagRun(h, nags)
                 OpenInTree(h, second)
                 listed = h.Main.recentFilesCombo.Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToList()
+                shown.Add(h.Main.recentFilesCombo.Text)
                 LetNagRun(h, nags)
                 PickRecent(h, listed.IndexOf(first))
                 h.WaitFor(Function() Form1.xmlfile = first AndAlso TreeRows(h).Count > 1)
                 rows = TreeRows(h)
+                shown.Add(h.Main.recentFilesCombo.Text)
             End Sub)
         Assert.Equal(New String() {second, first}, listed.Take(2).ToArray())
+        Assert.Equal(New String() {second, first}, shown.ToArray()) ' the box shows the file that is open
         Assert.Contains(rows, Function(r) r.Contains("<book id=""b1"" lang=""en"">"))
     End Sub
 
