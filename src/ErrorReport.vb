@@ -76,6 +76,9 @@ Partial Public Class ErrorReport
 
         Catch ex As Exception
 
+        Finally
+            If response IsNot Nothing Then response.Close()
+            If webResponse IsNot Nothing Then webResponse.Close()
         End Try
         ' Any error while posting is swallowed, and the dialog closes either way.
         Me.Close()
