@@ -23,6 +23,7 @@ Partial Class ExpandButton
         Me.lblExpand.Name = "lblExpand"
         Me.Font = New Font("Courier New", Form1.fontSize, FontStyle.Regular)
         Me.lblExpand.TabIndex = 0
+        Me.ResumeLayout(False)
     End Sub
 #End Region
 End Class
