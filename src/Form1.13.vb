@@ -208,7 +208,7 @@ Partial Public Class Form1
             ' Any out-of-range index here is treated as a stale .stb meta file. The file is
             ' deleted so it is rebuilt on reopening, and errorTrace carries the message because
             ' the rethrown exception has none.
-            sw.Close()
+            If sw IsNot Nothing Then sw.Close()
             errorTrace = "This file must be re-opened because its meta file (.stb) format was created with an earlier version of this product." & _
                          Environment.NewLine & " WriteSegmentSwapFiles "
             If IO.File.Exists(Form1.xmlfile & ".stb") Then
@@ -216,6 +216,7 @@ Partial Public Class Form1
             End If
             Throw New ArgumentOutOfRangeException("")
         Catch ex As Exception
+            If sw IsNot Nothing Then sw.Close()
             Throw New Exception(ex.Message)
         End Try
 
@@ -1287,7 +1288,7 @@ exit_sub:
         Dim linkedXmlKey As Long = -1
         Try
             Dim bIndex As Integer = BufferSegmentIndex(intSegment)
-            If bIndex < listkey Then
+            If bIndex <= listkey Then
                 listkey -= bIndex
             End If
             Dim x_2linkedKey As Long = 0
