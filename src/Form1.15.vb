@@ -207,6 +207,7 @@ Partial Public Class Form1
             End If
             If nodesRead = 0 Then
                 MessageBoxEx("Segment loading error.")
+                Me.Cursor = Cursors.Default
                 Exit Sub
             End If
 
@@ -486,8 +487,8 @@ Partial Public Class Form1
         If y > 0 Then
             Dim ir As Integer
             ' Walks left from the colon, gathering ASCII letters and digits, and stops at any
-            ' other character. Index 0 is never examined. "//ns:item" gives "ns".
-            For ir = y - 1 To 1 Step -1
+            ' other character. Index 0 is examined too. "//ns:item" gives "ns".
+            For ir = y - 1 To 0 Step -1
                 If (x(ir) < "0"c) OrElse (x(ir) > "9"c And x(ir) < "A"c) OrElse (x(ir) > "Z"c And x(ir) < "a"c) OrElse (x(ir) > "z"c) Then
                     Exit For
                 End If
@@ -754,7 +755,12 @@ Partial Public Class Form1
 
 
         Else
-            check2 = myAsyncQuery.EndInvoke(asyncResult)
+            Try
+                check2 = myAsyncQuery.EndInvoke(asyncResult)
+            Catch ex As Exception
+                MessageBox.Show(ex.Message)
+                check2 = False
+            End Try
 
         End If
 
@@ -981,9 +987,10 @@ Partial Public Class Form1
         Catch ex2 As XmlException
 
             MessageBox.Show(ex2.Message)
-            killAsync = True
             compileError = True
 
+        Finally
+            xd.Close()
         End Try
 
         If compileError Then
@@ -1037,6 +1044,7 @@ Partial Public Class Form1
 
             If rType <> XPathResultType.NodeSet Then
                 MessageBox.Show("Return value is:" & Environment.NewLine & xResult, "Xpath Evaluation", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                If sw IsNot Nothing Then sw.Close()
                 Return False
             End If
             selectIter = expr.Select(pem, CType(nsmgr, IXmlNamespaceResolver))
@@ -1073,6 +1081,7 @@ Partial Public Class Form1
 
         Catch exe As XPathException
             MessageBox.Show(exe.Message)
+            If sw IsNot Nothing Then sw.Close()
             Return False
 
         End Try
