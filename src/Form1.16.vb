@@ -251,7 +251,7 @@ Partial Public Class Form1
 
         Do While segment <= segmentCount
             nodeSum += Convert.ToInt64(storage(segment, 4))
-            If nodeSum >= target Then
+            If nodeSum > target Then
                 Exit Do
             End If
             segment += 1
@@ -619,6 +619,9 @@ Partial Public Class Form1
             ' The query stream is reopened when the loaded file has changed, so a search never
             ' reads the previous file.
             If fsQuery Is Nothing OrElse (Not fsQuery.Name = xmlfile) Then
+                If Not (fsQuery Is Nothing) Then
+                    fsQuery.Close()
+                End If
                 fsQuery = New IO.FileStream(xmlfile, IO.FileMode.Open, FileAccess.Read)
             End If
 
