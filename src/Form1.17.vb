@@ -174,14 +174,16 @@ Partial Public Class Form1
                             End If
                             ' An empty first cell is a placeholder row that the next match fills
                             ' instead of appending a row.
+                            Dim matchRow As Integer
                             If errorGrid.Rows(0).Cells(0).Value.ToString = String.Empty Then
+                                matchRow = 0
                                 errorGrid.Rows(0).Cells(0).Value = Convert.ToString(errorGrid.Rows.Count) & ". " & displayNodeValue(textSearchResult)
                             Else
                                 Dim row() As String = {Convert.ToString(errorGrid.Rows.Count + 1) & ". " & displayNodeValue(textSearchResult)}
-                                errorGrid.Rows.Add(row)
+                                matchRow = errorGrid.Rows.Add(row)
                             End If
-                            errorGrid.Rows(errorGrid.Rows.Count - 1).Tag = textQuery.NodeCount - 1
-                            errorGrid.Rows(errorGrid.Rows.Count - 1).Cells(1).Value = lastMatchKeyOffset
+                            errorGrid.Rows(matchRow).Tag = textQuery.NodeCount - 1
+                            errorGrid.Rows(matchRow).Cells(1).Value = lastMatchKeyOffset
                             errorTrace = errorTrace & " key added. "
                         End If
                         errorGrid.Columns(0).HeaderText = Convert.ToString(errorGrid.Rows.Count) & " matches"
@@ -384,6 +386,7 @@ FinalAll:
                             End If
                             Dim replaceDialog As New ReplaceDlg(question, intendTop, matchFound, "", 0)
                             replaceDialog.ShowDialog()
+                            replaceDialog.Dispose()
                             ' The preview that scrollToTextMatch opens with Show(Me) during a
                             ' replace is modeless, so it stays open until closed here.
                             Dim formList As FormCollection
@@ -415,7 +418,7 @@ FinalAll:
                             If Not textSearchCase Then stxt = stxt.ToLower
                             currentNode = CType(xmlTree.SelectedNode, TalteNexTreeNode)
                             Dim tx As String = currentNode.Text
-                            Dim ndx As Integer = tx.IndexOf(stxt, lastMatchKeyOffset - stxt.Length)
+                            Dim ndx As Integer = tx.IndexOf(stxt, lastMatchKeyOffset - stxt.Length, If(textSearchCase, StringComparison.CurrentCulture, StringComparison.CurrentCultureIgnoreCase))
                             If ndx >= 0 Then
                                 tx = tx.Remove(ndx, stxt.Length)
                                 tx = tx.Insert(ndx, textReplaceString)
@@ -489,7 +492,7 @@ FinalAll:
             ndx = 0
             ndx = tx.IndexOf(stxt, retVal)
             If ndx >= 0 Then
-                tx = tx.Remove(ndx, stxt.Length)
+                tx = ntext.Remove(ndx, stxt.Length)
                 tx = tx.Insert(ndx, textReplaceString)
                 textval = textval.Replace(ntext, tx)
                 ' Replacing with nothing inside an entry that starts with "&v=" blanks the entry.
