@@ -103,7 +103,7 @@ Partial Public Class Form1
         bufferPos = bytepos + offset
         found = True ' first character was found
         ' check for more characters of the target
-        targetNdx = 2
+        targetNdx += offset
         Do While targetNdx <= targetsize - offset
 
 #Region "Comparison"
@@ -205,7 +205,7 @@ Partial Public Class Form1
             Return False
         End If
         Dim strVal As String = lst.Items(ndx).ToString
-        If getnodeType(ndx) = "Text" Then Return False
+        If getnodeType(ndx, lst) = "Text" Then Return False
         If Not strVal.Contains("</") And Not strVal.Contains("/>") And Not strVal.Contains("<!") And Not strVal.Contains("<?") And Not strVal.Contains("CDATA[") Then
             Return True
         End If
@@ -368,7 +368,7 @@ Partial Public Class Form1
             Return String.Empty
         End If
 
-        If getnodeType(key) = "Comment" Then
+        If getnodeType(key, lst) = "Comment" Then
             If strVal.IndexOf("<!--") >= 0 Then
                 strVal = strVal.Substring(strVal.IndexOf("<!--"))
             End If
@@ -629,7 +629,7 @@ Partial Public Class Form1
                     End If
                     topList.Items.RemoveAt(0)
 
-                    i_tvIndex = PrevSameLvlNdx(0, StartNodeLvl)
+                    i_tvIndex = PrevSameLvlNdx(topList.Items.Count - 1, StartNodeLvl)
                     If i_tvIndex >= 0 Then ' set current segment
                         currentSegment = x
                         Exit Do
