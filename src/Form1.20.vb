@@ -92,8 +92,8 @@ Partial Public Class Form1
 
         '#1.9.7
         If AllowIllegalChars Then
-            xrs.CheckCharacters = True
-        Else : xrs.CheckCharacters = False
+            xrs.CheckCharacters = False
+        Else : xrs.CheckCharacters = True
         End If
         If ProhibitDtd Then
             xrs.ProhibitDtd = True
@@ -165,7 +165,7 @@ Partial Public Class Form1
                     Try
                         ' Setting a value outside Minimum..Maximum throws; the empty Catch leaves
                         ' the bar where it was.
-                        prog.Value = CType(validateNodeCount, Integer)
+                        prog.Value = CType(validateNodeCount \ progressInterval, Integer)
                     Catch
                     End Try
                     Application.DoEvents()
@@ -483,6 +483,7 @@ Partial Public Class Form1
         xtr.ProhibitDtd = False
         xtr.XmlResolver = Nothing
 
+        Try
         While Not xtr.EOF AndAlso Not indexingCancelled
             ' The test is on (totalNodeCount \ progressInterval) Mod 1000. With an interval of
             ' 100, it reports on every read while the count is 0–99, 100000–100099, and so on.
@@ -538,7 +539,7 @@ Partial Public Class Form1
                         element = "</" & xtr.Name & ">"
 
                     Case XmlNodeType.EntityReference
-                        element = " &" & xtr.Name & ";"
+                        element = "&" & xtr.Name & ";"
 
                     Case XmlNodeType.CDATA
                         totalNodeCount += 1
@@ -599,6 +600,11 @@ Partial Public Class Form1
 
             End If
         End While
+        Catch
+            xtr.Close()
+            If File.Exists(tmpfile) Then File.Delete(tmpfile)
+            Throw
+        End Try
 
         xtr.Close()
 
