@@ -248,7 +248,7 @@ Partial Public Class Form1
                         Exit Do
                     End If
                     Dim nextText As String = String.Empty
-                    If ផᙂ.Controls.Count >= i + 2 Then
+                    If ផᙂ.Controls.Count > i + 2 Then
                         If ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Attribute") Then
                             nextText = ផᙂ.Controls(i + 1).Text.Substring(2).Trim()
                         ElseIf ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Text") Then
@@ -614,6 +614,7 @@ Partial Public Class Form1
             key = -1
         End Try
         If key < 0 OrElse key >= topList.Items.Count Then
+            Me.Cursor = Cursors.Default
             Return
         End If
         If ExpandedState(key) Then
@@ -734,6 +735,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Tree_Leave(sender As Object, e As EventArgs)
+        If cv.SelectedNode Is Nothing Then
+            Return
+        End If
         ' ff records that the node left was highlighted blue or yellow.
         If cv.SelectedNode.BackColor = Color.LightSkyBlue OrElse cv.SelectedNode.BackColor = Color.Yellow Then
             ff = True
