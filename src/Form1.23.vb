@@ -303,9 +303,9 @@ exitProc:
     ShowNodeDetail(Nothing, Nothing)
     upArrowPush = False
     bookMarkColor()
-    If CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = upArrowTextIndex AndAlso currentSegment = downArrowSegmentIndex Then
+    If CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = upArrowTextIndex AndAlso currentSegment = upArrowSegmentIndex Then
       cv.SelectedNode.BackColor = Color.Yellow
-    ElseIf CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = downArrowTextIndex AndAlso currentSegment = upArrowSegmentIndex Then
+    ElseIf CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = downArrowTextIndex AndAlso currentSegment = downArrowSegmentIndex Then
       cv.SelectedNode.BackColor = Color.Yellow
     End If
 
@@ -411,6 +411,10 @@ exitProc:
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
     If Not cmbFiles.DroppedDown Then Exit Sub
     If Not IsCloseTraversable() Then Exit Sub
+    If Not File.Exists(Convert.ToString(cmbFiles.SelectedItem)) Then
+      cmbFiles.Items.RemoveAt(cmbFiles.SelectedIndex)
+      Exit Sub
+    End If
     ' Abort is the default so that, when nothing is dirty, the Cancel test below passes and the
     ' switch goes ahead.
     Dim result As DialogResult = DialogResult.Abort
@@ -429,9 +433,6 @@ exitProc:
     'Have a file open
     prevFile = xmlfile
     xmlfile = Convert.ToString(cmbFiles.SelectedItem)
-    If Not File.Exists(xmlfile) Then
-      cmbFiles.Items.RemoveAt(cmbFiles.SelectedIndex)
-    End If
     recentDirectory = New FileInfo(xmlfile).DirectoryName
     Me.Cursor = Cursors.WaitCursor
     OpenFile()
