@@ -242,7 +242,11 @@ Partial Public Class Form1
             ' A new folder gets the rule at creation.
             Directory.CreateDirectory(folder, sec)
          Else
-            If Not permissionGranted(folder) Then sec.SetAccessRule(rule)
+            If Not permissionGranted(folder) Then
+               Dim dirSec As DirectorySecurity = Directory.GetAccessControl(folder)
+               dirSec.SetAccessRule(rule)
+               Directory.SetAccessControl(folder, dirSec)
+            End If
          End If
       Catch
          failed = False
@@ -276,10 +280,11 @@ Partial Public Class Form1
    End Function
 
    Private Function GetSpaceWidth() As Integer
-      Dim f As Font = New Font("Courier New", fontSize, FontStyle.Regular)
-      ' The width of one space minus the width of two cancels the padding TextRenderer adds. For
-      ' example, 22 - 14 = 8 pixels.
-      Return TextRenderer.MeasureText("  ", f).Width - TextRenderer.MeasureText(" ", f).Width
+      Using f As Font = New Font("Courier New", fontSize, FontStyle.Regular)
+         ' The width of one space minus the width of two cancels the padding TextRenderer adds. For
+         ' example, 22 - 14 = 8 pixels.
+         Return TextRenderer.MeasureText("  ", f).Width - TextRenderer.MeasureText(" ", f).Width
+      End Using
    End Function
 
    Private Function GetVersionText() As String
@@ -895,9 +900,10 @@ Partial Public Class Form1
 
             End If
 
-            ' This runs for every hit, including a path mismatch, so the next call resumes after
-            ' it. For example, a hit at 10 on a 3-character search text resumes at 13.
-            lastMatchKeyOffset = nodeIndex + textToFind.Length
+            ' This runs for every hit except an accepted replace-all, including a path mismatch, so
+            ' the next call resumes after it. For example, a hit at 10 on a 3-character search text
+            ' resumes at 13.
+            If Not (textReplace AndAlso findAll AndAlso textIndex = lastMatchKey) Then lastMatchKeyOffset = nodeIndex + textToFind.Length
 
          End If
          If nodeIndex = -1 Then
