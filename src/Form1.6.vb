@@ -95,6 +95,7 @@ Partial Public Class Form1
                             box.Text = fe.Controls("splitContainer1").Controls(0).Controls("txtText").Text
                         End If
                     End If
+                    fe.Dispose()
                     fe = Nothing
 
                 End If
@@ -309,7 +310,7 @@ Partial Public Class Form1
                 ' loadResult.
                 Do Until (itemIndex > loadResult)
                     ᠰᙂ.Items.Add(buffer.Items(itemIndex))
-                    If buffer.Items(itemIndex).ToString.Contains("EndElement") Then
+                    If Not buffer.Items(itemIndex).ToString.Contains("EndElement") Then
                         ᠱᙂ += 1
                     End If
 
