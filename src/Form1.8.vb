@@ -334,11 +334,11 @@ Partial Public Class Form1
 	''' they are.
 	''' </summary>
 	Friend Shared Function ExpandGeneralEntities(ByVal text As String) As String
-		text = text.Replace("&amp;", "&")
 		text = text.Replace("&lt;", "<")
 		text = text.Replace("&gt;", ">")
 		text = text.Replace("&quot;", Chr(34))
 		text = text.Replace("&apos;", "'")
+		text = text.Replace("&amp;", "&")
 		Return text
 	End Function
 
