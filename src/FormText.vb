@@ -40,6 +40,7 @@ Public Partial Class FormText
                     searchString = Form1.textSearchString
                     Dim frm As Form = New InBox("Find: ", "Find", searchString, 0, 0)
                     frm.ShowDialog()
+                    frm.Dispose()
                     searchString = Form1.inputBoxValue
                 End If
                 If Not (String.IsNullOrEmpty(searchString)) Then
