@@ -79,7 +79,13 @@ Public Class QueryDialog
     Private Sub btnNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnNext.Click
         ' btnNext does not cause validation, so the 10,000 limit is rechecked here and the dialog
         ' stays open to show the corrected value.
-        If rbNodelist.Checked = True AndAlso Convert.ToInt32(txtMaxOuterXml.Text) > 10000 Then
+        Dim maxOuter As Integer
+        If Not Integer.TryParse(txtMaxOuterXml.Text, maxOuter) Then
+            lblMemory.Text = "Maximum OuterXml must be a whole number"
+            lblMemory.ForeColor = Color.DarkRed
+            Return
+        End If
+        If rbNodelist.Checked = True AndAlso maxOuter > 10000 Then
             txtMaxOuterXml.Text = "10000"
             lblMemory.Text = "Maximum OuterXml cannot exceed 10,000 characters"
             lblMemory.ForeColor = Color.DarkRed
@@ -121,14 +127,14 @@ Public Class QueryDialog
             Else
                 Form1.outputFileEncoding = "utf-8"
             End If
-            Form1.querySaveFile = txtQuerySaveFile.Text
+            Form1.querySaveFile = txtQuerySaveFile.Text.Trim()
         End If
 
-        ' Keeps FormClosed from replacing the result set below with Abort.
-        Me.includeCancelEvent = False
         If String.IsNullOrEmpty(cboXPath.Text.Trim()) Then
             MessageBox.Show("XPATH expression required.", "TALTENEX", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Else
+            ' Keeps FormClosed from replacing the result set below with Abort.
+            Me.includeCancelEvent = False
             Form1.queryState = 1
             Form1.XPathExpr = cboXPath.Text.Trim()
             'add or move to the end of the list
@@ -284,9 +290,6 @@ Public Class QueryDialog
                 cboXPath.Focus()
             ElseIf e.KeyCode = Keys.Enter Then
                 Dim temp As String = txtXpath.Text.Trim
-                If Not Form1.XpathItems.Items.Contains(temp) Then
-                    Form1.XpathItems.Items.Add(cboXPath.Text)
-                End If
                 cboXPath.Text = temp
                 txtXpath.Visible = False
             End If
@@ -325,7 +328,8 @@ Public Class QueryDialog
     ''' change.
     ''' </summary>
     Private Sub txtMaxOuterXml_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles txtMaxOuterXml.Validating
-        If Convert.ToInt32(CType(sender, TextBox).Text) > 10000 Then
+        Dim maxOuter As Integer
+        If Integer.TryParse(CType(sender, TextBox).Text, maxOuter) AndAlso maxOuter > 10000 Then
             CType(sender, TextBox).Text = "10000"
             e.Cancel = True
         End If
