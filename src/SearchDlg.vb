@@ -114,6 +114,7 @@ Friend Class SearchDlg
     Private Sub btnFind_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         If String.IsNullOrEmpty(cboTextStrings.Text) Then
             MessageBox.Show("Text to find is missing.", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Me.DialogResult = System.Windows.Forms.DialogResult.None
             Exit Sub
         End If
         ' The index is kept so the next Load can reselect the same path. A trailing "/" is removed
@@ -160,7 +161,7 @@ Friend Class SearchDlg
             End If
         End If
 
-        If Not ExistsCombo(cboReplaceStrings.Text) Then
+        If Not cboReplaceStrings.Items.Contains(cboReplaceStrings.Text) Then
             Form1.TextReplaceItems.Add(cboReplaceStrings.Text)
             If Form1.TextReplaceItems.Count > 25 Then
                 Form1.TextReplaceItems.RemoveAt(0)
@@ -184,6 +185,8 @@ Friend Class SearchDlg
     Private Sub btnFindAll_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         If String.IsNullOrEmpty(cboTextStrings.Text) Then
             MessageBox.Show("Text to find is missing.", "", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Me.DialogResult = System.Windows.Forms.DialogResult.None
+            Exit Sub
         End If
         If chkSearchPath.Checked Then
             Form1.textSearchPathIndex = cboPath.SelectedIndex
@@ -224,7 +227,7 @@ Friend Class SearchDlg
             End If
         End If
 
-        If Not ExistsCombo(cboReplaceStrings.Text) Then
+        If Not cboReplaceStrings.Items.Contains(cboReplaceStrings.Text) Then
             Form1.TextReplaceItems.Add(cboReplaceStrings.Text)
             If Form1.TextReplaceItems.Count > 25 Then
                 Form1.TextReplaceItems.RemoveAt(0)
@@ -313,7 +316,7 @@ Friend Class SearchDlg
             End If
         ElseIf e.KeyCode = Keys.Up Then
             start = cboPath.SelectedIndex - 1
-            If start <= 0 Then Exit Sub
+            If start < 0 Then Exit Sub
             ' Scan for next path upward containing text in path box
             index = 0
             Dim found As Boolean = False
