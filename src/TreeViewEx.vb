@@ -266,10 +266,16 @@ Public Class TreeViewEx
 
                     Case Else
                         If nextByte <> &H2F Then
-                            While (nextByte <> &H3E)
+                            Dim quoteByte As Integer = 0
+                            While (nextByte <> &H3E OrElse quoteByte <> 0)
                                 nextByte = fs.ReadByte
                                 If offset = 2 Then
                                     nextByte = fs.ReadByte
+                                End If
+                                If offset = 1 AndAlso quoteByte = 0 AndAlso (nextByte = &H22 OrElse nextByte = &H27) Then
+                                    quoteByte = nextByte
+                                ElseIf nextByte = quoteByte Then
+                                    quoteByte = 0
                                 End If
                             End While
                             Exit While
@@ -330,7 +336,13 @@ Public Class TreeViewEx
                             End If
                             'Start End Search
 
-                            While nextByte <> gt
+                            Dim dashCount As Integer = 0
+                            While nextByte <> gt OrElse dashCount < 2
+                                If nextByte = dash Then
+                                    dashCount += 1
+                                Else
+                                    dashCount = 0
+                                End If
                                 nextByte = fs.ReadByte
                                 posn += 1
                                 If offset = 2 Then 'unicode
@@ -474,31 +486,23 @@ Public Class TreeViewEx
 
                                         If nextByte = &H41 Then
 
-                                            While nextByte <> rightBracket
+                                            Dim bracketCount As Integer = 0
+                                            While nextByte <> gt OrElse bracketCount < 2
+                                                If nextByte = rightBracket Then
+                                                    bracketCount += 1
+                                                Else
+                                                    bracketCount = 0
+                                                End If
                                                 nextByte = fs.ReadByte
                                                 posn += 1
-                                            End While
-
-                                            If offset = 2 Then 'unicode
-                                                nextByte = fs.ReadByte
-                                                posn += 1
-                                            End If
-
-                                            nextByte = fs.ReadByte
-
-                                            If nextByte = rightBracket Then
-                                                nextByte = fs.ReadByte
                                                 If offset = 2 Then 'unicode
                                                     nextByte = fs.ReadByte
                                                     posn += 1
                                                 End If
+                                            End While
 
-                                                If nextByte = gt Then
-                                                    blnEndTagFound = True
-                                                    ' process end of cdata here
-
-                                                End If
-                                            End If
+                                            blnEndTagFound = True
+                                            ' process end of cdata here
                                         End If
                                     End If
                                 End If
@@ -1127,6 +1131,7 @@ Public Class TreeViewEx
             startCount = 0
             emptyElementCount = 0
 
+            If Me.fs IsNot Nothing Then Me.fs.Close()
             Me.fs = New FileStream(XmlFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             elementCount = 0
 
@@ -1748,6 +1753,9 @@ Public Class TreeViewEx
             reloading = True
             CloseSourceFile()
             topList.Items.Clear()
+            nodeCount = 0
+            childCount = 0
+            strPathList.Length = 0
             Form1.rootNode = String.Empty
         Loop
 
@@ -2667,6 +2675,7 @@ Public Class TreeViewEx
                         Form1.fatalXmlException = ex
                         Return 0
                     End If
+                    Exit While
 
                 Catch ex As OutOfMemoryException
                     If Not rdr Is Nothing Then rdr.Close()
@@ -2694,7 +2703,7 @@ Public Class TreeViewEx
                 End Try
             End While
 
-            If rdr.EOF Then
+            If rdr.EOF OrElse rdr.ReadState = ReadState.Error Then
                 Exit While
             End If
 
@@ -2731,6 +2740,8 @@ Public Class TreeViewEx
             If Not IO.File.Exists(dtdFile) Then Return String.Empty
 
         End If
+
+        If Not IO.File.Exists(dtdFile) Then Return String.Empty
 
         Using rdr As New StreamReader(dtdFile)
             dtdSubset = rdr.ReadToEnd
