@@ -119,6 +119,7 @@ Public Class ValidateOpen
             EmptyElementCount = 0
             ' A new stream is opened on each pass; CloseSourceFile closes the previous one before
             ' a reload.
+            If fr IsNot Nothing Then fr.Close()
             fr = New IO.FileStream(XmlFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
             xn = 0
             Dim IsBadElement As Boolean = False
@@ -711,6 +712,10 @@ Public Class ValidateOpen
             xtList.Items.Clear()
             ' Cleared so the encoding pass sets the root node again on the reload.
             Form1.rootNode = String.Empty
+            xmlNodeCount = 0
+            DEChildCount = 0
+            Form1.validateNodeCount = 0
+            Form1.errorGridList.Clear()
         End While
 
         'store these counters
@@ -1178,7 +1183,7 @@ Public Class ValidateOpen
                 Throw New Exception(ex.Message & Environment.NewLine & xn.ToString & " nodes read.")
             End Try
 
-            If EndElementCount = 0 AndAlso EmptyElementCount = 0 AndAlso (Not sr.EOF AndAlso sr.NodeType = XmlNodeType.Whitespace) Then
+            If EndElementCount = 0 AndAlso EmptyElementCount = 0 AndAlso (sr.EOF OrElse sr.NodeType = XmlNodeType.Whitespace) Then
                 If sr.EOF Then segmentCount -= 1
             Else
                 Try
