@@ -22,6 +22,7 @@ Class XPathNoIndex
 
     Public Sub Clear()
         elementList.Clear()
+        currentMatchIndex = -1
     End Sub
 
     Private elementList As New List(Of String)
