@@ -243,7 +243,7 @@ Partial Public Class XmlErrors
             charPosition = CInt(filePosition \ bytesPerChar)
         Else
             startLinePos = Convert.ToInt64(Form1.storage(segment, 1))
-            charPosition = CInt((filePosition - startLinePos))
+            charPosition = CInt((filePosition - startLinePos) \ bytesPerChar)
             If (Form1.enc.BodyName = "utf-8") Then
                 charPosition = ConvertByteLengthToCharLength(startLinePos, filePosition)
             End If
@@ -1144,6 +1144,7 @@ Partial Public Class XmlErrors
         Dim postIndex As Int32 = (txtError.TextLength \ 2)
 
         If (lineIndexes.Count = 2) Then
+            postIndex = Math.Min(GetPrevLineCount(lineIndexes(0)), txtError.TextLength)
             If (textIndex = lineIndexes(0)) Then
                 WriteData = txtError.Text.Substring(0, postIndex)
             Else
@@ -1843,7 +1844,7 @@ Partial Public Class XmlErrors
         Me.UseWaitCursor = False
         IsInitialSearch = False
         If (searchBytePos <= 0L) Then
-            If (Form1.queryState <> queryValues.CANCEL) Then
+            If (Form1.queryState = queryValues.CANCEL) Then
                 lblFilePosition.Text = "Search cancelled"
                 Return
             End If
