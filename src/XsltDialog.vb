@@ -85,16 +85,15 @@ Public Class XsltDialog
         Form1.xslFile = xslFile
         Form1.xslTransformedFile = outputFile
 
-        Dim fileInfo As New System.IO.FileInfo(inputXmlFile)
-
-        ' Whole megabytes by integer division: 2,500,000 bytes gives 2, and any file under
-        ' 1,000,000 bytes gives 0, so it never prompts.
-        Dim xmlLen As Long = fileInfo.Length \ 1000000 'in M
-
-
         ' Any exception in the size check is swallowed, and the transform goes ahead without
         ' asking.
         Try
+
+            Dim fileInfo As New System.IO.FileInfo(inputXmlFile)
+
+            ' Whole megabytes by integer division: 2,500,000 bytes gives 2, and any file under
+            ' 1,000,000 bytes gives 0, so it never prompts.
+            Dim xmlLen As Long = fileInfo.Length \ 1000000 'in M
 
             Dim pcounter As New perfCounter
 
@@ -206,6 +205,7 @@ Public Class XsltDialog
         xrs.XmlResolver = Nothing
         xrs.CloseInput = True
         Dim xr As XmlReader = XmlReader.Create(inputXmlFile, xrs)
+        Try
 
         Dim xwrs As New XmlWriterSettings
         xwrs.CloseOutput = True
@@ -236,6 +236,7 @@ Public Class XsltDialog
         End If
 
         Dim xwr As Xml.XmlWriter = Xml.XmlWriter.Create(outputFile, xwrs)
+        Try
 
         xt.Transform(xr, xwr)
 
@@ -247,7 +248,12 @@ Public Class XsltDialog
 
 
         xwr.Flush()
-        xwr.Close()
+        Finally
+            xwr.Close()
+        End Try
+        Finally
+            xr.Close()
+        End Try
 
     End Sub
 
