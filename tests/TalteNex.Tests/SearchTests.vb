@@ -155,22 +155,27 @@ Public Class SearchTests
 
     <Fact>
     Public Sub TextReplaceReplacesTheMatchInTheDocument()
-        Dim rows As List(Of String) = Nothing
-        Open(Sub(h)
-                 SelectRow(h, "<library>")
-                 Search(h, "First", True, "btnFind", replaceWith:="Primo")
-                 h.Answer(Function(f)
-                              If Not TypeOf f Is ReplaceDlg Then Return False
-                              Dim b As Button = Named(Of Button)(f, "btnReplace")
-                              f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
-                              Return True
-                          End Function)
-                 h.Main.Edit_FindText.PerformClick()
-                 h.WaitFor(Function() Form1.topList.Items.Cast(Of Object)().Any(Function(i) i.ToString().Contains("Primo Apple")))
-                 rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
-             End Sub)
-        Assert.Contains(rows, Function(r) r.Contains("Primo Apple"))
-        Assert.Contains(rows, Function(r) r.Contains("Second apple"))
+        Dim rows As List(Of String) = Nothing, shownRow As String = Nothing
+        For Each matchCase As Boolean In {True, False}
+            Open(Sub(h)
+                     SelectRow(h, "<library>")
+                     Search(h, If(matchCase, "First", "first"), matchCase, "btnFind", replaceWith:="Primo")
+                     h.Answer(Function(f)
+                                  If Not TypeOf f Is ReplaceDlg Then Return False
+                                  Dim b As Button = Named(Of Button)(f, "btnReplace")
+                                  f.BeginInvoke(New MethodInvoker(Sub() b.PerformClick()))
+                                  Return True
+                              End Function)
+                     h.Main.Edit_FindText.PerformClick()
+                     h.WaitFor(Function() Form1.topList.Items.Cast(Of Object)().Any(Function(i) i.ToString().Contains("Primo")))
+                     rows = Form1.topList.Items.Cast(Of Object)().Select(Function(i) i.ToString()).ToList()
+                     shownRow = Selected(h)
+                 End Sub)
+            ' Ignoring case, the rest of the node keeps its own case, in the document and in the tree.
+            Assert.Contains(rows, Function(r) r.Contains("<title>Primo Apple</title>"))
+            Assert.Contains(rows, Function(r) r.Contains("Second apple"))
+            Assert.Contains("Primo Apple", shownRow)
+        Next
     End Sub
 
     <Fact>
@@ -366,6 +371,19 @@ Public Class SearchTests
 #Region " Rules and error paths "
 
     <Fact>
+    Public Sub XPathQueryWhosePathBeginsWithAPrefixFindsTheNodes()
+        Dim grid As List(Of String) = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "<p:library")
+                 Query(h, "p:library/p:book/p:title")
+                 h.Main.mnuNewXpath.PerformClick()
+                 grid = GridRows(h)
+             End Sub, "<p:library xmlns:p=""urn:x"">" & vbLf & "<p:book><p:title>A</p:title></p:book>" & vbLf & "</p:library>")
+        Assert.Single(grid)
+        Assert.Contains("A", grid(0))
+    End Sub
+
+    <Fact>
     Public Sub MistakesAreRefusedWithAMessage()
         Dim texts As New List(Of String)
         Open(Sub(h)
@@ -385,6 +403,19 @@ Public Class SearchTests
                               Return True
                           End Function)
                  h.Main.mnuNewXpath.PerformClick()
+                 ' a maximum OuterXml that is no number
+                 h.Answer(Function(f)
+                              If Not TypeOf f Is QueryDialog Then Return False
+                              Named(Of ComboBox)(f, "cboXPath").Text = "//book/title"
+                              Named(Of TextBox)(f, "txtMaxOuterXml").Text = "ten"
+                              f.BeginInvoke(New MethodInvoker(Sub()
+                                                                  UiHarness.ClickButton(f, "OK")
+                                                                  texts.Add(Named(Of Label)(f, "lblMemory").Text)
+                                                                  UiHarness.ClickButton(f, "Close")
+                                                              End Sub))
+                              Return True
+                          End Function)
+                 h.Main.mnuNewXpath.PerformClick()
                  ' the path buttons without XML paths gathered
                  Reply(h, "OK", texts)
                  SelectRow(h, "<price>10")
@@ -396,6 +427,7 @@ Public Class SearchTests
              End Sub)
         Assert.Contains(texts, Function(t) t.Contains("Text to find is missing"))
         Assert.Contains(texts, Function(t) t.Contains("XPATH expression required"))
+        Assert.Contains(texts, Function(t) t.Contains("must be a whole number"))
         Assert.Contains(texts, Function(t) t.Contains("Process XML Paths"))
         Assert.Contains(texts, Function(t) t.Contains("Not allowed with this node"))
     End Sub

@@ -675,6 +675,29 @@ Public Class ToolsTests
     End Sub
 
     <Fact>
+    Public Sub ConvertDateTimeLeavesEntityReferencesAsTheyStand()
+        UiHarness.CleanHome()
+        Dim file As String = UiHarness.TempXml(Books)
+        Dim other As String = Beside(file, "dates.xml", "<!DOCTYPE log [<!ENTITY co ""Acme"">]>" & vbLf &
+            "<log><entry>by &co; on 12/01/2022</entry></log>")
+        Dim said As New List(Of String)
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, other)
+                h.Answer(Function(f)
+                             If Not TypeOf f Is DateTimeDialog Then Return False
+                             Ctl(Of RadioButton)(f, "rbDateOrTime").Checked = True
+                             Return UiHarness.ClickButton(f, "OK")
+                         End Function)
+                Reply(h, "Done.", "OK", said)
+                h.Main.Tools_ConvertDateTime.PerformClick()
+                h.WaitFor(Function() said.Count > 0)
+            End Sub)
+        Assert.Contains("<entry>by &co; on 2022-12-01</entry>", IO.File.ReadAllText(other))
+    End Sub
+
+    <Fact>
     Public Sub ConvertDateTimeWontLeaveOutBothTheDateAndTheTime()
         UiHarness.CleanHome()
         Dim file As String = UiHarness.TempXml(Books)
