@@ -308,14 +308,14 @@ Partial Public Class Form1
                 End If
                 ' Query state 4 ends the save here, so xmlfile and the status bar are not switched
                 ' to the new path.
-                If queryState = 4 Then
-                    queryState = 0
+                If queryState = QueryStatus.CANCEL Then
+                    queryState = QueryStatus.NONE
                     Return
                 Else
                     ' Query state 6 closes the file and offers to reopen it; xmlfile is kept in
                     ' curDirty and restored before loading.
-                    If (queryState = 6) Then
-                        queryState = 0
+                    If (queryState = QueryStatus.[ERROR]) Then
+                        queryState = QueryStatus.NONE
                         curDirty = xmlfile
                         FileClose_Click(Nothing, Nothing)
 

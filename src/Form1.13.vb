@@ -380,7 +380,7 @@ Partial Public Class Form1
                     'if hit top of file without going back
                     'will cause read to occur
                     collapsedKey = -1
-                    queryState = 0
+                    queryState = QueryStatus.NONE
                     scrollToTop = True
                     scrollToEOF = False
                     startNodeKey = 0

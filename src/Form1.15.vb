@@ -53,7 +53,7 @@ Partial Public Class Form1
         End If
 
         ToolTip1.RemoveAll()
-        queryState = 0
+        queryState = QueryStatus.NONE
         rootNode = String.Empty
         rootNodeNamespace = String.Empty
         selectedNamespaceIndex = -1
@@ -903,7 +903,7 @@ Partial Public Class Form1
         pBar.Value = 0
         For j As Integer = 1 To matchCount
             ' queryState 4 stops filling the grid part way.
-            If queryState = 4 Then Exit For
+            If queryState = QueryStatus.CANCEL Then Exit For
             Try
                 nexta = CurrentXpathNoIndex.Next
                 If nexta.Contains("&x=") = False Then Continue For

@@ -612,7 +612,7 @@ Partial Public Class Form1
         Dim found As Boolean = False
         Dim position As Long = 0
         Dim wordLength As Integer = 1
-        queryState = 0
+        queryState = QueryStatus.NONE
 
         ' search one byte at a time using current search position
         Try
@@ -648,7 +648,7 @@ Partial Public Class Form1
             Dim current As Integer = 0
             ' The loop stops when too few bytes remain for a full match, when a match is found, or
             ' when queryState is set to 4 (stop).
-            While (position <= (fileLength - b.Length) AndAlso Not found = True AndAlso Not queryState = 4)
+            While (position <= (fileLength - b.Length) AndAlso Not found = True AndAlso Not queryState = QueryStatus.CANCEL)
                 ' always search one byte at a time
                 ' seek passing each character
                 current = ReadByte(wordLength, fsQuery)
@@ -672,14 +672,14 @@ Partial Public Class Form1
                 If position Mod 1000000 = 0 Then
                     ' DoEvents lets pause and cancel clicks set queryState during long scans.
                     Application.DoEvents()
-                    If queryState = 4 Then Exit While
+                    If queryState = QueryStatus.CANCEL Then Exit While
                 End If
             End While
 
         Catch
             MessageBox.Show("Search error", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
             ' Any read error stops the search through the same state 4 used for cancel.
-            queryState = 4
+            queryState = QueryStatus.CANCEL
         End Try
 
         If found = False Then

@@ -52,7 +52,7 @@ Partial Public Class Form1
             Try
                 ' queryState 4 is handled here as a cancelled search; it is reset to 1 before
                 ' returning.
-                If queryState = 4 Then
+                If queryState = QueryStatus.CANCEL Then
                     If textReplace Then
                         ' The selected node's text may hold an unsaved replacement preview, so it
                         ' is redrawn from the stored node text.
@@ -63,7 +63,7 @@ Partial Public Class Form1
                     textSearchPosition = -1
                     lastMatchKey = -1
                     ShowMessage("Search Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    queryState = 1
+                    queryState = QueryStatus.INITIAL
                     errorGrid.Columns(0).HeaderText = "Messages"
                     menuStrip1.Enabled = True
                     toolStrip1.Enabled = True
@@ -143,7 +143,7 @@ Partial Public Class Form1
                 End If
                 If Not findAll Then
                     ' queryState 6 is reported as an error and shown in ErrorReport.
-                    If queryState = 6 Then
+                    If queryState = QueryStatus.[ERROR] Then
                         WriteErrorFile(New Exception("FinalizeTextSearch; FinalAll false."))
                         Dim eR As New ErrorReport
                         eR.ShowDialog()
@@ -223,7 +223,7 @@ Partial Public Class Form1
                     fileToolStripMenuItem.Enabled = True
                     editToolStripMenuItem.Enabled = True
                     tsbNext.Enabled = True
-                    If queryState = 6 Then
+                    If queryState = QueryStatus.[ERROR] Then
                         WriteErrorFile(New Exception("FinalizeTextSearch: " & findAll.ToString & ", " & findAllCountOnly.ToString & ", " & textReplace.ToString))
                         Dim eR As New ErrorReport
                         eR.ShowDialog()
@@ -236,7 +236,7 @@ Partial Public Class Form1
                             errorGrid.Columns(0).HeaderText = "Messages"
                         End If
                         statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
-                    ElseIf findAll AndAlso queryState = 4 Then
+                    ElseIf findAll AndAlso queryState = QueryStatus.CANCEL Then
                         ShowMessage("Search cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
                         CancelQueryOrXpath()
                         ew.Clear()
@@ -698,7 +698,7 @@ FinalAll:
             End If
         ElseIf e.Error Is Nothing AndAlso indexingCancelled Then
             ShowMessage("Processing Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
-            queryState = 0
+            queryState = QueryStatus.NONE
             indexingCancelled = False
             If xmlTree.Controls.Count = 0 Then
                 xmlfile = String.Empty

@@ -1003,7 +1003,7 @@ Partial Public Class Form1
     ''' see no search running.
     ''' </summary>
     Private Sub CancelQueryOrXpath()
-        queryState = 0
+        queryState = QueryStatus.NONE
         If textQuery IsNot Nothing Then
             textQuery.Close()
             textQuery = Nothing
@@ -1088,11 +1088,11 @@ Partial Public Class Form1
                     If String.IsNullOrEmpty(xmlfile) Then
                         Exit Try
                     End If
-                    If queryState = 4 Then
-                        queryState = 0
+                    If queryState = QueryStatus.CANCEL Then
+                        queryState = QueryStatus.NONE
                         Exit Try
-                    ElseIf queryState = 6 Then
-                        queryState = 0
+                    ElseIf queryState = QueryStatus.[ERROR] Then
+                        queryState = QueryStatus.NONE
                         Dim filenameHold As String = xmlfile
                         FileClose_Click(Nothing, Nothing)
                         tvXmlData.Controls.Clear()

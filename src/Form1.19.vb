@@ -481,7 +481,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     ' queryState is set to 1 before the guards below, so it is reset even when the method returns
     ' early.
-    queryState = 1
+    queryState = QueryStatus.INITIAL
     If ᠢᙂ = True Then Return
     If ᡃᙂ <> 2 Then Return
 
@@ -541,13 +541,13 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
           ' id() leaves its outcome in queryState. A value of 6 is reported as an error, 4 returns
           ' quietly, and otherwise a positive count from id() leads to ᙲᙂ.
-          If queryState = 6 Then
+          If queryState = QueryStatus.[ERROR] Then
             WriteErrorFile(New Exception("FindNext: "))
             Dim errorDialog As New ErrorReport
             errorDialog.ShowDialog()
             Me.Cursor = Cursors.Default
             Return
-          ElseIf queryState = 4 Then
+          ElseIf queryState = QueryStatus.CANCEL Then
             Me.Cursor = Cursors.Default
             Return
           ElseIf ctrList > 0 Then

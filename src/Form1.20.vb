@@ -146,7 +146,7 @@ Partial Public Class Form1
             ' The loop also ends when queryState becomes 4, which is the cancel case reported
             ' below. It can only change while Application.DoEvents runs other handlers. The
             ' Finally block resets it to 0.
-            While Not xtr.EOF AndAlso Not xtr.ReadState = ReadState.Closed AndAlso Not queryState = 4
+            While Not xtr.EOF AndAlso Not xtr.ReadState = ReadState.Closed AndAlso Not queryState = QueryStatus.CANCEL
                 xtr.Read()
                 'shouldn't happen but does sometimes
                 If sr.BaseStream Is Nothing Then Exit While
@@ -256,7 +256,7 @@ Partial Public Class Form1
                 System.Environment.NewLine & "Note: reported error line number refers to the raw xml, not the treeview node."
 
                 If IsRegistered Then
-                    If queryState = 4 Then
+                    If queryState = QueryStatus.CANCEL Then
                         result &= System.Environment.NewLine & "Validation canceled at node " & validateNodeCount.ToString
                     ElseIf errorGrid.Rows.Count >= cutoff Then
                         result &= System.Environment.NewLine & "Processing stopped: number of errors exceeds " & cutoff.ToString
@@ -286,7 +286,7 @@ Partial Public Class Form1
             RemoveHandler xrs.ValidationEventHandler, AddressOf ValidationErrorHandler
             prog.Maximum = 0
             prog.Value = 0
-            queryState = 0
+            queryState = QueryStatus.NONE
             Cursor = Cursors.Default
             mnu.Enabled = True
             tsr.Enabled = True

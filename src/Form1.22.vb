@@ -75,7 +75,7 @@ Partial Public Class Form1
         Dim searchDialog As New SearchDlg()
         Dim dialogResult As DialogResult = searchDialog.ShowDialog()
         If dialogResult = DialogResult.OK Then
-            queryState = 1
+            queryState = QueryStatus.INITIAL
             ' textSearchPathNumber -1 means search the whole document. A failed path lookup also
             ' returns -1, so the search is aborted here instead of silently widening to the whole
             ' file.

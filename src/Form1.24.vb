@@ -174,7 +174,7 @@ Partial Public Class Form1
             If Not sourceRead Then
                 If Not IsCloseTraversable() Then Return
             Else
-                queryState = 4
+                queryState = QueryStatus.CANCEL
             End If
 
             e.Handled = True

@@ -353,7 +353,7 @@ Partial Public Class Form1
                 added = AddSearchItemsToList(ew.Count)
                 ' queryState 6 is QueryStatus.ERROR. The grid is left as it was and any
                 ' "Searching..." header is blanked.
-                If queryState = 6 Then
+                If queryState = QueryStatus.[ERROR] Then
                     If errorGrid.Columns(0).HeaderText = "Searching..." Then
                         errorGrid.Columns(0).HeaderText = ""
                     End If
@@ -395,7 +395,7 @@ Partial Public Class Form1
             Else
                 errorGrid.Columns(0).HeaderText = " Matches " & Convert.ToString(startRow + 1) & "-" & Convert.ToString(endRow + 1) & If(textQuery.NodeCount >= totalNodeCount - 1L OrElse textQuery.NodeCount = -1L, " of " & ew.Count.ToString(), " (incomplete: Page to end of list or hit F3 to resume search/replace)")
             End If
-            If queryState = 4 Then
+            If queryState = QueryStatus.CANCEL Then
                 errorGrid.Columns(0).HeaderText &= " (Cancelled)"
             End If
             If Not IsRegistered Then
@@ -420,7 +420,7 @@ Partial Public Class Form1
             End If
         Catch ex As Exception
             errorTrace = "AddSearchGridRows. " & ex.Message
-            queryState = 6
+            queryState = QueryStatus.[ERROR]
         End Try
         ' After the fill loop, row is endRow + 1. The early exits return 0.
         Return row
@@ -450,9 +450,9 @@ Partial Public Class Form1
                 If findAll Then
                     Application.DoEvents()
                 End If
-                ' 4 and 6 are QueryStatus.CANCEL and ERROR; matches found so far are kept and
+                ' On a cancel or an error, the matches found so far are kept and
                 ' counted.
-                If queryState = 4 OrElse queryState = 6 Then
+                If queryState = QueryStatus.CANCEL OrElse queryState = QueryStatus.[ERROR] Then
                     Return matchCount
                 End If
                 ' In the trial, reading stops at maxTrialValidationFraction of the nodes. For
@@ -507,7 +507,7 @@ Partial Public Class Form1
             ' Errors are reported through queryState 6, which AddSearchGridRows checks after the
             ' call.
             errorTrace = "AddSearchItemsToList " & matchCount.ToString()
-            queryState = 6
+            queryState = QueryStatus.[ERROR]
         End Try
         Return matchCount
     End Function

@@ -912,7 +912,7 @@ Partial Public Class Form1
          End If
       Catch se As Exception
          errorTrace = "FindTextInBuffer. " & se.Message
-         queryState = 6
+         queryState = QueryStatus.[ERROR]
       End Try
 
       Return textIndex
