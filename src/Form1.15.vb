@@ -127,7 +127,7 @@ Partial Public Class Form1
         findContentOnly = False
         findReplaceText = String.Empty
         replaceCount = 0
-        ReplaceOption = 0
+        ReplaceOption = ReplaceAction.REPLACE
         bufferManualEdit = False
         textSearchPath = String.Empty
         textSearchPathNumber = 0

@@ -400,14 +400,14 @@ FinalAll:
                         End If
                         ' ReplaceOption is read after the dialog closes: 3 cancels, 2 skips to the
                         ' next match, 1 replaces all. Any other value replaces only this match.
-                        If ReplaceOption = 3 Then
+                        If ReplaceOption = ReplaceAction.CANCEL Then
                             CancelQueryOrXpath()
                             errorGrid.Columns(0).HeaderText &= " (Cancelled)"
                             Exit Sub
-                        ElseIf ReplaceOption = 2 Then
+                        ElseIf ReplaceOption = ReplaceAction.FINDNEXT Then
                             StartSearch(textSearchString, textSearchCase)
                             Exit Sub
-                        ElseIf ReplaceOption = 1 Then
+                        ElseIf ReplaceOption = ReplaceAction.REPLACEALL Then
                             replaceAll = True
                             findAll = True
                         End If
@@ -439,7 +439,7 @@ FinalAll:
                         ' Replace-all rebuilds resultList from the grid (text, node index in Tag,
                         ' end offset in Cells(1)) and calls this method again; findAll is now
                         ' True, so that second call takes the find-all branch.
-                        If ReplaceOption = 1 Then
+                        If ReplaceOption = ReplaceAction.REPLACEALL Then
                             ew.Clear()
                             For i As Integer = 0 To errorGrid.Rows.Count - 1
                                 ew.Add(New SearchResults(errorGrid.Rows(i).Cells(0).Value.ToString, CType(errorGrid.Rows(i).Tag, Long),

@@ -365,9 +365,9 @@ Partial Public Class Form1
                     Return 0
                 End If
             End If
-            If ReplaceOption = 1 Then
+            If ReplaceOption = ReplaceAction.REPLACEALL Then
                 startRow = 0
-                ReplaceOption = 3
+                ReplaceOption = ReplaceAction.CANCEL
             End If
             errorGrid.Rows.Clear()
             ' On a forward page, startRow is the last row already shown, so the new page begins
@@ -535,33 +535,33 @@ Partial Public Class Form1
         ' The menu has already toggled Checked. Unix (1) is the fallback, so unchecking any item
         ' leaves Unix checked.
         If dr.Checked Then
-            lineEndings = 0
+            lineEndings = LineEndingType.WIN
             ds.CheckState = CheckState.Unchecked
             dt.CheckState = CheckState.Unchecked
         Else
-            lineEndings = 1
+            lineEndings = LineEndingType.UNIX
             ds.CheckState = CheckState.Checked
         End If
     End Sub
 
     Private Sub UnixLineEndingsClick(ByVal sender As Object, ByVal e As EventArgs)
         If ds.Checked Then
-            lineEndings = 1
+            lineEndings = LineEndingType.UNIX
             dr.CheckState = CheckState.Unchecked
             dt.CheckState = CheckState.Unchecked
         Else
-            lineEndings = 1
+            lineEndings = LineEndingType.UNIX
             ds.CheckState = CheckState.Checked
         End If
     End Sub
 
     Private Sub NoLineEndingsClick(ByVal sender As Object, ByVal e As EventArgs)
         If dt.Checked Then
-            lineEndings = 2
+            lineEndings = LineEndingType.NONE
             ds.CheckState = CheckState.Unchecked
             dr.CheckState = CheckState.Unchecked
         Else
-            lineEndings = 1
+            lineEndings = LineEndingType.UNIX
             ds.CheckState = CheckState.Checked
         End If
     End Sub

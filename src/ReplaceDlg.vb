@@ -28,22 +28,22 @@ Public Partial Class ReplaceDlg
     End Sub
 
     Private Sub btnReplace_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Form1.ReplaceOption = 0
+        Form1.ReplaceOption = CDialogResult.REPLACE
         Me.Close()
     End Sub
 
     Private Sub btnReplaceAll_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Form1.ReplaceOption = 1
+        Form1.ReplaceOption = CDialogResult.REPLACEALL
         Me.Close()
     End Sub
 
     Private Sub btnFindNext_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Form1.ReplaceOption = 2
+        Form1.ReplaceOption = CDialogResult.FINDNEXT
         Me.Close()
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Form1.ReplaceOption = 3
+        Form1.ReplaceOption = CDialogResult.CANCEL
         Me.Close()
     End Sub
 
