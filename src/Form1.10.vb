@@ -6,10 +6,6 @@ Imports System.Xml.Schema
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
     Private saveToolStripButton As ToolStripButton
-    'The control for the XML file progress bar
-    Private fileLoadProgressBar As ToolStripProgressBar
-    'Main treeview
-    Private mainTreeView As TreeViewEx
     'The validation errors grid
     'Status bar control to show load progress
     'The file length of the current XML file
@@ -22,7 +18,7 @@ Partial Public Class Form1
     ' a segment from the stream it is given.
     Private ReadOnly Property hiddenTreeView As TreeViewEx
         Get
-            Return If(ᠫᙂ, mainTreeView)
+            Return If(ᠫᙂ, xtv)
         End Get
     End Property
     ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
@@ -52,7 +48,7 @@ Partial Public Class Form1
 #Region " Scroll Down ..."
     ''' <summary>
     ''' Fills the screen with rich text boxes for the nodes after curNodeIndex, stopping once
-    ''' loadedLineCount reaches mainTreeView.VisibleCount.
+    ''' loadedLineCount reaches xtv.VisibleCount.
     ''' </summary>
     Private Sub LoadNextScreen(ByVal curNodeIndex As Integer, ByVal screenlinecount As Integer)
         Dim treeView As System.Windows.Forms.ListBox = topList
@@ -80,7 +76,7 @@ Partial Public Class Form1
         ' Keeps walking only while the next node's end value is greater than [end] and the screen
         ' still has room.
         While nextEnd > [end] AndAlso whileBreaker < treeView.Items.Count AndAlso
-              loadedLineCount < mainTreeView.VisibleCount
+              loadedLineCount < xtv.VisibleCount
             nodedata = treeView.Items(nodeindex).ToString()
             ' End-element lines are shown only when ExpandedState is true for that index; every
             ' other node type is always shown.
@@ -111,7 +107,7 @@ Partial Public Class Form1
             End If
             ' Returns as soon as the screen is full, so ShowSwapIcons is not called for the node
             ' that filled the last line.
-            If loadedLineCount >= mainTreeView.VisibleCount Then
+            If loadedLineCount >= xtv.VisibleCount Then
                 Return
             End If
             ShowSwapIcons(nodeindex)
@@ -122,7 +118,7 @@ Partial Public Class Form1
         ' is added when one line is still free.
         If (getNodeCount(curNodeIndex) > 0 AndAlso getNodeCount(nodeindex) = [end] AndAlso
             getnodeType(nodeindex) = "EndElement") Then
-            If (loadedLineCount < mainTreeView.VisibleCount) Then
+            If (loadedLineCount < xtv.VisibleCount) Then
                 tr = DisplayNode(nodeindex)
                 tr.Visible = True
                 ShowSwapIcons(nodeindex, True)
@@ -144,14 +140,14 @@ Partial Public Class Form1
         If rowIndex < 0 Then
             Return
         End If
-        Dim row As Control = mainTreeView.Controls(rowIndex)
+        Dim row As Control = xtv.Controls(rowIndex)
         Dim button As Label = New ExpandButton(key)
         button.Text = If(ExpandedState(key), "-", "+")
         button.Tag = "icon"
         button.Location = New Point(Math.Max(0, row.Left - 13), row.Top)
         button.Height = row.Height
         AddHandler button.Click, AddressOf ToggleExpand_Click
-        mainTreeView.Controls.Add(button)
+        xtv.Controls.Add(button)
     End Sub
 
     ''' <summary>
@@ -165,10 +161,10 @@ Partial Public Class Form1
             listBox1 = New ListBox
         End If
         listBox1.Items.Clear()
-        If mainTreeView.SelectedNode Is Nothing Then
+        If xtv.SelectedNode Is Nothing Then
             Return
         End If
-        Dim fragment As String = CreateFragmentFile(CType(mainTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        Dim fragment As String = CreateFragmentFile(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         If Not String.IsNullOrEmpty(fragment) Then
             listBox1.Items.Add(fragment)
         End If
@@ -216,7 +212,7 @@ Partial Public Class Form1
         End If
 
         ' Nothing is shown, so there is nothing to save.
-        If Not mainTreeView.Visible OrElse mainTreeView.Controls.Count <= 0 Then
+        If Not xtv.Visible OrElse xtv.Controls.Count <= 0 Then
             Return
         End If
 
@@ -319,7 +315,7 @@ Partial Public Class Form1
                         curDirty = xmlfile
                         FileClose_Click(Nothing, Nothing)
 
-                        mainTreeView.Controls.Clear()
+                        xtv.Controls.Clear()
                         restorePoint =
                             System.Windows.Forms.MessageBox.Show(
                                 xmlfile +
@@ -340,8 +336,8 @@ Partial Public Class Form1
             InitializeBackUpFileInfo(fileDialog.FileName)
 
             'reset progress bar
-            fileLoadProgressBar.Value = 0
-            fileLoadProgressBar.Maximum = 0
+            toolStripProgressBar.Value = 0
+            toolStripProgressBar.Maximum = 0
 
             DataIsDirty = False
             xmlfile = fileDialog.FileName
@@ -389,7 +385,7 @@ Partial Public Class Form1
     ''' Purpose:save the loaded document over its own file, with the line ending option applied.
     ''' </summary>
     Private Sub Save_Xml_File(ByVal sender As Object, ByVal e As EventArgs)
-        If String.IsNullOrEmpty(xmlfile) OrElse mainTreeView.Controls.Count <= 0 Then
+        If String.IsNullOrEmpty(xmlfile) OrElse xtv.Controls.Count <= 0 Then
             Return
         End If
         ' A new document (still "temp.xml", in no folder) has never been written: it gets a name.
@@ -459,8 +455,8 @@ Partial Public Class Form1
         ' Segments are read from the source in its own encoding and written in the declared one.
         Dim sourceEncoding As System.Text.Encoding = enc
         Dim outputEncoding As System.Text.Encoding = DeclaredOutputEncoding()
-        fileLoadProgressBar.Maximum = lastSegment + 1
-        fileLoadProgressBar.Value = 0
+        toolStripProgressBar.Maximum = lastSegment + 1
+        toolStripProgressBar.Value = 0
         Try
             For segment As Integer = 0 To lastSegment
                 If bufferedSegments Is Nothing OrElse bufferedSegments.Count = 0 OrElse storage Is Nothing OrElse
@@ -481,7 +477,7 @@ Partial Public Class Form1
                     enc = outputEncoding
                     WriteListBoxToFile(tempFileName, segmentList, -1)
                 End If
-                fileLoadProgressBar.Value = segment + 1
+                toolStripProgressBar.Value = segment + 1
                 Application.DoEvents()
             Next
         Catch
@@ -791,7 +787,7 @@ Partial Public Class Form1
                 Dim curDirty As String = xmlfile
                 FileClose_Click(Nothing, Nothing)
 
-                mainTreeView.Controls.Clear()
+                xtv.Controls.Clear()
                 Dim restorePoint As System.Windows.Forms.DialogResult =
                         System.Windows.Forms.MessageBox.Show(
                             xmlfile +

@@ -6,11 +6,6 @@ Imports System.Xml.Schema
 Partial Public Class Form1
     Inherits Form
 
-    Private SaveAsToolStripMenuItem As ToolStripMenuItem
-    Private OpenFileToolStripMenuItem As ToolStripMenuItem
-    Private OpenFolderButton As ToolStripButton
-    Private nodeTree As TreeViewEx
-    Private deleteNodeToolStripMenuItem As ToolStripMenuItem
     ' The node panel's edit flag (containsEditedData, Form1.23) tells whether its text was changed.
     Private ReadOnly Property isEditActivated As Boolean
         Get
@@ -51,7 +46,7 @@ Partial Public Class Form1
         If errorGrid.Rows.Count > 0 AndAlso Convert.ToString(errorGrid.Rows(0).Cells(0).Value) = "XML is well-formed" Then
             errorGrid.Rows(0).Cells(0).Value = ""
         End If
-        SaveToolStripMenuItem.Enabled = True
+        File_Save.Enabled = True
         Dim nodeString As String = String.Empty
         Dim nodeIndex As Integer
         Dim nodeType As String
@@ -77,13 +72,13 @@ Partial Public Class Form1
         Dim oldElementText As String
 
         Try
-            ' Panel1.Tag holds the index into topList of the node being edited.
-            nodeIndex = DirectCast(Panel1.Tag, Integer)
+            ' gbx.Tag holds the index into topList of the node being edited.
+            nodeIndex = DirectCast(gbx.Tag, Integer)
             nodeType = getnodeType(nodeIndex)
             ' The row shown for the edited entry is the one whose text the edit rewrites.
             Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
             If rowIndex >= 0 Then
-                currentVisibleNode = CType(nodeTree.Controls(rowIndex), TalteNexTreeNode)
+                currentVisibleNode = CType(xtv.Controls(rowIndex), TalteNexTreeNode)
             End If
             nodeString = topList.Items(nodeIndex).ToString()
             nodeData = getnodeValue(nodeIndex)
@@ -95,7 +90,7 @@ Partial Public Class Form1
                 Case "XmlDeclaration"
                     oldAttribute = String.Empty
                     newAttribute = String.Empty
-                    For Each ctl As Control In Panel1.Controls
+                    For Each ctl As Control In gbx.Controls
                         If ctl.Tag IsNot Nothing Then
                             Select Case Convert.ToString(ctl.Tag)
                                 Case "Attribute:encoding"
@@ -146,7 +141,7 @@ Partial Public Class Form1
 
                 Case "Text"
                     ' The edited text is always taken from the panel's third control.
-                    newText = Panel1.Controls(2).Text
+                    newText = gbx.Controls(2).Text
                     oldText = nodeData
                     nodeString = nodeString.Replace(oldText, newText)
                     topList.Items(nodeIndex) = nodeString
@@ -160,7 +155,7 @@ Partial Public Class Form1
                     End If
 
                 Case "CDATA"
-                    newText = Panel1.Controls(2).Text
+                    newText = gbx.Controls(2).Text
                     Try
                         ' With an Element fragment context the node markup is parsed on its own.
                         ' Read() lands on the CDATA, comment or instruction, and Value gives its
@@ -195,7 +190,7 @@ Partial Public Class Form1
                     End If
 
                 Case "Comment"
-                    newText = Panel1.Controls(2).Text
+                    newText = gbx.Controls(2).Text
                     Try
                         reader = New XmlTextReader(nodeData, XmlNodeType.Element, Nothing)
                         reader.Namespaces = False
@@ -229,7 +224,7 @@ Partial Public Class Form1
                     End If
 
                 Case "ProcessingInstruction"
-                    newText = Panel1.Controls(2).Text
+                    newText = gbx.Controls(2).Text
                     Try
                         reader = New XmlTextReader(nodeData, XmlNodeType.Element, Nothing)
                         reader.Namespaces = False
@@ -268,9 +263,9 @@ Partial Public Class Form1
                     ' Each pass adds 2 to controlIndex, once here and once at the bottom, so it
                     ' reads controls 2, 4, 6 and so on. In getAttributeQuote below, controlIndex \
                     ' 2 is the attribute's ordinal: control 2 gives 1 and control 4 gives 2.
-                    Do While controlIndex < Panel1.Controls.Count
+                    Do While controlIndex < gbx.Controls.Count
                         controlIndex += 1
-                        editBox = DirectCast(Panel1.Controls(controlIndex), RichTextBox)
+                        editBox = DirectCast(gbx.Controls(controlIndex), RichTextBox)
                         editTag = editBox.Tag.ToString()
                         If editTag.Contains(":") Then
                             tagType = editTag.Substring(0, editTag.IndexOf(":"))
@@ -317,7 +312,7 @@ Partial Public Class Form1
                                 ' The stored entry gets the raw edit text, while the tree line
                                 ' above gets the escaped and entity-expanded form.
                                 attributeString = attributeName & "=" & quote & attributeText & quote
-                                If controlIndex < Panel1.Controls.Count - 3 Then
+                                If controlIndex < gbx.Controls.Count - 3 Then
                                     attributeString &= " "
                                 End If
                                 nodeData &= attributeString
@@ -469,7 +464,7 @@ Partial Public Class Form1
             End Using
 
             DeleteXmlFileSwapFiles()
-            If Me.nodeTree.Controls.Count > 0 AndAlso String.IsNullOrEmpty(jsonDirectory) = False Then
+            If Me.xtv.Controls.Count > 0 AndAlso String.IsNullOrEmpty(jsonDirectory) = False Then
                 DeleteSwapFilesFromStorage()
             End If
             Dim stubFile As String = xmlfile & ".stb"
@@ -538,7 +533,7 @@ Partial Public Class Form1
             ' Lets the status bar repaint before the long buildOutline call blocks the UI thread.
             Application.DoEvents()
             errorGridList.Clear()
-            Me.OpenFileToolStripMenuItem.Enabled = False
+            Me.File_OpenMenuItem.Enabled = False
             ' Files over 10 GB and over 100 GB get larger buffers. Smaller files keep the
             ' bufferSize from settings, so a 15 GB file uses 20000.
             If fileSize > 100000000000 Then '100 GB
@@ -600,17 +595,17 @@ Partial Public Class Form1
             ' file's sources first.
             Me.jsonDirectory = xmlfile
             OpenState = TalteNexOpenState.openXml
-            Me.parser = Me.nodeTree
+            Me.parser = Me.xtv
             Me.processingState = 2
-            Me.deleteNodeToolStripMenuItem.Enabled = False
-            Me.OpenFolderButton.ToolTipText = "Save " & New FileInfo(xmlfile).Name
-            Me.SaveAsToolStripMenuItem.Enabled = False
+            Me.Edit_Cut.Enabled = False
+            Me.saveToolStripButton.ToolTipText = "Save " & New FileInfo(xmlfile).Name
+            Me.File_SaveAs.Enabled = False
             Me.ED_Menu_Navigation()
-            Me.nodeTree.Focus()
-            Me.nodeTree.SelectedNode = Me.nodeTree.Controls(0)
+            Me.xtv.Focus()
+            Me.xtv.SelectedNode = Me.xtv.Controls(0)
 
             Me.ShowNodeDetail(Nothing, Nothing)
-            Me.topTreeNode = Me.nodeTree.TopNode
+            Me.topTreeNode = Me.xtv.TopNode
             If sourceRead AndAlso totalNodeCount > 0 Then
                 ' total nodes for validate on open can only be found when the
                 'source file is completely read in during buildOutline
@@ -623,11 +618,11 @@ Partial Public Class Form1
                 Me.statusStrip1.Items("Deleted").Text = String.Empty
 
                 Me.SetMenuState(False)
-                Me.deleteNodeToolStripMenuItem.Enabled = True
+                Me.Edit_Cut.Enabled = True
 
                 ' Paging forward and then back leaves the view on the first page.
-                Me.NavigateList(1, Keys.Next, CType(Me.nodeTree.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-                Me.NavigateList(2, Keys.Prior, CType(Me.nodeTree.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                Me.NavigateList(1, Keys.Next, CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                Me.NavigateList(2, Keys.Prior, CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
 
                 If Me.errorGrid.Rows.Count > 0 AndAlso Me.errorGrid.Rows(0).Cells.Count > 0 _
@@ -637,7 +632,7 @@ Partial Public Class Form1
 
             End If
             If sourceRead Then
-                Me.OpenFileToolStripMenuItem.Enabled = True
+                Me.File_OpenMenuItem.Enabled = True
             End If
 
             Me.errorGrid.Columns(0).HeaderCell.ToolTipText = "" 'init error grid once
@@ -649,14 +644,14 @@ Partial Public Class Form1
                 verticalScrollMax = CInt(totalNodeCount \ Int32.MaxValue + 1)
 
             End If
-            Me.VScrollBar1.Minimum = 0
-            Me.VScrollBar1.Maximum = CInt(totalNodeCount \ verticalScrollMax)
-            Me.VScrollBar1.SmallChange = Me.nodeTree.VisibleCount
-            Me.scrollValue = Me.nodeTree.VisibleCount
-            Me.VScrollBar1.LargeChange = Me.scrollValue
-            Me.VScrollBar1.Visible = True
-            Me.VScrollBar1.Enabled = True
-            Me.VScrollBar1.Value = Me.VScrollBar1.Minimum
+            Me.vScroll.Minimum = 0
+            Me.vScroll.Maximum = CInt(totalNodeCount \ verticalScrollMax)
+            Me.vScroll.SmallChange = Me.xtv.VisibleCount
+            Me.scrollValue = Me.xtv.VisibleCount
+            Me.vScroll.LargeChange = Me.scrollValue
+            Me.vScroll.Visible = True
+            Me.vScroll.Enabled = True
+            Me.vScroll.Value = Me.vScroll.Minimum
         Catch xme As XmlException
             Me.LoadErrorInGrid(xme)
             ' The status bar is cleared only if loading never reached state 2.
@@ -713,7 +708,7 @@ Partial Public Class Form1
     ''' Enables the navigation commands once the tree shows nodes, and disables them otherwise.
     ''' </summary>
     Private Sub ED_Menu_Navigation()
-        Dim hasNodes As Boolean = nodeTree.Controls.Count > 0
+        Dim hasNodes As Boolean = xtv.Controls.Count > 0
         Edit_GoTo.Enabled = hasNodes
         Edit_GoToNode.Enabled = hasNodes
         precedingPathtoolStripButton.Enabled = hasNodes

@@ -10,10 +10,6 @@ Partial Public Class Form1
 #End Region
 
 #Region "Private Global Variables"
-    Private pnlAttributes As Panel
-    Private memoEdit As ToolStripMenuItem
-    Private treeview1 As TreeViewEx
-    Private ssEdit As ToolStripMenuItem
     Private topItem As Integer
     ''' <summary>
     ''' Shared by LastWriteDateForEditNode and GetEncodingType, and each replaces and disposes it.
@@ -25,7 +21,7 @@ Partial Public Class Form1
     ' a segment from the stream it is given.
     Private ReadOnly Property validateNavigator As TreeViewEx
         Get
-            Return If(ᠫᙂ, treeview1)
+            Return If(ᠫᙂ, xtv)
         End Get
     End Property
     ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
@@ -91,7 +87,7 @@ Partial Public Class Form1
         content.Append("storage= " & If(storage Is Nothing, "", storage(0, 4)) & Environment.NewLine)
         content.Append("current segment= " & currentSegment.ToString & Environment.NewLine)
         content.Append("segments= " & segmentCount.ToString & Environment.NewLine)
-        content.Append("Scroll Value= " & VScrollBar1.Value.ToString & Environment.NewLine)
+        content.Append("Scroll Value= " & vScroll.Value.ToString & Environment.NewLine)
         content.Append("nodeCounter= " & indexRef.ToString & Environment.NewLine)
         content.Append("optimize parsing= " & OptimizeParsing.ToString & Environment.NewLine)
 
@@ -194,7 +190,7 @@ Partial Public Class Form1
 
     Private Sub LoadErrorInGrid(ByVal xe As XmlException)
 
-        ssEdit.Enabled = True
+        tools_ViewSource.Enabled = True
         Dim comment As String = xe.Message.Replace(vbCrLf, " ")
 
         errorGrid.Rows.Clear()
@@ -268,7 +264,7 @@ Environment.NewLine & Environment.NewLine
                     ' If the user opens the saved file the method returns before the reset below.
                     ' Every other path clears the file, schema and grid state.
                     If CreatefileToEdit(lineNumber, linePosition) Then
-                        treeview1.Controls.Clear()
+                        xtv.Controls.Clear()
                         If ShowMessage(xmlfile & " Saved. Open now?", messageCaption, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = Cursors.WaitCursor
                             OpenFile()
@@ -874,12 +870,12 @@ Environment.NewLine & Environment.NewLine
     ''' </summary>
     Private Sub UpdateAttributeValue()
 
-        For i As Integer = 0 To pnlAttributes.Controls.Count - 1
+        For i As Integer = 0 To gbx.Controls.Count - 1
 
-            If pnlAttributes.Controls.Item(i).Focused AndAlso pnlAttributes.Controls.Item(i).Tag.ToString.StartsWith("Attribute") Then
-                Dim tb1 As RichTextBox = pnlAttributes.Controls.Item(i)
+            If gbx.Controls.Item(i).Focused AndAlso gbx.Controls.Item(i).Tag.ToString.StartsWith("Attribute") Then
+                Dim tb1 As RichTextBox = gbx.Controls.Item(i)
                 Dim tag As String = tb1.Tag.ToString.Substring(tb1.Tag.ToString.IndexOf(":") + 1) 'attribute name to modify
-                Dim key As Integer = pnlAttributes.Tag
+                Dim key As Integer = gbx.Tag
                 Dim tmpListValue As String = topList.Items.Item(key).ToString
                 Dim substring As String = String.Empty
 
@@ -894,12 +890,12 @@ Environment.NewLine & Environment.NewLine
                 If String.IsNullOrEmpty(substring) Then Exit Sub
                 Dim value As String = String.Empty
 
-                If pnlAttributes.Controls.Count > i + 2 Then
-                    If pnlAttributes.Controls.Item(i + 2).Tag.ToString.StartsWith("Attribute") Then
-                        value = pnlAttributes.Controls.Item(i + 1).Text.Substring(2).Trim
-                    ElseIf pnlAttributes.Controls.Item(i + 2).Tag.ToString.StartsWith("Text") Then 'delete value from previous attribute and the value of the text node of the acquired attribute or child node
+                If gbx.Controls.Count > i + 2 Then
+                    If gbx.Controls.Item(i + 2).Tag.ToString.StartsWith("Attribute") Then
+                        value = gbx.Controls.Item(i + 1).Text.Substring(2).Trim
+                    ElseIf gbx.Controls.Item(i + 2).Tag.ToString.StartsWith("Text") Then 'delete value from previous attribute and the value of the text node of the acquired attribute or child node
                         'theory of value(text()) orientation gets tossed if children have been created. attributes without values move down on top of the text values
-                        value = pnlAttributes.Controls.Item(i + 2).Text
+                        value = gbx.Controls.Item(i + 2).Text
                         value = ContractEntities(value)
                     End If
                 End If
@@ -919,7 +915,7 @@ Environment.NewLine & Environment.NewLine
                 Dim rtnValue As String
 
                 If getnodeType(key) <> "XmlDeclaration" Then
-                    If i = 2 AndAlso pnlAttributes.Controls.Count = 5 Then 'single attribute but all on the the root tag. when deleting root tag value for single attribute with value, delete extra space
+                    If i = 2 AndAlso gbx.Controls.Count = 5 Then 'single attribute but all on the the root tag. when deleting root tag value for single attribute with value, delete extra space
                         rtnValue = getnodeName(key)
                         If tmpListValue.Contains("<" & rtnValue & " ") Then tmpListValue = tmpListValue.Replace("<" & rtnValue & " ", "<" & rtnValue)
                     End If
@@ -944,11 +940,11 @@ Environment.NewLine & Environment.NewLine
                 End If
 
                 Dim rowIndex As Integer = GetTreeViewIndexForLinkedNode(key)
-                If rowIndex >= 0 Then newNode = CType(treeview1.Controls(rowIndex), TalteNexTreeNode)
+                If rowIndex >= 0 Then newNode = CType(xtv.Controls(rowIndex), TalteNexTreeNode)
                 newNode.Text = text
                 ColorSyntax(key, newNode)
                 DataIsDirty = True
-                memoEdit.Enabled = False
+                Edit_DeleteAttribute.Enabled = False
 
                 Save_Xml_File(Nothing, Nothing)
                 ' The save rebuilds the node panel, so the loop's count no longer holds; only one box
@@ -965,7 +961,7 @@ Environment.NewLine & Environment.NewLine
 
         ' approximatelineCount must be nonzero, or the division throws. For example, 10,000 nodes
         ' at 40 lines gives a maximum of 250.
-        VScrollBar1.Maximum = totalNodeCount \ approximatelineCount
+        vScroll.Maximum = totalNodeCount \ approximatelineCount
         ' When True, only the scroll bar is updated.
         If isNotQuickReset Then Exit Sub
         statusStrip1.Items("Deleted").Text = String.Empty
@@ -986,8 +982,8 @@ Environment.NewLine & Environment.NewLine
         If bufferedSegments IsNot Nothing AndAlso bufferedSegments.Count > 0 Then
             position += CumNodeCount(bufferedSegments(0))
         End If
-        If treeview1 IsNot Nothing AndAlso treeview1.SelectedNode IsNot Nothing Then
-            position += Math.Max(0, CType(treeview1.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If xtv IsNot Nothing AndAlso xtv.SelectedNode IsNot Nothing Then
+            position += Math.Max(0, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
         Return position
     End Function

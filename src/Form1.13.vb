@@ -24,7 +24,7 @@ Partial Public Class Form1
     ' a segment from the stream it is given.
     Private ReadOnly Property bufferView As TreeViewEx
         Get
-            Return If(ᠫᙂ, cv)
+            Return If(ᠫᙂ, xtv)
         End Get
     End Property
     Private _endNode As RichTextBox
@@ -349,7 +349,7 @@ Partial Public Class Form1
         startNodeKey = startNode
         Dim haltNav As Boolean = False
 
-        Dim visibleCount As Integer = cv.VisibleCount
+        Dim visibleCount As Integer = xtv.VisibleCount
 
         Dim dataCount As Integer = 0
 
@@ -366,7 +366,7 @@ Partial Public Class Form1
             If navDirection = 1 Then
                 scrollToTop = False
                 If scrollToEOF Then
-                    cv.SelectedNode = _endNode
+                    xtv.SelectedNode = _endNode
                     Me.Cursor = Cursors.Default
                     Return
                 End If
@@ -418,20 +418,20 @@ Partial Public Class Form1
                 keyCount = 0
 
                 If startNodeKey = -1 Then
-                    startNodeKey = CType(cv.Controls(GetNextVisibleNodePos()), TalteNexTreeNode).linkedXmlKey
+                    startNodeKey = CType(xtv.Controls(GetNextVisibleNodePos()), TalteNexTreeNode).linkedXmlKey
                 End If
                 Dim topNodePos As Integer
 
                 If topList.Items.Count > 0 Then
                     topNodePos = 0
                     If collapsedKey > -1 Then
-                        startNodeKey = CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey
+                        startNodeKey = CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
                         topNodePos = GetTreeViewIndexForLinkedNode(startNodeKey)
                     Else
                         topNodePos = GetTreeViewIndexForLinkedNode(startNodeKey)
                     End If
                     If topNodePos >= 0 Then
-                        cv.SelectedNode = CType(cv.Controls(topNodePos), RichTextBox)
+                        xtv.SelectedNode = CType(xtv.Controls(topNodePos), RichTextBox)
                     End If
                 End If
 
@@ -442,7 +442,7 @@ Partial Public Class Form1
 
                 ' Before later segments are read, the segments below currentSegment are swapped
                 ' out of topList.
-                If keyCount < cv.VisibleCount AndAlso Not scrollToEOF AndAlso segmentCount > 0 AndAlso currentSegment < segmentCount Then
+                If keyCount < xtv.VisibleCount AndAlso Not scrollToEOF AndAlso segmentCount > 0 AndAlso currentSegment < segmentCount Then
                     Me.Cursor = Cursors.WaitCursor
                     WriteSegmentSwapFiles(1, topList)
 
@@ -450,7 +450,7 @@ Partial Public Class Form1
 
                 ' Keeps reading later segments until the view is filled, EOF is shown or the last
                 ' segment is reached.
-                While currentSegment < segmentCount AndAlso (Not scrollToEOF AndAlso keyCount < cv.VisibleCount)
+                While currentSegment < segmentCount AndAlso (Not scrollToEOF AndAlso keyCount < xtv.VisibleCount)
 
                     If collapsedKey >= 0 Then
                         currentSegment = GetSegment(collapsedKey)
@@ -464,7 +464,7 @@ Partial Public Class Form1
                     Dim collapsedParentBuffIndex As Integer
                     If collapsedKey >= 0 Then
                         If (eo = False OrElse ep = False) Then
-                            If segmentCount > 0 AndAlso (scrollToEOF = False AndAlso keyCount < cv.VisibleCount) Then
+                            If segmentCount > 0 AndAlso (scrollToEOF = False AndAlso keyCount < xtv.VisibleCount) Then
                                 'definately a collapsed parent
                                 'look to see if parent is first node in buffer
                                 collapsedParentBuffIndex = -1
@@ -671,7 +671,7 @@ Partial Public Class Form1
                             scrollBarMidPos = Me.GetTreeViewIndexForLinkedNode(startNodeKey)
                         End If
                         If scrollBarMidPos >= 0 Then
-                            cv.SelectedNode = CType(cv.Controls(scrollBarMidPos), RichTextBox)
+                            xtv.SelectedNode = CType(xtv.Controls(scrollBarMidPos), RichTextBox)
                         End If
                     End If
                 End If
@@ -685,19 +685,19 @@ Partial Public Class Form1
 
                 ' Segments after currentSegment are swapped out before earlier ones are read.
                 ' PageUp allows this even at EOF.
-                If keyCount < cv.VisibleCount AndAlso (Not scrollToEOF OrElse curKey = Keys.PageUp) AndAlso currentSegment < segmentCount Then
+                If keyCount < xtv.VisibleCount AndAlso (Not scrollToEOF OrElse curKey = Keys.PageUp) AndAlso currentSegment < segmentCount Then
                     Me.Cursor = Cursors.WaitCursor
                     WriteSegmentSwapFiles(2, topList)
                 End If
 
-                While currentSegment > 0 AndAlso (Not scrollToTop AndAlso (keyCount < cv.VisibleCount AndAlso Not scrollToEOF))
+                While currentSegment > 0 AndAlso (Not scrollToTop AndAlso (keyCount < xtv.VisibleCount AndAlso Not scrollToEOF))
 
                     Dim collapsedParentBuffIndex As Integer
                     If collapsedKey >= 0 Then
                         'if already collapsed and download not in progress (collapsedKey <> segmentCount)
                         If eo = False OrElse ep = False Then
                             'definately a collapsed parent
-                            If segmentCount > 0 AndAlso (scrollToTop = False AndAlso keyCount < cv.VisibleCount) Then
+                            If segmentCount > 0 AndAlso (scrollToTop = False AndAlso keyCount < xtv.VisibleCount) Then
 
                                 collapsedParentBuffIndex = -1
                                 Dim upLine As String = topList.Items(collapsedKey).ToString
@@ -785,7 +785,7 @@ Partial Public Class Form1
 
                 ' When the top is reached without filling the view and the file has more nodes
                 ' than fit, navigation restarts as a Home press.
-                If scrollToTop AndAlso keyCount < cv.VisibleCount AndAlso fl AndAlso totalNodeCount > cv.VisibleCount Then
+                If scrollToTop AndAlso keyCount < xtv.VisibleCount AndAlso fl AndAlso totalNodeCount > xtv.VisibleCount Then
                     keyCount = 0
                     addNodes.Items.Clear()
                     NavigateList(1, Keys.Home, -1)
@@ -817,7 +817,7 @@ Partial Public Class Form1
             If haltNav Then
 
                 Dim sb As New System.Text.StringBuilder
-                sb.Append("visiblecount= " & Me.cv.VisibleCount.ToString & Environment.NewLine)
+                sb.Append("visiblecount= " & Me.xtv.VisibleCount.ToString & Environment.NewLine)
                 sb.Append("navDirection= " & navDirection.ToString & Environment.NewLine)
                 sb.Append("startNodeKey= " & startNodeKey.ToString & Environment.NewLine)
                 sb.Append("vScroll.Value= " & vScroll.Value.ToString & Environment.NewLine)
@@ -839,20 +839,20 @@ Partial Public Class Form1
 
         If haltNav = False Then
             If Not eq Is Nothing Then
-                cv.SelectedNode = eq
+                xtv.SelectedNode = eq
             ElseIf curKey = Keys.Up Then
                 If scrollToTop Then
-                    cv.SelectedNode = cv.TopNode
+                    xtv.SelectedNode = xtv.TopNode
                 Else
-                    cv.SelectedNode = cv.BottomNode
+                    xtv.SelectedNode = xtv.BottomNode
                 End If
             ElseIf curKey = Keys.End Then
-                cv.SelectedNode = cv.BottomNode
+                xtv.SelectedNode = xtv.BottomNode
             Else
-                cv.SelectedNode = cv.TopNode
+                xtv.SelectedNode = xtv.TopNode
             End If
 
-            vScrollOffset = CInt(If(bufferedSegments.Count > 0, CumNodeCount(bufferedSegments(0)), 0)) + If(cv.SelectedNode Is Nothing, 0, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            vScrollOffset = CInt(If(bufferedSegments.Count > 0, CumNodeCount(bufferedSegments(0)), 0)) + If(xtv.SelectedNode Is Nothing, 0, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             ' The value is clamped to Maximum - LargeChange + 1, the last one the bar keeps: Mono's bar
             ' moves a higher value down when its range changes, and the ValueChanged handler's snap back never ends.
             If vScrollOffset > vScroll.Maximum - vScroll.LargeChange + 1 Then vScrollOffset = vScroll.Maximum - vScroll.LargeChange + 1
@@ -890,11 +890,11 @@ exit_sub:
             Return LoadTreeReverse(topList.Items.Count - 1, 0, direction)
         End If
         If rowCount = 0 Then
-            ' Expand buttons sit after the rows in cv.Controls; they go first so the rows keep
+            ' Expand buttons sit after the rows in xtv.Controls; they go first so the rows keep
             ' their positions.
             RemoveIcons()
         End If
-        While key < topList.Items.Count AndAlso rowCount < cv.VisibleCount
+        While key < topList.Items.Count AndAlso rowCount < xtv.VisibleCount
             Dim nodeType As String = getnodeType(key)
             If nodeType <> String.Empty AndAlso (nodeType <> "EndElement" OrElse ExpandedState(key)) Then
                 textBoxCount = rowCount
@@ -939,7 +939,7 @@ exit_sub:
             End If
             key = getNextNodeIndex(getNodeCount(key), key)
         End While
-        Dim visible As Integer = cv.VisibleCount
+        Dim visible As Integer = xtv.VisibleCount
         Dim atFileTop As Boolean = bufferedSegments.Count > 0 AndAlso bufferedSegments(0) = 0
         If shown.Count = 0 Then
             Return rowCount
@@ -956,19 +956,19 @@ exit_sub:
     ''' moved down by offset rows when offset is above 0, and the expand buttons are redrawn.
     ''' </summary>
     Private Sub NavigateTree(ByVal offset As Integer)
-        If offset > 0 AndAlso offset < textBoxCount AndAlso offset < cv.Controls.Count Then
-            Dim firstKey As Integer = CType(cv.Controls(offset), TalteNexTreeNode).linkedXmlKey
+        If offset > 0 AndAlso offset < textBoxCount AndAlso offset < xtv.Controls.Count Then
+            Dim firstKey As Integer = CType(xtv.Controls(offset), TalteNexTreeNode).linkedXmlKey
             If firstKey >= 0 Then
                 LoadTree(firstKey, 0, 1)
             End If
         End If
         Dim row As Integer = 0
-        For i As Integer = 0 To cv.Controls.Count - 1
-            If TypeOf cv.Controls(i) Is TalteNexTreeNode Then
+        For i As Integer = 0 To xtv.Controls.Count - 1
+            If TypeOf xtv.Controls(i) Is TalteNexTreeNode Then
                 If row >= textBoxCount Then
-                    CType(cv.Controls(i), TalteNexTreeNode).linkedXmlKey = -1
-                    cv.Controls(i).Text = ""
-                    cv.Controls(i).BackColor = Color.White
+                    CType(xtv.Controls(i), TalteNexTreeNode).linkedXmlKey = -1
+                    xtv.Controls(i).Text = ""
+                    xtv.Controls(i).BackColor = Color.White
                 End If
                 row += 1
             End If
@@ -999,13 +999,13 @@ exit_sub:
     End Function
 
     ''' <summary>
-    ''' Position in cv.Controls of the row one line below the top row, or of the top row when it is
+    ''' Position in xtv.Controls of the row one line below the top row, or of the top row when it is
     ''' the only one shown.
     ''' </summary>
     Private Function GetNextVisibleNodePos() As Integer
         Dim firstRow As Integer = -1
-        For i As Integer = 0 To cv.Controls.Count - 1
-            If TypeOf cv.Controls(i) Is TalteNexTreeNode AndAlso cv.Controls(i).Text <> String.Empty Then
+        For i As Integer = 0 To xtv.Controls.Count - 1
+            If TypeOf xtv.Controls(i) Is TalteNexTreeNode AndAlso xtv.Controls(i).Text <> String.Empty Then
                 If firstRow >= 0 Then
                     Return i
                 End If

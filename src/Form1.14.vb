@@ -5,7 +5,6 @@ Imports System.Xml
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private cw As HScrollBar
 
     Private ed As Long
 
@@ -186,7 +185,7 @@ Partial Public Class Form1
             Exit Sub
         End If
         RemoveIcons()
-        cw.Maximum = 10
+        hScroll.Maximum = 10
         ᠩᙂ = startIndex
         Dim node As RichTextBox = Nothing
         Dim key As Integer = 0
@@ -199,12 +198,12 @@ Partial Public Class Form1
             node = DisplayNode(key)
             If node IsNot Nothing Then
                 ᠩᙂ += 1
-                If ᠩᙂ < cv.VisibleCount Then
+                If ᠩᙂ < xtv.VisibleCount Then
                     If expanded AndAlso getnodeType(key) = "Element" Then
                         ShowChildren(key)
                     End If
                 End If
-                If ᠩᙂ >= cv.VisibleCount Then
+                If ᠩᙂ >= xtv.VisibleCount Then
                     Exit While
                 End If
                 If key = queryKey Then
@@ -218,12 +217,12 @@ Partial Public Class Form1
             End If
             i += 1
         End While
-        ᠭᙂ = CType(cv.Controls(ᠩᙂ - 1), TalteNexTreeNode)
+        ᠭᙂ = CType(xtv.Controls(ᠩᙂ - 1), TalteNexTreeNode)
         ClearUnusedNodes()
         ' Leftover rows are filled only when four things hold: the first row is at level 0, the
         ' level-0 closing tag has not been shown, and the last segment is current. The fill
         ' continues after lastBufferedKey up to the list end or the next buffered segment's start.
-        If cv.Controls.Count < cv.VisibleCount AndAlso getNodeCount(CInt(ᠪᙂ.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
+        If xtv.Controls.Count < xtv.VisibleCount AndAlso getNodeCount(CInt(ᠪᙂ.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
             key = lastBufferedKey()
             If CInt(ᠪᙂ.Items(0)) < key AndAlso CType(node, TalteNexTreeNode).linkedXmlKey < key Then
                 If fl Then
@@ -237,7 +236,7 @@ Partial Public Class Form1
                     limit = BufferSegmentIndex(bufferedSegments(nextIndex))
                 End If
                 key += 1
-                While ᠩᙂ < cv.VisibleCount AndAlso key < limit
+                While ᠩᙂ < xtv.VisibleCount AndAlso key < limit
                     node = DisplayNode(key)
                     ᠩᙂ += 1
                     key += 1
@@ -248,30 +247,30 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ClearUnusedNodes()
-        Dim last As Integer = cv.Controls.Count - 1
+        Dim last As Integer = xtv.Controls.Count - 1
         ' Row controls are reused rather than removed. Rows past the shown count are blanked and
         ' unlinked with key -1.
         Dim shown As Integer = ᠩᙂ
         Dim ctr As Integer = 0
         For i As Integer = 0 To last
-            If cv.Controls(i).Tag.ToString = "xmlmaxtreenode" Then
+            If xtv.Controls(i).Tag.ToString = "xmlmaxtreenode" Then
                 ctr += 1
                 If ctr > shown Then
-                    CType(cv.Controls(i), TalteNexTreeNode).linkedXmlKey = -1
-                    cv.Controls(i).Text = ""
-                    CType(cv.Controls(i), TalteNexTreeNode).BackColor = Color.White
+                    CType(xtv.Controls(i), TalteNexTreeNode).linkedXmlKey = -1
+                    xtv.Controls(i).Text = ""
+                    CType(xtv.Controls(i), TalteNexTreeNode).BackColor = Color.White
                 End If
             End If
         Next
     End Sub
 
     Private Sub RemoveIcons()
-        Dim last As Integer = cv.Controls.Count - 1
+        Dim last As Integer = xtv.Controls.Count - 1
         ' Walks backwards so RemoveAt does not shift entries still to be visited.
         For i As Integer = last To 0 Step -1
-            If cv.Controls(i).Tag.ToString = "icon" Then
-                cv.Controls.RemoveAt(i)
-            ElseIf cv.Controls(i).Tag.ToString = "TalteNexTreeNode" Then
+            If xtv.Controls(i).Tag.ToString = "icon" Then
+                xtv.Controls.RemoveAt(i)
+            ElseIf xtv.Controls(i).Tag.ToString = "TalteNexTreeNode" Then
                 Exit Sub
             End If
         Next
@@ -280,19 +279,19 @@ Partial Public Class Form1
     Private Sub AddExpandButtons()
         ' The count is taken before the loop, so buttons added here are not revisited. Controls
         ' that are not tree nodes fail the cast and are skipped by the empty Catch.
-        Dim cm As Integer = cv.Controls.Count - 1
+        Dim cm As Integer = xtv.Controls.Count - 1
         For i As Integer = 0 To cm
             Try
-                Dim key As Integer = CType(cv.Controls(i), TalteNexTreeNode).linkedXmlKey
+                Dim key As Integer = CType(xtv.Controls(i), TalteNexTreeNode).linkedXmlKey
                 If getnodeType(key) = "Element" AndAlso HasChildNodes(key) Then
 
                     Dim button As Label = New ExpandButton(key)
                     button.Text = If(ExpandedState(key), "-", "+")
                     button.Tag = "icon"
-                    button.Location = New Point(Math.Max(0, cv.Controls(i).Left - 13), CType(cv.Controls(i), RichTextBox).Location.Y)
-                    button.Height = CType(cv.Controls(i), RichTextBox).Height
+                    button.Location = New Point(Math.Max(0, xtv.Controls(i).Left - 13), CType(xtv.Controls(i), RichTextBox).Location.Y)
+                    button.Height = CType(xtv.Controls(i), RichTextBox).Height
                     AddHandler button.Click, AddressOf ToggleExpand_Click
-                    cv.Controls.Add(button)
+                    xtv.Controls.Add(button)
                 End If
             Catch ex As Exception
             End Try
@@ -317,13 +316,13 @@ Partial Public Class Form1
 
         End While
 
-        While compkey > stoppingKey AndAlso key < topList.Items.Count AndAlso ᠩᙂ < cv.VisibleCount
+        While compkey > stoppingKey AndAlso key < topList.Items.Count AndAlso ᠩᙂ < xtv.VisibleCount
 
             ' Only direct children, at parent level + 1, get a row here.
             If compkey = stoppingKey + 1 Then
                 DisplayNode(key)
                 ᠩᙂ += 1
-                If ᠩᙂ < cv.VisibleCount AndAlso ExpandedState(key) Then
+                If ᠩᙂ < xtv.VisibleCount AndAlso ExpandedState(key) Then
                     ShowChildren(key)
                 End If
             End If
@@ -364,7 +363,7 @@ Partial Public Class Form1
         Dim ctr As Integer = 0
         Dim prnt As Integer = 0
         Dim ctr2 As Integer = 0
-        Dim vsls As Integer = cv.VisibleCount
+        Dim vsls As Integer = xtv.VisibleCount
         Dim prntKey As Integer = 0
         While ky >= 0 And vls < vsls
             nodet = getnodeType(ky)
@@ -534,7 +533,7 @@ Partial Public Class Form1
         Dim expState As Boolean = False
         Dim parentkey As Integer = 0
         Dim ctr As Integer = 0
-        Dim stopcondition As Integer = cv.VisibleCount
+        Dim stopcondition As Integer = xtv.VisibleCount
         Dim firstOrder As Integer = 0
         If attType = -1 Then
 
@@ -1002,7 +1001,7 @@ Partial Public Class Form1
                         key = parentKey
                     End If
                 End If
-                If count >= cv.VisibleCount Then
+                If count >= xtv.VisibleCount Then
                     Exit While
                 End If
                 If key >= topList.Items.Count Then
@@ -1018,7 +1017,7 @@ Partial Public Class Form1
                     If Not ep Then
                         collapsedKey = key
                     End If
-                    If count >= cv.VisibleCount Then
+                    If count >= xtv.VisibleCount Then
                         Exit Sub
                     End If
                 End If

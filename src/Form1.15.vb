@@ -17,13 +17,6 @@ Partial Public Class Form1
 
     ' Set while an XPath query runs.
     Private xpathRunning As Boolean
-    ' Toolbar buttons the XPath run disables or colours; joined to the designer's buttons.
-    Private searchButton As ToolStripButton
-    Private LoadRestButton As ToolStripButton
-    Private FLButton As ToolStripButton
-    Private FindAllNodesButton As ToolStripButton
-
-
     ' State that initAll resets for a new document.
     Private searchDirection As Integer
     Private bottomView As Boolean
@@ -63,7 +56,7 @@ Partial Public Class Form1
         xpathRunning = False
         fatalError = False
         topList = New ListBox()
-        cv.Controls.Clear()
+        xtv.Controls.Clear()
         ' The old tree view releases its source file before it is replaced.
         If ᠫᙂ IsNot Nothing Then ᠫᙂ.CloseSourceFile()
         ᠫᙂ = New TreeViewEx()
@@ -107,8 +100,8 @@ Partial Public Class Form1
         postQueryView = True
         hideNSNodes = False
         NameSpaceURIs = Nothing
-        FindAllNodesButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
-        FLButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
+        FindTexttoolStripButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
+        findStripButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
         transformedFileRoot = String.Empty
         DEChildCount = 0
         NSUri = String.Empty
@@ -255,8 +248,8 @@ Partial Public Class Form1
         ' now select node and highlight node in tree view
         Dim j = adjustNodeKeyfromVisibleItems(extraNodes)
         If j > 0 Then
-            cv.SelectedNode = CType(cv.Controls(j), TalteNexTreeNode)
-            cv.SelectedNode.BackColor = Color.LightSkyBlue
+            xtv.SelectedNode = CType(xtv.Controls(j), TalteNexTreeNode)
+            xtv.SelectedNode.BackColor = Color.LightSkyBlue
         End If
         ' Called directly to redraw the view for the new position.
         ScrollBar1_Scroll(Nothing, Nothing)
@@ -593,7 +586,7 @@ Partial Public Class Form1
     ''' hidden under them and keep their own state.
     ''' </summary>
     Private Sub collapseAllTreeViewNodes()
-        If topList Is Nothing OrElse topList.Items.Count = 0 OrElse cv.Controls.Count = 0 Then Return
+        If topList Is Nothing OrElse topList.Items.Count = 0 OrElse xtv.Controls.Count = 0 Then Return
         For key As Integer = topList.Items.Count - 1 To 0 Step -1
             If getnodeType(key) = "Element" AndAlso getNodeCount(key) = 1 AndAlso ExpandedState(key) AndAlso NodeHasEndTag(key) Then
                 SetEndTagState(key, False)
@@ -646,13 +639,13 @@ Partial Public Class Form1
 
         Dim dr As DialogResult = fq.ShowDialog()
 
-        cv.Refresh()
+        xtv.Refresh()
         ' Abort means the dialog was cancelled, and no query runs.
         If dr = DialogResult.Abort Then
             Exit Sub
         End If
 
-        If cv.SelectedNode IsNot Nothing Then Tree_Leave(cv, EventArgs.Empty)
+        If xtv.SelectedNode IsNot Nothing Then Tree_Leave(xtv, EventArgs.Empty)
 
 
         Try
@@ -671,12 +664,12 @@ Partial Public Class Form1
         XPathExpr = XPathExpr.Trim()
 
         ' start at selected node
-        Dim rootKey As Integer = (CType(cv.SelectedNode, TalteNexTreeNode)).linkedXmlKey
+        Dim rootKey As Integer = (CType(xtv.SelectedNode, TalteNexTreeNode)).linkedXmlKey
 
         collapseAllTreeViewNodes()
         updateRootNodeNamespace()
 
-        searchButton.Enabled = False
+        findStripButton.Enabled = False
         textSearchPosition = 0
         textSearchString = String.Empty
 
@@ -700,7 +693,7 @@ Partial Public Class Form1
 
         ' disable other select nodes methods
         xpathRunning = True
-        LoadRestButton.Enabled = False
+        FindTexttoolStripButton.Enabled = False
         menuStrip1.Enabled = False
 
         aTimer.Enabled = True
@@ -768,9 +761,9 @@ Partial Public Class Form1
         ' left blocked.
         killAsync = False
         xpathRunning = False
-        searchButton.Enabled = True
+        findStripButton.Enabled = True
         menuStrip1.Enabled = True
-        LoadRestButton.Enabled = True
+        FindTexttoolStripButton.Enabled = True
 
 
         If check2 = False Then
@@ -835,8 +828,8 @@ Partial Public Class Form1
                 Return
             End If
             Try
-                FLButton.BackColor = Color.DeepSkyBlue
-                FindAllNodesButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
+                findStripButton.BackColor = Color.DeepSkyBlue
+                FindTexttoolStripButton.BackColor = Color.FromKnownColor(System.Drawing.KnownColor.Control)
                 DisplayXPathResults()
 
             Catch ex As Exception
@@ -898,9 +891,9 @@ Partial Public Class Form1
         Dim nexta As String = String.Empty
         Dim nodeKey As Integer = -1
 
-        pBar.Maximum = matchCount
+        toolStripProgressBar.Maximum = matchCount
 
-        pBar.Value = 0
+        toolStripProgressBar.Value = 0
         For j As Integer = 1 To matchCount
             ' queryState 4 stops filling the grid part way.
             If queryState = QueryStatus.CANCEL Then Exit For
@@ -923,15 +916,15 @@ Partial Public Class Form1
             errorGrid.Rows(errorGrid.Rows.Count - 1).Tag = (nodeKey - 1)
 
             Try
-                pBar.Value = j
+                toolStripProgressBar.Value = j
             Catch
             End Try
 
         Next
 
         errorGrid.ResumeLayout()
-        pBar.Value = 0
-        pBar.Maximum = 0
+        toolStripProgressBar.Value = 0
+        toolStripProgressBar.Maximum = 0
         Application.DoEvents()
     End Sub
 

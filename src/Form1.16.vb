@@ -8,11 +8,6 @@ Partial Public Class Form1
 #End Region
 
 #Region "UI Controls"
-    Private bv As System.Windows.Forms.MenuStrip
-    Private bz As System.Windows.Forms.ToolStripMenuItem
-    Private ងᙂ As System.Windows.Forms.ComboBox
-    Private ឆᙂ As System.Windows.Forms.ToolStripButton
-    Private dg As System.Windows.Forms.ToolStrip
 #End Region
 
 #Region "Class"
@@ -219,9 +214,9 @@ Partial Public Class Form1
         If Not scrolled = index Then
             Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(index)
             If Not controlIndex < 0 Then
-                cv.SelectedNode = cv.Controls.Item(controlIndex)
+                xtv.SelectedNode = xtv.Controls.Item(controlIndex)
             End If
-            Tree_Enter(cv, EventArgs.Empty)
+            Tree_Enter(xtv, EventArgs.Empty)
         End If
     End Sub
 
@@ -366,9 +361,9 @@ Partial Public Class Form1
         If Not scrolled = index Then
             Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(index)
             If Not controlIndex < 0 Then
-                cv.SelectedNode = cv.Controls.Item(controlIndex)
+                xtv.SelectedNode = xtv.Controls.Item(controlIndex)
             End If
-            Tree_Enter(cv, EventArgs.Empty)
+            Tree_Enter(xtv, EventArgs.Empty)
         End If
 
         ' When the grid shows text-search matches, the match cursor is moved to this node and to
@@ -473,14 +468,14 @@ Partial Public Class Form1
         Dim nodeTotal As Long = 0
 
         ' disable all ui in case they allow further searches
-        bv.Enabled = False
+        menuStrip1.Enabled = False
         ' Controls stay disabled until the async callback finishes, so a second search cannot
         ' start while one is running.
-        dg.Enabled = False
-        ងᙂ.Enabled = False
-        ᝡᙂ.Enabled = False
-        bz.Enabled = False
-        ឆᙂ.Enabled = False
+        toolStrip1.Enabled = False
+        recentFilesCombo.Enabled = False
+        FileMenuItem.Enabled = False
+        EditMenuItem.Enabled = False
+        nextPathtoolStripButton.Enabled = False
 
         If findAll Then
             ew.Clear()
@@ -519,7 +514,7 @@ Partial Public Class Form1
         NavigateList(1, Keys.PageDown, Math.Max(0, nodeIndex))
         Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
         If controlIndex > 0 Then
-            cv.SelectedNode = cv.Controls(controlIndex)
+            xtv.SelectedNode = xtv.Controls(controlIndex)
         End If
     End Sub
 
@@ -532,7 +527,7 @@ Partial Public Class Form1
 
         Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
         If controlIndex > 0 Then
-            cv.SelectedNode = cv.Controls(controlIndex)
+            xtv.SelectedNode = xtv.Controls(controlIndex)
         End If
 
         ShowNodeDetail(Nothing, Nothing)

@@ -4,15 +4,6 @@ Imports System.Xml
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private editToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Private fileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Private cboSearch As System.Windows.Forms.ComboBox
-    Private tsbNext As System.Windows.Forms.ToolStripButton
-    Private tsbRedo As System.Windows.Forms.ToolStripButton
-    Private tsbUndo As System.Windows.Forms.ToolStripButton
-    Private pBar As System.Windows.Forms.ToolStripProgressBar
-    Private hScrollBar1 As System.Windows.Forms.HScrollBar
-    Private cutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Private toolStrip1 As System.Windows.Forms.ToolStrip
     Private searchStartSegment As Integer
     Private replaceStartIndex As Integer
@@ -46,8 +37,8 @@ Partial Public Class Form1
                 statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
             End If
             Dim startSegment As Integer = 0
-            Me.tsbUndo.BackColor = Color.FromKnownColor(KnownColor.Control)
-            Me.tsbRedo.BackColor = Color.FromKnownColor(KnownColor.Control)
+            Me.findStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
+            Me.FindTexttoolStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
             errorTrace = "Begin FinalizeTextSearch"
             Try
                 ' queryState 4 is handled here as a cancelled search; it is reset to 1 before
@@ -56,8 +47,8 @@ Partial Public Class Form1
                     If textReplace Then
                         ' The selected node's text may hold an unsaved replacement preview, so it
                         ' is redrawn from the stored node text.
-                        Dim oldKey As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-                        CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
+                        Dim oldKey As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+                        CType(xtv.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
                     End If
                     statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                     textSearchPosition = -1
@@ -67,10 +58,10 @@ Partial Public Class Form1
                     errorGrid.Columns(0).HeaderText = "Messages"
                     menuStrip1.Enabled = True
                     toolStrip1.Enabled = True
-                    cboSearch.Enabled = True
-                    fileToolStripMenuItem.Enabled = True
-                    editToolStripMenuItem.Enabled = True
-                    tsbNext.Enabled = True
+                    recentFilesCombo.Enabled = True
+                    FileMenuItem.Enabled = True
+                    EditMenuItem.Enabled = True
+                    nextPathtoolStripButton.Enabled = True
                     CancelQueryOrXpath()
                     Exit Sub
                 End If
@@ -78,7 +69,7 @@ Partial Public Class Form1
                     ' If NextMatch moved lastMatchKey to another node, a single replace must start
                     ' at offset 0 in that node.
                     Dim previousLastMatchKey As Integer = lastMatchKey
-                    textQuery.NextMatch(CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                    textQuery.NextMatch(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
                     textSearchResult = textQuery.MatchValue
                     If textReplace AndAlso Not replaceAll AndAlso lastMatchKey <> previousLastMatchKey Then
                         replaceStartIndex = 0
@@ -89,10 +80,10 @@ Partial Public Class Form1
                         MessageBox.Show(" Trial version searches only the first " & CInt(Fix(maxTrialValidationFraction * 100)).ToString & " percent of the XML file.")
                         menuStrip1.Enabled = True
                         toolStrip1.Enabled = True
-                        cboSearch.Enabled = True
-                        fileToolStripMenuItem.Enabled = True
-                        editToolStripMenuItem.Enabled = True
-                        tsbNext.Enabled = True
+                        recentFilesCombo.Enabled = True
+                        FileMenuItem.Enabled = True
+                        EditMenuItem.Enabled = True
+                        nextPathtoolStripButton.Enabled = True
                         ' The segment that was current when the search started is reloaded, so the
                         ' view returns to where the user began.
                         If currentSegment <> searchStartSegment Then
@@ -109,8 +100,8 @@ Partial Public Class Form1
                     ' searched without a match.
                     If CType(textQuery.NodeCount, Long) >= totalNodeCount OrElse textQuery.NodeCount = -1 Then
                         If textReplace Then
-                            Dim oldKey As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
-                            CType(xmlTree.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
+                            Dim oldKey As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+                            CType(xtv.SelectedNode, TalteNexTreeNode).Text = ShortenXml(getnodeValue(oldKey), oldKey)
                         End If
                         statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                         textSearchPosition = -1
@@ -131,10 +122,10 @@ Partial Public Class Form1
                         End If
                         menuStrip1.Enabled = True
                         toolStrip1.Enabled = True
-                        cboSearch.Enabled = True
-                        fileToolStripMenuItem.Enabled = True
-                        editToolStripMenuItem.Enabled = True
-                        tsbNext.Enabled = True
+                        recentFilesCombo.Enabled = True
+                        FileMenuItem.Enabled = True
+                        EditMenuItem.Enabled = True
+                        nextPathtoolStripButton.Enabled = True
                         If currentSegment <> searchStartSegment Then
                             EnsureSegmentLoaded(searchStartSegment)
                         End If
@@ -149,10 +140,10 @@ Partial Public Class Form1
                         eR.ShowDialog()
                         menuStrip1.Enabled = True
                         toolStrip1.Enabled = True
-                        cboSearch.Enabled = True
-                        fileToolStripMenuItem.Enabled = True
-                        editToolStripMenuItem.Enabled = True
-                        tsbNext.Enabled = True
+                        recentFilesCombo.Enabled = True
+                        FileMenuItem.Enabled = True
+                        EditMenuItem.Enabled = True
+                        nextPathtoolStripButton.Enabled = True
                         If errorGrid.Rows.Count > 0 Then
                             errorGrid.Columns(0).HeaderText = Convert.ToString(errorGrid.Rows.Count) & " matches"
                         Else
@@ -163,10 +154,10 @@ Partial Public Class Form1
                     If Not String.IsNullOrEmpty(textSearchResult) Then
                         menuStrip1.Enabled = True
                         toolStrip1.Enabled = True
-                        cboSearch.Enabled = True
-                        fileToolStripMenuItem.Enabled = True
-                        editToolStripMenuItem.Enabled = True
-                        tsbNext.Enabled = True
+                        recentFilesCombo.Enabled = True
+                        FileMenuItem.Enabled = True
+                        EditMenuItem.Enabled = True
+                        nextPathtoolStripButton.Enabled = True
                         'dedup
                         If Not IsErrorRow(textQuery.NodeCount - 1, lastMatchKeyOffset) Then
                             If errorGrid.Rows.Count = 0 Then
@@ -196,7 +187,7 @@ Partial Public Class Form1
                     ' The segment shown when the search began. If the search loaded a different
                     ' one, FinalAll writes all swap files and reloads this one.
                     Dim i As Integer = currentSegment
-                    Dim searchStartNode As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+                    Dim searchStartNode As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
                     searchStartNode -= BufferSegmentIndex(currentSegment)
                     Dim result As Integer = 0
                     Me.Cursor = Cursors.WaitCursor
@@ -219,10 +210,10 @@ Partial Public Class Form1
                     statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                     menuStrip1.Enabled = True
                     toolStrip1.Enabled = True
-                    cboSearch.Enabled = True
-                    fileToolStripMenuItem.Enabled = True
-                    editToolStripMenuItem.Enabled = True
-                    tsbNext.Enabled = True
+                    recentFilesCombo.Enabled = True
+                    FileMenuItem.Enabled = True
+                    EditMenuItem.Enabled = True
+                    nextPathtoolStripButton.Enabled = True
                     If queryState = QueryStatus.[ERROR] Then
                         WriteErrorFile(New Exception("FinalizeTextSearch: " & findAll.ToString & ", " & findAllCountOnly.ToString & ", " & textReplace.ToString))
                         Dim eR As New ErrorReport
@@ -300,7 +291,7 @@ FinalAll:
                             'show the node selected
                             Dim f As Integer = GetTreeViewIndexForLinkedNode(startSegment)
                             If f >= 0 Then
-                                xmlTree.SelectedNode = xmlTree.Controls(f)
+                                xtv.SelectedNode = xtv.Controls(f)
                             End If
                             ShowNodeCountInfo()
                         End If
@@ -312,7 +303,7 @@ FinalAll:
                             'show the node selected
                             Dim f As Integer = GetTreeViewIndexForLinkedNode(startSegment)
                             If f >= 0 Then
-                                xmlTree.SelectedNode = xmlTree.Controls(f)
+                                xtv.SelectedNode = xtv.Controls(f)
                             End If
                             ShowNodeCountInfo()
                         End If
@@ -341,12 +332,12 @@ FinalAll:
                         'show the node selected
                         Dim f As Integer = GetTreeViewIndexForLinkedNode(nextCtl)
                         If f >= 0 Then
-                            xmlTree.SelectedNode = xmlTree.Controls(f)
+                            xtv.SelectedNode = xtv.Controls(f)
                         End If
                         ShowNodeCountInfo()
                     End If
-                    tsbRedo.BackColor = Color.FromKnownColor(KnownColor.Control)
-                    If textSearchPosition > 0 Then tsbUndo.BackColor = Color.DeepSkyBlue
+                    FindTexttoolStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
+                    If textSearchPosition > 0 Then findStripButton.BackColor = Color.DeepSkyBlue
                     If Not textReplace Then
 
                         If lastMatchKeyOffset = 0 Then
@@ -377,7 +368,7 @@ FinalAll:
                             ' The replace dialog is placed just below the selected node. For
                             ' example, Top 100, menu 24 (counted twice), toolstrip 25, node top 40
                             ' and height 20, plus 25, gives 258.
-                            Dim intendTop As Integer = Me.Top + menuStrip1.Height * 2 + toolStrip1.Height + xmlTree.SelectedNode.Top + xmlTree.SelectedNode.Height + 25
+                            Dim intendTop As Integer = Me.Top + menuStrip1.Height * 2 + toolStrip1.Height + xtv.SelectedNode.Top + xtv.SelectedNode.Height + 25
                             Dim matchFound As Boolean = False
                             ' This Contains test is case-sensitive even when textSearchCase is
                             ' False.
@@ -416,7 +407,7 @@ FinalAll:
                         If Not replaceAll Then
                             Dim stxt As String = textSearchString
                             If Not textSearchCase Then stxt = stxt.ToLower
-                            currentNode = CType(xmlTree.SelectedNode, TalteNexTreeNode)
+                            currentNode = CType(xtv.SelectedNode, TalteNexTreeNode)
                             Dim tx As String = currentNode.Text
                             Dim ndx As Integer = tx.IndexOf(stxt, lastMatchKeyOffset - stxt.Length, If(textSearchCase, StringComparison.CurrentCulture, StringComparison.CurrentCultureIgnoreCase))
                             If ndx >= 0 Then
@@ -462,10 +453,10 @@ FinalAll:
                 statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
                 menuStrip1.Enabled = True
                 toolStrip1.Enabled = True
-                cboSearch.Enabled = True
-                fileToolStripMenuItem.Enabled = True
-                editToolStripMenuItem.Enabled = True
-                tsbNext.Enabled = True
+                recentFilesCombo.Enabled = True
+                FileMenuItem.Enabled = True
+                EditMenuItem.Enabled = True
+                nextPathtoolStripButton.Enabled = True
             Finally
                 ShowNodeDetail(Nothing, Nothing)
             End Try
@@ -575,11 +566,11 @@ FinalAll:
         Dim firstNode As Integer = givenControl
         Try
             Dim remainderNodes As Integer = (topList.Items.Count - givenControl)
-            If remainderNodes < xmlTree.VisibleCount Then
-                firstNode = givenControl - (xmlTree.VisibleCount - remainderNodes)
+            If remainderNodes < xtv.VisibleCount Then
+                firstNode = givenControl - (xtv.VisibleCount - remainderNodes)
             Else
-                If givenControl >= xmlTree.VisibleCount Then
-                    firstNode = givenControl - (xmlTree.VisibleCount \ 2)
+                If givenControl >= xtv.VisibleCount Then
+                    firstNode = givenControl - (xtv.VisibleCount \ 2)
                 Else
                     firstNode = 0
                 End If
@@ -597,20 +588,20 @@ FinalAll:
         ' ndx is the start of the match, since lastMatchKeyOffset points past its end.
         Dim ndx As Integer = lastMatchKeyOffset - textSearchString.Length
         If ndx >= 0 Then
-            Dim pos As System.Drawing.Point = CType(xmlTree.SelectedNode, TalteNexTreeNode).GetPositionFromCharIndex(ndx)
+            Dim pos As System.Drawing.Point = CType(xtv.SelectedNode, TalteNexTreeNode).GetPositionFromCharIndex(ndx)
             Dim treenodePosition As Point
-            treenodePosition = New Point(pos.X, CType(xmlTree.SelectedNode, TalteNexTreeNode).GetPositionFromCharIndex(ndx).Y)
-            CType(xmlTree.SelectedNode, TalteNexTreeNode).Select(ndx, textSearchString.Length)
-            xmlTree.SelectedNode.HideSelection = False
-            CType(xmlTree.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
+            treenodePosition = New Point(pos.X, CType(xtv.SelectedNode, TalteNexTreeNode).GetPositionFromCharIndex(ndx).Y)
+            CType(xtv.SelectedNode, TalteNexTreeNode).Select(ndx, textSearchString.Length)
+            xtv.SelectedNode.HideSelection = False
+            CType(xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
             'jump to details dialog whether horiz scroll is needed
-            If treenodePosition.X >= CType(xmlTree.SelectedNode, TalteNexTreeNode).Width OrElse (treenodePosition.X = 0 AndAlso ndx > 0 AndAlso CType(xmlTree.SelectedNode, TalteNexTreeNode).SelectionLength > 0) Then
+            If treenodePosition.X >= CType(xtv.SelectedNode, TalteNexTreeNode).Width OrElse (treenodePosition.X = 0 AndAlso ndx > 0 AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).SelectionLength > 0) Then
                 textEditor = New FormText(0)
-                textEditor.Text = getnodeName(CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey) & " position: " & ndx.ToString
+                textEditor.Text = getnodeName(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) & " position: " & ndx.ToString
                 textEditor.Top += 50
                 CType(textEditor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox).ReadOnly = True
                 CType(textEditor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox).BackColor = Color.LightGray
-                textEditor.Controls("splitContainer1").Controls(0).Controls("txtText").Text = xmlTree.SelectedNode.Text
+                textEditor.Controls("splitContainer1").Controls(0).Controls("txtText").Text = xtv.SelectedNode.Text
                 CType(textEditor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox).Select(ndx, textSearchString.Length)
                 CType(textEditor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox).HideSelection = False
                 CType(textEditor.Controls("splitContainer1").Controls(0).Controls("txtText"), RichTextBox).WordWrap = False
@@ -626,14 +617,14 @@ FinalAll:
                     textEditor.ShowDialog()
                 End If
                 Exit Sub
-            ElseIf treenodePosition.X + textSearchString.Length + xmlTree.Left + 11 + getNodeCount(CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey) * 7 < xmlTree.Width Then
+            ElseIf treenodePosition.X + textSearchString.Length + xtv.Left + 11 + getNodeCount(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) * 7 < xtv.Width Then
                 Exit Sub
             End If
-            hScrollBar1.Value = treenodePosition.X
+            hScroll.Value = treenodePosition.X
             Dim ctl As Control
-            For Each ctl In xmlTree.Controls
+            For Each ctl In xtv.Controls
                 If ndx = 0 Then
-                    ctl.Left = xmlTree.Left + 11
+                    ctl.Left = xtv.Left + 11
                     If ctl.GetType.Name = "TalteNexTreeNode" Then
                         ctl.Left += getNodeCount(CType(ctl, TalteNexTreeNode).linkedXmlKey) * 7
                     End If
@@ -673,17 +664,17 @@ FinalAll:
         If errorGrid.Rows.Count > 0 Then
             errorGrid.Rows(0).Cells(0).Value = ""
         End If
-        pBar.Value = 0
-        pBar.Maximum = 0
+        toolStripProgressBar.Value = 0
+        toolStripProgressBar.Maximum = 0
         ᡄᙂ.Close()
         Me.ControlBox = True
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
-        If xmlTree.Controls.Count > 0 Then SetMenuState(False)
-        fileToolStripMenuItem.Enabled = True
-        editToolStripMenuItem.Enabled = True
-        cboSearch.Enabled = True
-        tsbNext.Enabled = True
-        cutToolStripMenuItem.Enabled = True
+        If xtv.Controls.Count > 0 Then SetMenuState(False)
+        FileMenuItem.Enabled = True
+        EditMenuItem.Enabled = True
+        recentFilesCombo.Enabled = True
+        nextPathtoolStripButton.Enabled = True
+        Edit_Cut.Enabled = True
         If Not e.Error Is Nothing Then
             Dim errorMessage As String = "Error. Procesing stopped."
             ' The type is compared by full name; only an XmlException adds the well-formedness
@@ -693,14 +684,14 @@ FinalAll:
             End If
             ShowMessage(errorMessage, appTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
             indexingCancelled = True
-            If xmlTree.Controls.Count = 0 Then
+            If xtv.Controls.Count = 0 Then
                 xmlfile = String.Empty
             End If
         ElseIf e.Error Is Nothing AndAlso indexingCancelled Then
             ShowMessage("Processing Cancelled.", appTitle, MessageBoxButtons.OK, MessageBoxIcon.Information)
             queryState = QueryStatus.NONE
             indexingCancelled = False
-            If xmlTree.Controls.Count = 0 Then
+            If xtv.Controls.Count = 0 Then
                 xmlfile = String.Empty
             End If
         ElseIf e.Error Is Nothing AndAlso e.Result Is Nothing Then
@@ -720,12 +711,12 @@ FinalAll:
             statusStrip1.Items("Filename").ToolTipText = ""
             statusStrip1.Items("Filesize").Text = ""
         End If
-        If xmlTree.Controls.Count = 0 Then
+        If xtv.Controls.Count = 0 Then
             xmlfile = String.Empty
         End If
         ' With a document open, the tool's file had taken its place in xmlfile (and its node count and
         ' encoding): a later save would have written the document over the tool's file.
-        If xmlTree.Controls.Count > 0 AndAlso Not String.IsNullOrEmpty(toolOpenDocument) Then
+        If xtv.Controls.Count > 0 AndAlso Not String.IsNullOrEmpty(toolOpenDocument) Then
             xmlfile = toolOpenDocument
             totalNodeCount = toolNodeCount
             enc = toolEncoding
@@ -733,8 +724,8 @@ FinalAll:
             statusStrip1.Items("Filesize").Text = String.Format("{0:N0}", New System.IO.FileInfo(xmlfile).Length) + " bytes"
         End If
         toolOpenDocument = String.Empty
-        If xmlTree.Controls.Count > 1 AndAlso xmlTree.SelectedNode IsNot Nothing Then
-            xmlTree.SelectedNode.Focus()
+        If xtv.Controls.Count > 1 AndAlso xtv.SelectedNode IsNot Nothing Then
+            xtv.SelectedNode.Focus()
         End If
         Me.Cursor = Cursors.Default
     End Sub
@@ -841,8 +832,8 @@ FinalAll:
         Dim index As Integer = GetTreeViewIndexForLinkedNode(key)
         alreadySelectedControl = index >= 0
         If index < 0 Then Exit Sub
-        xmlTree.SelectedNode = CType(xmlTree.Controls(index), RichTextBox)
-        If focus Then xmlTree.SelectedNode.Focus()
+        xtv.SelectedNode = CType(xtv.Controls(index), RichTextBox)
+        If focus Then xtv.SelectedNode.Focus()
     End Sub
 
     ''' <summary>
@@ -866,8 +857,8 @@ FinalAll:
     ''' otherwise, and sets lastMatchKeyOffset just past the match. No match leaves it unchanged.
     ''' </summary>
     Private Sub selectTextMatch(ByVal text As String, ByVal matchCase As Boolean)
-        If xmlTree.SelectedNode Is Nothing OrElse String.IsNullOrEmpty(text) Then Exit Sub
-        Dim nodeText As String = xmlTree.SelectedNode.Text
+        If xtv.SelectedNode Is Nothing OrElse String.IsNullOrEmpty(text) Then Exit Sub
+        Dim nodeText As String = xtv.SelectedNode.Text
         Dim startIndex As Integer = If(textReplace, Math.Min(Math.Max(replaceStartIndex, 0), nodeText.Length), 0)
         Dim ndx As Integer = nodeText.IndexOf(text, startIndex, If(matchCase, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase))
         If ndx >= 0 Then lastMatchKeyOffset = ndx + text.Length

@@ -7,16 +7,7 @@ Partial Public Class Form1
 
 #Region "Variable Declarations"
 #Region "Private Declarations"
-    Private menuXmlSchema As System.Windows.Forms.ToolStripMenuItem
-    Private menuOpenSchemaValidate As System.Windows.Forms.ToolStripMenuItem
-    Private tbGoToLine As System.Windows.Forms.ToolStripButton
-    Private mnuSchemaSave As System.Windows.Forms.ToolStripMenuItem
-    Private vScrollBar As System.Windows.Forms.VScrollBar
-    Private tbSaveChanges As System.Windows.Forms.ToolStripButton
-    Private toolStripProgressBar1 As System.Windows.Forms.ToolStripProgressBar
 #Region "TreeView"
-    Private tvXmlData As TreeViewEx
-    Private cmXmlDataSave As System.Windows.Forms.ToolStripMenuItem
 #End Region
 #Region "Treeview - ReadXmlFile Segments"
     Private vScrollCount As Long
@@ -500,7 +491,7 @@ Partial Public Class Form1
     ''' {"c","b","a"} is copied as "/a/b/c".
     ''' </summary>
     Private Sub CopyNodePathToClipboard()
-        Dim strVal As String = topList.Items(CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString
+        Dim strVal As String = topList.Items(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString
         Dim index As Integer = strVal.IndexOf("&p=")
         ' An &p= at position 0 is ignored, as is a negative index.
         If index > 0 Then
@@ -581,7 +572,7 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        Dim i_startingNode As Integer = CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim i_startingNode As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If Not getnodeType(i_startingNode) = "Element" Then
             MessageBox.Show("Available only for Element node type.")
             Exit Sub
@@ -677,23 +668,23 @@ Partial Public Class Form1
             vScroll_AtLimit = False
             ' The display is reloaded only when the target lies above the visible top node or the
             ' buffered segment changed.
-            If i_tvIndex < CType(tvXmlData.TopNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
+            If i_tvIndex < CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
                 NavigateList(1, Keys.Next, i_tvIndex)
             End If
 
             Dim i_controlindx As Integer = GetTreeViewIndexForLinkedNode(i_tvIndex)
-            If i_controlindx >= 0 And i_controlindx < tvXmlData.Controls.Count Then
-                tvXmlData.SelectedNode = CType(tvXmlData.Controls(i_controlindx), RichTextBox)
+            If i_controlindx >= 0 And i_controlindx < xtv.Controls.Count Then
+                xtv.SelectedNode = CType(xtv.Controls(i_controlindx), RichTextBox)
             Else
-                tvXmlData.SelectedNode = CType(tvXmlData.Controls(0), RichTextBox) ' default
+                xtv.SelectedNode = CType(xtv.Controls(0), RichTextBox) ' default
             End If
             EditMenu_Opened(Nothing, Nothing)
             ' update scroll bar position
-            vScrollQty = getCurrentPosition() + If(tvXmlData.SelectedNode Is Nothing, 0, CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            vScrollQty = getCurrentPosition() + If(xtv.SelectedNode Is Nothing, 0, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             ' ScrollBar.Value throws when it is set above Maximum, so the position is clamped
             ' first.
-            If vScrollQty > vScrollBar.Maximum Then vScrollQty = vScrollBar.Maximum
-            vScrollBar.Value = vScrollQty
+            If vScrollQty > vScroll.Maximum Then vScrollQty = vScroll.Maximum
+            vScroll.Value = vScrollQty
             ShowNodeCountInfo()
         Catch
             MessageBox.Show("Unable to locate path")
@@ -709,7 +700,7 @@ Partial Public Class Form1
             Exit Sub
         End If
 
-        Dim i_startingNode As Integer = CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim i_startingNode As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If Not getnodeType(i_startingNode) = "Element" Then
             MessageBox.Show("Available only for Element node type.")
             Exit Sub
@@ -795,21 +786,21 @@ Partial Public Class Form1
             End If
 
             vScroll_AtLimit = False
-            If i_tvIndex > CType(tvXmlData.BottomNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
+            If i_tvIndex > CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey OrElse currentSegment <> SaveCurrentSegment Then
                 NavigateList(1, Keys.Next, i_tvIndex)
             End If
 
             Dim i_controlindx As Integer = GetTreeViewIndexForLinkedNode(i_tvIndex)
-            If i_controlindx >= 0 And i_controlindx < tvXmlData.Controls.Count Then
-                tvXmlData.SelectedNode = CType(tvXmlData.Controls(i_controlindx), RichTextBox)
+            If i_controlindx >= 0 And i_controlindx < xtv.Controls.Count Then
+                xtv.SelectedNode = CType(xtv.Controls(i_controlindx), RichTextBox)
             Else
-                tvXmlData.SelectedNode = CType(tvXmlData.Controls(0), RichTextBox) ' default
+                xtv.SelectedNode = CType(xtv.Controls(0), RichTextBox) ' default
             End If
             EditMenu_Opened(Nothing, Nothing)
             ' update scroll bar position
-            vScrollQty = getCurrentPosition() + If(tvXmlData.SelectedNode Is Nothing, 0, CType(tvXmlData.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-            If vScrollQty > vScrollBar.Maximum Then vScrollQty = vScrollBar.Maximum
-            vScrollBar.Value = vScrollQty
+            vScrollQty = getCurrentPosition() + If(xtv.SelectedNode Is Nothing, 0, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            If vScrollQty > vScroll.Maximum Then vScrollQty = vScroll.Maximum
+            vScroll.Value = vScrollQty
             ShowNodeCountInfo()
         Catch
             MessageBox.Show("Unable to locate path")
@@ -831,8 +822,8 @@ Partial Public Class Form1
             Else
                 statusStrip1.Items("Filename").ForeColor = Color.Black
             End If
-            tbSaveChanges.BackColor = Color.FromKnownColor(KnownColor.Control)
-            tbGoToLine.BackColor = Color.FromKnownColor(KnownColor.Control)
+            saveToolStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
+            findStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
         End Set
     End Property
 
@@ -920,7 +911,7 @@ Partial Public Class Form1
         DataIsDirty = False
         Try
             ClearDisplay()
-            Dim strResponse As String = ShowInputBox("Root element name:", "", "", 300, tvXmlData.Bounds.Top + 200)
+            Dim strResponse As String = ShowInputBox("Root element name:", "", "", 300, xtv.Bounds.Top + 200)
             If String.IsNullOrEmpty(strResponse) Then
                 ClearDisplay()
                 SetMenuState(True)
@@ -980,7 +971,7 @@ Partial Public Class Form1
             AddFormatChoice()
             xmlfile = "temp.xml"
             enc = defaultEnc
-            tvXmlData.SelectedNode = CType(tvXmlData.Controls(0), RichTextBox)
+            xtv.SelectedNode = CType(xtv.Controls(0), RichTextBox)
             xmlFirstRead = True
             xsdfile = ""
             schemaSet = Nothing
@@ -988,10 +979,10 @@ Partial Public Class Form1
             statusStrip1.Items("Schemaname").Text = ""
             ' There is no file on disk yet, so schema validation menus are disabled while saving a
             ' schema stays enabled.
-            menuXmlSchema.Enabled = False
-            menuOpenSchemaValidate.Enabled = False
-            mnuSchemaSave.Enabled = True
-            cmXmlDataSave.Enabled = False
+            Schema_File.Enabled = False
+            Schema_Validate.Enabled = False
+            Create_Schema.Enabled = True
+            File_Save.Enabled = False
             EditMenu_Opened(Nothing, Nothing)
         Catch ex As NullReferenceException
             ShowMessage(ex.Message, programTitle, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -1095,7 +1086,7 @@ Partial Public Class Form1
                         queryState = QueryStatus.NONE
                         Dim filenameHold As String = xmlfile
                         FileClose_Click(Nothing, Nothing)
-                        tvXmlData.Controls.Clear()
+                        xtv.Controls.Clear()
                         Dim response As DialogResult = MessageBox.Show(xmlfile & "Unable to update the treeview. The XML file needs to be closed and re-opened. Open now?", programTitle, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                         If response = Windows.Forms.DialogResult.Yes Then
                             Me.Cursor = Cursors.WaitCursor
@@ -1119,9 +1110,9 @@ Partial Public Class Form1
                     ShowMessage("Changes not saved due to an error." & Environment.NewLine & ex.Message, programTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             Finally
-                toolStripProgressBar1.Value = 0 ' set to zero so that when called by readcompleted, neither progressbar.maximum or progressbar.value exceeds 100
-                toolStripProgressBar1.Minimum = 0
-                toolStripProgressBar1.Maximum = 0
+                toolStripProgressBar.Value = 0 ' set to zero so that when called by readcompleted, neither progressbar.maximum or progressbar.value exceeds 100
+                toolStripProgressBar.Minimum = 0
+                toolStripProgressBar.Maximum = 0
                 Me.Cursor = Cursors.Default
             End Try
 

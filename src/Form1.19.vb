@@ -21,8 +21,6 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
 #Region " Member Variables "
   'Main form class member variables.
-  Private ᝢᙂ As System.Windows.Forms.ToolStripMenuItem
-  Private co As System.Windows.Forms.ToolStripProgressBar
 
   Private ᡂᙂ As Integer
 
@@ -49,7 +47,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
       ' before the reset below, and No discards the changes.
       If response = DialogResult.Yes Then
-        If cv.Visible = True Then : Save_Xml_File(Nothing, Nothing)
+        If xtv.Visible = True Then : Save_Xml_File(Nothing, Nothing)
         Else : Save_Xml_File(Nothing, Nothing)
         End If
       ElseIf response = DialogResult.Cancel Then : Return 'Truncate execution.
@@ -67,7 +65,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
     ' This does nothing when the tree has no nodes loaded.
-    If cv.Controls.Count > 0 Then : ᡵ(Nothing, Nothing)
+    If xtv.Controls.Count > 0 Then : ᡵ(Nothing, Nothing)
     End If
 
   End Sub 'Close_Clicked
@@ -81,9 +79,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     ' This acts only on a selected node that has a linked key of 0 or more and the LightSkyBlue
     ' highlight.
-    If cv.Controls.Count > 0 AndAlso cv.Controls.Count > 0 AndAlso cv.SelectedNode IsNot Nothing _
-    AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
-      Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+    If xtv.Controls.Count > 0 AndAlso xtv.Controls.Count > 0 AndAlso xtv.SelectedNode IsNot Nothing _
+    AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 AndAlso xtv.SelectedNode.BackColor = Color.LightSkyBlue Then
+      Delete(False, True, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
     End If
 
   End Sub 'SelectAll_Clicked
@@ -94,10 +92,10 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       errorTrace = sender.ToString
     End If
 
-    If cv.Controls.Count > 0 Then
+    If xtv.Controls.Count > 0 Then
 
       Try
-        ' ᡵᙂ mirrors the check state of ᝢᙂ, which RewriteOnSave_Clicked sets, and that state picks
+        ' ᡵᙂ mirrors the check state of Edit_PasteOption, which RewriteOnSave_Clicked sets, and that state picks
         ' the save routine.
         If ᡵᙂ = True Then
           Me.ᡅ(Nothing, Nothing)
@@ -131,7 +129,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡵᙂ = ᝢᙂ.Checked
+    ᡵᙂ = Edit_PasteOption.Checked
 
   End Sub 'RewriteOnSave_Clicked
 
@@ -294,18 +292,18 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         If fd >= 0 Then
           Dim flatIndex As Integer = GetTreeViewIndexForLinkedNode(fd)
           If flatIndex > 0 Then
-            cv.SelectedNode = DirectCast(cv.Controls(flatIndex), TalteNexTreeNode)
+            xtv.SelectedNode = DirectCast(xtv.Controls(flatIndex), TalteNexTreeNode)
             ' Rows the tree was re-paged to keep no highlight (focus coloured them as the tree was entered).
-            For Each row As Control In cv.Controls
-              If row IsNot cv.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
+            For Each row As Control In xtv.Controls
+              If row IsNot xtv.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
             Next
-            cv.SelectedNode.BackColor = Color.Cornsilk
+            xtv.SelectedNode.BackColor = Color.Cornsilk
           End If
 
         End If
         ShowNodeDetail(Nothing, Nothing)
-        ' Focus goes to the third control in ផᙂ, and only when that control exists.
-        If fd >= 0 AndAlso ផᙂ.Controls.Count > 2 Then : ផᙂ.Controls(2).Focus()
+        ' Focus goes to the third control in gbx, and only when that control exists.
+        If fd >= 0 AndAlso gbx.Controls.Count > 2 Then : gbx.Controls(2).Focus()
         End If
         ' Setting fd back to -1 makes the next Finally a no-op unless an insert sets fd again.
         ' Without it, the counts would be raised a second time.
@@ -323,8 +321,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    If cv.Controls.Count = 0 OrElse cv.SelectedNode Is Nothing Then Return
-    Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+    If xtv.Controls.Count = 0 OrElse xtv.SelectedNode Is Nothing Then Return
+    Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
     If key < 0 OrElse key >= topList.Items.Count Then Return
     If getnodeType(key) <> "Element" Then
       ShowMessage("Select the start tag of the element to rename.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -332,7 +330,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     End If
 
     Dim oldName As String = getnodeName(key)
-    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, xtv.SelectedNode.Bounds.Bottom)
     If String.IsNullOrEmpty(newName) OrElse newName.Trim() = oldName Then Return
     newName = newName.Trim()
     ' As for Rename Attribute, the name must parse inside a small test document, e.g.
@@ -398,13 +396,13 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       DataIsDirty = True
 
       ' The rows on screen are rebuilt from the same top row, and the element is selected again.
-      Dim topKey As Integer = DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey
+      Dim topKey As Integer = DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
       ᠨᙂ = False
       NavigateList(1, Keys.Down, topKey)
       Dim n As Integer = GetTreeViewIndexForLinkedNode(key)
       If n >= 0 Then
-        cv.SelectedNode = DirectCast(cv.Controls(n), TalteNexTreeNode)
-        cv.SelectedNode.BackColor = Color.LightSkyBlue
+        xtv.SelectedNode = DirectCast(xtv.Controls(n), TalteNexTreeNode)
+        xtv.SelectedNode.BackColor = Color.LightSkyBlue
       End If
       ShowNodeDetail(Nothing, Nothing)
 
@@ -448,7 +446,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     ' Transforming needs the whole source read into the tree and a selected node.
     If sourceRead = False Then Return
-    If cv.SelectedNode Is Nothing Then Return
+    If xtv.SelectedNode Is Nothing Then Return
 
     Me.XsltTransformClick(sender, e)
 
@@ -493,7 +491,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       If findAll = False Then
 
         'Not searching past eof.
-        If currentSegment = segmentCount AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
+        If currentSegment = segmentCount AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
           MessageBox.Show("Cannot search past end of file.") : Me.Cursor = Cursors.Default : Return
         ElseIf IsNothing(textQuery) = False AndAlso textQuery.IsEOF = True AndAlso errorGrid.Rows.Count > 1 Then
           MessageBox.Show(textSearchString & " not found.")
@@ -531,13 +529,13 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         If findAll = True Then
           ' The menu, toolbar and combo box are disabled while id() runs, so no other command can
           ' start during the search. They are enabled again before queryState is checked.
-          bv.Enabled = False
-          dg.Enabled = False
-          ងᙂ.Enabled = False
+          menuStrip1.Enabled = False
+          toolStrip1.Enabled = False
+          recentFilesCombo.Enabled = False
           Dim ctrList As Integer = AddSearchItemsToList(ew.Count)
-          bv.Enabled = True
-          dg.Enabled = True
-          ងᙂ.Enabled = True
+          menuStrip1.Enabled = True
+          toolStrip1.Enabled = True
+          recentFilesCombo.Enabled = True
 
           ' id() leaves its outcome in queryState. A value of 6 is reported as an error, 4 returns
           ' quietly, and otherwise a positive count from id() leads to ᙲᙂ.
@@ -562,10 +560,10 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     End If 'textSearchString
 
     ' The progress bar is left empty with Maximum 0.
-    co.Maximum = segmentCount
-    co.Value = 0
-    co.Maximum = 0
-    co.Value = 0
+    toolStripProgressBar.Maximum = segmentCount
+    toolStripProgressBar.Value = 0
+    toolStripProgressBar.Maximum = 0
+    toolStripProgressBar.Value = 0
     Me.Cursor = Cursors.Default
 
   End Sub 'FindNext_Clicked
@@ -861,10 +859,10 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   'Right mouse menu copy/cut and paste for text box currently on top.
   Private Sub CutCopyPaste_Clicked(ByVal sender As Object, ByVal e As EventArgs)
 
-    ' hy() gives the index in ផᙂ of the text box that is on top. Every step below relies on that
+    ' hy() gives the index in gbx of the text box that is on top. Every step below relies on that
     ' control being a RichTextBox.
-    Dim str As String = CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText
-    Dim wholeStr As String = CType(ផᙂ.Controls(hy()), RichTextBox).Text
+    Dim str As String = CType(gbx.Controls(hy()), RichTextBox).SelectedText
+    Dim wholeStr As String = CType(gbx.Controls(hy()), RichTextBox).Text
     Try
       Select Case sender.ToString
         Case "Copy"
@@ -872,27 +870,27 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
             ' Copy returns if the clipboard throws ExternalException. Cut catches the same
             ' exception but still goes on to change the text.
             Clipboard.Clear() : Thread.Sleep(500)
-            Clipboard.SetText(CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
+            Clipboard.SetText(CType(gbx.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
           Catch ex As ExternalException : Return
           End Try
 
         Case "Cut"
           Try
             Clipboard.Clear() : Thread.Sleep(500)
-            Clipboard.SetText(CType(ផᙂ.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
+            Clipboard.SetText(CType(gbx.Controls(hy()), RichTextBox).SelectedText, TextDataFormat.Text)
           Catch ex As ExternalException
           End Try
-          CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Remove(CType(ផᙂ.Controls(hy()), RichTextBox).SelectionStart, str.Length)
+          CType(gbx.Controls(hy()), RichTextBox).Text = wholeStr.Remove(CType(gbx.Controls(hy()), RichTextBox).SelectionStart, str.Length)
 
         Case "Paste"
-          Dim pos As Integer = CType(ផᙂ.Controls(hy()), RichTextBox).SelectionStart
+          Dim pos As Integer = CType(gbx.Controls(hy()), RichTextBox).SelectionStart
           ' With no selection, the clipboard text goes in at the caret. Pasting "X" at position 3
           ' of "abcdef" gives "abcXdef".
           Dim pasted As String = Clipboard.GetText(TextDataFormat.Text)
-          If CType(ផᙂ.Controls(hy()), RichTextBox).SelectionLength = 0 Then
-            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Insert(pos, pasted)
+          If CType(gbx.Controls(hy()), RichTextBox).SelectionLength = 0 Then
+            CType(gbx.Controls(hy()), RichTextBox).Text = wholeStr.Insert(pos, pasted)
           Else
-            CType(ផᙂ.Controls(hy()), RichTextBox).Text = wholeStr.Remove(pos, str.Length).Insert(pos, pasted)
+            CType(gbx.Controls(hy()), RichTextBox).Text = wholeStr.Remove(pos, str.Length).Insert(pos, pasted)
 
           End If
 
@@ -909,7 +907,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   'selected before: the row the menu opens on is selected first, as a left click selects it.
   Private Sub TreeContextMenu_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
     Dim row As Control = popupMenuStrip.SourceControl
-    If row Is Nothing OrElse row Is cv.SelectedNode Then Return
+    If row Is Nothing OrElse row Is xtv.SelectedNode Then Return
     row.Focus()
     If row.Focused Then Tree_SelectionChanged(row, EventArgs.Empty)
   End Sub
@@ -919,9 +917,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     Select Case sender.ToString
       Case "Copy" : ᡵ(Nothing, Nothing)
       Case "Cut"
-        If Not cv.Controls.Count <= 0 AndAlso cv.SelectedNode IsNot Nothing _
-        AndAlso DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
-          Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If Not xtv.Controls.Count <= 0 AndAlso xtv.SelectedNode IsNot Nothing _
+        AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
+          Delete(False, True, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
       ' Passing Nothing as sender keeps SaveAs_Clicked from overwriting errorTrace.
       Case "Paste" : SaveAs_Clicked(Nothing, Nothing)

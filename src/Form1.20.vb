@@ -8,11 +8,6 @@ Imports System.Threading
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private mnu As System.Windows.Forms.MenuStrip
-    Private cbo As System.Windows.Forms.ComboBox
-    Private prog As System.Windows.Forms.ToolStripProgressBar
-    Private trv As TalteNex.TreeViewEx
-    Private tsr As System.Windows.Forms.ToolStrip
 
     Private bytesCutoff As Long
     Private efdt As DateTimeRoutines.ParsedDateTime
@@ -67,7 +62,7 @@ Partial Public Class Form1
         End If
         Dim cutoff As Integer = Form1.MAXTRIALVALIDATIONERRORS
         validateNodeCount = 0
-        Dim linkedXmlKey As String = (CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey
+        Dim linkedXmlKey As String = (CType(xtv.SelectedNode, TalteNexTreeNode)).linkedXmlKey
         textSearchString = String.Empty
         textSearchPosition = -1
         findAll = False
@@ -80,9 +75,9 @@ Partial Public Class Form1
 
         ' DoEvents runs during validation, so menu, toolbar and combo are disabled to keep other
         ' commands from starting mid-read. The Finally block re-enables them.
-        mnu.Enabled = False
-        tsr.Enabled = False
-        cbo.Enabled = False
+        menuStrip1.Enabled = False
+        toolStrip1.Enabled = False
+        recentFilesCombo.Enabled = False
 
         Dim xrs As New XmlReaderSettings
         Dim xtr As XmlReader = Nothing
@@ -133,10 +128,10 @@ Partial Public Class Form1
         Dim hasText As Boolean = False
         Dim hasEndElement As Boolean = False
 
-        prog.Minimum = 0
+        toolStripProgressBar.Minimum = 0
         ' For example, 250,000 nodes with a progressInterval of 1000 gives a Maximum of 251.
-        prog.Maximum = CType((totalNodeCount \ progressInterval) + 1, Integer)
-        prog.Value = 1
+        toolStripProgressBar.Maximum = CType((totalNodeCount \ progressInterval) + 1, Integer)
+        toolStripProgressBar.Value = 1
         Application.DoEvents()
         Cursor = Cursors.WaitCursor
         Try
@@ -165,7 +160,7 @@ Partial Public Class Form1
                     Try
                         ' Setting a value outside Minimum..Maximum throws; the empty Catch leaves
                         ' the bar where it was.
-                        prog.Value = CType(validateNodeCount \ progressInterval, Integer)
+                        toolStripProgressBar.Value = CType(validateNodeCount \ progressInterval, Integer)
                     Catch
                     End Try
                     Application.DoEvents()
@@ -284,13 +279,13 @@ Partial Public Class Form1
                 xtr.Close()
             End If
             RemoveHandler xrs.ValidationEventHandler, AddressOf ValidationErrorHandler
-            prog.Maximum = 0
-            prog.Value = 0
+            toolStripProgressBar.Maximum = 0
+            toolStripProgressBar.Value = 0
             queryState = QueryStatus.NONE
             Cursor = Cursors.Default
-            mnu.Enabled = True
-            tsr.Enabled = True
-            cbo.Enabled = True
+            menuStrip1.Enabled = True
+            toolStrip1.Enabled = True
+            recentFilesCombo.Enabled = True
             ' Only rows added by ValidationErrorHandler carry a Tag, so the tooltip appears only
             ' for real validation errors.
             If errorGrid.RowCount > 0 Then
@@ -401,7 +396,7 @@ Partial Public Class Form1
                 result = ex.Message & " NodeType: " & xtr.NodeType.ToString() & " Name: " & xtr.Name
                 If Not ixli Is Nothing Then
                     If isFile Then
-                        lineNumber = ixli.LineNumber + getLineNumber((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
+                        lineNumber = ixli.LineNumber + getLineNumber((CType(xtv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
                     Else
                         lineNumber = ixli.LineNumber
                     End If
@@ -413,7 +408,7 @@ Partial Public Class Form1
             result = ex.Message & " NodeType: " & xtr.NodeType.ToString() & " Name: " & xtr.Name
             If Not ixli Is Nothing Then
                 If isFile Then
-                    lineNumber = ixli.LineNumber + getLineNumber((CType(trv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
+                    lineNumber = ixli.LineNumber + getLineNumber((CType(xtv.SelectedNode, TalteNexTreeNode)).linkedXmlKey) - 2
                 Else
                     lineNumber = ixli.LineNumber
                 End If

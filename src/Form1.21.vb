@@ -11,9 +11,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region "Vars"
-    Private attributesPanel As Panel
-    Private VScrollNode As VScrollBar
-    Private docView As TreeViewEx
     Private collapsingNode As Boolean
     Private formIndexingMode As Boolean
     Private indexingInProgress As Boolean
@@ -455,8 +452,8 @@ IllegalXml:
     Private Sub InsertNodeAfter(ByVal sender As Object, ByVal e As System.EventArgs)
         ' This refuses non-elements, and refuses the document element while the last segment is
         ' shown.
-        If getnodeType(DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey) <> "Element" OrElse _
-            (currentSegment = segmentCount AndAlso DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey) Then
+        If getnodeType(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) <> "Element" OrElse _
+            (currentSegment = segmentCount AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey) Then
             ShowMessage("Not allowed with this node", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
             Exit Sub
         End If
@@ -499,12 +496,12 @@ IllegalXml:
     End Sub
 
     ''' <summary>
-    ''' Returns the index of the focused control in attributesPanel, or -1 when none has focus.
+    ''' Returns the index of the focused control in gbx, or -1 when none has focus.
     ''' </summary>
     Private Function getAttNodeIndex() As Integer
         Dim focusedIndex As Integer = -1
-        For i As Integer = 0 To attributesPanel.Controls.Count - 1
-            If attributesPanel.Controls(i).Focused Then
+        For i As Integer = 0 To gbx.Controls.Count - 1
+            If gbx.Controls(i).Focused Then
                 focusedIndex = i
                 Exit For
             End If
@@ -519,22 +516,22 @@ IllegalXml:
         Dim localNodeIndex As Integer = getAttNodeIndex()
         If localNodeIndex > 0 Then
 
-            If attributesPanel.Controls.Count < 7 Then
+            If gbx.Controls.Count < 7 Then
                 Media.SystemSounds.Beep.Play()
                 Exit Sub
             End If
 
 
             ' The focused control needs a following pair plus the trailing controls.
-            If localNodeIndex > attributesPanel.Controls.Count - 5 Then Exit Sub
-            If attributesPanel.Controls(localNodeIndex).Tag.ToString.ToUpper = "TEXT" Then Exit Sub
+            If localNodeIndex > gbx.Controls.Count - 5 Then Exit Sub
+            If gbx.Controls(localNodeIndex).Tag.ToString.ToUpper = "TEXT" Then Exit Sub
             ' The two calls swap the pair of controls at localNodeIndex-1 and localNodeIndex with
             ' the pair after it, so a b c d becomes c d a b and the focused control ends up at
             ' localNodeIndex+2.
-            attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex - 1), localNodeIndex + 2)
-            attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex - 1), localNodeIndex + 2)
+            gbx.Controls.SetChildIndex(gbx.Controls(localNodeIndex - 1), localNodeIndex + 2)
+            gbx.Controls.SetChildIndex(gbx.Controls(localNodeIndex - 1), localNodeIndex + 2)
 
-            Dim ndIndex As Integer = CInt(attributesPanel.Tag)
+            Dim ndIndex As Integer = CInt(gbx.Tag)
             Dim strNode As String = getnodeValue(ndIndex)
 
             If strNode.Contains("?xml ") Then
@@ -544,7 +541,7 @@ IllegalXml:
 
             Dim attStr As String = String.Empty
             Dim quote As String = Form1.quoteChr
-            Dim ctrl As RichTextBox = DirectCast(attributesPanel.Controls(localNodeIndex + 2), RichTextBox)
+            Dim ctrl As RichTextBox = DirectCast(gbx.Controls(localNodeIndex + 2), RichTextBox)
             Dim ctrlTag As String = ctrl.Tag.ToString()
             Dim attNameTest As String = ctrlTag.Substring(ctrlTag.IndexOf(":") + 1)
 
@@ -583,7 +580,7 @@ IllegalXml:
             Dim listStr As String = topList.Items(ndIndex).ToString 'extras removed with strip
             listStr = listStr.Replace(strNode, changed)
             topList.Items(ndIndex) = listStr
-            Dim rtb As RichTextBox = docView.SelectedNode
+            Dim rtb As RichTextBox = xtv.SelectedNode
             attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
 
             attStr = ShortenXml(attStr, ndIndex)
@@ -595,7 +592,7 @@ IllegalXml:
             rtb.Text = attStr
 
             ShowNodeDetail(Nothing, Nothing)
-            attributesPanel.Controls(localNodeIndex + 2).Focus() 'Note- control index difference
+            gbx.Controls(localNodeIndex + 2).Focus() 'Note- control index difference
             DataIsDirty = True
             ColorSyntax(ndIndex, rtb)
         End If
@@ -607,15 +604,15 @@ IllegalXml:
         Dim localNodeIndex As Integer = getAttNodeIndex()
 
         If localNodeIndex > 0 Then
-            If attributesPanel.Controls.Count < 7 Then
+            If gbx.Controls.Count < 7 Then
                 Media.SystemSounds.Beep.Play()
                 Exit Sub
             End If
 
             Dim i As Integer
 
-            For i = 0 To attributesPanel.Controls.Count - 1
-                If attributesPanel.Controls(i).Focused Then
+            For i = 0 To gbx.Controls.Count - 1
+                If gbx.Controls(i).Focused Then
                     localNodeIndex = i
                     Exit For
                 End If
@@ -623,15 +620,15 @@ IllegalXml:
 
             ' At least one pair must precede the focused control.
             If localNodeIndex < 3 Then Exit Sub
-            If attributesPanel.Controls(localNodeIndex).Tag.ToString.ToUpper = "TEXT" Then Exit Sub
+            If gbx.Controls(localNodeIndex).Tag.ToString.ToUpper = "TEXT" Then Exit Sub
 
             ' The two moves put the pair at localNodeIndex-1 and localNodeIndex back in front of
             ' the previous pair, so c d a b becomes a b c d. The control left at localNodeIndex
             ' now belongs to the attribute before the focused one.
-            attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex - 1), localNodeIndex - 3)
-            attributesPanel.Controls.SetChildIndex(attributesPanel.Controls(localNodeIndex), localNodeIndex - 2)
+            gbx.Controls.SetChildIndex(gbx.Controls(localNodeIndex - 1), localNodeIndex - 3)
+            gbx.Controls.SetChildIndex(gbx.Controls(localNodeIndex), localNodeIndex - 2)
 
-            Dim ndIndex As Integer = CInt(attributesPanel.Tag)
+            Dim ndIndex As Integer = CInt(gbx.Tag)
             Dim strNode As String = getnodeValue(ndIndex)
 
             If strNode.Contains("?xml ") Then
@@ -644,7 +641,7 @@ IllegalXml:
             Dim quote As String = Form1.quoteChr
             ' This reads the attribute before the focused one and moves it after its successor,
             ' which moves the focused attribute one place earlier in the source.
-            Dim ctrl As RichTextBox = DirectCast(attributesPanel.Controls(localNodeIndex), RichTextBox)
+            Dim ctrl As RichTextBox = DirectCast(gbx.Controls(localNodeIndex), RichTextBox)
             Dim ctrlTag As String = ctrl.Tag.ToString()
             Dim attNameTest As String = ctrlTag.Substring(ctrlTag.IndexOf(":") + 1)
 
@@ -688,7 +685,7 @@ IllegalXml:
 
             listStr = listStr.Replace(strNode, changed)
             topList.Items(ndIndex) = listStr
-            Dim rtb As RichTextBox = docView.SelectedNode
+            Dim rtb As RichTextBox = xtv.SelectedNode
             attStr = listStr.Substring(0, listStr.IndexOf("&v=")).Trim
             attStr = ShortenXml(attStr, ndIndex)
             If attStr = String.Empty Then
@@ -697,7 +694,7 @@ IllegalXml:
             rtb.Text = attStr
 
             ShowNodeDetail(Nothing, Nothing)
-            attributesPanel.Controls(localNodeIndex - 2).Focus()
+            gbx.Controls(localNodeIndex - 2).Focus()
             DataIsDirty = True
             ColorSyntax(ndIndex, rtb)
         End If
@@ -713,7 +710,7 @@ IllegalXml:
             Form1.errorTrace = sender.ToString()
         End If
 
-        Dim tv As TreeViewEx = Me.docView
+        Dim tv As TreeViewEx = Me.xtv
 
         ' It saves only when the tree has controls and the selected node has a valid key.
         If tv.Controls.Count > 0 AndAlso tv.SelectedNode IsNot Nothing AndAlso DirectCast(tv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
@@ -752,8 +749,8 @@ IllegalXml:
         If sender IsNot Nothing Then
             Form1.errorTrace = sender.ToString()
         End If
-        If docView.Controls.Count = 0 Then Exit Sub
-        Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        If xtv.Controls.Count = 0 Then Exit Sub
+        Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If getnodeType(key) <> "Element" OrElse NodeHasEndTag(key) = False Then
             Exit Sub
         End If
@@ -779,18 +776,18 @@ IllegalXml:
         NavigateList(1, Keys.PageDown, key)
         collapsedKey = -1
         Dim j As Integer = GetTreeViewIndexForLinkedNode(key)
-        If j >= 0 And j < docView.Controls.Count Then
-            docView.SelectedNode = DirectCast(docView.Controls(j), RichTextBox)
+        If j >= 0 And j < xtv.Controls.Count Then
+            xtv.SelectedNode = DirectCast(xtv.Controls(j), RichTextBox)
         Else
-            docView.SelectedNode = DirectCast(docView.Controls(0), RichTextBox)
+            xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
         End If
         ShowNodeDetail(Nothing, Nothing)
-        oldInnerPanelTopElement = CInt(CumNodeCount(currentSegment)) + If(docView.SelectedNode Is Nothing, 0, DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        oldInnerPanelTopElement = CInt(CumNodeCount(currentSegment)) + If(xtv.SelectedNode Is Nothing, 0, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' ScrollBar.Value outside Minimum..Maximum throws, so the value is clamped first.
-        If oldInnerPanelTopElement > VScrollNode.Maximum Then
-            oldInnerPanelTopElement = VScrollNode.Maximum
+        If oldInnerPanelTopElement > vScroll.Maximum Then
+            oldInnerPanelTopElement = vScroll.Maximum
         End If
-        VScrollNode.Value = oldInnerPanelTopElement
+        vScroll.Value = oldInnerPanelTopElement
         ShowNodeCountInfo()
 
         Me.Cursor = Cursors.Default
@@ -802,8 +799,8 @@ IllegalXml:
         If sender IsNot Nothing Then
             Form1.errorTrace = sender.ToString()
         End If
-        If docView.Controls.Count = 0 Then Exit Sub
-        Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        If xtv.Controls.Count = 0 Then Exit Sub
+        Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If getnodeType(key) <> "Element" OrElse NodeHasEndTag(key) = False Then
             Exit Sub
         End If
@@ -813,7 +810,7 @@ IllegalXml:
         End If
         Me.Cursor = Cursors.WaitCursor
         ' The top node is captured before collapsing so the view is redrawn from the same place.
-        Dim firstControlNodeKey As Integer = DirectCast(docView.TopNode, TalteNexTreeNode).linkedXmlKey
+        Dim firstControlNodeKey As Integer = DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
 
 
         SetExpandedState(key, True)
@@ -838,9 +835,9 @@ IllegalXml:
         Dim j As Integer = GetTreeViewIndexForLinkedNode(key)
 
         If j >= 0 Then
-            docView.SelectedNode = DirectCast(docView.Controls(j), RichTextBox)
+            xtv.SelectedNode = DirectCast(xtv.Controls(j), RichTextBox)
         Else
-            docView.SelectedNode = DirectCast(docView.Controls(0), RichTextBox)
+            xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
         End If
         ShowNodeDetail(Nothing, Nothing)
         Me.Cursor = Cursors.Default
@@ -901,7 +898,7 @@ IllegalXml:
     End Function
 
     Private Sub GotoStartEndTagPrivate()
-        Dim key As Integer = DirectCast(docView.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         If key < 0 OrElse key > topList.Items.Count Then Exit Sub
         If ExpandedState(key) = False Then Exit Sub
 
@@ -977,15 +974,15 @@ IllegalXml:
                 txtShowPanelScrolledOff = False
                 ' PageDown is used when the target lies within the first visible screen, and
                 ' PageUp otherwise.
-                If key < docView.VisibleCount Then
+                If key < xtv.VisibleCount Then
                     NavigateList(1, Keys.PageDown, key)
                 Else
                     NavigateList(2, Keys.PageUp, key)
                 End If
                 Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(key)
                 If controlIndex > 0 Then
-                    docView.SelectedNode = DirectCast(docView.Controls(controlIndex), TalteNexTreeNode)
-                    docView.SelectedNode.BackColor = Color.LightSkyBlue
+                    xtv.SelectedNode = DirectCast(xtv.Controls(controlIndex), TalteNexTreeNode)
+                    xtv.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
                 ShowNodeDetail(Nothing, Nothing)
                 Exit Sub
@@ -1063,8 +1060,8 @@ IllegalXml:
                     NavigateList(1, Keys.PageDown, key)
                     Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(key)
                     If controlIndex > 0 Then
-                        docView.SelectedNode = DirectCast(docView.Controls(controlIndex), TalteNexTreeNode)
-                        docView.SelectedNode.BackColor = Color.LightSkyBlue
+                        xtv.SelectedNode = DirectCast(xtv.Controls(controlIndex), TalteNexTreeNode)
+                        xtv.SelectedNode.BackColor = Color.LightSkyBlue
                     End If
                     ShowNodeDetail(Nothing, Nothing)
                     Exit Sub

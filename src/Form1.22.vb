@@ -4,11 +4,7 @@ Imports System.Text
 Partial Public Class Form1
     Inherits Form
 
-    Dim cc As ToolStripMenuItem
-    Dim cd As ToolStripMenuItem
 
-    Dim គᙂ As SplitContainer
-    Dim cu As SplitContainer
     Dim ex As ContextMenuStrip
     Dim ᠾᙂ As ToolStripMenuItem
     Dim ey As ToolStripMenuItem
@@ -42,7 +38,7 @@ Partial Public Class Form1
             validateNodeCount = 0
         End If
         ClearErrorGrid()
-        ឪᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
+        findStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
     End Sub
 
     Private Sub Find_Click(sender As Object, e As EventArgs)
@@ -99,17 +95,17 @@ Partial Public Class Form1
             CancelQueryOrXpath()
             Me.Cursor = Cursors.WaitCursor
             textSearchPosition = 0
-            តᙂ.BackColor = Color.FromKnownColor(KnownColor.Control)
+            FindTexttoolStripButton.BackColor = Color.FromKnownColor(KnownColor.Control)
             StartSearch(textSearchString, textSearchCase)
             Me.Cursor = Cursors.Default
         End If
     End Sub
 
     Private Sub EditDeclaration_Click(sender As Object, e As EventArgs)
-        If cv.SelectedNode Is Nothing Then
+        If xtv.SelectedNode Is Nothing Then
             Return
         End If
-        Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim nodeType As String = getnodeType(key)
         If nodeType <> "XmlDeclaration" Then
             MessageBox.Show("The selected node must be XmlDeclaration.")
@@ -215,16 +211,16 @@ Partial Public Class Form1
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
         End If
-        If getnodeType(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
+        If getnodeType(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
             Return
         End If
         Dim i As Integer = 0
-        Do While i < ផᙂ.Controls.Count
-            If ផᙂ.Controls(i).Focused AndAlso ផᙂ.Controls(i).Tag.ToString().StartsWith("Attribute") Then
+        Do While i < gbx.Controls.Count
+            If gbx.Controls(i).Focused AndAlso gbx.Controls(i).Tag.ToString().StartsWith("Attribute") Then
                 Try
-                    Dim box As RichTextBox = DirectCast(ផᙂ.Controls(i), RichTextBox)
+                    Dim box As RichTextBox = DirectCast(gbx.Controls(i), RichTextBox)
                     Dim oldName As String = box.Tag.ToString().Substring(box.Tag.ToString().IndexOf(":") + 1)
-                    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, cv.SelectedNode.Bounds.Bottom)
+                    Dim newName As String = ShowInputBox("New name:", "", oldName, 300, xtv.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(newName) OrElse oldName.Trim() = newName.Trim() Then
                         Exit Do
                     End If
@@ -234,7 +230,7 @@ Partial Public Class Form1
                     If Not ᡈ(testXml, False) Then
                         Exit Do
                     End If
-                    Dim listIndex As Integer = DirectCast(ផᙂ.Tag, Integer)
+                    Dim listIndex As Integer = DirectCast(gbx.Tag, Integer)
                     Dim line As String = topList.Items(listIndex).ToString()
                     Dim attributeText As String = String.Empty
                     ' The attribute is located in the raw line as "name=" first, then as "name "
@@ -248,11 +244,11 @@ Partial Public Class Form1
                         Exit Do
                     End If
                     Dim nextText As String = String.Empty
-                    If ផᙂ.Controls.Count > i + 2 Then
-                        If ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Attribute") Then
-                            nextText = ផᙂ.Controls(i + 1).Text.Substring(2).Trim()
-                        ElseIf ផᙂ.Controls(i + 2).Tag.ToString().StartsWith("Text") Then
-                            nextText = ផᙂ.Controls(i + 2).Text
+                    If gbx.Controls.Count > i + 2 Then
+                        If gbx.Controls(i + 2).Tag.ToString().StartsWith("Attribute") Then
+                            nextText = gbx.Controls(i + 1).Text.Substring(2).Trim()
+                        ElseIf gbx.Controls(i + 2).Tag.ToString().StartsWith("Text") Then
+                            nextText = gbx.Controls(i + 2).Text
                             nextText = ContractEntities(nextText)
                         End If
                     End If
@@ -281,7 +277,7 @@ Partial Public Class Form1
                     If nodeText = String.Empty Then
                         nodeText = getnodeValue(listIndex)
                     End If
-                    ᠯᙂ = CType(cv.Controls(GetTreeViewIndexForLinkedNode(listIndex)), TalteNexTreeNode)
+                    ᠯᙂ = CType(xtv.Controls(GetTreeViewIndexForLinkedNode(listIndex)), TalteNexTreeNode)
                     ᠯᙂ.Text = nodeText
                     ColorSyntax(listIndex, ᠯᙂ)
                     DataIsDirty = True
@@ -404,7 +400,7 @@ Partial Public Class Form1
         errorGrid.Columns(1).Visible = False
         errorGrid.Rows.Add(New String() {""})
         errorGrid.Rows.Add(New String() {""})
-        AddHandler គᙂ.Panel1.Resize, AddressOf ResetSmallChange
+        AddHandler splitContainer1.Panel1.Resize, AddressOf ResetSmallChange
         gridCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
         gridGoToItem = New ToolStripMenuItem("Go To", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
         gridSaveItem = New ToolStripMenuItem("SaveAll", Nothing, New EventHandler(AddressOf ErrorGridContextMenu_ItemClick))
@@ -421,12 +417,12 @@ Partial Public Class Form1
         gridGoToItem.ToolTipText = "Go to the selected item."
         gridSaveItem.ToolTipText = "Save all messages to a file"
         gridClearItem.ToolTipText = "Clear all items."
-        cv.Height = cu.SplitterDistance
-        cv.TabIndex = 0
-        AddHandler cv.MouseWheel, AddressOf Tree_MouseWheel
-        ᠡᙂ = cv.VisibleCount
-        ឡᙂ.Maximum = 0
-        cw.Maximum = 10
+        xtv.Height = splitContainer5.SplitterDistance
+        xtv.TabIndex = 0
+        AddHandler xtv.MouseWheel, AddressOf Tree_MouseWheel
+        ᠡᙂ = xtv.VisibleCount
+        vScroll.Maximum = 0
+        hScroll.Maximum = 10
         ᡇᙂ = GetSpaceWidth()
         textSearchXmlNodes.Text = True
         TalteNexTreeNodeFont = New Font("Courier New", fontSize, FontStyle.Regular)
@@ -484,10 +480,10 @@ Partial Public Class Form1
             OpenFile()
             Return
         End If
-        If cv.Controls.Count = 0 Then
-            ងᙂ.Focus()
-            ងᙂ.SelectionStart = 0
-            ងᙂ.SelectionLength = 0
+        If xtv.Controls.Count = 0 Then
+            recentFilesCombo.Focus()
+            recentFilesCombo.SelectionStart = 0
+            recentFilesCombo.SelectionLength = 0
         End If
     End Sub
 
@@ -507,7 +503,7 @@ Partial Public Class Form1
                 Dim result As DialogResult = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                 If result = DialogResult.Yes Then
                     ' Saving goes through ᡩ when the tree is visible, otherwise through ᤚ.
-                    If cv.Visible Then
+                    If xtv.Visible Then
                         Save_Xml_File(Nothing, Nothing)
                     Else
                         Save_Xml_File(Nothing, Nothing)
@@ -575,13 +571,13 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Returns cv.Controls.Count, never -1, when control is not among cv.Controls.
+    ''' Returns xtv.Controls.Count, never -1, when control is not among xtv.Controls.
     ''' </summary>
     Private Function IndexOfControl(control As Object) As Integer
         Dim index As Integer = -1
         index = 0
-        Do While index < cv.Controls.Count
-            If cv.Controls(index) Is control Then
+        Do While index < xtv.Controls.Count
+            If xtv.Controls(index) Is control Then
                 Exit Do
             End If
             index += 1
@@ -606,9 +602,9 @@ Partial Public Class Form1
         ' becomes -1, which ends the method below.
         Try
             If sender.GetType().Name = "ExpandButton" Then
-                key = DirectCast(cv.Controls(index), ExpandButton).linkedXmlKey
+                key = DirectCast(xtv.Controls(index), ExpandButton).linkedXmlKey
             ElseIf sender.GetType().Name = "TalteNexTreeNode" Then
-                key = DirectCast(cv.Controls(index), TalteNexTreeNode).linkedXmlKey
+                key = DirectCast(xtv.Controls(index), TalteNexTreeNode).linkedXmlKey
             End If
         Catch exc As Exception
             key = -1
@@ -655,26 +651,26 @@ Partial Public Class Form1
             eo = True
             ep = False
             collapsedKey = -1
-            cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
+            xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
             ' Swap files are written after the expand and before the tree is repaged.
             WriteSegmentSwapFiles(2, topList)
             ᠨᙂ = False
-            NavigateList(1, Keys.Next, DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
         End If
         index = GetTreeViewIndexForLinkedNode(key)
-        If index >= 0 And index < cv.Controls.Count Then
-            cv.SelectedNode = DirectCast(cv.Controls(index), RichTextBox)
+        If index >= 0 And index < xtv.Controls.Count Then
+            xtv.SelectedNode = DirectCast(xtv.Controls(index), RichTextBox)
         Else
-            cv.SelectedNode = DirectCast(cv.Controls(0), RichTextBox)
+            xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
         End If
         ShowNodeDetail(Nothing, Nothing)
-        ᠣᙂ = getCurrentPosition() + If(cv.SelectedNode Is Nothing, 0, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        ᠣᙂ = getCurrentPosition() + If(xtv.SelectedNode Is Nothing, 0, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
         ' clamped first.
-        If ᠣᙂ > ឡᙂ.Maximum Then
-            ᠣᙂ = ឡᙂ.Maximum
+        If ᠣᙂ > vScroll.Maximum Then
+            ᠣᙂ = vScroll.Maximum
         End If
-        ឡᙂ.Value = ᠣᙂ
+        vScroll.Value = ᠣᙂ
         ShowNodeCountInfo()
         Me.Cursor = Cursors.Default
     End Sub
@@ -683,22 +679,22 @@ Partial Public Class Form1
         ' KeyPreview lets the form see the Ctrl+C, Ctrl+V and Ctrl+X shortcuts before the focused
         ' control does.
         KeyPreview = True
-        cc.ShortcutKeys = Keys.C Or Keys.Control
-        cf.ShortcutKeys = Keys.V Or Keys.Control
-        cd.ShortcutKeys = Keys.X Or Keys.Control
+        Edit_Copy.ShortcutKeys = Keys.C Or Keys.Control
+        Edit_Paste.ShortcutKeys = Keys.V Or Keys.Control
+        Edit_Cut.ShortcutKeys = Keys.X Or Keys.Control
     End Sub
 
     Private Sub Tree_Enter(sender As Object, e As EventArgs)
-        If cv.SelectedNode IsNot Nothing Then
-            cv.SelectedNode.BackColor = Color.Cornsilk
+        If xtv.SelectedNode IsNot Nothing Then
+            xtv.SelectedNode.BackColor = Color.Cornsilk
         End If
     End Sub
 
     Private Sub Tree_MouseWheel(sender As Object, e As MouseEventArgs)
-        If cv.Controls.Count = 0 Then
+        If xtv.Controls.Count = 0 Then
             Return
         End If
-        Dim key As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim index As Integer = 0
         ' One wheel notch is 120; smaller deltas do nothing. Paging starts three nodes in from the
         ' top (down) or bottom (up) edge.
@@ -706,68 +702,68 @@ Partial Public Class Form1
             If ᠨᙂ Then
                 Return
             End If
-            cv.SelectedNode = cv.TopNode
+            xtv.SelectedNode = xtv.TopNode
             For i As Integer = 0 To 2
-                cv.SelectedNode = cv.SelectedNodeNextNode
+                xtv.SelectedNode = xtv.SelectedNodeNextNode
             Next
-            NavigateList(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ElseIf e.Delta >= 120 Then
             If ᠧᙂ Then
                 Return
             End If
             ' Scrolling up stops once the top node of segment 0 is the node returned by ᠨ().
-            If currentSegment = 0 AndAlso DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
+            If currentSegment = 0 AndAlso DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                 Return
             End If
-            cv.SelectedNode = cv.BottomNode
+            xtv.SelectedNode = xtv.BottomNode
             For i As Integer = 0 To 2
-                cv.SelectedNode = cv.SelectedNodePrevNode
+                xtv.SelectedNode = xtv.SelectedNodePrevNode
             Next
-            NavigateList(2, Keys.Prior, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(2, Keys.Prior, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
         index = GetTreeViewIndexForLinkedNode(key)
         ' The previously selected key is reselected after paging, but not when it lands at index
         ' 0.
         If index > 0 Then
-            cv.SelectedNode = DirectCast(cv.Controls(index), TalteNexTreeNode)
+            xtv.SelectedNode = DirectCast(xtv.Controls(index), TalteNexTreeNode)
         End If
         ShowNodeDetail(Nothing, Nothing)
     End Sub
 
     Private Sub Tree_Leave(sender As Object, e As EventArgs)
-        If cv.SelectedNode Is Nothing Then
+        If xtv.SelectedNode Is Nothing Then
             Return
         End If
         ' ff records that the node left was highlighted blue or yellow.
-        If cv.SelectedNode.BackColor = Color.LightSkyBlue OrElse cv.SelectedNode.BackColor = Color.Yellow Then
+        If xtv.SelectedNode.BackColor = Color.LightSkyBlue OrElse xtv.SelectedNode.BackColor = Color.Yellow Then
             ff = True
         End If
         ' A highlight is a (key, segment) pair, so the same key in another segment stays white.
-        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
-            cv.SelectedNode.BackColor = Color.Yellow
+        If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
+            xtv.SelectedNode.BackColor = Color.Yellow
             Return
         End If
-        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
-            cv.SelectedNode.BackColor = Color.Yellow
+        If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+            xtv.SelectedNode.BackColor = Color.Yellow
             Return
         End If
-        If cv.SelectedNode IsNot Nothing Then
-            cv.SelectedNode.BackColor = Color.White
+        If xtv.SelectedNode IsNot Nothing Then
+            xtv.SelectedNode.BackColor = Color.White
         End If
     End Sub
 
     Private Sub Tree_SelectionChanged(sender As Object, e As EventArgs)
         ' Under Mono the first click after a dialog reaches the row before its focus does.
         DirectCast(sender, Control).Focus()
-        If DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
-            cv.SelectedNode.BackColor = Color.Yellow
-        ElseIf DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
-            cv.SelectedNode.BackColor = Color.Yellow
+        If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
+            xtv.SelectedNode.BackColor = Color.Yellow
+        ElseIf DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+            xtv.SelectedNode.BackColor = Color.Yellow
         Else
-            cv.SelectedNode.BackColor = Color.White
+            xtv.SelectedNode.BackColor = Color.White
         End If
         ' The previous selection is recoloured before SelectedNode moves to the focused control.
-        cv.SelectedNode = DirectCast(cv.FocusedControl(), RichTextBox)
+        xtv.SelectedNode = DirectCast(xtv.FocusedControl(), RichTextBox)
         ShowNodeCountInfo()
         ShowNodeDetail(Nothing, Nothing)
     End Sub

@@ -8,12 +8,6 @@ Partial Public Class Form1
 #Region "Vars"
 
   Private UndoToolStripMenuItem As New System.Windows.Forms.ToolStripMenuItem
-  Private msctlVSplitContainer1 As System.Windows.Forms.SplitContainer
-  Private cmbFiles As System.Windows.Forms.ComboBox
-  Private pnlFooter As System.Windows.Forms.Panel
-  Private ProperlyFormatAttributeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-  Private RemoveAttributeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-  Private mscbScrollBar As System.Windows.Forms.VScrollBar
   Private downArrowSegmentIndex As Integer
   Private upArrowSegmentIndex As Integer
   Private shiftKeyDown As Boolean
@@ -64,12 +58,12 @@ Partial Public Class Form1
       Exit Sub
     End If
     ' With no rows loaded there is no selected node to cast, so navigation stops here.
-    If cv.Controls.Count = 0 Then
+    If xtv.Controls.Count = 0 Then
       Exit Sub
     End If
     If disableEvent = False Then
       If ((e.KeyCode = Keys.Up OrElse e.KeyCode = Keys.Down)) = False OrElse
-      (e.KeyCode = Keys.Down AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= lastBufferedKey()) Then
+      (e.KeyCode = Keys.Down AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= lastBufferedKey()) Then
         e.Handled = True
         Return
       End If
@@ -81,7 +75,7 @@ Partial Public Class Form1
     If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.PageDown Then
       ' On the last node of the last segment there is nothing below, so Down and PageDown do
       ' nothing.
-      If currentSegment = segmentCount AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
+      If currentSegment = segmentCount AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
         Return
       End If
     End If
@@ -93,27 +87,27 @@ Partial Public Class Form1
       If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter Then
         ' On the last visible row, when more nodes exist than fit, the view scrolls one line
         ' instead of moving the selection past the bottom.
-        If pageMove = False AndAlso cv.SelectedNodeIndex = GetLastTreeViewIndex() AndAlso totalNodeCount > cv.VisibleCount Then
+        If pageMove = False AndAlso xtv.SelectedNodeIndex = GetLastTreeViewIndex() AndAlso totalNodeCount > xtv.VisibleCount Then
           e.Handled = True
           'move view window down one line
-          NavigateList(1, Keys.PageDown, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          NavigateList(1, Keys.PageDown, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
           GoTo exitProc
         End If
       End If
       If e.KeyCode = Keys.Down OrElse e.KeyCode = Keys.Enter Then
-        If cv.SelectedNodeIndex < GetLastTreeViewIndex() Then
+        If xtv.SelectedNodeIndex < GetLastTreeViewIndex() Then
           'setting this to the same value again resets the text name
-          cv.SelectedNode = CType(cv.Controls(cv.SelectedNodeIndex + 1), System.Windows.Forms.RichTextBox)
+          xtv.SelectedNode = CType(xtv.Controls(xtv.SelectedNodeIndex + 1), System.Windows.Forms.RichTextBox)
           e.Handled = True
           GoTo exitProc
         End If
       End If
-      If e.KeyCode = Keys.Up AndAlso cv.SelectedNodeIndex > 0 Then
-        cv.SelectedNode = CType(cv.Controls(cv.SelectedNodeIndex - 1), System.Windows.Forms.RichTextBox)
+      If e.KeyCode = Keys.Up AndAlso xtv.SelectedNodeIndex > 0 Then
+        xtv.SelectedNode = CType(xtv.Controls(xtv.SelectedNodeIndex - 1), System.Windows.Forms.RichTextBox)
         ' Reaching the top row sets this flag so that the KeyUp scroll test, which requires Not
         ' upArrowPush, does not also scroll for this keystroke. KeyDown clears it again at the
         ' start and KeyUp at the end.
-        If e.KeyCode = Keys.Up AndAlso cv.SelectedNode Is cv.TopNode Then
+        If e.KeyCode = Keys.Up AndAlso xtv.SelectedNode Is xtv.TopNode Then
           upArrowPush = True
         End If
         e.Handled = True
@@ -127,12 +121,12 @@ exitProc:
   End Sub
 
   Private Sub Form1_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-    If cv.Controls.Count = 0 Then
+    If xtv.Controls.Count = 0 Then
       Exit Sub
     End If
     ' Keys typed in a node panel box reach the form through KeyPreview; they are the box's own
     ' (its KeyUp/KeyDown handlers), and handling them here rebuilt the panel under the typing.
-    If sender Is Me AndAlso pnlFooter.ContainsFocus Then
+    If sender Is Me AndAlso gbx.ContainsFocus Then
       Exit Sub
     End If
     If e.KeyCode = Keys.F3 Then
@@ -142,20 +136,20 @@ exitProc:
     If e.KeyCode = Keys.F2 Then
       ' A DocumentType node still goes to editNode. If that throws, its text is only shown in an
       ' information box.
-      If getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "DocumentType" Then
+      If getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "DocumentType" Then
         Try
-          ᠱ(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          ᠱ(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         Catch
-          MessageBox.Show(topList.Items(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString(), "DocumentType node may not be edited", MessageBoxButtons.OK, MessageBoxIcon.Information)
+          MessageBox.Show(topList.Items(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString(), "DocumentType node may not be edited", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
 
         Exit Sub
       Else
-        Me.pnlFooter.Controls(Me.pnlFooter.Controls.Count - 1).Focus()
-        cv.SelectedNode.BackColor = Color.LightSkyBlue
+        Me.gbx.Controls(Me.gbx.Controls.Count - 1).Focus()
+        xtv.SelectedNode.BackColor = Color.LightSkyBlue
         'revision 2006-01-10
         ᠲ()
-        cv.SelectedNode.Focus()
+        xtv.SelectedNode.Focus()
         e.Handled = True
 
       End If
@@ -169,8 +163,8 @@ exitProc:
       Exit Sub
     End If
     'handles the end of the ui
-    If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.PageUp AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() OrElse e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control Then
-      If (totalNodeCount <= cv.VisibleCount) Then
+    If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.PageUp AndAlso CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() OrElse e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control Then
+      If (totalNodeCount <= xtv.VisibleCount) Then
         e.Handled = True
         Exit Sub
       End If
@@ -203,12 +197,12 @@ exitProc:
       Console.Beep()
       Exit Sub
     End If
-    If e.KeyCode = Keys.Down AndAlso cv.SelectedNode.Text = "</" & rootNode & ">" AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
-      Me.pnlFooter.Controls.Clear()
+    If e.KeyCode = Keys.Down AndAlso xtv.SelectedNode.Text = "</" & rootNode & ">" AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = lastBufferedKey() Then
+      Me.gbx.Controls.Clear()
     End If
 
     If e.KeyCode = Keys.Up OrElse e.KeyCode = Keys.PageUp Then
-      If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
+      If currentSegment = 0 AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
         ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
@@ -218,25 +212,25 @@ exitProc:
     If e.KeyCode = Keys.Tab Then
 
       e.Handled = True
-      If getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "EndElement" Then
+      If getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "EndElement" Then
         Exit Sub
       End If
       ' Cornsilk is set in cb_Enter, so Tab while editing returns the row to the selected colour
       ' with the caret at 0.
-      If cv.SelectedNode.BackColor = Color.Cornsilk OrElse eventSelectedTextChanged Then
+      If xtv.SelectedNode.BackColor = Color.Cornsilk OrElse eventSelectedTextChanged Then
         eventSelectedTextChanged = False
-        cv.SelectedNode.Focus()
-        cv.SelectedNode.BackColor = Color.LightSkyBlue
-        cv.SelectedNode.SelectionStart = 0
-        cv.SelectedNode.SelectionLength = 0
+        xtv.SelectedNode.Focus()
+        xtv.SelectedNode.BackColor = Color.LightSkyBlue
+        xtv.SelectedNode.SelectionStart = 0
+        xtv.SelectedNode.SelectionLength = 0
 
-      ElseIf pnlFooter.Controls.Count > 1 Then
-        pnlFooter.Focus()
+      ElseIf gbx.Controls.Count > 1 Then
+        gbx.Focus()
         Exit Sub
 
       Else
-        cv.SelectedNode.Focus()
-        cv.SelectedNode.BackColor = Color.LightSkyBlue
+        xtv.SelectedNode.Focus()
+        xtv.SelectedNode.BackColor = Color.LightSkyBlue
         Exit Sub
 
       End If
@@ -246,8 +240,8 @@ exitProc:
      e.KeyCode = Keys.Home AndAlso e.Modifiers = Keys.Control OrElse
      e.KeyCode = Keys.End AndAlso e.Modifiers = Keys.Control OrElse e.KeyCode = Keys.Up Then
       If e.KeyCode <> Keys.Up OrElse
-        (e.KeyCode = Keys.Up AndAlso CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey > GetTopListStart()) AndAlso Not upArrowPush AndAlso
-        (Not cv.TopNode Is Nothing AndAlso (cv.SelectedNode Is cv.TopNode AndAlso Not cv.SelectedNode Is nodeTemp)) Then
+        (e.KeyCode = Keys.Up AndAlso CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey > GetTopListStart()) AndAlso Not upArrowPush AndAlso
+        (Not xtv.TopNode Is Nothing AndAlso (xtv.SelectedNode Is xtv.TopNode AndAlso Not xtv.SelectedNode Is nodeTemp)) Then
         trueValue = 0
         If e.KeyCode = Keys.PageDown OrElse e.KeyCode = Keys.Home AndAlso e.Modifiers = Keys.Control Then
           trueValue = 1
@@ -257,15 +251,15 @@ exitProc:
         End If
         ' Integer division, so segmentElements must be nonzero. Example: 25,500 nodes at 1,000 per
         ' segment gives a Maximum of 25.
-        mscbScrollBar.Maximum = CInt(totalNodeCount \ ᡉᙂ) ' same divisor as FinalizeTree (Form1.8); segmentElements was never set
+        vScroll.Maximum = CInt(totalNodeCount \ ᡉᙂ) ' same divisor as FinalizeTree (Form1.8); segmentElements was never set
         ' When the selection is below the top row it is remembered in nodeTemp and its key anchors
         ' the scroll. Otherwise -1 is passed.
-        If Not cv.SelectedNode Is Nothing AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey <> CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey Then
-          nodeTemp = cv.SelectedNode
-          NavigateList(trueValue, e.KeyCode, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If Not xtv.SelectedNode Is Nothing AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey <> CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey Then
+          nodeTemp = xtv.SelectedNode
+          NavigateList(trueValue, e.KeyCode, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         Else
-          If cv.TopNode IsNot Nothing Then
-            nodeTemp = cv.TopNode
+          If xtv.TopNode IsNot Nothing Then
+            nodeTemp = xtv.TopNode
           End If
           NavigateList(trueValue, e.KeyCode, -1)
         End If
@@ -279,12 +273,12 @@ exitProc:
       If fontSize < 24 Then
         fontSize = fontSize + 1
         headerHeight = getHeader()
-        key = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        key = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         pageMove = False
         ' The page is rebuilt starting at the selected key so the row heights match the new font,
         ' and then the same node is reselected.
         NavigateList(1, Keys.PageDown, Math.Max(0, key))
-        cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
+        xtv.SelectedNode = CType(xtv.Controls(xtv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
         ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
@@ -292,10 +286,10 @@ exitProc:
       If fontSize > 6 Then
         fontSize = fontSize - 1
         headerHeight = getHeader()
-        key = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        key = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         pageMove = False
         NavigateList(1, Keys.PageDown, Math.Max(0, key))
-        cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
+        xtv.SelectedNode = CType(xtv.Controls(xtv.ControlWithKey(key)), System.Windows.Forms.RichTextBox)
         ShowNodeDetail(Nothing, Nothing)
         Exit Sub
       End If
@@ -303,10 +297,10 @@ exitProc:
     ShowNodeDetail(Nothing, Nothing)
     upArrowPush = False
     bookMarkColor()
-    If CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = upArrowTextIndex AndAlso currentSegment = upArrowSegmentIndex Then
-      cv.SelectedNode.BackColor = Color.Yellow
-    ElseIf CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = downArrowTextIndex AndAlso currentSegment = downArrowSegmentIndex Then
-      cv.SelectedNode.BackColor = Color.Yellow
+    If CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = upArrowTextIndex AndAlso currentSegment = upArrowSegmentIndex Then
+      xtv.SelectedNode.BackColor = Color.Yellow
+    ElseIf CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = downArrowTextIndex AndAlso currentSegment = downArrowSegmentIndex Then
+      xtv.SelectedNode.BackColor = Color.Yellow
     End If
 
     Me.Cursor = Cursors.Default
@@ -339,7 +333,7 @@ exitProc:
 
   Private Function getlineNumber() As Long
     Dim lnCount As Long = 0
-    Dim selectedIndex As Integer = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+    Dim selectedIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
     Dim bufferkey As Integer = BufferSegmentIndex(currentSegment)
     Dim diff As Integer = selectedIndex - bufferkey
     Dim newlineCount As Integer = GetHiddenLineCount(bufferkey, selectedIndex)
@@ -387,12 +381,12 @@ exitProc:
 
   Private Sub msctlVSplitContainer1_SplitterMoved(ByVal sender As Object, ByVal e As System.EventArgs)
 
-    errorGrid.Width = msctlVSplitContainer1.Panel2.Width
+    errorGrid.Width = splitContainer1.Panel2.Width
   End Sub
 
   Private Sub btnNextSegment_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-    If cv.Controls.Count > 0 AndAlso cv.TopNode IsNot Nothing Then
-      NavigateList(1, Keys.Down, CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+    If xtv.Controls.Count > 0 AndAlso xtv.TopNode IsNot Nothing Then
+      NavigateList(1, Keys.Down, CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
     End If
   End Sub
 
@@ -409,10 +403,10 @@ exitProc:
 
   Private Sub recentFilesCombo_SelectionChangeCommitted(ByVal sender As Object, ByVal e As System.EventArgs)
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
-    If Not cmbFiles.DroppedDown Then Exit Sub
+    If Not recentFilesCombo.DroppedDown Then Exit Sub
     If Not IsCloseTraversable() Then Exit Sub
-    If Not File.Exists(Convert.ToString(cmbFiles.SelectedItem)) Then
-      cmbFiles.Items.RemoveAt(cmbFiles.SelectedIndex)
+    If Not File.Exists(Convert.ToString(recentFilesCombo.SelectedItem)) Then
+      recentFilesCombo.Items.RemoveAt(recentFilesCombo.SelectedIndex)
       Exit Sub
     End If
     ' Abort is the default so that, when nothing is dirty, the Cancel test below passes and the
@@ -432,7 +426,7 @@ exitProc:
     DataIsDirty = False 'because if save was ignored, we still load the control with the values
     'Have a file open
     prevFile = xmlfile
-    xmlfile = Convert.ToString(cmbFiles.SelectedItem)
+    xmlfile = Convert.ToString(recentFilesCombo.SelectedItem)
     recentDirectory = New FileInfo(xmlfile).DirectoryName
     Me.Cursor = Cursors.WaitCursor
     OpenFile()
@@ -443,7 +437,7 @@ exitProc:
     If Debugger.IsAttached OrElse NativeMethods.unmanagedDebuggerPresent() Then Exit Sub
     If Not IsCloseTraversable() Then Exit Sub
     If e.KeyCode = Keys.Escape Then
-      cv.Focus()
+      xtv.Focus()
     End If
     If e.KeyCode = Keys.Return Then
       Dim result As DialogResult = DialogResult.Abort
@@ -459,7 +453,7 @@ exitProc:
       DataIsDirty = False 'because if save was ignored, we still load the control with the values
       'Have a file open
       prevFile = xmlfile
-      xmlfile = Convert.ToString(cmbFiles.SelectedItem)
+      xmlfile = Convert.ToString(recentFilesCombo.SelectedItem)
       recentDirectory = New FileInfo(xmlfile).DirectoryName
       Me.Cursor = Cursors.WaitCursor
       OpenFile()
@@ -469,14 +463,14 @@ exitProc:
 
   Private Sub splitContainer2_SplitterMoved(ByVal sender As Object, ByVal e As System.Windows.Forms.SplitterEventArgs)
     Dim topObject As Control
-    For Each topObject In pnlFooter.Controls
+    For Each topObject In gbx.Controls
       ' Footer controls are kept 10 pixels narrower than the panel.
-      topObject.Width = pnlFooter.Width - 10
+      topObject.Width = gbx.Width - 10
     Next topObject
 
     Dim xmlObject As Control
-    For Each xmlObject In cv.Controls
-      xmlObject.Width = cv.Width - cv.Left
+    For Each xmlObject In xtv.Controls
+      xmlObject.Width = xtv.Width - xtv.Left
     Next xmlObject
 
   End Sub
@@ -501,16 +495,16 @@ exitProc:
     End If
     ' Tag must be set on every edit box, because ToString is called on it.
     If CType(sender, System.Windows.Forms.RichTextBox).Tag.ToString().StartsWith("Attribute") Then
-      ProperlyFormatAttributeToolStripMenuItem.Enabled = True
+      Edit_RenameAttribute.Enabled = True
       'Cannot remove attributes from xmlDeclaration
-      If getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
-        RemoveAttributeToolStripMenuItem.Enabled = False
+      If getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
+        Edit_DeleteAttribute.Enabled = False
       Else
-        RemoveAttributeToolStripMenuItem.Enabled = True
+        Edit_DeleteAttribute.Enabled = True
       End If
     Else
-      ProperlyFormatAttributeToolStripMenuItem.Enabled = False
-      RemoveAttributeToolStripMenuItem.Enabled = False
+      Edit_RenameAttribute.Enabled = False
+      Edit_DeleteAttribute.Enabled = False
     End If
     CType(sender, System.Windows.Forms.RichTextBox).BackColor = Color.Cornsilk
     lastFocusedEditBox = CType(sender, Control)
@@ -547,40 +541,40 @@ exitProc:
     End If
     If enterKeyDown Then
       If (e.KeyCode = Keys.Down) OrElse (e.KeyCode = Keys.Enter) OrElse (e.KeyCode = Keys.PageDown) Then
-        'cv scroll down
-        If moveDownToNextNode AndAlso falseEntry = False AndAlso cv.SelectedNode Is cv.BottomNode Then
+        'xtv scroll down
+        If moveDownToNextNode AndAlso falseEntry = False AndAlso xtv.SelectedNode Is xtv.BottomNode Then
 
           'here is the question, do we scrollCV if we are at the end of the display?
-          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
-            NavigateList(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          If currentSegment < segmentCount OrElse CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
+            NavigateList(1, Keys.Down, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
           End If
         End If
-        cv.SelectedNode.Focus()
+        xtv.SelectedNode.Focus()
 
         If falseEntry Then
           moveDownToNextNode = False
           Exit Sub
         Else
           Dim newkey As System.Windows.Forms.RichTextBox = Nothing
-          If currentSegment < segmentCount OrElse CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
+          If currentSegment < segmentCount OrElse CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
             'always keep the current field in focus unless there is an error 
             'point properties to next textbox
-            newkey = cv.SelectedNodeNextNode
+            newkey = xtv.SelectedNodeNextNode
             If Not newkey Is Nothing Then
-              cv.SelectedNode = newkey
+              xtv.SelectedNode = newkey
             Else
               'will only be called when data runs out and weve reached the end
-              If CType(cv.BottomNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
-                NavigateList(1, Keys.Down, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-                newkey = cv.SelectedNodeNextNode
+              If CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey < lastBufferedKey() Then
+                NavigateList(1, Keys.Down, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                newkey = xtv.SelectedNodeNextNode
                 If Not newkey Is Nothing Then
-                  cv.SelectedNode = newkey
+                  xtv.SelectedNode = newkey
                 End If
               End If
             End If
           End If
           ShowNodeDetail(Nothing, Nothing)
-          pnlFooter.Focus()
+          gbx.Focus()
           shiftKeyDown = False
           Exit Sub
         End If
@@ -593,52 +587,52 @@ exitProc:
           Exit Sub
         End If
         ' At the first node of segment 0 there is nothing above, so focus stays in the edit box.
-        If currentSegment = 0 AndAlso CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
+        If currentSegment = 0 AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
           CType(sender, System.Windows.Forms.RichTextBox).Focus()
           Exit Sub
         End If
-        'save old keyselected before THIS cv.SelectedNodeMOVES because of a transition to next page
+        'save old keyselected before THIS xtv.SelectedNodeMOVES because of a transition to next page
         Dim newkey As System.Windows.Forms.RichTextBox = Nothing
-        If cv.SelectedNode IsNot cv.TopNode Then
-          cv.SelectedNode.Focus()
-          newkey = cv.SelectedNodePrevNode
+        If xtv.SelectedNode IsNot xtv.TopNode Then
+          xtv.SelectedNode.Focus()
+          newkey = xtv.SelectedNodePrevNode
           If Not newkey Is Nothing Then
-            cv.SelectedNode = newkey
+            xtv.SelectedNode = newkey
           End If
         End If
 
 
-        If (cv.SelectedNode Is cv.TopNode AndAlso Not cv.TopNode Is newkey) OrElse newkey Is Nothing Then
+        If (xtv.SelectedNode Is xtv.TopNode AndAlso Not xtv.TopNode Is newkey) OrElse newkey Is Nothing Then
           'oldkey was on the screen and on the first segment if the upkey could be applied
           Dim tempsegment As Integer = currentSegment
-          Dim cvtopkey As Integer = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+          Dim cvtopkey As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
           'code is in scrollCV
-          NavigateList(2, Keys.Up, CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          NavigateList(2, Keys.Up, CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
           ' If the scroll stayed in segment 0, the row above the old top is reselected when it is
           ' still on screen, otherwise the top row. A segment change selects the bottom row
           ' instead.
           If tempsegment = currentSegment AndAlso tempsegment = 0 Then
-            If cvtopkey > CType(cv.TopNode, TalteNexTreeNode).linkedXmlKey AndAlso cvtopkey <= CType(cv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
+            If cvtopkey > CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey AndAlso cvtopkey <= CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
               'see if the selectedNode is on screen
-              cv.SelectedNode = CType(cv.Controls(cv.ControlWithKey(cvtopkey)), System.Windows.Forms.RichTextBox)
+              xtv.SelectedNode = CType(xtv.Controls(xtv.ControlWithKey(cvtopkey)), System.Windows.Forms.RichTextBox)
               'because key is in the bindings record, this sets selectedNode.KEY = oldkey.linkedXmlKey
-              cv.SelectedNode = cv.SelectedNodePrevNode
+              xtv.SelectedNode = xtv.SelectedNodePrevNode
             Else
-              cv.SelectedNode = cv.TopNode
+              xtv.SelectedNode = xtv.TopNode
             End If
           Else 'scrollcv has triggered a page down
             'handles upAfterSegmentdown.avi
-            cv.SelectedNode = cv.BottomNode
+            xtv.SelectedNode = xtv.BottomNode
           End If
         End If
 
         ShowNodeDetail(Nothing, Nothing)
 
-        If pnlFooter.Controls.Count > 1 Then
-          pnlFooter.Focus()
+        If gbx.Controls.Count > 1 Then
+          gbx.Focus()
         Else
-          cv.SelectedNode.Focus()
+          xtv.SelectedNode.Focus()
         End If
         shiftKeyDown = False
       End If
@@ -656,7 +650,7 @@ exitProc:
     Dim textValue As String = CType(sender, System.Windows.Forms.RichTextBox).Text
 
     Dim quotesType As String = String.Empty
-    Dim nodeType As String = getnodeType(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+    Dim nodeType As String = getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
     Dim errorAt As Integer = -1
     If nodeType = "Element" OrElse nodeType = "Text" Then
       errorAt = FindIllegalXmlChar(textValue)
@@ -673,12 +667,12 @@ exitProc:
       e.Cancel = True
       falseEntry = True
     ElseIf nodeType = "Element" OrElse nodeType = "Text" Then
-      'pnlFooter.Controls(2) is the attirbute type
+      'gbx.Controls(2) is the attirbute type
       'this really belongs in xtextbox_leave
-      Dim nodeLastPane As String = pnlFooter.Controls(2).Tag.ToString()
+      Dim nodeLastPane As String = gbx.Controls(2).Tag.ToString()
       Dim ndContent As String = String.Empty
       If nodeLastPane.StartsWith("Attribute") Then
-        quotesType = GetEndTag(CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey, 1)
+        quotesType = GetEndTag(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey, 1)
       End If
       ndContent = textValue
       If nodeLastPane.StartsWith("Attribute") Then
@@ -738,13 +732,13 @@ exitProc:
   Private Sub newFormatValue(ByVal sender As Object)
     falseEntry = False
     CType(sender, System.Windows.Forms.RichTextBox).BackColor = Color.White
-    ProperlyFormatAttributeToolStripMenuItem.Enabled = False
-    RemoveAttributeToolStripMenuItem.Enabled = False
+    Edit_RenameAttribute.Enabled = False
+    Edit_DeleteAttribute.Enabled = False
     ' enterKeyDown is set when the last footer control was focused, and enterKeyUpDown when
     ' control 2 was. xTextBox_KeyDown moves to the next node only from the former and to the
     ' previous node only from the latter.
     Dim index As Integer = indexOfLastControlFocused()
-    If index = pnlFooter.Controls.Count - 1 Then
+    If index = gbx.Controls.Count - 1 Then
       enterKeyDown = True
     Else
       enterKeyDown = False
@@ -784,7 +778,7 @@ exitProc:
   ''' among the rows shown, and returns rows that are no longer marks to white.
   ''' </summary>
   Private Sub bookMarkColor()
-    For Each ctl As Control In cv.Controls
+    For Each ctl As Control In xtv.Controls
       Dim node As TalteNexTreeNode = TryCast(ctl, TalteNexTreeNode)
       If node Is Nothing OrElse node.linkedXmlKey < 0 Then Continue For
       If (node.linkedXmlKey = eh AndAlso currentSegment = ej) OrElse (node.linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ) Then
@@ -821,23 +815,23 @@ exitProc:
   ''' </summary>
   Private Sub RepageAfterFontChange()
     headerHeight = getHeader()
-    If cv.Controls.Count = 0 OrElse cv.SelectedNode Is Nothing Then Exit Sub
-    Dim key As Integer = CType(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+    If xtv.Controls.Count = 0 OrElse xtv.SelectedNode Is Nothing Then Exit Sub
+    Dim key As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
     pageMove = False
     NavigateList(1, Keys.PageDown, Math.Max(0, key))
-    Dim index As Integer = cv.ControlWithKey(key)
-    If index >= 0 AndAlso index < cv.Controls.Count Then
-      cv.SelectedNode = CType(cv.Controls(index), System.Windows.Forms.RichTextBox)
+    Dim index As Integer = xtv.ControlWithKey(key)
+    If index >= 0 AndAlso index < xtv.Controls.Count Then
+      xtv.SelectedNode = CType(xtv.Controls(index), System.Windows.Forms.RichTextBox)
     End If
     ShowNodeDetail(Nothing, Nothing)
   End Sub
 
   ''' <summary>
-  ''' Index in pnlFooter of the edit box that last had the focus (cb_Enter records it), or -1.
+  ''' Index in gbx of the edit box that last had the focus (cb_Enter records it), or -1.
   ''' </summary>
   Private Function indexOfLastControlFocused() As Integer
-    If lastFocusedEditBox Is Nothing OrElse pnlFooter Is Nothing Then Return -1
-    Return pnlFooter.Controls.IndexOf(lastFocusedEditBox)
+    If lastFocusedEditBox Is Nothing OrElse gbx Is Nothing Then Return -1
+    Return gbx.Controls.IndexOf(lastFocusedEditBox)
   End Function
 
 End Class

@@ -47,83 +47,83 @@ Partial Public Class Form1
         ' The key of the selected node is kept so the selection can be restored after the tree
         ' controls are refilled.
         Dim selectedKey = 0
-        If Me.cv.SelectedNode IsNot Nothing Then
-            selectedKey = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        If Me.xtv.SelectedNode IsNot Nothing Then
+            selectedKey = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         End If
 
-        For Each ctl As Control In cv.Controls
-            ctl.Width = cv.Width - cv.Left
+        For Each ctl As Control In xtv.Controls
+            ctl.Width = xtv.Width - xtv.Left
         Next
 
-        cv.Height = cu.SplitterDistance
+        xtv.Height = splitContainer5.SplitterDistance
 
         Dim n As Integer
 
         ' Re-page only when the number of visible rows differs from ᠡᙂ, the count from the
         ' previous pass. Otherwise a resize only adjusts widths.
-        If cv.Controls.Count > 0 AndAlso cv.VisibleCount <> ᠡᙂ Then
+        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> ᠡᙂ Then
 
             ᠨᙂ = False
 
-            NavigateList(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Down, DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
             If selectedKey >= 0 Then
                 n = GetTreeViewIndexForLinkedNode(selectedKey)
                 ' A restored index of 0 is never re-selected; only positive indices get the
                 ' selection colour.
                 If n > 0 Then
-                    cv.SelectedNode = DirectCast(cv.Controls(n), TalteNexTreeNode)
-                    cv.SelectedNode.BackColor = Color.LightSkyBlue
+                    xtv.SelectedNode = DirectCast(xtv.Controls(n), TalteNexTreeNode)
+                    xtv.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
             End If
             ShowNodeDetail(Nothing, Nothing)
 
-            For Each c As Control In ផᙂ.Controls
-                c.Width = ផᙂ.Width - 10
+            For Each c As Control In gbx.Controls
+                c.Width = gbx.Width - 10
             Next
         End If
-        ᠡᙂ = cv.VisibleCount
+        ᠡᙂ = xtv.VisibleCount
     End Sub
 
     Private Sub FormSizeChanged(ByVal sender As Object, ByVal e As EventArgs)
         If Not Form1.sourceRead Then Return
 
         Dim selectedKey = 0
-        If Me.cv.SelectedNode IsNot Nothing Then
-            selectedKey = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        If Me.xtv.SelectedNode IsNot Nothing Then
+            selectedKey = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         End If
 
-        For Each ctl As Control In cv.Controls
-            ctl.Width = cv.Width - cv.Left
+        For Each ctl As Control In xtv.Controls
+            ctl.Width = xtv.Width - xtv.Left
         Next
 
-        cv.Height = cu.SplitterDistance
+        xtv.Height = splitContainer5.SplitterDistance
 
         ' Here the tree is re-paged only when the window is maximized; other size changes only
         ' adjust widths. Unlike FormResizeEnd, ᠡᙂ is updated before re-paging.
-        If cv.Controls.Count > 0 AndAlso cv.VisibleCount <> ᠡᙂ AndAlso Me.WindowState = FormWindowState.Maximized Then
-            ᠡᙂ = cv.VisibleCount
+        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> ᠡᙂ AndAlso Me.WindowState = FormWindowState.Maximized Then
+            ᠡᙂ = xtv.VisibleCount
             ᠨᙂ = False
 
-            NavigateList(1, Keys.Down, DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Down, DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
 
             If selectedKey >= 0 Then
                 Dim n = GetTreeViewIndexForLinkedNode(selectedKey)
                 If n > 0 Then
-                    cv.SelectedNode = DirectCast(cv.Controls(n), TalteNexTreeNode)
-                    cv.SelectedNode.BackColor = Color.LightSkyBlue
+                    xtv.SelectedNode = DirectCast(xtv.Controls(n), TalteNexTreeNode)
+                    xtv.SelectedNode.BackColor = Color.LightSkyBlue
                 End If
             End If
 
             ShowNodeDetail(Nothing, Nothing)
 
-            For Each c As Control In ផᙂ.Controls
-                c.Width = ផᙂ.Width - 10
+            For Each c As Control In gbx.Controls
+                c.Width = gbx.Width - 10
             Next
         End If
     End Sub
 
     Private Sub ResetSmallChange(ByVal sender As Object, ByVal e As EventArgs)
-        ឡᙂ.SmallChange = ᠤᙂ
+        vScroll.SmallChange = ᠤᙂ
     End Sub
 
     Private Sub NodePanelEnter(ByVal sender As Object, ByVal e As EventArgs)
@@ -131,7 +131,7 @@ Partial Public Class Form1
             Return
         End If
 
-        If ផᙂ.Controls.Count > 1 AndAlso Not fc Then
+        If gbx.Controls.Count > 1 AndAlso Not fc Then
             If hy() > 2 Then Return
             ' Mono raises Enter before the clicked box has the focus: the box being entered is the
             ' form's active control, and a later box than the first keeps the focus it was given.
@@ -139,25 +139,25 @@ Partial Public Class Form1
             While TypeOf entered Is ContainerControl AndAlso DirectCast(entered, ContainerControl).ActiveControl IsNot Nothing
                 entered = DirectCast(entered, ContainerControl).ActiveControl
             End While
-            If ផᙂ.Controls.IndexOf(entered) > 2 Then Return
+            If gbx.Controls.IndexOf(entered) > 2 Then Return
 
 
-            ផᙂ.Controls(2).Focus()
-            ផᙂ.Controls(2).BackColor = Color.Cornsilk
+            gbx.Controls(2).Focus()
+            gbx.Controls(2).BackColor = Color.Cornsilk
 
-            If cv.LastSelectedNodeIndex + 1 < cv.Controls.Count AndAlso Me.[GetType]().ToString() = "TalteNex.TalteNexTreeNode" Then
-                DirectCast(cv.Controls(cv.LastSelectedNodeIndex + 1), RichTextBox).SelectionStart = 0
-                DirectCast(cv.Controls(cv.LastSelectedNodeIndex + 1), RichTextBox).SelectionLength = 0
+            If xtv.LastSelectedNodeIndex + 1 < xtv.Controls.Count AndAlso Me.[GetType]().ToString() = "TalteNex.TalteNexTreeNode" Then
+                DirectCast(xtv.Controls(xtv.LastSelectedNodeIndex + 1), RichTextBox).SelectionStart = 0
+                DirectCast(xtv.Controls(xtv.LastSelectedNodeIndex + 1), RichTextBox).SelectionLength = 0
             End If
 
         End If
 
         ' With these shortcuts cleared, their key combinations are no longer taken by the menu
         ' while the node panel has focus.
-        cc.ShortcutKeys = Keys.None
-        cf.ShortcutKeys = Keys.None
+        Edit_Copy.ShortcutKeys = Keys.None
+        Edit_Paste.ShortcutKeys = Keys.None
 
-        cd.ShortcutKeys = Keys.None
+        Edit_Cut.ShortcutKeys = Keys.None
 
     End Sub
 
@@ -195,7 +195,7 @@ Partial Public Class Form1
     End Function
 
     Private Sub MarkRangeBeginClick(ByVal sender As Object, ByVal e As EventArgs)
-        If Form1.xmlfile = String.Empty OrElse Me.cv.Controls.Count = 0 Then
+        If Form1.xmlfile = String.Empty OrElse Me.xtv.Controls.Count = 0 Then
             Return
         End If
 
@@ -204,20 +204,20 @@ Partial Public Class Form1
         If eh >= 0 Then
             Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
             If n >= 0 Then
-                cv.Controls(n).BackColor = Color.White
+                xtv.Controls(n).BackColor = Color.White
             End If
         End If
 
-        eh = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        eh = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         ' ej records the segment the begin mark was made in, so the marks are later un-highlighted
         ' only while that segment is shown.
         ej = currentSegment
-        ek = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).Text + Environment.NewLine
-        DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
+        ek = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text + Environment.NewLine
+        DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
     End Sub
 
     Private Sub MarkRangeEndClick(ByVal sender As Object, ByVal e As EventArgs)
-        If Form1.xmlfile = String.Empty OrElse Me.cv.Controls.Count = 0 Then
+        If Form1.xmlfile = String.Empty OrElse Me.xtv.Controls.Count = 0 Then
             Return
         End If
 
@@ -226,23 +226,23 @@ Partial Public Class Form1
         If ei >= 0 Then
             Dim n As Integer = GetTreeViewIndexForLinkedNode(ei)
             If n >= 0 Then
-                cv.Controls(n).BackColor = Color.White
+                xtv.Controls(n).BackColor = Color.White
             End If
 
             If eh >= 0 Then
-                ek = cv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
+                ek = xtv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
             Else
                 ek = String.Empty
 
             End If
         End If
 
-        ei = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        ei = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         ᠵᙂ = currentSegment
         ' ek becomes e.g. "<a>" + NewLine + "End:" + NewLine + "</b>". It is the text shown in the
         ' delete confirmation.
-        ek = ek + "End:" + Environment.NewLine + DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).Text
-        DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
+        ek = ek + "End:" + Environment.NewLine + DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text
+        DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
 
     End Sub
 
@@ -252,10 +252,10 @@ Partial Public Class Form1
             Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
             If n >= 0 Then
                 ' The selected node keeps its selection colour instead of turning white.
-                If DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = n Then
-                    DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
+                If DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = n Then
+                    DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
                 Else
-                    cv.Controls(n).BackColor = Color.White
+                    xtv.Controls(n).BackColor = Color.White
                 End If
             End If
         End If
@@ -265,10 +265,10 @@ Partial Public Class Form1
         If ei >= 0 AndAlso ᠵᙂ = currentSegment Then
             Dim m As Integer = GetTreeViewIndexForLinkedNode(ei)
             If m >= 0 Then
-                If DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey = m Then
-                    DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
+                If DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = m Then
+                    DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.LightSkyBlue
                 Else
-                    cv.Controls(m).BackColor = Color.White
+                    xtv.Controls(m).BackColor = Color.White
                 End If
             End If
         End If
@@ -278,7 +278,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub DeleteRangeClick(ByVal sender As Object, ByVal e As EventArgs)
-        If Form1.xmlfile = String.Empty OrElse Me.cv.Controls.Count = 0 Then
+        If Form1.xmlfile = String.Empty OrElse Me.xtv.Controls.Count = 0 Then
             Return
         End If
 
@@ -325,35 +325,35 @@ Partial Public Class Form1
             If eh >= 0 Then
                 Dim n As Integer = GetTreeViewIndexForLinkedNode(eh)
                 If n >= 0 Then
-                    cv.Controls(n).BackColor = Color.White
+                    xtv.Controls(n).BackColor = Color.White
                 End If
             End If
 
-            eh = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+            eh = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
             ej = currentSegment
-            ek = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).Text + Environment.NewLine
-            DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
+            ek = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text + Environment.NewLine
+            DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
         End If
 
         If e.KeyCode = Keys.E AndAlso e.Modifiers = Keys.Control AndAlso db.Enabled Then
             If ei >= 0 Then
                 Dim n As Integer = GetTreeViewIndexForLinkedNode(ei)
                 If n >= 0 Then
-                    cv.Controls(n).BackColor = Color.White
+                    xtv.Controls(n).BackColor = Color.White
                 End If
 
                 If eh >= 0 Then
-                    ek = cv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
+                    ek = xtv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
                 Else
                     ek = String.Empty
 
                 End If
             End If
 
-            ei = DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+            ei = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
             ᠵᙂ = currentSegment
-            ek = ek + "End:" + Environment.NewLine + DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).Text
-            DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
+            ek = ek + "End:" + Environment.NewLine + DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text
+            DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
         End If
 
         If e.KeyCode = Keys.D AndAlso e.Modifiers = Keys.Control AndAlso db.Enabled AndAlso eh >= 0 AndAlso ei > 0 Then
@@ -371,15 +371,15 @@ Partial Public Class Form1
         End If
 
         ' Tab on an EndElement node, or Shift+Tab anywhere, returns focus to the selected node.
-        If (e.KeyCode = Keys.Tab AndAlso cv.SelectedNode IsNot Nothing AndAlso getnodeType(DirectCast(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "EndElement") OrElse (e.KeyCode = Keys.Tab AndAlso e.Modifiers = Keys.Shift) Then
+        If (e.KeyCode = Keys.Tab AndAlso xtv.SelectedNode IsNot Nothing AndAlso getnodeType(DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "EndElement") OrElse (e.KeyCode = Keys.Tab AndAlso e.Modifiers = Keys.Shift) Then
             e.Handled = True
 
-            cv.SelectedNode.Focus()
-            cv.SelectedNode.BackColor = Color.LightSkyBlue
+            xtv.SelectedNode.Focus()
+            xtv.SelectedNode.BackColor = Color.LightSkyBlue
             Return
         End If
 
-        If e.KeyCode = Keys.Enter AndAlso hy() < 2 AndAlso ឪᙂ.BackColor = Color.DeepSkyBlue Then
+        If e.KeyCode = Keys.Enter AndAlso hy() < 2 AndAlso findStripButton.BackColor = Color.DeepSkyBlue Then
             e.Handled = True
             Return
         End If
@@ -417,15 +417,15 @@ Partial Public Class Form1
 
         ' Delete acts on the node only while it shows the LightSkyBlue selection colour.
         ' The selected node is checked first: with no file loaded there is none, and Delete typed anywhere else threw.
-        If e.KeyCode = Keys.Delete AndAlso cv.SelectedNode IsNot Nothing AndAlso cv.SelectedNode.BackColor = Color.LightSkyBlue Then
-            Delete(False, True, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        If e.KeyCode = Keys.Delete AndAlso xtv.SelectedNode IsNot Nothing AndAlso xtv.SelectedNode.BackColor = Color.LightSkyBlue Then
+            Delete(False, True, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
             e.Handled = True
             Return
         End If
 
         e.Handled = False
 
-        ' Focus moves index into ផᙂ.Controls by offsets of ±2 and into cv.Controls. When such an
+        ' Focus moves index into gbx.Controls by offsets of ±2 and into xtv.Controls. When such an
         ' index or lookup fails, the listed exceptions are swallowed and focus stays where it was.
         Try
             Dim n As Integer = hy()
@@ -435,20 +435,20 @@ Partial Public Class Form1
 
                     If fi Then
                         If n > 0 Then
-                            ផᙂ.Controls(n - 2).Focus()
+                            gbx.Controls(n - 2).Focus()
                         ElseIf n = -1 Then
                             fh = True
-                            ផᙂ.Controls(ផᙂ.Controls.Count - 1).Focus()
+                            gbx.Controls(gbx.Controls.Count - 1).Focus()
                         End If
                     End If
 
                     If (n > 0 AndAlso Not ff) OrElse ᠳᙂ Then
-                        cv.SelectedNode.Focus()
+                        xtv.SelectedNode.Focus()
 
-                        cv.SelectedNode.BackColor = Color.LightSkyBlue
+                        xtv.SelectedNode.BackColor = Color.LightSkyBlue
 
-                        cv.SelectedNode.SelectionStart = 0
-                        cv.SelectedNode.SelectionLength = 0
+                        xtv.SelectedNode.SelectionStart = 0
+                        xtv.SelectedNode.SelectionLength = 0
                         ff = False
                     End If
                 End If
@@ -460,15 +460,15 @@ Partial Public Class Form1
             If n > 0 AndAlso Not fc Then
 
                 If ((e.KeyCode = Keys.Down) OrElse (e.KeyCode = Keys.Return)) OrElse (e.KeyCode = Keys.Next) Then
-                    If ((ផᙂ.Controls.Count <= 3) OrElse ᠳᙂ) OrElse ((n = ផᙂ.Controls.Count - 1) OrElse (e.KeyCode = Keys.Next)) Then
+                    If ((gbx.Controls.Count <= 3) OrElse ᠳᙂ) OrElse ((n = gbx.Controls.Count - 1) OrElse (e.KeyCode = Keys.Next)) Then
                         ᠳᙂ = True
-                        DirectCast(Me.cv.Controls(Me.cv.LastSelectedNodeIndex), RichTextBox).SelectionStart = 0
-                        DirectCast(Me.cv.Controls(Me.cv.LastSelectedNodeIndex), RichTextBox).SelectionLength = 0
-                    ElseIf n <= ផᙂ.Controls.Count - 3 AndAlso Not (e.KeyCode = Keys.Next) Then
-                        ផᙂ.Controls((n + 2)).Focus()
+                        DirectCast(Me.xtv.Controls(Me.xtv.LastSelectedNodeIndex), RichTextBox).SelectionStart = 0
+                        DirectCast(Me.xtv.Controls(Me.xtv.LastSelectedNodeIndex), RichTextBox).SelectionLength = 0
+                    ElseIf n <= gbx.Controls.Count - 3 AndAlso Not (e.KeyCode = Keys.Next) Then
+                        gbx.Controls((n + 2)).Focus()
                         ᠳᙂ = False
                     Else
-                        ផᙂ.Controls(2).Focus()
+                        gbx.Controls(2).Focus()
                     End If
                 End If
             End If
@@ -478,11 +478,11 @@ Partial Public Class Form1
                 ' fg.
                 If e.KeyCode = Keys.Up OrElse e.KeyCode = Keys.Prior Then
 
-                    If (ផᙂ.Controls.Count <= 3) OrElse fg OrElse (n = 2) OrElse e.KeyCode = Keys.Prior Then
-                        ផᙂ.Controls(1).Focus()
+                    If (gbx.Controls.Count <= 3) OrElse fg OrElse (n = 2) OrElse e.KeyCode = Keys.Prior Then
+                        gbx.Controls(1).Focus()
                         fg = True
                     ElseIf n >= 4 AndAlso Not (e.KeyCode = Keys.Prior) Then
-                        ផᙂ.Controls(n - 2).Focus()
+                        gbx.Controls(n - 2).Focus()
                         fg = False
                     End If
                 End If
@@ -506,32 +506,32 @@ Partial Public Class Form1
 
         ' The whole document is on screen: the top node has key ᠨ() and the bottom node is the
         ' last topList item. The bar is pinned to its minimum.
-        If DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
-            ឡᙂ.Value = ឡᙂ.Minimum
-            ᠣᙂ = ឡᙂ.Minimum
+        If DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() AndAlso DirectCast(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
+            vScroll.Value = vScroll.Minimum
+            ᠣᙂ = vScroll.Minimum
             Return
         End If
 
-        If e.NewValue >= ឡᙂ.Maximum - ឡᙂ.LargeChange AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
+        If e.NewValue >= vScroll.Maximum - vScroll.LargeChange AndAlso DirectCast(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
 
         If totalNodeCount = 0 Then Return
 
-        ឡᙂ.Maximum = CInt((totalNodeCount \ ᡉᙂ))
+        vScroll.Maximum = CInt((totalNodeCount \ ᡉᙂ))
         If e.OldValue <> e.NewValue Then
 
 
             If e.Type = ScrollEventType.LargeDecrement OrElse e.Type = ScrollEventType.SmallDecrement Then
                 ' When LargeChange equals ᠤᙂ, steps page through ᢡ. Otherwise, if fl is set, the
                 ' new value is passed to ᣑ.
-                If ឡᙂ.LargeChange = ᠤᙂ Then
+                If vScroll.LargeChange = ᠤᙂ Then
 
                     If ᠪᙂ.Items.Count = 0 Then
                         ShowMessage("Internal error.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
-                        NavigateList(1, Keys.Next, DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                        NavigateList(1, Keys.Next, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
                         ShowNodeDetail(Nothing, Nothing)
                     Else
                         ' Segment 0 with the first key on top has nothing above it.
-                        If currentSegment = 0 AndAlso DirectCast(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
+                        If currentSegment = 0 AndAlso DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                             Return
                         End If
 
@@ -544,8 +544,8 @@ Partial Public Class Form1
                 End If
 
             ElseIf e.Type = ScrollEventType.LargeIncrement OrElse e.Type = ScrollEventType.SmallIncrement Then
-                If ឡᙂ.LargeChange = ᠤᙂ Then
-                    NavigateList(1, Keys.Next, DirectCast(cv.Controls(GetLastTreeViewIndex()), TalteNexTreeNode).linkedXmlKey)
+                If vScroll.LargeChange = ᠤᙂ Then
+                    NavigateList(1, Keys.Next, DirectCast(xtv.Controls(GetLastTreeViewIndex()), TalteNexTreeNode).linkedXmlKey)
                     ShowNodeDetail(Nothing, Nothing)
                 ElseIf fl Then
                     GotoPosition(CObj(e.NewValue))
@@ -560,7 +560,7 @@ Partial Public Class Form1
                     e.NewValue = p
                 End If
 
-                If e.NewValue >= ឡᙂ.Maximum - ឡᙂ.LargeChange AndAlso DirectCast(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
+                If e.NewValue >= vScroll.Maximum - vScroll.LargeChange AndAlso DirectCast(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then Return
 
                 GotoPosition(CObj(e.NewValue))
             End If
@@ -569,7 +569,7 @@ Partial Public Class Form1
 
             If e.Type = ScrollEventType.ThumbPosition Then
 
-                If e.NewValue = ឡᙂ.Minimum Then
+                If e.NewValue = vScroll.Minimum Then
                     NavigateList(2, Keys.Home, -1)
                     ShowNodeDetail(Nothing, Nothing)
                 Else
@@ -577,12 +577,12 @@ Partial Public Class Form1
                 End If
             End If
         End If
-        ឡᙂ.Value = ᠣᙂ
+        vScroll.Value = ᠣᙂ
     End Sub
 
     Private Sub VerticalScrollBarValueChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' Any value change other than to 0 snaps back to ᠣᙂ while ᠣᙂ is within the node count.
-        If ឡᙂ.Value > 0 AndAlso ឡᙂ.Value <> ᠣᙂ AndAlso ᠣᙂ <= totalNodeCount Then ឡᙂ.Value = ᠣᙂ
+        If vScroll.Value > 0 AndAlso vScroll.Value <> ᠣᙂ AndAlso ᠣᙂ <= totalNodeCount Then vScroll.Value = ᠣᙂ
     End Sub
 #End Region
 
@@ -641,12 +641,12 @@ Partial Public Class Form1
     Private Sub HorizontalScrollBarScroll(ByVal sender As Object, ByVal e As ScrollEventArgs)
         If e.NewValue = e.OldValue Then Return
 
-        For Each childControl As Control In cv.Controls
+        For Each childControl As Control In xtv.Controls
             ' At position 0 the indentation is restored: 11 px plus 7 px per unit returned by ᤃ.
-            ' E.g. 3 gives cv.Left + 32. At any other position, every child is shifted left by the
+            ' E.g. 3 gives xtv.Left + 32. At any other position, every child is shifted left by the
             ' scroll value and indentation is not applied.
             If e.NewValue = 0 Then
-                childControl.Left = cv.Left + 11
+                childControl.Left = xtv.Left + 11
                 If childControl.GetType().Name = "TalteNexTreeNode" Then
                     childControl.Left += getNodeCount(DirectCast(childControl, TalteNexTreeNode).linkedXmlKey) * 7
                 End If
@@ -669,7 +669,7 @@ Partial Public Class Form1
         If sender IsNot Nothing Then errorTrace = sender.ToString()
 
         Dim prompt As String = "Navigate to Node Number:" + Environment.NewLine + "(" + totalNodeCount.ToString + " nodes including End Elements."
-        Dim n As String = ShowInputBox(prompt, "", "", 300, Me.cv.SelectedNode.Bounds.Bottom)
+        Dim n As String = ShowInputBox(prompt, "", "", 300, Me.xtv.SelectedNode.Bounds.Bottom)
 
         If String.IsNullOrEmpty(n.Trim()) Then Return
 
@@ -686,7 +686,7 @@ Partial Public Class Form1
 
         ' The count itself is accepted as a node number and selects the bottom node.
         If candidateNode = totalNodeCount Then
-            cv.SelectedNode = cv.BottomNode
+            xtv.SelectedNode = xtv.BottomNode
         End If
     End Sub
 
@@ -735,7 +735,7 @@ Partial Public Class Form1
 
         toolOpenDocument = xmlfile : toolNodeCount = totalNodeCount : toolEncoding = enc
         xmlfile = fd.FileName
-        Me.cy.Enabled = False
+        Me.Edit_Cut.Enabled = False
         Me.Cursor = Cursors.WaitCursor
 
         If errorGrid.Rows.Count > 0 Then errorGrid.Rows(0).Cells(0).Value = "Processing..."
@@ -747,12 +747,12 @@ Partial Public Class Form1
 
         SetMenuState(True)
 
-        ᝀᙂ.Enabled = False
-        ᝡᙂ.Enabled = False
-        bz.Enabled = False
+        InsertMenuItem.Enabled = False
+        FileMenuItem.Enabled = False
+        EditMenuItem.Enabled = False
 
-        ងᙂ.Enabled = False
-        ឆᙂ.Enabled = False
+        recentFilesCombo.Enabled = False
+        nextPathtoolStripButton.Enabled = False
 
         statusStrip1.Items("Deleted").Text = String.Empty
         statusStrip1.Items.Add(fragCounter)
@@ -794,9 +794,9 @@ Partial Public Class Form1
     ''' has it (for example while the tree has the focus).
     ''' </summary>
     Private Function hy() As Integer
-        If ផᙂ Is Nothing Then Return -1
-        For i As Integer = 0 To ផᙂ.Controls.Count - 1
-            If ផᙂ.Controls(i).Focused OrElse ផᙂ.Controls(i).ContainsFocus Then
+        If gbx Is Nothing Then Return -1
+        For i As Integer = 0 To gbx.Controls.Count - 1
+            If gbx.Controls(i).Focused OrElse gbx.Controls(i).ContainsFocus Then
                 Return i
             End If
         Next
@@ -816,7 +816,7 @@ Partial Public Class Form1
 
         Dim isAttribute As Boolean = box.Tag IsNot Nothing AndAlso box.Tag.ToString().StartsWith("Attribute")
         Edit_RenameAttribute.Enabled = isAttribute
-        If isAttribute AndAlso cv.SelectedNode IsNot Nothing AndAlso getnodeType(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
+        If isAttribute AndAlso xtv.SelectedNode IsNot Nothing AndAlso getnodeType(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "XmlDeclaration" Then
             Edit_DeleteAttribute.Enabled = False
         Else
             Edit_DeleteAttribute.Enabled = isAttribute

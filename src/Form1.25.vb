@@ -14,9 +14,6 @@ Imports Microsoft.Win32
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private dr As System.Windows.Forms.ToolStripMenuItem
-    Private ds As System.Windows.Forms.ToolStripMenuItem
-    Private dt As System.Windows.Forms.ToolStripMenuItem
 
     Private Sub ConvertDatesClick(ByVal sender As Object, ByVal e As EventArgs)
         If sender IsNot Nothing Then
@@ -58,7 +55,7 @@ Partial Public Class Form1
         End If
         ' From here on the UI is locked. Both dialogs have already been accepted, so a cancel
         ' leaves everything unchanged.
-        cy.Enabled = False
+        Edit_Cut.Enabled = False
         Me.Cursor = Cursors.WaitCursor
         ' xmlfile is set only after every check has passed.
         toolOpenDocument = xmlfile : toolNodeCount = totalNodeCount : toolEncoding = enc
@@ -71,11 +68,11 @@ Partial Public Class Form1
         ControlBox = False
         FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
         SetMenuState(True)
-        ᝀᙂ.Enabled = False
-        ᝡᙂ.Enabled = False
-        bz.Enabled = False
-        ងᙂ.Enabled = False
-        ឆᙂ.Enabled = False
+        InsertMenuItem.Enabled = False
+        FileMenuItem.Enabled = False
+        EditMenuItem.Enabled = False
+        recentFilesCombo.Enabled = False
+        nextPathtoolStripButton.Enabled = False
         statusStrip1.Items("Deleted").Text = String.Empty
         statusStrip1.Items.Add(fragCounter)
         fragmentCounter = 0
@@ -180,7 +177,7 @@ Partial Public Class Form1
         ' Reset to -1 so that only a path chosen in the dialog (index 0 or more) starts
         ' navigation.
         textSearchPathIndex = -1
-        Dim pathsDialog As New XmlPaths(getUniqueElemKey(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
+        Dim pathsDialog As New XmlPaths(getUniqueElemKey(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey))
         pathsDialog.ShowDialog()
         If textSearchPathIndex >= 0 Then
             Me.Cursor = Cursors.WaitCursor
@@ -446,7 +443,7 @@ Partial Public Class Form1
                     Application.DoEvents()
                 End If
                 Dim previousSegment As Integer = currentSegment
-                textQuery.NextMatch(DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                textQuery.NextMatch(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
                 If findAll Then
                     Application.DoEvents()
                 End If
@@ -534,35 +531,35 @@ Partial Public Class Form1
     Private Sub WindowsLineEndingsClick(ByVal sender As Object, ByVal e As EventArgs)
         ' The menu has already toggled Checked. Unix (1) is the fallback, so unchecking any item
         ' leaves Unix checked.
-        If dr.Checked Then
+        If Edit_Eol_win.Checked Then
             lineEndings = LineEndingType.WIN
-            ds.CheckState = CheckState.Unchecked
-            dt.CheckState = CheckState.Unchecked
+            Edit_Eol_unix.CheckState = CheckState.Unchecked
+            Edit_Eol_remove.CheckState = CheckState.Unchecked
         Else
             lineEndings = LineEndingType.UNIX
-            ds.CheckState = CheckState.Checked
+            Edit_Eol_unix.CheckState = CheckState.Checked
         End If
     End Sub
 
     Private Sub UnixLineEndingsClick(ByVal sender As Object, ByVal e As EventArgs)
-        If ds.Checked Then
+        If Edit_Eol_unix.Checked Then
             lineEndings = LineEndingType.UNIX
-            dr.CheckState = CheckState.Unchecked
-            dt.CheckState = CheckState.Unchecked
+            Edit_Eol_win.CheckState = CheckState.Unchecked
+            Edit_Eol_remove.CheckState = CheckState.Unchecked
         Else
             lineEndings = LineEndingType.UNIX
-            ds.CheckState = CheckState.Checked
+            Edit_Eol_unix.CheckState = CheckState.Checked
         End If
     End Sub
 
     Private Sub NoLineEndingsClick(ByVal sender As Object, ByVal e As EventArgs)
-        If dt.Checked Then
+        If Edit_Eol_remove.Checked Then
             lineEndings = LineEndingType.NONE
-            ds.CheckState = CheckState.Unchecked
-            dr.CheckState = CheckState.Unchecked
+            Edit_Eol_unix.CheckState = CheckState.Unchecked
+            Edit_Eol_win.CheckState = CheckState.Unchecked
         Else
             lineEndings = LineEndingType.UNIX
-            ds.CheckState = CheckState.Checked
+            Edit_Eol_unix.CheckState = CheckState.Checked
         End If
     End Sub
 

@@ -64,7 +64,6 @@ Partial Public Class Form1
    Private clonedNamespaceTable As New System.Collections.Generic.SortedList(Of Long, Long)
    Private sortRefreshRate As Integer = 1
    Private lasttodtime As TimeSpan = Date.Now.TimeOfDay
-   Private xmlDocTreeView As TreeViewEx
    Private totalCharsBeforeNode As Integer
 #End Region
 
@@ -89,103 +88,7 @@ Partial Public Class Form1
 
       ' This call is required by the designer.
       InitializeComponent()
-      xmlDocTreeView = xtv
-      comboFiles = recentFilesCombo
-      cc = Edit_Copy
-      cd = Edit_Cut
-      cu = splitContainer5
-      គᙂ = splitContainer1
-      editPanel = gbx
-      captionLabel = label1
-      xmlTree = xtv
-      Panel1 = gbx
-      bv = menuStrip1
-      dg = toolStrip1
-      ងᙂ = recentFilesCombo
-      bz = EditMenuItem
-      ឆᙂ = nextPathtoolStripButton
-      dr = Edit_Eol_win
-      ds = Edit_Eol_unix
-      dt = Edit_Eol_remove
-      cv = xtv
-      ផᙂ = gbx
-      cf = Edit_Paste
-      ដᙂ = pasteToolStripButton
-      nodeView = xtv
-      hsb = hScroll
-      vScrollBar1 = vScroll
-      saveToolStripMenuItem = File_Save
-      ឡᙂ = vScroll
-      tvXmlData = xtv
-      ᝡᙂ = FileMenuItem
-      ᝀᙂ = InsertMenuItem
-      នᙂ = File_Close
-      ca = File_Save
-      cb = File_SaveAs
-      cg = SchemaMenuItem
-      cp = XpathMenuItem
-      ៗᙂ = toolsViewPaths
       db = Tools_DeleteRange
-      dl = tools_ViewSource
-      ᝤᙂ = Schema_Validate
-      cy = Edit_Cut
-      មᙂ = saveToolStripButton
-      ឈᙂ = cutToolStripButton
-      ញᙂ = copyToolStripButton
-      តᙂ = FindTexttoolStripButton
-      ឪᙂ = findStripButton
-      ណᙂ = ExpandtoolStripButton
-      ឍᙂ = CollapsetoolStripButton
-      ឨᙂ = SaveFragmenttoolStripButton
-      editToolStripMenuItem = EditMenuItem
-      fileToolStripMenuItem = FileMenuItem
-      cutToolStripMenuItem = Edit_Cut
-      pBar = toolStripProgressBar
-      hScrollBar1 = hScroll
-      cboSearch = recentFilesCombo
-      tsbNext = nextPathtoolStripButton
-      tsbUndo = findStripButton
-      tsbRedo = FindTexttoolStripButton
-      vScrollBar = vScroll
-      tbSaveChanges = saveToolStripButton
-      tbGoToLine = findStripButton
-      toolStripProgressBar1 = toolStripProgressBar
-      menuXmlSchema = Schema_File
-      menuOpenSchemaValidate = Schema_Validate
-      mnuSchemaSave = Create_Schema
-      cmXmlDataSave = File_Save
-      trv = xtv
-      docView = xtv
-      attributesPanel = gbx
-      VScrollNode = vScroll
-      mnu = menuStrip1
-      tsr = toolStrip1
-      cbo = recentFilesCombo
-      prog = toolStripProgressBar
-      cw = hScroll
-      searchButton = findStripButton
-      LoadRestButton = FindTexttoolStripButton
-      FLButton = findStripButton
-      FindAllNodesButton = FindTexttoolStripButton
-      cmbFiles = recentFilesCombo
-      pnlFooter = gbx
-      mscbScrollBar = vScroll
-      msctlVSplitContainer1 = splitContainer1
-      RemoveAttributeToolStripMenuItem = Edit_DeleteAttribute
-      ProperlyFormatAttributeToolStripMenuItem = Edit_RenameAttribute
-      ᝢᙂ = Edit_PasteOption
-      co = toolStripProgressBar
-      mainTreeView = xtv
-      fileLoadProgressBar = toolStripProgressBar
-      nodeTree = xtv
-      SaveAsToolStripMenuItem = File_SaveAs
-      OpenFileToolStripMenuItem = File_OpenMenuItem
-      OpenFolderButton = saveToolStripButton
-      deleteNodeToolStripMenuItem = Edit_Cut
-      pnlAttributes = gbx
-      memoEdit = Edit_DeleteAttribute
-      ssEdit = tools_ViewSource
-      treeview1 = xtv
    End Sub
 
    Private Sub DateFromEncoded()
@@ -341,13 +244,13 @@ Partial Public Class Form1
    Private Sub FinalizeReformatAndInsertNodeOptions()
       ' SelectedNode must be set and must be an TalteNexTreeNode. Otherwise the property access or
       ' the CType throws.
-      If String.IsNullOrEmpty(xmlDocTreeView.SelectedNode.Text) Then
+      If String.IsNullOrEmpty(xtv.SelectedNode.Text) Then
          Return
       End If
 
-      If (CType(xmlDocTreeView.SelectedNode, TalteNexTreeNode)).linkedXmlKey >= 0 Then
-         Dim nodeType As String = getnodeType(CType(xmlDocTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey)
-         Dim nodeKey As Integer = CType(xmlDocTreeView.SelectedNode, TalteNexTreeNode).linkedXmlKey
+      If (CType(xtv.SelectedNode, TalteNexTreeNode)).linkedXmlKey >= 0 Then
+         Dim nodeType As String = getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+         Dim nodeKey As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 
          'only these nodes available for reformat or insert
 
@@ -577,15 +480,15 @@ Partial Public Class Form1
       Dim index As Integer = 0
       ' The node count is used as a position in Controls. With three non-empty nodes the result is
       ' 2. With none, Controls(-1) throws and 0 is returned.
-      For i As Integer = 0 To xmlDocTreeView.Controls.Count - 1
-         If xmlDocTreeView.Controls(i).GetType().Name = "TalteNexTreeNode" Then
-            If Not (xmlDocTreeView.Controls(i).Text = [String].Empty) Then
+      For i As Integer = 0 To xtv.Controls.Count - 1
+         If xtv.Controls(i).GetType().Name = "TalteNexTreeNode" Then
+            If Not (xtv.Controls(i).Text = [String].Empty) Then
                index += 1
             End If
          End If
       Next
       Try
-         Dim tst = (CType(xmlDocTreeView.Controls(index - 1), TalteNexTreeNode)).linkedXmlKey
+         Dim tst = (CType(xtv.Controls(index - 1), TalteNexTreeNode)).linkedXmlKey
       Catch
          index = 1
       End Try
@@ -594,13 +497,13 @@ Partial Public Class Form1
 
    Private Function GetTreeViewIndexForLinkedNode(ByVal keyIndex As Integer) As Integer
       Dim index As Integer = -1
-      For i As Integer = 0 To xmlDocTreeView.Controls.Count - 1
+      For i As Integer = 0 To xtv.Controls.Count - 1
 
          Try
             ' Types are matched by name, so a subclass of TalteNexTreeNode is not found. -1 means no
             ' match.
-            If xmlDocTreeView.Controls(i).GetType().Name = "TalteNexTreeNode" Then
-               If (CType(xmlDocTreeView.Controls(i), TalteNexTreeNode)).linkedXmlKey = keyIndex Then
+            If xtv.Controls(i).GetType().Name = "TalteNexTreeNode" Then
+               If (CType(xtv.Controls(i), TalteNexTreeNode)).linkedXmlKey = keyIndex Then
                   index = i
                   Exit For
                End If
@@ -1015,14 +918,14 @@ Partial Public Class Form1
    Private Function GetCurrentIndexOfLinkedTreeNode(ByVal keyIndex As Integer) As Integer
       Dim treeviewIndex As Integer = -1
       Dim i As Integer = 0
-      While (i < xmlDocTreeView.Controls.Count)
+      While (i < xtv.Controls.Count)
          Try
 
 
             ' Exceptions for individual controls are skipped. -1 is returned when the loop reaches
             ' the end without a match.
-            If xmlDocTreeView.Controls(i).GetType().Name = "TalteNexTreeNode" Then
-               If (CType(xmlDocTreeView.Controls(i), TalteNexTreeNode)).linkedXmlKey = keyIndex Then
+            If xtv.Controls(i).GetType().Name = "TalteNexTreeNode" Then
+               If (CType(xtv.Controls(i), TalteNexTreeNode)).linkedXmlKey = keyIndex Then
                   Exit While
                End If
             End If
@@ -1032,7 +935,7 @@ Partial Public Class Form1
 
          i += 1
       End While
-      If i < xmlDocTreeView.Controls.Count Then
+      If i < xtv.Controls.Count Then
          treeviewIndex = i
       End If
       Return treeviewIndex

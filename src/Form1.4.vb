@@ -10,7 +10,6 @@ Partial Public Class Form1
 
 #Region "Form1 Declarations(Original)"
 
-    Private comboFiles As System.Windows.Forms.ComboBox
     Private lnNoPanel As System.Windows.Forms.Panel
     Private vsBar As System.Windows.Forms.VScrollBar
     Private StatusStripProgBar As System.Windows.Forms.ToolStripProgressBar
@@ -450,20 +449,20 @@ Partial Public Class Form1
         Dim rectentFile As String = LocalAppDataFolder + "\TaltenexRecentfiles.cfg"
         If File.Exists(rectentFile) Then
             Try
-                comboFiles.BeginUpdate()
+                recentFilesCombo.BeginUpdate()
                 Using fileStream As New StreamReader(rectentFile)
                     Dim mruItem As String
 
                     While Not fileStream.EndOfStream
                         mruItem = fileStream.ReadLine()
-                        comboFiles.Items.Add(mruItem)
+                        recentFilesCombo.Items.Add(mruItem)
                     End While
 
                     fileStream.Close()
                 End Using
-                comboFiles.EndUpdate()
+                recentFilesCombo.EndUpdate()
                 ' An empty file leaves no items, and this line then throws into the message below.
-                comboFiles.SelectedIndex = 0
+                recentFilesCombo.SelectedIndex = 0
 
             Catch msg As Exception
                 MessageBox.Show("Unable to populate recent files combo" + Environment.NewLine + msg.Message, ErrorCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -485,8 +484,8 @@ Partial Public Class Form1
                     fileStream.WriteLine(xmlfile)
                     fileStream.Close()
                 End Using
-                comboFiles.Items.Add(xmlfile)
-                comboFiles.SelectedIndex = 0
+                recentFilesCombo.Items.Add(xmlfile)
+                recentFilesCombo.SelectedIndex = 0
             Else
                 Dim strData As New List(Of String)
 
@@ -519,21 +518,21 @@ Partial Public Class Form1
                     sw.Close()
                 End Using
 
-                Dim idx As Integer = comboFiles.FindStringExact(xmlfile)
+                Dim idx As Integer = recentFilesCombo.FindStringExact(xmlfile)
                 ' When idx is 0 the file is already first, so nothing moves.
                 If idx > 0 Then 'file name exists and its not position zero
-                    comboFiles.Items.RemoveAt(idx)
-                    comboFiles.Items.Insert(0, xmlfile)
+                    recentFilesCombo.Items.RemoveAt(idx)
+                    recentFilesCombo.Items.Insert(0, xmlfile)
                 ElseIf idx = -1 Then
-                    comboFiles.Items.Insert(0, xmlfile)
+                    recentFilesCombo.Items.Insert(0, xmlfile)
                 End If
                 ' At most one item was added, so trimming one keeps the list at mrucap.
-                If comboFiles.Items.Count > mrucap Then
-                    comboFiles.Items.RemoveAt(comboFiles.Items.Count - 1)
+                If recentFilesCombo.Items.Count > mrucap Then
+                    recentFilesCombo.Items.RemoveAt(recentFilesCombo.Items.Count - 1)
                 End If
                 ' Mono keeps index 0 after Insert(0, ...), so 0 alone would leave the old text.
-                comboFiles.SelectedIndex = -1
-                comboFiles.SelectedIndex = 0
+                recentFilesCombo.SelectedIndex = -1
+                recentFilesCombo.SelectedIndex = 0
             End If
         Catch
         End Try

@@ -9,33 +9,33 @@ Partial Public Class Form1
         End If
         ' Nothing is built for an empty tree, when no node is selected, or for a node whose label
         ' is blank.
-        If xmlTree.Controls.Count = 0 OrElse xmlTree.SelectedNode Is Nothing OrElse String.IsNullOrEmpty(xmlTree.SelectedNode.Text.Trim) Then
+        If xtv.Controls.Count = 0 OrElse xtv.SelectedNode Is Nothing OrElse String.IsNullOrEmpty(xtv.SelectedNode.Text.Trim) Then
             Return
         End If
         ' Every node in the tree must be an TalteNexTreeNode. This cast is outside the Try, so any
         ' other node type throws out of the handler.
-        currentVisibleNode = DirectCast(xmlTree.SelectedNode, TalteNexTreeNode)
+        currentVisibleNode = DirectCast(xtv.SelectedNode, TalteNexTreeNode)
         Dim xmlKey As Integer = currentVisibleNode.linkedXmlKey
         Dim illegalCharPos As Integer = 0
         Try
             Call PrepareEditPanel()
-            Me.editPanel.Controls.Clear()
+            Me.gbx.Controls.Clear()
             ' A key outside 0..Count-1 cannot index topList. The Return here still runs the
             ' Finally, but it skips the highlight and the reset after the Try.
             If xmlKey < 0 OrElse xmlKey >= topList.Items.Count Then
-                ShowMessage("Unable to edit " & xmlTree.SelectedNode.Text & _
+                ShowMessage("Unable to edit " & xtv.SelectedNode.Text & _
                    ". Reload.", messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Return
             End If
             ' Layout is suspended while many controls are added and moved. The Finally always
             ' resumes it.
-            Me.editPanel.SuspendLayout()
+            Me.gbx.SuspendLayout()
             Dim nodeType As String = getnodeType(xmlKey)
             ' Rename Element acts on the selected start tag; nothing else enabled it.
             Edit_RenameElement.Enabled = (nodeType = "Element")
             ' The panel carries the key of the entry it shows, so the entry can be found from the
             ' panel.
-            Me.editPanel.Tag = xmlKey
+            Me.gbx.Tag = xmlKey
             Dim listEntry As String = topList.Items(xmlKey).ToString
             Dim nodeXml As String = getnodeValue(xmlKey)
             ' controlIndex is always the position of the last control added. Editing control
@@ -44,12 +44,12 @@ Partial Public Class Form1
             ' Add land at 0.
             Dim controlIndex As Integer = -1
             controlIndex += 1
-            Me.editPanel.Controls.Add(New System.Windows.Forms.Label)
-            Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, 7)
-            Me.editPanel.Controls(controlIndex).Height = 15
-            Me.editPanel.Controls(controlIndex).Width = 200
-            Me.editPanel.Controls(controlIndex).ForeColor = Color.Green
-            Me.editPanel.Controls(controlIndex).Text = "F2 Expands Textbox"
+            Me.gbx.Controls.Add(New System.Windows.Forms.Label)
+            Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, 7)
+            Me.gbx.Controls(controlIndex).Height = 15
+            Me.gbx.Controls(controlIndex).Width = 200
+            Me.gbx.Controls(controlIndex).ForeColor = Color.Green
+            Me.gbx.Controls(controlIndex).Text = "F2 Expands Textbox"
             Dim commentText As String = String.Empty
             Dim encodingQuote As String = String.Empty
             Dim standaloneQuote As String = String.Empty
@@ -63,36 +63,36 @@ Partial Public Class Form1
                     controlIndex += 1
                     Dim commentLabel As New System.Windows.Forms.Label
                     commentLabel.TextAlign = ContentAlignment.BottomLeft
-                    Me.editPanel.Controls.Add(commentLabel)
-                    Me.editPanel.Controls(controlIndex).Text = "Comment"
-                    Me.editPanel.Controls(controlIndex).Width = 200
-                    Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                    Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
+                    Me.gbx.Controls.Add(commentLabel)
+                    Me.gbx.Controls(controlIndex).Text = "Comment"
+                    Me.gbx.Controls(controlIndex).Width = 200
+                    Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                    Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
                     ' Each control sits 1 pixel below the one before it. The hint label ends at 7
                     ' + 15 = 22, so this caption starts at 23.
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                     controlIndex += 1
-                    Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                    Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
                     ' A height of 22 gives a single line. With no scroll bars and no wrapping,
                     ' each line stays on one row.
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
                     ' x = 5 plus width minus 10 leaves a 5-pixel margin on each side.
-                    Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
-                    Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    Me.editPanel.Controls(controlIndex).Text = commentText
-                    Me.editPanel.Controls(controlIndex).Tag = nodeType
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                    AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                    Me.gbx.Controls(controlIndex).Text = commentText
+                    Me.gbx.Controls(controlIndex).Tag = nodeType
+                    AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                    AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                    AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                    AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
                 Case "Text"
                     ' Leading and trailing whitespace of the node is not shown or edited.
@@ -107,31 +107,31 @@ Partial Public Class Form1
                     controlIndex += 1
                     Dim textLabel As New System.Windows.Forms.Label
                     textLabel.TextAlign = ContentAlignment.BottomLeft
-                    Me.editPanel.Controls.Add(textLabel)
-                    Me.editPanel.Controls(controlIndex).Text = "Text"
-                    Me.editPanel.Controls(controlIndex).Width = 200
-                    Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                    Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls.Add(textLabel)
+                    Me.gbx.Controls(controlIndex).Text = "Text"
+                    Me.gbx.Controls(controlIndex).Width = 200
+                    Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                    Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                     controlIndex += 1
-                    Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                    Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
-                    Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    Me.editPanel.Controls(controlIndex).Text = nodeText
-                    Me.editPanel.Controls(controlIndex).Tag = nodeType
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                    AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                    Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                    Me.gbx.Controls(controlIndex).Text = nodeText
+                    Me.gbx.Controls(controlIndex).Tag = nodeType
+                    AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                    AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                    AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                    AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                     Call FitEditor(controlIndex)
                 Case "CDATA"
                     Dim cdataText As String = String.Empty
@@ -161,31 +161,31 @@ Partial Public Class Form1
                     controlIndex += 1
                     Dim cdataLabel As New System.Windows.Forms.Label
                     cdataLabel.TextAlign = ContentAlignment.BottomLeft
-                    Me.editPanel.Controls.Add(cdataLabel)
-                    Me.editPanel.Controls(controlIndex).Text = "CDATA"
-                    Me.editPanel.Controls(controlIndex).Width = 200
-                    Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                    Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls.Add(cdataLabel)
+                    Me.gbx.Controls(controlIndex).Text = "CDATA"
+                    Me.gbx.Controls(controlIndex).Width = 200
+                    Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                    Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                     controlIndex += 1
-                    Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                    Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
-                    Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    Me.editPanel.Controls(controlIndex).Text = cdataText
-                    Me.editPanel.Controls(controlIndex).Tag = nodeType
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                    AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                    Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                    Me.gbx.Controls(controlIndex).Text = cdataText
+                    Me.gbx.Controls(controlIndex).Tag = nodeType
+                    AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                    AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                    AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                    AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
                 Case "Element"
                     Dim elementXml As String = String.Empty
@@ -227,34 +227,34 @@ Partial Public Class Form1
                                 controlIndex += 1
                                 Dim attributeLabel As New System.Windows.Forms.Label
                                 attributeLabel.TextAlign = ContentAlignment.BottomLeft
-                                Me.editPanel.Controls.Add(attributeLabel)
-                                Me.editPanel.Controls(controlIndex).Text = "@ " & nodeReader.Name
-                                Me.editPanel.Controls(controlIndex).Width = 200
-                                Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                                Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                                Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                                Me.gbx.Controls.Add(attributeLabel)
+                                Me.gbx.Controls(controlIndex).Text = "@ " & nodeReader.Name
+                                Me.gbx.Controls(controlIndex).Width = 200
+                                Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                                Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                                Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                                 controlIndex += 1
-                                Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                                DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                                DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                                DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                                DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                                DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                                Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
+                                Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                                DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                                DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                                DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                                DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                                DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                                Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
                                 ' Value boxes sit flush under their caption, with no 1-pixel gap.
-                                Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height)
-                                Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                                Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height)
+                                Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
                                 ' The attribute name in Tag ties this box to the attribute it
                                 ' edits.
-                                Me.editPanel.Controls(controlIndex).Tag = "Attribute:" & nodeReader.Name
-                                Me.editPanel.Controls(controlIndex).Text = GetQuoteChar(nodeReader)
-                                AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                                AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                                AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                                AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                                AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
-                                Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                                AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                                Me.gbx.Controls(controlIndex).Tag = "Attribute:" & nodeReader.Name
+                                Me.gbx.Controls(controlIndex).Text = GetQuoteChar(nodeReader)
+                                AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                                AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                                AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                                AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                                AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
+                                Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                                AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                             End While
                         Catch ex As XmlException
                             System.Media.SystemSounds.Beep.Play()
@@ -302,33 +302,33 @@ Partial Public Class Form1
                     controlIndex += 1
                     Dim elementLabel As New System.Windows.Forms.Label
                     elementLabel.TextAlign = ContentAlignment.BottomLeft
-                    Me.editPanel.Controls.Add(elementLabel)
-                    Me.editPanel.Controls(controlIndex).Text = elementName
-                    Me.editPanel.Controls(controlIndex).Width = 200
-                    Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                    Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
+                    Me.gbx.Controls.Add(elementLabel)
+                    Me.gbx.Controls(controlIndex).Text = elementName
+                    Me.gbx.Controls(controlIndex).Width = 200
+                    Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                    Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
                     ' The extra 5 pixels separate the content box from the attribute boxes above.
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 5)
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 5)
                     controlIndex += 1
-                    Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                    Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height)
-                    Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    Me.editPanel.Controls(controlIndex).Text = GetParentText(xmlKey)
+                    Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                    Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height)
+                    Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                    Me.gbx.Controls(controlIndex).Text = GetParentText(xmlKey)
                     ' The content box is tagged as Text, so it is treated like a text node.
-                    Me.editPanel.Controls(controlIndex).Tag = "Text"
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                    AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    Me.gbx.Controls(controlIndex).Tag = "Text"
+                    AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                    AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                    AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                    AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
                     ' This reads on to the end of the element and collects text from every depth,
                     ' so the box shows the text of descendants run together. Entity references are
                     ' kept as &name; instead of being expanded. Without attributes the reader has
@@ -341,7 +341,7 @@ Partial Public Class Form1
                         End If
                     Loop
 
-                    Me.editPanel.Controls(controlIndex).Text = elementText
+                    Me.gbx.Controls(controlIndex).Text = elementText
                     ' Setting Text on the line above raises TextChanged, because
                     ' Editor_TextChanged is already attached, so editPending is cleared again
                     ' here. Elsewhere in this method Text is assigned before the handlers are
@@ -398,12 +398,12 @@ Partial Public Class Form1
                         controlIndex += 1
                         Dim encodingLabel As New System.Windows.Forms.Label
                         encodingLabel.TextAlign = ContentAlignment.BottomLeft
-                        Me.editPanel.Controls.Add(encodingLabel)
-                        Me.editPanel.Controls(controlIndex).Text = "@ encoding"
-                        Me.editPanel.Controls(controlIndex).Width = 200
-                        Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                        Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                        Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                        Me.gbx.Controls.Add(encodingLabel)
+                        Me.gbx.Controls(controlIndex).Text = "@ encoding"
+                        Me.gbx.Controls(controlIndex).Width = 200
+                        Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                        Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                        Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                         Dim encodingValue As String = String.Empty
                         If encodingQuote <> String.Empty Then
                             ' 9 is the length of "encoding=". For example, encoding="UTF-8"?>
@@ -414,36 +414,36 @@ Partial Public Class Form1
                             encodingValue = encodingValue.Trim()
                         End If
                         controlIndex += 1
-                        Me.editPanel.Controls.Add(New RichTextBox)
-                        Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                        Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                        Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height)
-                        Me.editPanel.Controls(controlIndex).Text = encodingValue
-                        Me.editPanel.Controls(controlIndex).Tag = "Attribute" & ":encoding"
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                        AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
-                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                        Me.gbx.Controls.Add(New RichTextBox)
+                        Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                        Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                        Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height)
+                        Me.gbx.Controls(controlIndex).Text = encodingValue
+                        Me.gbx.Controls(controlIndex).Tag = "Attribute" & ":encoding"
+                        AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                        AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                        AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                        AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                        Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                        AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                        AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
                     End If
 
                     If nodeXml.Contains("standalone") Then
                         controlIndex += 1
                         Dim standaloneLabel As New System.Windows.Forms.Label
                         standaloneLabel.TextAlign = ContentAlignment.BottomLeft
-                        Me.editPanel.Controls.Add(standaloneLabel)
-                        Me.editPanel.Controls(controlIndex).Text = "@ standalone"
-                        Me.editPanel.Controls(controlIndex).Width = 200
-                        Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                        Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                        Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                        Me.gbx.Controls.Add(standaloneLabel)
+                        Me.gbx.Controls(controlIndex).Text = "@ standalone"
+                        Me.gbx.Controls(controlIndex).Width = 200
+                        Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                        Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                        Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                         Dim standaloneValue As String = String.Empty
                         If standaloneQuote <> String.Empty Then
                             ' 11 is the length of "standalone=". The value is cut between the two
@@ -454,23 +454,23 @@ Partial Public Class Form1
                             standaloneValue = standaloneValue.Trim()
                         End If
                         controlIndex += 1
-                        Me.editPanel.Controls.Add(New RichTextBox)
-                        Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
-                        DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
-                        Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height)
-                        Me.editPanel.Controls(controlIndex).Text = standaloneValue
-                        Me.editPanel.Controls(controlIndex).Tag = "Attribute" & ":standalone"
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                        AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                        AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                        AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                        Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                        AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
-                        AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                        Me.gbx.Controls.Add(New RichTextBox)
+                        Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ShortcutsEnabled = True
+                        DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).WordWrap = False
+                        Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height)
+                        Me.gbx.Controls(controlIndex).Text = standaloneValue
+                        Me.gbx.Controls(controlIndex).Tag = "Attribute" & ":standalone"
+                        AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                        AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                        AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                        AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                        Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                        AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                        AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
                     End If
                 Case "ProcessingInstruction"
                     Dim piValue As String = String.Empty
@@ -497,29 +497,29 @@ Partial Public Class Form1
                     controlIndex += 1
                     Dim piLabel As New System.Windows.Forms.Label
                     piLabel.TextAlign = ContentAlignment.BottomLeft
-                    Me.editPanel.Controls.Add(piLabel)
-                    Me.editPanel.Controls(controlIndex).Text = piName
-                    Me.editPanel.Controls(controlIndex).Width = 200
-                    Me.editPanel.Controls(controlIndex).BackColor = Me.captionLabel.BackColor
-                    Me.editPanel.Controls(controlIndex).ForeColor = Me.captionLabel.ForeColor
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls.Add(piLabel)
+                    Me.gbx.Controls(controlIndex).Text = piName
+                    Me.gbx.Controls(controlIndex).Width = 200
+                    Me.gbx.Controls(controlIndex).BackColor = Me.label1.BackColor
+                    Me.gbx.Controls(controlIndex).ForeColor = Me.label1.ForeColor
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
                     controlIndex += 1
-                    Me.editPanel.Controls.Add(New System.Windows.Forms.RichTextBox)
-                    Me.editPanel.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
-                    DirectCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
-                    Me.editPanel.Controls(controlIndex).Width = Me.editPanel.Width - 10
-                    Me.editPanel.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.editPanel.Controls(controlIndex - 1).Location.Y + Me.editPanel.Controls(controlIndex - 1).Height + 1)
-                    Me.editPanel.Controls(controlIndex).Text = piValue
-                    Me.editPanel.Controls(controlIndex).Tag = nodeType
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
-                    AddHandler Me.editPanel.Controls(controlIndex).Enter, AddressOf cb_Enter
-                    AddHandler Me.editPanel.Controls(controlIndex).Leave, AddressOf Editor_Leave
-                    AddHandler Me.editPanel.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
-                    Me.editPanel.Controls(controlIndex).ContextMenuStrip = Me.fb
-                    AddHandler Me.editPanel.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
-                    AddHandler Me.editPanel.Controls(controlIndex).Validating, AddressOf cb_Leave
+                    Me.gbx.Controls.Add(New System.Windows.Forms.RichTextBox)
+                    Me.gbx.Controls(controlIndex).Font = New System.Drawing.Font("Courier New", 9.0!, System.Drawing.FontStyle.Regular)
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).ScrollBars = RichTextBoxScrollBars.None
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).Height = 22
+                    DirectCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox).DetectUrls = False
+                    Me.gbx.Controls(controlIndex).Width = Me.gbx.Width - 10
+                    Me.gbx.Controls(controlIndex).Location = New System.Drawing.Point(5, Me.gbx.Controls(controlIndex - 1).Location.Y + Me.gbx.Controls(controlIndex - 1).Height + 1)
+                    Me.gbx.Controls(controlIndex).Text = piValue
+                    Me.gbx.Controls(controlIndex).Tag = nodeType
+                    AddHandler Me.gbx.Controls(controlIndex).KeyUp, AddressOf Editor_KeyUp
+                    AddHandler Me.gbx.Controls(controlIndex).Enter, AddressOf cb_Enter
+                    AddHandler Me.gbx.Controls(controlIndex).Leave, AddressOf Editor_Leave
+                    AddHandler Me.gbx.Controls(controlIndex).KeyDown, AddressOf xTextBox_KeyDown
+                    Me.gbx.Controls(controlIndex).ContextMenuStrip = Me.fb
+                    AddHandler Me.gbx.Controls(controlIndex).TextChanged, AddressOf cb_ModifiedChanged
+                    AddHandler Me.gbx.Controls(controlIndex).Validating, AddressOf cb_Leave
                     Call FitEditor(controlIndex)
             End Select
         Catch ex As IndexOutOfRangeException
@@ -536,15 +536,15 @@ Partial Public Class Form1
 
         Finally
             ' This runs on every path, including the early Returns above.
-            Me.editPanel.ResumeLayout()
+            Me.gbx.ResumeLayout()
             EditMenu_Opened(Nothing, Nothing)
         End Try
         ' The node turns yellow when both the key and the current segment match either stored
         ' highlight pair. The color is not reset here when they don't match.
         If xmlKey = eh AndAlso currentSegment = ej Then
-            xmlTree.SelectedNode.BackColor = Color.Yellow
+            xtv.SelectedNode.BackColor = Color.Yellow
         ElseIf xmlKey = ei AndAlso currentSegment = ᠵᙂ Then
-            xmlTree.SelectedNode.BackColor = Color.Yellow
+            xtv.SelectedNode.BackColor = Color.Yellow
         End If
 
         ' This is reached only when no Return was taken inside the Try.
@@ -552,11 +552,6 @@ Partial Public Class Form1
         UndoToolStripMenuItem.Enabled = True
     End Sub
 
-    ' The node panel's names for two designer controls: editPanel is gbx, the panel beside the
-    ' tree, and captionLabel is label1, the hidden template whose colours the caption labels take.
-    ' Both are joined to the designer's controls after InitializeComponent.
-    Private editPanel As System.Windows.Forms.Panel
-    Private captionLabel As System.Windows.Forms.Label
     ' The editor that offers the markup of an element that does not parse for repair.
     Private textForm As FormText
     ' Cleared when a repaired entry has been written back to topList.
@@ -572,15 +567,15 @@ Partial Public Class Form1
     ''' once the current event is done, since one of them may be raising it.
     ''' </summary>
     Private Sub PrepareEditPanel()
-        Me.editPanel.AutoScrollPosition = New System.Drawing.Point(0, 0)
+        Me.gbx.AutoScrollPosition = New System.Drawing.Point(0, 0)
         Dim oldControls As New List(Of System.Windows.Forms.Control)
-        For Each oldControl As System.Windows.Forms.Control In Me.editPanel.Controls
+        For Each oldControl As System.Windows.Forms.Control In Me.gbx.Controls
             oldControls.Add(oldControl)
         Next
         ' Mono validates the focused box while Clear takes the panel apart, and cb_Leave then reads a
         ' panel half gone: the focus goes back to the node first, as a click on it does.
-        If Me.editPanel.Controls.Count > 0 Then xmlTree.SelectedNode.Focus()
-        Me.editPanel.Controls.Clear()
+        If Me.gbx.Controls.Count > 0 Then xtv.SelectedNode.Focus()
+        Me.gbx.Controls.Clear()
         If oldControls.Count > 0 AndAlso Me.IsHandleCreated Then
             Me.BeginInvoke(New MethodInvoker(Sub()
                                                  For Each oldControl As System.Windows.Forms.Control In oldControls
@@ -597,10 +592,10 @@ Partial Public Class Form1
     ''' captions and boxes under it keep their gaps. Any other control is left as it is.
     ''' </summary>
     Private Sub FitEditor(ByVal controlIndex As Integer)
-        If controlIndex < 0 OrElse controlIndex >= Me.editPanel.Controls.Count Then
+        If controlIndex < 0 OrElse controlIndex >= Me.gbx.Controls.Count Then
             Return
         End If
-        Dim editor As System.Windows.Forms.RichTextBox = TryCast(Me.editPanel.Controls(controlIndex), System.Windows.Forms.RichTextBox)
+        Dim editor As System.Windows.Forms.RichTextBox = TryCast(Me.gbx.Controls(controlIndex), System.Windows.Forms.RichTextBox)
         If editor Is Nothing Then
             Return
         End If
@@ -617,8 +612,8 @@ Partial Public Class Form1
             Return
         End If
         editor.Height = newHeight
-        For index As Integer = controlIndex + 1 To Me.editPanel.Controls.Count - 1
-            Me.editPanel.Controls(index).Top += change
+        For index As Integer = controlIndex + 1 To Me.gbx.Controls.Count - 1
+            Me.gbx.Controls(index).Top += change
         Next
     End Sub
 
@@ -649,11 +644,11 @@ Partial Public Class Form1
     ''' line, Delete or Backspace may take one away), so no line hides under the next caption.
     ''' </summary>
     Private Sub Editor_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        Dim controlIndex As Integer = Me.editPanel.Controls.IndexOf(DirectCast(sender, System.Windows.Forms.Control))
+        Dim controlIndex As Integer = Me.gbx.Controls.IndexOf(DirectCast(sender, System.Windows.Forms.Control))
         If controlIndex >= 0 Then
-            Me.editPanel.SuspendLayout()
+            Me.gbx.SuspendLayout()
             FitEditor(controlIndex)
-            Me.editPanel.ResumeLayout()
+            Me.gbx.ResumeLayout()
         End If
     End Sub
 
@@ -664,11 +659,11 @@ Partial Public Class Form1
     Private Sub Editor_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim editor As System.Windows.Forms.Control = DirectCast(sender, System.Windows.Forms.Control)
         editor.BackColor = Color.White
-        Dim controlIndex As Integer = Me.editPanel.Controls.IndexOf(editor)
+        Dim controlIndex As Integer = Me.gbx.Controls.IndexOf(editor)
         If controlIndex >= 0 Then
-            Me.editPanel.SuspendLayout()
+            Me.gbx.SuspendLayout()
             FitEditor(controlIndex)
-            Me.editPanel.ResumeLayout()
+            Me.gbx.ResumeLayout()
         End If
     End Sub
 

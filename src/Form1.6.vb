@@ -12,10 +12,6 @@ Partial Public Class Form1
 
 
 #Region "Variables"
-    Private cf As ToolStripMenuItem
-    Private ដᙂ As ToolStripButton
-    Private ផᙂ As Panel
-    Private cv As TreeViewEx
     Private eg As Boolean
     Private fe As Form
     Private fi As Boolean
@@ -38,9 +34,9 @@ Partial Public Class Form1
     Private Sub ᠰ(index As Integer)
         ' The caret is placed after the leading whitespace. Example: vbLf & "  <a>" puts
         ' SelectionStart at 3. The control must be a RichTextBox, or the cast throws.
-        If ផᙂ.Controls(index).Text.StartsWith(vbLf) Then
+        If gbx.Controls(index).Text.StartsWith(vbLf) Then
             Dim pos = 0
-            Dim chars() As Char = ផᙂ.Controls(index).Text.ToCharArray()
+            Dim chars() As Char = gbx.Controls(index).Text.ToCharArray()
             pos = 0
             Do While pos < chars.Length
                 If chars(pos) > " "c Then
@@ -48,18 +44,18 @@ Partial Public Class Form1
                 End If
                 pos += 1
             Loop
-            ផᙂ.Controls(index).Focus()
+            gbx.Controls(index).Focus()
             fi = False
-            CType(ផᙂ.Controls(index), RichTextBox).SelectionStart = pos
-            Me.cv.SelectedNode.Focus()
-            Me.cv.SelectedNode.BackColor = Color.LightSkyBlue
+            CType(gbx.Controls(index), RichTextBox).SelectionStart = pos
+            Me.xtv.SelectedNode.Focus()
+            Me.xtv.SelectedNode.BackColor = Color.LightSkyBlue
         End If
     End Sub
 
 
     Private Sub ᠱ(index As Integer)
 
-        Dim content As String = topList.Items(CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString()
+        Dim content As String = topList.Items(CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString()
         ' The item must contain "&v=". Otherwise Substring gets -1 and throws.
         content = content.Substring(0, content.IndexOf("&v="))
         fe = New FormText(0)
@@ -76,11 +72,11 @@ Partial Public Class Form1
     Private Sub ᠲ()
         Dim box As RichTextBox = Nothing
         Dim content As String = String.Empty
-        For i As Integer = 0 To ផᙂ.Controls.Count - 1
+        For i As Integer = 0 To gbx.Controls.Count - 1
             ' The check compares the exact type name, so controls derived from RichTextBox are not
             ' matched.
-            If ផᙂ.Controls(i).Focused AndAlso ផᙂ.Controls(i).GetType().Name = "RichTextBox" Then
-                box = CType(ផᙂ.Controls(i), RichTextBox)
+            If gbx.Controls(i).Focused AndAlso gbx.Controls(i).GetType().Name = "RichTextBox" Then
+                box = CType(gbx.Controls(i), RichTextBox)
                 content = box.Text
                 If box.Focused = True Then
                     fe = New FormText(0)
@@ -116,9 +112,9 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub ᡵ(ByVal sender As Object, ByVal e As EventArgs)
 
-        If Not Me.cv.SelectedNode Is Nothing Then
-            ᠲᙂ = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-            If Me.cv.SelectedNode Is Nothing _
+        If Not Me.xtv.SelectedNode Is Nothing Then
+            ᠲᙂ = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+            If Me.xtv.SelectedNode Is Nothing _
                        OrElse getnodeType(ᠲᙂ) = "XmlDeclaration" _
                        OrElse getnodeType(ᠲᙂ) = "EndElement" Then
                 Exit Sub ' do not copy this node
@@ -127,7 +123,7 @@ Partial Public Class Form1
             Exit Sub
         End If
         ' Segment 0 holds the document element, and the document element is never copied.
-        If Me.cv.Controls.Count = 0 OrElse (currentSegment = 0 AndAlso ᠲᙂ = docElemTreeNode.linkedXmlKey) Then
+        If Me.xtv.Controls.Count = 0 OrElse (currentSegment = 0 AndAlso ᠲᙂ = docElemTreeNode.linkedXmlKey) Then
             ShowMessage("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
@@ -169,8 +165,8 @@ Partial Public Class Form1
                             If ᠰᙂ IsNot Nothing Then
                                 ᠰᙂ.Items.Clear()
                             End If
-                            ដᙂ.BackColor = Color.FloralWhite
-                            ដᙂ.ToolTipText = "Paste "
+                            pasteToolStripButton.BackColor = Color.FloralWhite
+                            pasteToolStripButton.ToolTipText = "Paste "
                             Exit Sub
                         End If
 
@@ -188,8 +184,8 @@ Partial Public Class Form1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
                     End If
-                    ដᙂ.BackColor = Color.FloralWhite
-                    ដᙂ.ToolTipText = "Paste "
+                    pasteToolStripButton.BackColor = Color.FloralWhite
+                    pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
                 ' this node spans segments
@@ -203,8 +199,8 @@ Partial Public Class Form1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
                     End If
-                    ដᙂ.BackColor = Color.FloralWhite
-                    ដᙂ.ToolTipText = "Paste "
+                    pasteToolStripButton.BackColor = Color.FloralWhite
+                    pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
                 ' Only one further segment is read below, so an end more than one segment past the
@@ -215,8 +211,8 @@ Partial Public Class Form1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
                     End If
-                    ដᙂ.BackColor = Color.FloralWhite
-                    ដᙂ.ToolTipText = "Paste "
+                    pasteToolStripButton.BackColor = Color.FloralWhite
+                    pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
                 ᠱᙂ = 0
@@ -275,8 +271,8 @@ Partial Public Class Form1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
                     End If
-                    ដᙂ.BackColor = Color.FloralWhite
-                    ដᙂ.ToolTipText = "Paste "
+                    pasteToolStripButton.BackColor = Color.FloralWhite
+                    pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
 
@@ -301,8 +297,8 @@ Partial Public Class Form1
                     If ᠰᙂ IsNot Nothing Then
                         ᠰᙂ.Items.Clear()
                     End If
-                    ដᙂ.BackColor = Color.FloralWhite
-                    ដᙂ.ToolTipText = "Paste "
+                    pasteToolStripButton.BackColor = Color.FloralWhite
+                    pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
                 itemIndex = 0
@@ -348,23 +344,23 @@ Partial Public Class Form1
                 End If
             Catch ex As System.Runtime.InteropServices.ExternalException
             End Try
-            Me.cf.Enabled = True
-            ដᙂ.BackColor = Color.LightSeaGreen
+            Me.Edit_Paste.Enabled = True
+            pasteToolStripButton.BackColor = Color.LightSeaGreen
 
         Catch ex As System.IndexOutOfRangeException
             ᠲᙂ = -1
             If ᠰᙂ IsNot Nothing Then
                 ᠰᙂ.Items.Clear()
             End If
-            ដᙂ.BackColor = Color.FloralWhite
-            ដᙂ.ToolTipText = "Paste "
+            pasteToolStripButton.BackColor = Color.FloralWhite
+            pasteToolStripButton.ToolTipText = "Paste "
         Catch ex As ArgumentException
             ᠲᙂ = -1
             If ᠰᙂ IsNot Nothing Then
                 ᠰᙂ.Items.Clear()
             End If
-            ដᙂ.BackColor = Color.FloralWhite
-            ដᙂ.ToolTipText = "Paste "
+            pasteToolStripButton.BackColor = Color.FloralWhite
+            pasteToolStripButton.ToolTipText = "Paste "
         End Try
 
     End Sub
@@ -406,9 +402,9 @@ Partial Public Class Form1
             If ᠰᙂ IsNot Nothing Then
                 ᠰᙂ.Items.Clear()
             End If
-            ដᙂ.BackColor = Color.FloralWhite
+            pasteToolStripButton.BackColor = Color.FloralWhite
         End Try
-        ដᙂ.ToolTipText = "Paste " + getnodeName(startIndex)
+        pasteToolStripButton.ToolTipText = "Paste " + getnodeName(startIndex)
     End Sub
     ''' <summary>
     ''' Stamps the first item of ᠰᙂ with "ets=" and the last with "sts=", both set to
@@ -452,12 +448,12 @@ Partial Public Class Form1
     ''' the selected node's depth.
     ''' </summary>
     Private Sub ᡄ() ' insert child
-        If Not Me.cv.SelectedNode Is Nothing Then
+        If Not Me.xtv.SelectedNode Is Nothing Then
             ' ᠲᙂ is -1 after a failed copy, so nothing is pasted.
             If ᠲᙂ >= 0 Then
 
                 Dim loadResult As Integer = 0
-                Dim nodeKey As Integer = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+                Dim nodeKey As Integer = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
                 Dim nodeType As String = getnodeType(ᠲᙂ)
 
                 ' Items up to and including the document element in segment 0 cannot take a pasted
@@ -632,7 +628,7 @@ Partial Public Class Form1
                 ' update chidcount for parent node
                 Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
                 eg = True ' file changed
-                If Me.cv.SelectedNode IsNot Nothing Then Me.cv.SelectedNode.Focus() ' set the current node to focus
+                If Me.xtv.SelectedNode IsNot Nothing Then Me.xtv.SelectedNode.Focus() ' set the current node to focus
                 Call UpdateNodeCount(newBlockIndex, ᠰᙂ.Items.Count)
                 DataIsDirty = True
                 If nodeKey < Form1.docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
@@ -653,13 +649,13 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub ᡅ(ByVal sender As Object, ByVal e As EventArgs)
 
-        If Me.cv.SelectedNode Is Nothing Then Exit Sub
-        Dim nodeKey As Integer = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        If Me.xtv.SelectedNode Is Nothing Then Exit Sub
+        Dim nodeKey As Integer = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim depth As Integer = getNodeCount(nodeKey)
         Dim nodeTotal As Integer = 0
         Dim index As Integer = 0
 
-        If Not Me.cv.SelectedNode Is Nothing Then
+        If Not Me.xtv.SelectedNode Is Nothing Then
             ' Only -1 blocks the paste here. ᡄ requires ᠲᙂ to be zero or more.
             If ᠲᙂ = -1 Then
                 Exit Sub
@@ -705,7 +701,7 @@ Partial Public Class Form1
 
                 Else
 
-                    Call Delete(True, False, CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+                    Call Delete(True, False, CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
 
                 End If
 
@@ -806,7 +802,7 @@ Partial Public Class Form1
             Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
 
             eg = True ' file changed
-            If Me.cv.SelectedNode IsNot Nothing Then Me.cv.SelectedNode.Focus()
+            If Me.xtv.SelectedNode IsNot Nothing Then Me.xtv.SelectedNode.Focus()
             ᠨᙂ = False
             Call ScrollToNode(nodeKey)
 
@@ -830,7 +826,7 @@ Partial Public Class Form1
         Dim closeSegment As Integer = -1
         Dim savedSegments() As Integer = New Integer(bufferedSegments.Count - 1) {}
         bufferedSegments.CopyTo(savedSegments)
-        Dim nodeKey As Integer = CType(Me.cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim nodeKey As Integer = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 
         Dim depth As Integer = getNodeCount(nodeKey)
         Dim savedSegment As Integer = 0
@@ -1004,10 +1000,10 @@ Partial Public Class Form1
         Form1.queryKey = insertIndex
         ᠧᙂ = False
         ᠨᙂ = False
-        If segmentCount = 0 AndAlso CType(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey < nodeKey _
-             AndAlso nodeKey <= CType(Me.cv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
+        If segmentCount = 0 AndAlso CType(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey < nodeKey _
+             AndAlso nodeKey <= CType(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
 
-            NavigateList(1, Keys.Next, CType(Me.cv.TopNode, TalteNexTreeNode).linkedXmlKey)
+            NavigateList(1, Keys.Next, CType(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
         Else
             ' adjust the topnode to show the appended 
             Dim previousCount As Integer = Me.topList.Items.Count

@@ -1,8 +1,6 @@
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Private Panel1 As Panel
-    Private xmlTree As TreeViewEx
 
     Dim isLocationChanged, IsXmlNodeChanged, caretPlacement, ResetTreeStatus As Boolean
     ' The Insert menu handlers set the mode in ᡂᙂ; this reads the same field.
@@ -181,8 +179,8 @@ Partial Public Class Form1
     Private Sub InsertCommentToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If Not IsEditable() Then Return
 
-        If xmlTree.SelectedNode Is Nothing OrElse
-            CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey < 0 Then Return
+        If xtv.SelectedNode Is Nothing OrElse
+            CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey < 0 Then Return
 
         ' tc snapshots totalNodeCount. After the final increment below, the difference is the
         ' count passed to UpdateNodeCount; it is 1 for cases 1 and 2.
@@ -197,7 +195,7 @@ Partial Public Class Form1
         Try
             Dim nodename As String = String.Empty
             Dim preInserted As String = String.Empty
-            Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+            Dim XNIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
             Dim XNlevel As Integer = getNodeCount(XNIndex)
             Dim whitespaces As Integer = 0
             Dim NodeType As String = getnodeType(XNIndex)
@@ -211,7 +209,7 @@ Partial Public Class Form1
                         ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
                     End If
-                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(nodename) Then Return
 
                     Dim segmentCheck As String = vbLf & "<" & nodename & "/>"
@@ -240,7 +238,7 @@ Partial Public Class Form1
                         Return
                     End If
 
-                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                     ' An empty name leaves through Exit Select, so the code after the Try
                     ' still runs. It stops at the errorRow = -1 check, which holds once an
                     ' earlier insert has finished and reset errorRow.
@@ -340,11 +338,11 @@ Partial Public Class Form1
                     ' If the whole tree fits, the view scrolls home. Otherwise it stays put
                     ' when the new item lies inside it and no segment was reloaded. Failing
                     ' that, it scrolls so the item sits one below the top, clamped at 0.
-                    If totalNodeCount <= Me.xmlTree.VisibleCount Then
+                    If totalNodeCount <= Me.xtv.VisibleCount Then
                         NavigateList(1, Keys.Home, 0)
                     Else
-                        If foundSegment = -1 AndAlso CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = savedIndex Then
-                            NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                        If foundSegment = -1 AndAlso CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = savedIndex Then
+                            NavigateList(1, Keys.Next, CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
                         Else
                             NavigateList(1, Keys.Next, Math.Max(0, XNIndex - 1))
                         End If
@@ -360,7 +358,7 @@ Partial Public Class Form1
                     End If
 
                     'insert a node
-                    nodename = ShowInputBox("Node name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    nodename = ShowInputBox("Node name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
 
                     If nodename = "" Then Exit Select
                     rootedString = "<root><" & nodename & "/></root>"
@@ -382,10 +380,10 @@ Partial Public Class Form1
                     If errorRow >= 0 Then IsXmlNodeChanged = True
                     ResetTreeStatus = False
 
-                    If totalNodeCount <= Me.xmlTree.VisibleCount Then
+                    If totalNodeCount <= Me.xtv.VisibleCount Then
                         NavigateList(1, Keys.Home, 0)
-                    ElseIf CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey Then
-                        NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+                    ElseIf CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey < XNIndex AndAlso XNIndex <= CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
+                        NavigateList(1, Keys.Next, CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
                     Else
                         NavigateList(1, Keys.Next, XNIndex)
                     End If
@@ -396,7 +394,7 @@ Partial Public Class Form1
                         ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
                     End If
-                    Dim buffAttName As String = ShowInputBox("Attribute name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                    Dim buffAttName As String = ShowInputBox("Attribute name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                     If String.IsNullOrEmpty(buffAttName) Then Return
 
                     IsXmlNodeChanged = True
@@ -432,11 +430,11 @@ Partial Public Class Form1
                     End If
 
                     Try
-                        Dim clickedItemIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+                        Dim clickedItemIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
                         Dim itemText As String = topList.Items(clickedItemIndex).ToString
                         Dim pattern As String = getnodeValue(clickedItemIndex)
 
-                        Dim nodeText As String = xmlTree.SelectedNode.Text
+                        Dim nodeText As String = xtv.SelectedNode.Text
                         Dim originalPattern As String = pattern
                         Dim j As Integer = 0
 
@@ -500,10 +498,10 @@ Partial Public Class Form1
                         topList.Items(clickedItemIndex) = itemText
                         errorRow = clickedItemIndex
 
-                        xmlTree.SelectedNode.Text = xmlTree.SelectedNode.Text.Insert(j, attInsertedText)
+                        xtv.SelectedNode.Text = xtv.SelectedNode.Text.Insert(j, attInsertedText)
                         ' The width assumes a fixed width per character: 40 characters at a
                         ' textWidth of 8 gives 320.
-                        CType(xmlTree.SelectedNode, TalteNexTreeNode).Width = CType(xmlTree.SelectedNode, TalteNexTreeNode).Text.Length * textWidth
+                        CType(xtv.SelectedNode, TalteNexTreeNode).Width = CType(xtv.SelectedNode, TalteNexTreeNode).Text.Length * textWidth
                     Catch ex As System.IndexOutOfRangeException
                         ShowMessage("Error inserting attribute. Try again.", cdataTitle, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
@@ -539,31 +537,31 @@ Partial Public Class Form1
             tempIndex = GetTreeViewIndexForLinkedNode(errorRow)
             ' Only a positive tree-control index is selected and highlighted.
             If tempIndex > 0 Then
-                xmlTree.SelectedNode = CType(xmlTree.Controls(tempIndex), TalteNexTreeNode)
+                xtv.SelectedNode = CType(xtv.Controls(tempIndex), TalteNexTreeNode)
                 ' Rows the tree was re-paged to keep no highlight (focus coloured them as the tree was entered).
-                For Each row As Control In xmlTree.Controls
-                  If row IsNot xmlTree.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
+                For Each row As Control In xtv.Controls
+                  If row IsNot xtv.SelectedNode AndAlso row.BackColor = Color.Cornsilk Then row.BackColor = Color.White
                 Next
-                xmlTree.SelectedNode.BackColor = Color.Cornsilk
+                xtv.SelectedNode.BackColor = Color.Cornsilk
             End If
         End If
 
         ShowNodeDetail(Nothing, Nothing)
 
         If insertCommentType = 4 Then
-            If Panel1.Controls.Count - 3 >= 2 Then
-                Panel1.Controls(Panel1.Controls.Count - 3).Focus()
+            If gbx.Controls.Count - 3 >= 2 Then
+                gbx.Controls(gbx.Controls.Count - 3).Focus()
                 caretPlacement = False
             End If
         Else
-            If errorRow >= 0 AndAlso Panel1.Controls.Count > 2 Then
-                Panel1.Controls(2).Focus()
+            If errorRow >= 0 AndAlso gbx.Controls.Count > 2 Then
+                gbx.Controls(2).Focus()
             End If
         End If
         ' Resetting errorRow lets a later call that exits without inserting be seen as no
         ' insert.
         errorRow = -1
-        Tree_Enter(xmlTree, EventArgs.Empty)
+        Tree_Enter(xtv, EventArgs.Empty)
     End Sub
 
     ''' <summary>
@@ -576,7 +574,7 @@ Partial Public Class Form1
         InsertNodeAfter = True
         If Not IsEditable() Then Return False
 
-        Dim currentTreeIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim currentTreeIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         getNodeCount(currentTreeIndex)
         Dim LevelIndex As Integer = getNodeCount(currentTreeIndex)
         Dim XNlevel As Integer = 0
@@ -672,11 +670,11 @@ Partial Public Class Form1
         CheckSearchStatus()
         ResetTreeStatus = False
 
-        If totalNodeCount <= Me.xmlTree.VisibleCount Then
+        If totalNodeCount <= Me.xtv.VisibleCount Then
             NavigateList(1, Keys.Home, 0)
         Else
-            If CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = index_state Then
-                NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+            If CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey AndAlso currentSegment = index_state Then
+                NavigateList(1, Keys.Next, CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
             Else
                 NavigateList(1, Keys.Next, Math.Max(0, currentTreeIndex - 1))
             End If
@@ -692,7 +690,7 @@ Partial Public Class Form1
         InsertNodeBefore = True
         If Not IsEditable() Then Return False
 
-        Dim currentTreeIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim currentTreeIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         getNodeCount(currentTreeIndex)
         Dim LevelIndex As Integer = getNodeCount(currentTreeIndex)
 
@@ -709,11 +707,11 @@ Partial Public Class Form1
         CheckSearchStatus()
         ResetTreeStatus = False
 
-        If totalNodeCount <= Me.xmlTree.VisibleCount Then
+        If totalNodeCount <= Me.xtv.VisibleCount Then
             NavigateList(1, Keys.Home, 0)
         Else
-            If CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xmlTree.BottomNode, TalteNexTreeNode).linkedXmlKey Then
-                NavigateList(1, Keys.Next, CType(xmlTree.TopNode, TalteNexTreeNode).linkedXmlKey)
+            If CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey < currentTreeIndex AndAlso currentTreeIndex <= CType(xtv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
+                NavigateList(1, Keys.Next, CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
             Else
                 NavigateList(1, Keys.Next, currentTreeIndex)
             End If
@@ -722,9 +720,9 @@ Partial Public Class Form1
     End Function
 
     Private Sub InsertComment()
-        If xmlTree.SelectedNode Is Nothing Then Return
+        If xtv.SelectedNode Is Nothing Then Return
 
-        Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim XNIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         getNodeCount(XNIndex)
         Dim NodeType As String = getnodeType(XNIndex)
         Dim tagged As String = Nothing
@@ -775,9 +773,9 @@ Partial Public Class Form1
 
 
     Private Sub InsertProcessingInstruction()
-        If xmlTree.SelectedNode Is Nothing Then Return
+        If xtv.SelectedNode Is Nothing Then Return
 
-        Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim XNIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim NodeType As String = getnodeType(XNIndex)
         Dim tagged As String = String.Empty
         getNodeCount(XNIndex)
@@ -792,7 +790,7 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 ' "xml" is a reserved processing-instruction target in XML.
@@ -815,7 +813,7 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
@@ -831,7 +829,7 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xmlTree.SelectedNode.Bounds.Bottom)
+                nodename = ShowInputBox("Processing Instruction name:", "", "", 300, xtv.SelectedNode.Bounds.Bottom)
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
@@ -849,9 +847,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub InsertXmlDeclaration()
-        If xmlTree.SelectedNode Is Nothing Then Return
+        If xtv.SelectedNode Is Nothing Then Return
 
-        Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim XNIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim NodeType As String = getnodeType(XNIndex)
         Dim TL_start As String = System.String.Empty
         Dim insertedValue As String = System.String.Empty
@@ -905,7 +903,7 @@ Partial Public Class Form1
         ' every tagged row from the segment start onward shifts by one. This also runs when a
         ' declaration is replaced.
         UpdateNodeCount(0, 1)
-        Tree_Enter(xmlTree, EventArgs.Empty)
+        Tree_Enter(xtv, EventArgs.Empty)
 
         ShowNodeDetail(Nothing, Nothing)
         DataIsDirty = True
@@ -915,9 +913,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub InsertCData()
-        If xmlTree.SelectedNode Is Nothing Then Return
+        If xtv.SelectedNode Is Nothing Then Return
 
-        Dim XNIndex As Integer = CType(xmlTree.SelectedNode, TalteNexTreeNode).linkedXmlKey
+        Dim XNIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
         Dim XNlevel As Integer = getNodeCount(XNIndex)
         Dim NodeType As String = getnodeType(XNIndex)
         ' The section holds a single space.

@@ -8,27 +8,7 @@ Partial Public Class Form1
 
 #Region "Windows Form Designer generated code"
 
-	Private ᝀᙂ As ToolStripMenuItem
-	Private ca As ToolStripMenuItem
-	Private cb As ToolStripMenuItem
-	Private cg As ToolStripMenuItem
-	Private ᝡᙂ As ToolStripMenuItem
-	Private ᝤᙂ As ToolStripMenuItem
-	Private ឈᙂ As ToolStripButton
-	Private ញᙂ As ToolStripButton
-	Private មᙂ As ToolStripButton
-	Private ឍᙂ As ToolStripButton
-	Private ណᙂ As ToolStripButton
-	Private តᙂ As ToolStripButton
-	Private នᙂ As ToolStripMenuItem
-	Private ឡᙂ As VScrollBar
-	Private ឨᙂ As ToolStripButton
-	Private ឪᙂ As ToolStripButton
-	Private cp As ToolStripMenuItem
-	Private cy As ToolStripMenuItem
 	Private db As ToolStripMenuItem
-    Private ៗᙂ As System.Windows.Forms.ToolStripMenuItem
-    Private dl As ToolStripMenuItem
 
 #End Region
 
@@ -64,7 +44,7 @@ Partial Public Class Form1
 	Private Sub InsertFragment_Click(ByVal sender As Object, ByVal e As EventArgs)
 
 
-		Dim currentRowIndex As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+		Dim currentRowIndex As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 		Dim currentColumnIndex As Integer = getNodeCount(currentRowIndex) 'returns 0 if missing (node has not been loaded yet)
 
 		' Nest level 0 covers the root, rows before it and rows not yet loaded. Inserting there or
@@ -189,7 +169,7 @@ Partial Public Class Form1
 		Try
 			ᠮᙂ = xmlfile
 
-			Dim currentRowIndex As Integer = DirectCast(cv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+			Dim currentRowIndex As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 			' This is allowed only with segment 0 current and the document element's row selected,
 			' so the new start row goes in front of the old root.
 			If currentSegment > 0 OrElse currentRowIndex <> docElemTreeNode.linkedXmlKey Then
@@ -201,7 +181,7 @@ Partial Public Class Form1
 			Dim instructions As String = ""
 			Dim defaultresponse As String = ""
 			Dim xpos As Integer = 300
-			Dim ypos As Integer = cv.SelectedNode.Bounds.Bottom
+			Dim ypos As Integer = xtv.SelectedNode.Bounds.Bottom
 			Dim repsonse As String = ShowInputBox(title, instructions, defaultresponse, xpos, ypos)
 			If repsonse = "" Then
 				Exit Sub
@@ -572,7 +552,7 @@ Partial Public Class Form1
 
 	Private Sub ClearDisplay()
 		xmlfile = String.Empty
-		cv.Controls.Clear()
+		xtv.Controls.Clear()
 		Form1.topList.Items.Clear()
 		statusStrip1.Items("Filename").Text = ""
 		statusStrip1.Items("Filename").ToolTipText = ""
@@ -589,33 +569,33 @@ Partial Public Class Form1
 	End Sub
 
 	''' <summary>
-	''' True disables everything except ᝡᙂ, which stays enabled. fa depends only on ProcessXmlPaths
+	''' True disables everything except FileMenuItem, which stays enabled. fa depends only on ProcessXmlPaths
 	''' and a non-empty PathList.
 	''' </summary>
 	Private Sub SetMenuState(ByVal bln As Boolean)
-		ᝡᙂ.Enabled = True
-		នᙂ.Enabled = Not bln
-		ca.Enabled = Not bln
-		cb.Enabled = Not bln
-		ᝀᙂ.Enabled = Not bln
-		cg.Enabled = Not bln
+		FileMenuItem.Enabled = True
+		File_Close.Enabled = Not bln
+		File_Save.Enabled = Not bln
+		File_SaveAs.Enabled = Not bln
+		InsertMenuItem.Enabled = Not bln
+		SchemaMenuItem.Enabled = Not bln
 
-		cp.Enabled = Not bln
-		ៗᙂ.Enabled = Not bln
+		XpathMenuItem.Enabled = Not bln
+		toolsViewPaths.Enabled = Not bln
 		db.Enabled = Not bln
-		dl.Enabled = Not bln
+		tools_ViewSource.Enabled = Not bln
 
-		មᙂ.Enabled = Not bln
-		ឈᙂ.Enabled = Not bln
-		ញᙂ.Enabled = Not bln
-		ដᙂ.Enabled = Not bln
-		តᙂ.Enabled = Not bln
+		saveToolStripButton.Enabled = Not bln
+		cutToolStripButton.Enabled = Not bln
+		copyToolStripButton.Enabled = Not bln
+		pasteToolStripButton.Enabled = Not bln
+		FindTexttoolStripButton.Enabled = Not bln
 
-		ឪᙂ.Enabled = Not bln
-		ណᙂ.Enabled = Not bln
-		ឍᙂ.Enabled = Not bln
+		findStripButton.Enabled = Not bln
+		ExpandtoolStripButton.Enabled = Not bln
+		CollapsetoolStripButton.Enabled = Not bln
 
-		ឨᙂ.Enabled = Not bln
+		SaveFragmenttoolStripButton.Enabled = Not bln
 		If ProcessXmlPaths AndAlso PathList IsNot Nothing AndAlso PathList.Count > 0 Then
 			fa.Enabled = True
 		Else
@@ -674,11 +654,11 @@ Partial Public Class Form1
 					LoadErrorInGrid(fatalXmlException)
 				End If
 			Else
-				ᝤᙂ.Enabled = True
+				Schema_Validate.Enabled = True
 				ReadOnlySegments()
 				If ᡃᙂ <> 0 Then
 					SetMenuState(False)
-					cy.Enabled = True
+					Edit_Cut.Enabled = True
 				End If
 				ᠫᙂ.Dispose()
 
@@ -707,12 +687,12 @@ Partial Public Class Form1
 					If totalNodeCount > 2147483647 Then
 						ᡉᙂ = CInt(totalNodeCount \ 2147483647 + 1)
 					End If
-					ឡᙂ.Minimum = 0
-					ឡᙂ.Maximum = CInt(totalNodeCount \ ᡉᙂ)
-					ឡᙂ.SmallChange = cv.VisibleCount
-					ᠤᙂ = cv.VisibleCount
-					ឡᙂ.LargeChange = ᠤᙂ
-					ឡᙂ.Visible = True
+					vScroll.Minimum = 0
+					vScroll.Maximum = CInt(totalNodeCount \ ᡉᙂ)
+					vScroll.SmallChange = xtv.VisibleCount
+					ᠤᙂ = xtv.VisibleCount
+					vScroll.LargeChange = ᠤᙂ
+					vScroll.Visible = True
 
 					statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
 					' Only the "Reading..." placeholder is replaced, so an existing message stays.
@@ -924,7 +904,7 @@ Partial Public Class Form1
 	''' </summary>
 	Private Sub RenderScreen()
 		Dim startKey As Integer = 0
-		If cv.TopNode IsNot Nothing Then startKey = DirectCast(cv.TopNode, TalteNexTreeNode).linkedXmlKey
+		If xtv.TopNode IsNot Nothing Then startKey = DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
 		If startKey < 0 Then startKey = 0
 		NavigateList(1, Keys.None, startKey)
 	End Sub

@@ -5,11 +5,7 @@ Imports System.Xml
 Partial Public Class Form1
 	Inherits Form
 
-	Private saveToolStripMenuItem As ToolStripMenuItem
 	Private stopLoadToolStripMenuItem As ToolStripMenuItem
-	Private vScrollBar1 As VScrollBar
-	Private nodeView As TreeViewEx
-	Private hsb As HScrollBar
 	Private dToolTip As New ToolTip
 	Private newTopNodeKeySet As Boolean
 	Private loadedNodeSeg As Integer
@@ -46,7 +42,7 @@ Partial Public Class Form1
 		Dim done As Long = 0
 		lastOpenDeletedNode = 0
 		Dim bufSegStorage As Integer() = New Integer(bufferedSegments.Count - 1) {}
-		If (nodeView.Controls.Count > 0) AndAlso (nodeView.SelectedNode IsNot Nothing) AndAlso (nodeKey >= 0) Then
+		If (xtv.Controls.Count > 0) AndAlso (xtv.SelectedNode IsNot Nothing) AndAlso (nodeKey >= 0) Then
 			Dim topNodeKey As Integer
 			Dim selectedNodeKey As Integer
 			Dim deleteOK As Boolean
@@ -60,7 +56,7 @@ Partial Public Class Form1
 			Dim siblingIndex As Integer
 			Dim errorReportForm As ErrorReport
 			Try
-				topNodeKey = DirectCast(nodeView.TopNode, TalteNexTreeNode).linkedXmlKey
+				topNodeKey = DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
 				' The root element of the first segment cannot go; only its contents and
 				' attributes are cleared.
 				If nodeKey = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
@@ -215,7 +211,7 @@ Partial Public Class Form1
 				ShowNodeCountInfo()
 				' This is integer division: 1,000,000 nodes with barScale 100 give a maximum of
 				' 10,000.
-				vScrollBar1.Maximum = CInt(totalNodeCount \ barScale)
+				vScroll.Maximum = CInt(totalNodeCount \ barScale)
 				statusStrip1.Items("Deleted").Text = String.Empty
 				If (done > 0) AndAlso Not toastMessage Then
 					statusStrip1.Items("Deleted").Text = String.Format("{0:N0}", done) & If(done = 1, " node ", " nodes ") & "deleted"
@@ -223,7 +219,7 @@ Partial Public Class Form1
 				End If
 				DataIsDirty = True
 				If Not toastMessage Then
-					saveToolStripMenuItem.Enabled = True
+					File_Save.Enabled = True
 					xpathupdated = False
 					newxmltextupdated = False
 					If currentSegment = totBufSegIndex AndAlso controlLoc = 0 Then
@@ -239,10 +235,10 @@ Partial Public Class Form1
 						Else
 							' The remaining nodes fit on one screen, so the view scrolls to the
 							' start.
-							If totalNodeCount <= nodeView.VisibleCount Then
+							If totalNodeCount <= xtv.VisibleCount Then
 								NavigateList(1, Keys.Home, 0)
 							Else
-								NavigateList(1, Keys.Next, DirectCast(nodeView.TopNode, TalteNexTreeNode).linkedXmlKey)
+								NavigateList(1, Keys.Next, DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
 							End If
 						End If
 					Else
@@ -429,7 +425,7 @@ Partial Public Class Form1
 		Dim tryType As Integer = 0
 		Dim inx As Integer = 0
 		Dim itemCount As Integer = 0
-		Dim visibleCount As Integer = nodeView.VisibleCount
+		Dim visibleCount As Integer = xtv.VisibleCount
 		' Only as many entries as fit the view get row controls.
 		Do While (inx < topList.Items.Count) AndAlso (itemCount < visibleCount)
 			saveText = topList.Items(inx).ToString()
@@ -468,7 +464,7 @@ Partial Public Class Form1
 			itemCount += 1
 			textBoxCount += 1
 		Loop
-		vScrollBar1.Value = vScrollBar1.Minimum
+		vScroll.Value = vScroll.Minimum
 
 		inx += 1
 		' If the visible rows did not contain the document element, the scan continues through the
@@ -815,17 +811,17 @@ Partial Public Class Form1
 	End Function
 
 	Private Function AddNewNode(nodeVal As String, nodeIndex As Integer, newNode As Boolean) As TalteNexTreeNode
-		Dim testCount As Integer = nodeView.Controls.Count
+		Dim testCount As Integer = xtv.Controls.Count
 		Dim main As New TalteNexTreeNode()
 		' A row control is reused only for a new node whose slot holds a tree-node control.
 		' Otherwise a fresh control is made and its handlers wired, so reused controls never get a
 		' second set of handlers.
-		If nodeView.Controls.Count > textBoxCount AndAlso nodeView.Controls(textBoxCount).Tag.ToString() = "xmlmaxtreenode" AndAlso newNode <> False Then
-			main = DirectCast(nodeView.Controls(textBoxCount), TalteNexTreeNode)
+		If xtv.Controls.Count > textBoxCount AndAlso xtv.Controls(textBoxCount).Tag.ToString() = "xmlmaxtreenode" AndAlso newNode <> False Then
+			main = DirectCast(xtv.Controls(textBoxCount), TalteNexTreeNode)
 			main.Text = ""
 		Else
 			main = New TalteNexTreeNode()
-			nodeView.Controls.Add(main)
+			xtv.Controls.Add(main)
 			If (getNodeCount(nodeIndex) = 0) AndAlso (getnodeType(nodeIndex) = "Element") AndAlso docElemTreeNode IsNot Nothing Then
 				docElemTreeNode.linkedXmlKey = nodeIndex
 			End If
@@ -839,8 +835,8 @@ Partial Public Class Form1
 		End If
 		main.Top = textBoxCount * main.Bounds.Height + 5
 		' There are 11 pixels of margin plus 7 per depth level, so a node at depth 3 sits 32
-		' pixels right of nodeView.Left.
-		main.Left = nodeView.Left + 11 + getNodeCount(nodeIndex) * 7
+		' pixels right of xtv.Left.
+		main.Left = xtv.Left + 11 + getNodeCount(nodeIndex) * 7
 		main.ForeColor = Color.Black
 		main.BackColor = Color.White
 		' Line breaks are dropped so every node shows as one line.
@@ -851,7 +847,7 @@ Partial Public Class Form1
 		main.Text = nodeVal.Substring(0, If((nodeVal.Length <= charDisplayLen), nodeVal.Length, charDisplayLen))
 		main.Width = main.Text.Length * charLen
 		' The horizontal range only grows, to fit the widest row shown.
-		hsb.Maximum = If((hsb.Maximum < main.Width), main.Width, hsb.Maximum)
+		hScroll.Maximum = If((hScroll.Maximum < main.Width), main.Width, hScroll.Maximum)
 		main.linkedXmlKey = nodeIndex
 		ColorSyntax(nodeIndex, main)
 		' The highlight needs both the index and the segment to match, since the same index recurs
