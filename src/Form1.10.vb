@@ -21,11 +21,11 @@ Partial Public Class Form1
             Return If(ᠫᙂ, xtv)
         End Get
     End Property
-    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' The validating reader is LoadValidator (Form1.8), closed with the source reader before the file is
     ' written or reopened.
     Private ReadOnly Property validator As ValidateOpen
         Get
-            Return ᠬᙂ
+            Return LoadValidator
         End Get
     End Property
     Private listBox1 As System.Windows.Forms.ListBox

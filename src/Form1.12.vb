@@ -24,23 +24,23 @@ Partial Public Class Form1
             Return If(ᠫᙂ, xtv)
         End Get
     End Property
-    ' The validating reader is ᠬᙂ (Form1.8), closed with the source reader before the file is
+    ' The validating reader is LoadValidator (Form1.8), closed with the source reader before the file is
     ' written or reopened.
     Private ReadOnly Property _dialog As ValidateOpen
         Get
-            Return ᠬᙂ
+            Return LoadValidator
         End Get
     End Property
     Private newNode As TalteNexTreeNode
     Private OpenState As Integer
-    ' The nodes per scroll bar unit, one value with ᡉᙂ (Form1.8 FinalizeTree); at least 1, as the
+    ' The nodes per scroll bar unit, one value with scrollDivisor (Form1.8 FinalizeTree); at least 1, as the
     ' node count is divided by it.
     Private Property approximatelineCount As Integer
         Get
-            Return Math.Max(1, ᡉᙂ)
+            Return Math.Max(1, scrollDivisor)
         End Get
         Set(ByVal value As Integer)
-            ᡉᙂ = value
+            scrollDivisor = value
         End Set
     End Property
     Private Shared messageCaption As String

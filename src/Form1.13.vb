@@ -6,14 +6,14 @@ Partial Public Class Form1
     Private Shadows vScroll As VScrollBar
     Private ep As Boolean
     Private eq As RichTextBox
-    ' The tree scroll bar's position is one value with ᠣᙂ (Form1.22), to which the bar's
+    ' The tree scroll bar's position is one value with vScrollPosition (Form1.22), to which the bar's
     ' ValueChanged handler snaps it back.
     Private Property vScrollOffset As Integer
         Get
-            Return ᠣᙂ
+            Return vScrollPosition
         End Get
         Set(ByVal value As Integer)
-            ᠣᙂ = value
+            vScrollPosition = value
         End Set
     End Property
     Private scrollToTop As Boolean
@@ -909,8 +909,8 @@ exit_sub:
             key = getNextNodeIndex(getNodeCount(key), key)
         End While
         textBoxCount = rowCount
-        ' ClearUnusedNodes (after a delete) blanks the rows past ᠩᙂ, ShowNodes' count of rows shown.
-        ᠩᙂ = rowCount
+        ' ClearUnusedNodes (after a delete) blanks the rows past shownRowCount, ShowNodes' count of rows shown.
+        shownRowCount = rowCount
         If row IsNot Nothing Then
             _endNode = row
         End If

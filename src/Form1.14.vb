@@ -8,9 +8,9 @@ Partial Public Class Form1
 
     Private ed As Long
 
-    Private ᠩᙂ As Integer
-    Private ᠭᙂ As RichTextBox
-    Private ᠪᙂ As New ListBox ' rows shown, as topList keys; never created before, so ShowNodes met Nothing
+    Private shownRowCount As Integer
+    Private lastShownNode As RichTextBox
+    Private shownRowKeys As New ListBox ' rows shown, as topList keys; never created before, so ShowNodes met Nothing
 
     ''' <summary>
     ''' Returns the segment holding the wanted end tag. Gives -1 when the segment offset is
@@ -101,21 +101,21 @@ Partial Public Class Form1
         ' their own declarations. Root text that fails to parse leaves the manager with whatever
         ' was added before the error.
         Try
-            ᠥᙂ = New XmlTextReader(rootText, XmlNodeType.Element, Nothing)
-            ᠥᙂ.Namespaces = False
-            Using ᠥᙂ
-                While Not ᠥᙂ.EOF AndAlso ᠥᙂ.NodeType <> XmlNodeType.Element
-                    ᠥᙂ.Read()
+            fragmentReader = New XmlTextReader(rootText, XmlNodeType.Element, Nothing)
+            fragmentReader.Namespaces = False
+            Using fragmentReader
+                While Not fragmentReader.EOF AndAlso fragmentReader.NodeType <> XmlNodeType.Element
+                    fragmentReader.Read()
                 End While
-                If ᠥᙂ.HasAttributes Then
-                    While ᠥᙂ.MoveToNextAttribute()
+                If fragmentReader.HasAttributes Then
+                    While fragmentReader.MoveToNextAttribute()
                         ' xmlns:p maps prefix p. Any other attribute starting with xmlns sets the
                         ' default namespace.
-                        If ᠥᙂ.Name.StartsWith("xmlns:") Then
-                            prefix = ᠥᙂ.Name.Substring(ᠥᙂ.Name.IndexOf(":") + 1)
-                            nsManager.AddNamespace(prefix, ᠥᙂ.Value)
-                        ElseIf ᠥᙂ.Name.StartsWith("xmlns") Then
-                            nsManager.AddNamespace("", ᠥᙂ.Value)
+                        If fragmentReader.Name.StartsWith("xmlns:") Then
+                            prefix = fragmentReader.Name.Substring(fragmentReader.Name.IndexOf(":") + 1)
+                            nsManager.AddNamespace(prefix, fragmentReader.Value)
+                        ElseIf fragmentReader.Name.StartsWith("xmlns") Then
+                            nsManager.AddNamespace("", fragmentReader.Value)
                         End If
                     End While
                 End If
@@ -177,33 +177,33 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Lays out rows from ᠪᙂ starting at startIndex. ᠩᙂ counts rows used, and the loop stops at the
+    ''' Lays out rows from shownRowKeys starting at startIndex. shownRowCount counts rows used, and the loop stops at the
     ''' visible row count. Expanded elements stream their descendants while room remains.
     ''' </summary>
     Private Sub ShowNodes(startIndex As Integer)
-        If ᠪᙂ.Items.Count = 0 Then
+        If shownRowKeys.Items.Count = 0 Then
             Exit Sub
         End If
         RemoveIcons()
         hScroll.Maximum = 10
-        ᠩᙂ = startIndex
+        shownRowCount = startIndex
         Dim node As RichTextBox = Nothing
         Dim key As Integer = 0
         Dim expanded As Boolean = False
         Dim endFound As Boolean = False
         Dim i As Integer = startIndex
-        While i < ᠪᙂ.Items.Count
-            key = Convert.ToInt32(ᠪᙂ.Items(i))
+        While i < shownRowKeys.Items.Count
+            key = Convert.ToInt32(shownRowKeys.Items(i))
             expanded = ExpandedState(key)
             node = DisplayNode(key)
             If node IsNot Nothing Then
-                ᠩᙂ += 1
-                If ᠩᙂ < xtv.VisibleCount Then
+                shownRowCount += 1
+                If shownRowCount < xtv.VisibleCount Then
                     If expanded AndAlso getnodeType(key) = "Element" Then
                         ShowChildren(key)
                     End If
                 End If
-                If ᠩᙂ >= xtv.VisibleCount Then
+                If shownRowCount >= xtv.VisibleCount Then
                     Exit While
                 End If
                 If key = queryKey Then
@@ -217,17 +217,17 @@ Partial Public Class Form1
             End If
             i += 1
         End While
-        ᠭᙂ = CType(xtv.Controls(ᠩᙂ - 1), TalteNexTreeNode)
+        lastShownNode = CType(xtv.Controls(shownRowCount - 1), TalteNexTreeNode)
         ClearUnusedNodes()
         ' Leftover rows are filled only when four things hold: the first row is at level 0, the
         ' level-0 closing tag has not been shown, and the last segment is current. The fill
         ' continues after lastBufferedKey up to the list end or the next buffered segment's start.
-        If xtv.Controls.Count < xtv.VisibleCount AndAlso getNodeCount(CInt(ᠪᙂ.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
+        If xtv.Controls.Count < xtv.VisibleCount AndAlso getNodeCount(CInt(shownRowKeys.Items(0))) = 0 AndAlso Not endFound AndAlso currentSegment = segmentCount Then
             key = lastBufferedKey()
-            If CInt(ᠪᙂ.Items(0)) < key AndAlso CType(node, TalteNexTreeNode).linkedXmlKey < key Then
+            If CInt(shownRowKeys.Items(0)) < key AndAlso CType(node, TalteNexTreeNode).linkedXmlKey < key Then
                 If fl Then
                     node = DisplayNode(key)
-                    ᠩᙂ += 1
+                    shownRowCount += 1
                 End If
                 Dim limit As Integer = topList.Items.Count
                 If bufferedSegments.Count > 1 AndAlso bufferedSegments(bufferedSegments.Count - 1) <> segmentCount Then
@@ -236,9 +236,9 @@ Partial Public Class Form1
                     limit = BufferSegmentIndex(bufferedSegments(nextIndex))
                 End If
                 key += 1
-                While ᠩᙂ < xtv.VisibleCount AndAlso key < limit
+                While shownRowCount < xtv.VisibleCount AndAlso key < limit
                     node = DisplayNode(key)
-                    ᠩᙂ += 1
+                    shownRowCount += 1
                     key += 1
                 End While
             End If
@@ -250,7 +250,7 @@ Partial Public Class Form1
         Dim last As Integer = xtv.Controls.Count - 1
         ' Row controls are reused rather than removed. Rows past the shown count are blanked and
         ' unlinked with key -1.
-        Dim shown As Integer = ᠩᙂ
+        Dim shown As Integer = shownRowCount
         Dim ctr As Integer = 0
         For i As Integer = 0 To last
             If xtv.Controls(i).Tag.ToString = "xmlmaxtreenode" Then
@@ -316,13 +316,13 @@ Partial Public Class Form1
 
         End While
 
-        While compkey > stoppingKey AndAlso key < topList.Items.Count AndAlso ᠩᙂ < xtv.VisibleCount
+        While compkey > stoppingKey AndAlso key < topList.Items.Count AndAlso shownRowCount < xtv.VisibleCount
 
             ' Only direct children, at parent level + 1, get a row here.
             If compkey = stoppingKey + 1 Then
                 DisplayNode(key)
-                ᠩᙂ += 1
-                If ᠩᙂ < xtv.VisibleCount AndAlso ExpandedState(key) Then
+                shownRowCount += 1
+                If shownRowCount < xtv.VisibleCount AndAlso ExpandedState(key) Then
                     ShowChildren(key)
                 End If
             End If
@@ -350,8 +350,8 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Builds the row list upwards. Walks back from key, prepending keys to ᠪᙂ until topList's
-    ''' start or until vls reaches the visible row count. Returns the new row count. Sets ᠧᙂ when
+    ''' Builds the row list upwards. Walks back from key, prepending keys to shownRowKeys until topList's
+    ''' start or until vls reaches the visible row count. Returns the new row count. Sets atTopListStart when
     ''' the first row is topSegmentFirstKey.
     ''' </summary>
     Private Function FillUpwards(key As Integer, vls As Integer, attType As Integer) As Integer
@@ -374,7 +374,7 @@ Partial Public Class Form1
             expState = ExpandedState(ky)
             If nodet = "Element" Then
                 ' For an expanded ancestor, rows already prepended at its child level are removed
-                ' from ᠪᙂ and from the local counters before its descendants are counted.
+                ' from shownRowKeys and from the local counters before its descendants are counted.
                 If expState Then
                     If ky <> key Then
                         If ct > 0 Then
@@ -400,7 +400,7 @@ Partial Public Class Form1
                     ky = prnt
                     ctr += ctr2
 
-                ElseIf ᠪᙂ.Items.Count > 1 AndAlso getNodeCount(ky) < getNodeCount(CInt(ᠪᙂ.Items(1))) Then
+                ElseIf shownRowKeys.Items.Count > 1 AndAlso getNodeCount(ky) < getNodeCount(CInt(shownRowKeys.Items(1))) Then
                     Dim dl As Integer = DeleteAttBuffer(getNodeCount(ky) + 1)
                     vls -= dl
                     If vls < 0 Then
@@ -408,15 +408,15 @@ Partial Public Class Form1
                     End If
 
                 End If
-                If ᠪᙂ.Items.Count > 0 Then
+                If shownRowKeys.Items.Count > 0 Then
 
                     ' The head row is removed if it is this element's closing tag, except for the
                     ' level-0 closing tag while the last segment is current. Removing the closing
                     ' row of a collapsed element also gives its row back in vls.
-                    If currentSegment <> segmentCount OrElse getNodeCount(CInt(ᠪᙂ.Items(0))) <> 0 OrElse Not getnodeType(CInt(ᠪᙂ.Items(0))) = "EndElement" Then
-                        Dim aStr As String = topList.Items(CInt(ᠪᙂ.Items(0))).ToString
+                    If currentSegment <> segmentCount OrElse getNodeCount(CInt(shownRowKeys.Items(0))) <> 0 OrElse Not getnodeType(CInt(shownRowKeys.Items(0))) = "EndElement" Then
+                        Dim aStr As String = topList.Items(CInt(shownRowKeys.Items(0))).ToString
                         If aStr.Contains("&v=" & getNodeCount(ky).ToString) AndAlso aStr.Contains("&nodetype=EndElement") Then
-                            ᠪᙂ.Items.RemoveAt(0)
+                            shownRowKeys.Items.RemoveAt(0)
 
                             If ExpandedState(ky) = False Then
                                 vls -= 1
@@ -427,7 +427,7 @@ Partial Public Class Form1
                 End If
                 ct += 1
                 vls += 1
-                ᠪᙂ.Items.Insert(0, ky)
+                shownRowKeys.Items.Insert(0, ky)
                 ky -= 1
             ElseIf nodet = "EndElement" Then
                 ' A closing tag gets a row when expanded, or when it is at level 0 in the last
@@ -437,7 +437,7 @@ Partial Public Class Form1
 
                     ct += 1
                     vls += 1
-                    ᠪᙂ.Items.Insert(0, ky)
+                    shownRowKeys.Items.Insert(0, ky)
 
                 End If
                 If expState = False Then
@@ -458,15 +458,15 @@ Partial Public Class Form1
             Else
                 ct += 1
                 vls += 1
-                ᠪᙂ.Items.Insert(0, ky)
+                shownRowKeys.Items.Insert(0, ky)
                 ky -= 1
 
             End If
         End While
 
-        If ᠪᙂ.Items.Count > 0 Then
-            If CInt(ᠪᙂ.Items(0)) = GetTopListStart() Then
-                ᠧᙂ = True
+        If shownRowKeys.Items.Count > 0 Then
+            If CInt(shownRowKeys.Items(0)) = GetTopListStart() Then
+                atTopListStart = True
             End If
         End If
 
@@ -501,19 +501,19 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' key is a level here. Removes head rows of ᠪᙂ whose entry is at that level and stops at the
+    ''' key is a level here. Removes head rows of shownRowKeys whose entry is at that level and stops at the
     ''' first that is not. The bound is the starting count, so Items(0) exists on every pass.
     ''' Returns how many were removed.
     ''' </summary>
     Private Function DeleteAttBuffer(key As Integer) As Integer
 
         Dim ctr As Integer = 0
-        Dim cnt As Integer = ᠪᙂ.Items.Count
+        Dim cnt As Integer = shownRowKeys.Items.Count
         Dim ky As String = "&v=" & Convert.ToString(key) & "&"
 
         For i As Integer = 0 To cnt - 1
-            If Convert.ToString(topList.Items(CInt(ᠪᙂ.Items(0)))).Contains(ky) = False Then Exit For
-            ᠪᙂ.Items.RemoveAt(0)
+            If Convert.ToString(topList.Items(CInt(shownRowKeys.Items(0)))).Contains(ky) = False Then Exit For
+            shownRowKeys.Items.RemoveAt(0)
             ctr += 1
         Next
 
@@ -522,9 +522,9 @@ Partial Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Fills the row list downwards from key, appending to ᠪᙂ until vls reaches the visible row
+    ''' Fills the row list downwards from key, appending to shownRowKeys until vls reaches the visible row
     ''' count or topList ends. attType -1 means start at the first entry whose level is not -1. The
-    ''' first loop handles levels above 1, the second levels 0 to 2. Sets ᠨᙂ when the last row is
+    ''' first loop handles levels above 1, the second levels 0 to 2. Sets atTopListEnd when the last row is
     ''' topSegmentLastKey.
     ''' </summary>
     Private Function DoCongenitors(key As Integer, vls As Integer, attType As Integer) As Integer
@@ -562,7 +562,7 @@ Partial Public Class Form1
                 ' the last segment.
                 If nodet <> "EndElement" OrElse (expState AndAlso checkParentEndTagCongenitor(firstOrder) OrElse currentSegment = segmentCount AndAlso key = lastBufferedKey()) Then
                     vls += 1
-                    ᠪᙂ.Items.Add(key)
+                    shownRowKeys.Items.Add(key)
                 End If
                 If nodet = "Element" AndAlso HasChildNodes(key) Then
                     If expState Then
@@ -580,7 +580,7 @@ Partial Public Class Form1
             ElseIf firstOrder < attType Then
                 If nodet <> "EndElement" OrElse (expState AndAlso checkParentEndTagCongenitor(firstOrder) OrElse currentSegment = segmentCount AndAlso key = topList.Items.Count - 1) Then
                     vls += 1
-                    ᠪᙂ.Items.Add(key)
+                    shownRowKeys.Items.Add(key)
                     attType = firstOrder
                 End If
             End If
@@ -606,7 +606,7 @@ Partial Public Class Form1
             expState = ExpandedState(key)
             If nodet <> "EndElement" OrElse (expState AndAlso checkParentEndTagCongenitor(firstOrder) OrElse currentSegment = segmentCount AndAlso key = lastBufferedKey()) Then
                 vls += 1
-                ᠪᙂ.Items.Add(key)
+                shownRowKeys.Items.Add(key)
                 If expState = False AndAlso firstOrder = 0 Then
 
                     If ep = False AndAlso nodet = "Element" Then
@@ -633,7 +633,7 @@ Partial Public Class Form1
                         ' increment below.
                         If currentSegment = segmentCount AndAlso key = lastBufferedKey() Then
                             If vls < stopcondition Then
-                                ᠪᙂ.Items.Add(key)
+                                shownRowKeys.Items.Add(key)
                                 vls += 1
                             End If
                         Else
@@ -682,8 +682,8 @@ Partial Public Class Form1
             End While
         End While
 
-        If ᠪᙂ.Items.Count > 0 AndAlso CInt(ᠪᙂ.Items(ᠪᙂ.Items.Count - 1)) = GetTopListEnd() Then
-            ᠨᙂ = True
+        If shownRowKeys.Items.Count > 0 AndAlso CInt(shownRowKeys.Items(shownRowKeys.Items.Count - 1)) = GetTopListEnd() Then
+            atTopListEnd = True
         End If
 
         Return vls
@@ -695,8 +695,8 @@ Partial Public Class Form1
     ''' closing tag from being added right after it. An empty list gives True.
     ''' </summary>
     Private Function checkParentEndTagCongenitor(keySegment As Integer) As Boolean
-        If ᠪᙂ.Items.Count = 0 Then Return True
-        Dim compStr As String = topList.Items(CInt(ᠪᙂ.Items(ᠪᙂ.Items.Count - 1))).ToString
+        If shownRowKeys.Items.Count = 0 Then Return True
+        Dim compStr As String = topList.Items(CInt(shownRowKeys.Items(shownRowKeys.Items.Count - 1))).ToString
 
         If compStr.Contains("&v=" & keySegment.ToString) AndAlso compStr.Contains("&nodetype=Element") Then
             Return False

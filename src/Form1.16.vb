@@ -36,7 +36,7 @@ Partial Public Class Form1
         ' Without the segment table there are no segments to reload after the dialog, so editing
         ' is refused up front.
         If storage Is Nothing Then
-            ShowMessage("Unable to edit.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Unable to edit.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
         End If
 
@@ -57,19 +57,19 @@ Partial Public Class Form1
             End If
 
         Catch ex As UnauthorizedAccessException
-            ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch IndexOutOfRangeException As IndexOutOfRangeException
-            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch ArgumentException As ArgumentException
-            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch DivideByZeroException As DivideByZeroException
-            ShowMessage("Internal error. Please report.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage("Internal error. Please report.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Catch ioEx As IOException
-            ShowMessage(ioEx.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            ShowMessage(ioEx.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             result = False
         Finally
             ' The dialog's shared stream is closed and swap files are deleted on every path,
@@ -101,7 +101,7 @@ Partial Public Class Form1
         Try
             target = Convert.ToInt64(positionText)
         Catch ex As FormatException
-            ShowMessage("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Unable to locate element.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End Try
 
@@ -196,7 +196,7 @@ Partial Public Class Form1
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If
-                ᣒ(index)
+                ExpandAncestors(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -232,7 +232,7 @@ Partial Public Class Form1
             ' Unparsable text leaves target at 0.
             Long.TryParse(position, target)
         Catch ex As FormatException
-            ShowMessage("Unable to locate element.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage("Unable to locate element.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End Try
 
@@ -303,7 +303,7 @@ Partial Public Class Form1
             If loaded = 0 Then
                 message = "Error loading segment " + currentSegment.ToString + " of " + segmentCount.ToString
                 message += Environment.NewLine + "If XML has been edited, save, re-open and validate it again."
-                ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ShowMessage(message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Try
                     ' Clearing, pausing and then setting the clipboard gives other processes time
                     ' to release it. ExternalException, which is raised when the clipboard is in
@@ -345,7 +345,7 @@ Partial Public Class Form1
                     SetExpandedState(index, True)
                     SetEndTagState(index, True)
                 End If
-                ᣒ(index)
+                ExpandAncestors(index)
             End If
         Catch IndexOutOfRangeException As IndexOutOfRangeException
         Catch ArgumentOutOfRangeException As ArgumentOutOfRangeException
@@ -385,7 +385,7 @@ Partial Public Class Form1
     ''' Makes the node at key reachable in the tree: every collapsed element that encloses it in the
     ''' buffered items is expanded, start tag and end tag, as GotoPosition does for the node itself.
     ''' </summary>
-    Private Sub ᣒ(ByVal key As Integer)
+    Private Sub ExpandAncestors(ByVal key As Integer)
         Dim level As Integer = getNodeCount(key)
         Dim ancestor As Integer = key
         While level > 0 AndAlso ancestor > 0
@@ -488,7 +488,7 @@ Partial Public Class Form1
         errorGrid.Columns(0).HeaderText = "Searching..."
         Me.UseWaitCursor = True
 
-        ᠢᙂ = True
+        searchInProgress = True
 
         'DoFind = async call
         Dim finder As New TextSearchDelegate(AddressOf DoFind)
@@ -510,7 +510,7 @@ Partial Public Class Form1
     Private Sub ShowNode(ByVal nodeIndex As Integer)
         '  only jump to top of segment that contains the top of heap if not scrolling to
         ' a particular treenode
-        ᠨᙂ = False
+        atTopListEnd = False
         NavigateList(1, Keys.PageDown, Math.Max(0, nodeIndex))
         Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
         If controlIndex > 0 Then
@@ -522,7 +522,7 @@ Partial Public Class Form1
 
         '  only jump to top of segment that contains the top of heap if not scrolling to
         ' a particular treenode
-        ᠨᙂ = False
+        atTopListEnd = False
         NavigateList(1, Keys.PageDown, Math.Max(0, nodeIndex))
 
         Dim controlIndex As Integer = GetTreeViewIndexForLinkedNode(nodeIndex)
@@ -701,7 +701,7 @@ Partial Public Class Form1
             Dim finder As TextSearchDelegate = CType(asyncResult.AsyncDelegate, TextSearchDelegate)
             findResult = finder.EndInvoke(ar)
 
-            ᠢᙂ = False
+            searchInProgress = False
         Finally
             FinalizeTextSearch(findResult)
         End Try

@@ -666,7 +666,7 @@ FinalAll:
         End If
         toolStripProgressBar.Value = 0
         toolStripProgressBar.Maximum = 0
-        ᡄᙂ.Close()
+        indexingDialog.Close()
         Me.ControlBox = True
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
         If xtv.Controls.Count > 0 Then SetMenuState(False)

@@ -33,11 +33,11 @@ Partial Public Class Form1
 #Region "Read XML Files"
     Private xmlFirstRead As Boolean
     Private xmlFileToEdit As String
-    ' Nodes per scroll-bar step: FinalizeTree (Form1.8) sets the range to totalNodeCount \ ᡉᙂ, so
+    ' Nodes per scroll-bar step: FinalizeTree (Form1.8) sets the range to totalNodeCount \ scrollDivisor, so
     ' this factor is that same divisor.
     Private ReadOnly Property nodeOffsetFactor As Integer
         Get
-            Return ᡉᙂ
+            Return scrollDivisor
         End Get
     End Property
 #End Region

@@ -22,9 +22,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 #Region " Member Variables "
   'Main form class member variables.
 
-  Private ᡂᙂ As Integer
+  Private insertMode As Integer
 
-  Private ᡵᙂ As Boolean = True ' Starts as Edit_PasteOption, which the designer checks; it started False, so Paste appended under a checked "Paste Overwrites".
+  Private pasteOverwrites As Boolean = True ' Starts as Edit_PasteOption, which the designer checks; it started False, so Paste appended under a checked "Paste Overwrites".
 
 #End Region 'Main form class member variables
 
@@ -41,7 +41,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     'If the current file has been modified, prompt for save before closing.
     If DataIsDirty = True AndAlso sourceRead = True Then
       Dim response As DialogResult
-      response = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", ᡊᙂ _
+      response = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", messageBoxCaption _
       , MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
 
       ' On Yes, the save routine depends on whether the tree view is visible. Cancel returns
@@ -65,7 +65,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
     ' This does nothing when the tree has no nodes loaded.
-    If xtv.Controls.Count > 0 Then : ᡵ(Nothing, Nothing)
+    If xtv.Controls.Count > 0 Then : CopySelectedNode(Nothing, Nothing)
     End If
 
   End Sub 'Close_Clicked
@@ -95,19 +95,19 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If xtv.Controls.Count > 0 Then
 
       Try
-        ' ᡵᙂ mirrors the check state of Edit_PasteOption, which RewriteOnSave_Clicked sets, and that state picks
+        ' pasteOverwrites mirrors the check state of Edit_PasteOption, which RewriteOnSave_Clicked sets, and that state picks
         ' the save routine.
-        If ᡵᙂ = True Then
-          Me.ᡅ(Nothing, Nothing)
+        If pasteOverwrites = True Then
+          Me.PasteReplace(Nothing, Nothing)
         Else
-          Me.ᡄ()
+          Me.PasteAfterSelectedNode()
         End If
         ' The scroll bar and the status bar take the pasted rows, as after the other inserts.
         InitializeDataGrid(True)
         ShowNodeCountInfo()
       Catch ex As Exception
-        ' ᡪ() decides whether the failure is only shown as a message or reported through
-        ' ErrorReport followed by ᡬ().
+        ' ExceptionFilter() decides whether the failure is only shown as a message or reported through
+        ' ErrorReport followed by ClearDisplay().
         If ExceptionFilter() Then
           Me.ShowMessage(ex.Message)
         Else
@@ -129,7 +129,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
-    ᡵᙂ = Edit_PasteOption.Checked
+    pasteOverwrites = Edit_PasteOption.Checked
 
   End Sub 'RewriteOnSave_Clicked
 
@@ -325,7 +325,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     Dim key As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
     If key < 0 OrElse key >= topList.Items.Count Then Return
     If getnodeType(key) <> "Element" Then
-      ShowMessage("Select the start tag of the element to rename.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+      ShowMessage("Select the start tag of the element to rename.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
       Return
     End If
 
@@ -389,7 +389,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           Loop
         End If
         If endKey < 0 Then
-          ShowMessage("The end tag of " & oldName & " was not found; only the start tag was renamed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+          ShowMessage("The end tag of " & oldName & " was not found; only the start tag was renamed.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
       End If
 
@@ -397,7 +397,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
       ' The rows on screen are rebuilt from the same top row, and the element is selected again.
       Dim topKey As Integer = DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey
-      ᠨᙂ = False
+      atTopListEnd = False
       NavigateList(1, Keys.Down, topKey)
       Dim n As Integer = GetTreeViewIndexForLinkedNode(key)
       If n >= 0 Then
@@ -407,11 +407,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       ShowNodeDetail(Nothing, Nothing)
 
     Catch ex As IndexOutOfRangeException
-      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+      ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
     Catch ex As ArgumentOutOfRangeException
-      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+      ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
     Catch ex As NullReferenceException
-      ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+      ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
     End Try
 
   End Sub 'RenameElement_Click
@@ -480,7 +480,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     ' queryState is set to 1 before the guards below, so it is reset even when the method returns
     ' early.
     queryState = QueryStatus.INITIAL
-    If ᠢᙂ = True Then Return
+    If searchInProgress = True Then Return
     If ᡃᙂ <> 2 Then Return
 
     Me.Cursor = Cursors.WaitCursor
@@ -512,7 +512,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           ' percent. Fix truncates, so 0.333 shows as 33.
           Dim totalNumerator As Double = totalNodeCount * maxTrialValidationFraction
           If textQuery.NodeCount >= totalNumerator OrElse textQuery.ReaderState = ReadState.EndOfFile Then
-            ShowMessage(String.Concat("Trial version searches only the first ", CInt(Fix(maxTrialValidationFraction * 100)), " percent of the XML file."), ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ShowMessage(String.Concat("Trial version searches only the first ", CInt(Fix(maxTrialValidationFraction * 100)), " percent of the XML file."), messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Me.Cursor = Cursors.Default
             Return
           End If
@@ -521,7 +521,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         ' The search is complete once the reader reaches the end of file or has visited every
         ' node.
         If textQuery.ReaderState = ReadState.EndOfFile OrElse textQuery.NodeCount >= totalNodeCount Then
-          ShowMessage("All matches were found: double-click a hit in the list to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+          ShowMessage("All matches were found: double-click a hit in the list to go to it.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
           Me.Cursor = Cursors.Default
           Return
         End If
@@ -538,7 +538,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
           recentFilesCombo.Enabled = True
 
           ' id() leaves its outcome in queryState. A value of 6 is reported as an error, 4 returns
-          ' quietly, and otherwise a positive count from id() leads to ᙲᙂ.
+          ' quietly, and otherwise a positive count from id() leads to AddSearchGridRows.
           If queryState = QueryStatus.[ERROR] Then
             WriteErrorFile(New Exception("FindNext: "))
             Dim errorDialog As New ErrorReport
@@ -609,11 +609,11 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       inference = New XmlSchemaInference
       schemaSet = inference.InferSchema(reader)
     Catch ex As XmlException
-      ShowMessage("Schema not created. " & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. " & ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
     Catch ex As XmlSchemaInferenceException
-      ShowMessage("Schema not created. XmlSchemaInferenceException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. XmlSchemaInferenceException", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
     Catch ex As ArgumentException
-      ShowMessage("Schema not created. ArgumentException", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+      ShowMessage("Schema not created. ArgumentException", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
     End Try
 
     If schemaSet Is Nothing OrElse schemaSet.Count = 0 Then
@@ -654,7 +654,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       xsdfile = schemaDialog.FileName
     End If
 
-    ShowMessage(schemaSet.Count.ToString & " schema sile(s) created, added to a SchemaSet and ready for validation. One for each namespace" & fileList.ToString, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+    ShowMessage(schemaSet.Count.ToString & " schema sile(s) created, added to a SchemaSet and ready for validation. One for each namespace" & fileList.ToString, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
     statusStrip1.Items("Schemaname").Text = "Schema " & New FileInfo(xsdfile).Name
     statusStrip1.Items("Schemaname").ToolTipText = "SchemaSet:" & Environment.NewLine & fileList.ToString.Trim
 
@@ -678,7 +678,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
     Dim failed As Boolean = False
-    ' The Recent folder counts as having no directory, so ᠤ() is tried first and Recent is only a
+    ' The Recent folder counts as having no directory, so GetMRU() is tried first and Recent is only a
     ' fallback.
     If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
       recentDirectory = GetMRU()
@@ -730,19 +730,19 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         If ex.LinePosition > 0 Then
           message = message & "; position " & ex.LinePosition.ToString
         End If
-        ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage(message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       Catch ex As XmlException
         ' A DTD-related XmlException returns without setting failed, so xsdfile and the status
         ' text keep their previous values.
         If ex.Message.Contains("DTD") Then
-          ShowMessage("Do not select a schema for DTD validation.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+          ShowMessage("Do not select a schema for DTD validation.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
           Return
         End If
-        ShowMessage("Schema is not well-formed." & Environment.NewLine & ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage("Schema is not well-formed." & Environment.NewLine & ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       Catch ex As ArgumentNullException
-        ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         failed = True
       End Try
 
@@ -915,7 +915,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   Private Sub TreeContextMenu_ItemClick(ByVal sender As Object, ByVal e As System.EventArgs)
 
     Select Case sender.ToString
-      Case "Copy" : ᡵ(Nothing, Nothing)
+      Case "Copy" : CopySelectedNode(Nothing, Nothing)
       Case "Cut"
         If Not xtv.Controls.Count <= 0 AndAlso xtv.SelectedNode IsNot Nothing _
         AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then

@@ -6,16 +6,16 @@ Partial Public Class Form1
 
 
     Dim ex As ContextMenuStrip
-    Dim ᠾᙂ As ToolStripMenuItem
+    Dim treeCopyItem As ToolStripMenuItem
     Dim ey As ToolStripMenuItem
     Dim ez As ToolStripMenuItem
     Dim fb As ContextMenuStrip
     Dim ff As Boolean
-    Dim ᠡᙂ As Integer
-    Dim ᠣᙂ As Integer
+    Dim lastVisibleCount As Integer
+    Dim vScrollPosition As Integer
 
 
-    Dim ᠯᙂ As TalteNexTreeNode
+    Dim renamedNodeRow As TalteNexTreeNode
 
     Dim ᡇᙂ As Integer
 
@@ -45,7 +45,7 @@ Partial Public Class Form1
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
         End If
-        If ᠢᙂ Then
+        If searchInProgress Then
             Return
         End If
         If ᡃᙂ <> 2 Then
@@ -270,26 +270,26 @@ Partial Public Class Form1
                     Dim newAttributeText As String = newName.Trim() & attributeText.Substring(attributeText.IndexOf(oldName) + oldName.Length)
                     line = line.Replace(attributeText, newAttributeText)
                     topList.Items(listIndex) = line
-                    ' If ᡥ returns an empty string, the node text falls back to the plain ᤄ
+                    ' If ShortenXml returns an empty string, the node text falls back to the plain ᤄ
                     ' result.
                     Dim nodeText As String = getnodeValue(listIndex)
                     nodeText = ShortenXml(nodeText, listIndex)
                     If nodeText = String.Empty Then
                         nodeText = getnodeValue(listIndex)
                     End If
-                    ᠯᙂ = CType(xtv.Controls(GetTreeViewIndexForLinkedNode(listIndex)), TalteNexTreeNode)
-                    ᠯᙂ.Text = nodeText
-                    ColorSyntax(listIndex, ᠯᙂ)
+                    renamedNodeRow = CType(xtv.Controls(GetTreeViewIndexForLinkedNode(listIndex)), TalteNexTreeNode)
+                    renamedNodeRow.Text = nodeText
+                    ColorSyntax(listIndex, renamedNodeRow)
                     DataIsDirty = True
                     ShowNodeDetail(Nothing, Nothing)
                 Catch exc As IndexOutOfRangeException
-                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As ArgumentOutOfRangeException
-                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As NullReferenceException
-                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 Catch exc As KeyNotFoundException
-                    ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+                    ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
                 End Try
             End If
             i += 1
@@ -305,13 +305,13 @@ Partial Public Class Form1
         Try
             ᢚ()
         Catch exc As IndexOutOfRangeException
-            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As ArgumentOutOfRangeException
-            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As NullReferenceException
-            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         Catch exc As KeyNotFoundException
-            ShowMessage(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Hand)
+            ShowMessage(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Hand)
         End Try
     End Sub
 #End If
@@ -366,21 +366,21 @@ Partial Public Class Form1
         Catch exc As Exception
             ' Setup failures are only shown; the menu and grid setup below still runs.
             If Not Directory.Exists(tempFolder) Then
-                MessageBox.Show("Unable to create required temporary folder: " & tempFolder & Environment.NewLine & exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show("Unable to create required temporary folder: " & tempFolder & Environment.NewLine & exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Else
-                MessageBox.Show(exc.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(exc.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         End Try
         XpathItems = New ListBox()
         PopulateMRU()
         statusStrip1.CanOverflow = True
         StartPosition = FormStartPosition.CenterScreen
-        ᠾᙂ = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
+        treeCopyItem = New ToolStripMenuItem("Copy", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         ey = New ToolStripMenuItem("Cut", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         ez = New ToolStripMenuItem("Paste", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         fa = New ToolStripMenuItem("Copy Path", Nothing, New EventHandler(AddressOf TreeContextMenu_ItemClick))
         ex = New ContextMenuStrip()
-        ex.Items.Add(ᠾᙂ)
+        ex.Items.Add(treeCopyItem)
         ex.Items.Add(ey)
         ex.Items.Add(ez)
         ex.Items.Add(fa)
@@ -420,7 +420,7 @@ Partial Public Class Form1
         xtv.Height = splitContainer5.SplitterDistance
         xtv.TabIndex = 0
         AddHandler xtv.MouseWheel, AddressOf Tree_MouseWheel
-        ᠡᙂ = xtv.VisibleCount
+        lastVisibleCount = xtv.VisibleCount
         vScroll.Maximum = 0
         hScroll.Maximum = 10
         ᡇᙂ = GetSpaceWidth()
@@ -471,7 +471,7 @@ Partial Public Class Form1
         ' A Nothing string compares equal to String.Empty in Visual Basic, so an unset xmlfile
         ' also skips opening a file.
         If xmlfile <> String.Empty Then
-            ᠮᙂ = xmlfile
+            previousXmlFile = xmlfile
             Try
                 ' On SecurityException recentDirectory keeps its previous value.
                 recentDirectory = New FileInfo(xmlfile).DirectoryName
@@ -500,7 +500,7 @@ Partial Public Class Form1
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs)
         Try
             If DataIsDirty AndAlso sourceRead Then
-                Dim result As DialogResult = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+                Dim result As DialogResult = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", messageBoxCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                 If result = DialogResult.Yes Then
                     ' Saving goes through ᡩ when the tree is visible, otherwise through ᤚ.
                     If xtv.Visible Then
@@ -513,7 +513,7 @@ Partial Public Class Form1
                     Return
                 End If
             End If
-            ' ᙊ runs even when the close is cancelled here. Exceptions are swallowed, so the close
+            ' SaveConfiguration runs even when the close is cancelled here. Exceptions are swallowed, so the close
             ' proceeds unless e.Cancel was already set.
             If Not IsCloseTraversable() Then
                 e.Cancel = True
@@ -616,8 +616,8 @@ Partial Public Class Form1
         If ExpandedState(key) Then
             If key = docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                 fl = False
-                ᠪᙂ.Items.Clear()
-                ᠪᙂ.Items.Add(key)
+                shownRowKeys.Items.Clear()
+                shownRowKeys.Items.Add(key)
                 Dim line As String = topList.Items(key).ToString()
                 ' The tag is appended without a leading "&", so the line must already end in "&"
                 ' for the later "&ets=" test to find it. For example "...&v=0&" becomes
@@ -635,9 +635,9 @@ Partial Public Class Form1
                 ep = True
             End If
             SetExpandedState(key, False)
-            ' collapsedKey holds the collapsed key only while ᢡ runs and is -1 at all other times.
+            ' collapsedKey holds the collapsed key only while NavigateList runs and is -1 at all other times.
             collapsedKey = key
-            ᠨᙂ = False
+            atTopListEnd = False
             NavigateList(1, Keys.Next, key)
             collapsedKey = -1
         Else
@@ -654,7 +654,7 @@ Partial Public Class Form1
             xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
             ' Swap files are written after the expand and before the tree is repaged.
             WriteSegmentSwapFiles(2, topList)
-            ᠨᙂ = False
+            atTopListEnd = False
             NavigateList(1, Keys.Next, DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
         End If
         index = GetTreeViewIndexForLinkedNode(key)
@@ -664,13 +664,13 @@ Partial Public Class Form1
             xtv.SelectedNode = DirectCast(xtv.Controls(0), RichTextBox)
         End If
         ShowNodeDetail(Nothing, Nothing)
-        ᠣᙂ = getCurrentPosition() + If(xtv.SelectedNode Is Nothing, 0, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+        vScrollPosition = getCurrentPosition() + If(xtv.SelectedNode Is Nothing, 0, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ' VScrollBar.Value throws ArgumentOutOfRangeException above Maximum, so the value is
         ' clamped first.
-        If ᠣᙂ > vScroll.Maximum Then
-            ᠣᙂ = vScroll.Maximum
+        If vScrollPosition > vScroll.Maximum Then
+            vScrollPosition = vScroll.Maximum
         End If
-        vScroll.Value = ᠣᙂ
+        vScroll.Value = vScrollPosition
         ShowNodeCountInfo()
         Me.Cursor = Cursors.Default
     End Sub
@@ -699,7 +699,7 @@ Partial Public Class Form1
         ' One wheel notch is 120; smaller deltas do nothing. Paging starts three nodes in from the
         ' top (down) or bottom (up) edge.
         If e.Delta <= -120 Then
-            If ᠨᙂ Then
+            If atTopListEnd Then
                 Return
             End If
             xtv.SelectedNode = xtv.TopNode
@@ -708,10 +708,10 @@ Partial Public Class Form1
             Next
             NavigateList(1, Keys.Next, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         ElseIf e.Delta >= 120 Then
-            If ᠧᙂ Then
+            If atTopListStart Then
                 Return
             End If
-            ' Scrolling up stops once the top node of segment 0 is the node returned by ᠨ().
+            ' Scrolling up stops once the top node of segment 0 is the node returned by GetTopListStart().
             If currentSegment = 0 AndAlso DirectCast(xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() Then
                 Return
             End If

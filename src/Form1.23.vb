@@ -138,7 +138,7 @@ exitProc:
       ' information box.
       If getnodeType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) = "DocumentType" Then
         Try
-          ᠱ(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
+          ShowDocumentType(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         Catch
           MessageBox.Show(topList.Items(CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString(), "DocumentType node may not be edited", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End Try
@@ -251,7 +251,7 @@ exitProc:
         End If
         ' Integer division, so segmentElements must be nonzero. Example: 25,500 nodes at 1,000 per
         ' segment gives a Maximum of 25.
-        vScroll.Maximum = CInt(totalNodeCount \ ᡉᙂ) ' same divisor as FinalizeTree (Form1.8); segmentElements was never set
+        vScroll.Maximum = CInt(totalNodeCount \ scrollDivisor) ' same divisor as FinalizeTree (Form1.8); segmentElements was never set
         ' When the selection is below the top row it is remembered in nodeTemp and its key anchors
         ' the scroll. Otherwise -1 is passed.
         If Not xtv.SelectedNode Is Nothing AndAlso CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey <> CType(xtv.TopNode, TalteNexTreeNode).linkedXmlKey Then

@@ -22,13 +22,13 @@ Partial Public Class Form1
 
 #Region "Member Variables"
     Private fc As Boolean
-    Private ᠳᙂ As Boolean
+    Private panelEndReached As Boolean
     Private fg As Boolean
     Private fh As Boolean
     Private fj As Boolean
 
 
-    Private ᡄᙂ As IndexDialog
+    Private indexingDialog As IndexDialog
     Private ek As String
 
 
@@ -59,11 +59,11 @@ Partial Public Class Form1
 
         Dim n As Integer
 
-        ' Re-page only when the number of visible rows differs from ᠡᙂ, the count from the
+        ' Re-page only when the number of visible rows differs from lastVisibleCount, the count from the
         ' previous pass. Otherwise a resize only adjusts widths.
-        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> ᠡᙂ Then
+        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> lastVisibleCount Then
 
-            ᠨᙂ = False
+            atTopListEnd = False
 
             NavigateList(1, Keys.Down, DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
             If selectedKey >= 0 Then
@@ -81,7 +81,7 @@ Partial Public Class Form1
                 c.Width = gbx.Width - 10
             Next
         End If
-        ᠡᙂ = xtv.VisibleCount
+        lastVisibleCount = xtv.VisibleCount
     End Sub
 
     Private Sub FormSizeChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -99,10 +99,10 @@ Partial Public Class Form1
         xtv.Height = splitContainer5.SplitterDistance
 
         ' Here the tree is re-paged only when the window is maximized; other size changes only
-        ' adjust widths. Unlike FormResizeEnd, ᠡᙂ is updated before re-paging.
-        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> ᠡᙂ AndAlso Me.WindowState = FormWindowState.Maximized Then
-            ᠡᙂ = xtv.VisibleCount
-            ᠨᙂ = False
+        ' adjust widths. Unlike FormResizeEnd, lastVisibleCount is updated before re-paging.
+        If xtv.Controls.Count > 0 AndAlso xtv.VisibleCount <> lastVisibleCount AndAlso Me.WindowState = FormWindowState.Maximized Then
+            lastVisibleCount = xtv.VisibleCount
+            atTopListEnd = False
 
             NavigateList(1, Keys.Down, DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey)
 
@@ -123,7 +123,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ResetSmallChange(ByVal sender As Object, ByVal e As EventArgs)
-        vScroll.SmallChange = ᠤᙂ
+        vScroll.SmallChange = scrollPageSize
     End Sub
 
     Private Sub NodePanelEnter(ByVal sender As Object, ByVal e As EventArgs)
@@ -169,7 +169,7 @@ Partial Public Class Form1
 
         If e.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Escape) Then
 
-            ' Before a document is loaded, Escape goes through ᠫ(), and a False result leaves the
+            ' Before a document is loaded, Escape goes through IsCloseTraversable(), and a False result leaves the
             ' key unhandled. After loading, it only sets queryState to 4.
             If Not sourceRead Then
                 If Not IsCloseTraversable() Then Return
@@ -285,13 +285,13 @@ Partial Public Class Form1
         ' Deletion needs a begin key of 0 or more and an end key above 0.
         If eh >= 0 AndAlso ei > 0 Then
             Dim n As DialogResult = DialogResult.Cancel
-            n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, ᡊᙂ, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
+            n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, messageBoxCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
             If n = DialogResult.OK Then
                 DeleteRange()
                 ' In the trial, disabling db also blocks Ctrl+B, Ctrl+E and Ctrl+D, because
                 ' FormKeyDown checks db.Enabled.
                 If Not IsRegistered Then
-                    ShowMessage("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Done. Trial version executes this feature one time only per file.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     db.Enabled = False
                 End If
             End If
@@ -308,7 +308,7 @@ Partial Public Class Form1
         Dim n As DialogResult
         ' Unsaved edits are not part of the transform; the user may cancel here.
         If DataIsDirty Then
-            n = MessageBox.Show("The document has been modified. The last saved version will be transformed. OK to proceed?", ᡊᙂ, MessageBoxButtons.OKCancel, MessageBoxIcon.Information)
+            n = MessageBox.Show("The document has been modified. The last saved version will be transformed. OK to proceed?", messageBoxCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Information)
 
             If n = DialogResult.Cancel Then Return
         End If
@@ -358,11 +358,11 @@ Partial Public Class Form1
 
         If e.KeyCode = Keys.D AndAlso e.Modifiers = Keys.Control AndAlso db.Enabled AndAlso eh >= 0 AndAlso ei > 0 Then
             Dim n As DialogResult = DialogResult.Cancel
-            n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, ᡊᙂ, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
+            n = MessageBox.Show("Confirm delete range. Begin: " + Environment.NewLine + ek, messageBoxCaption, MessageBoxButtons.OKCancel, MessageBoxIcon.Question)
             If (n = DialogResult.OK) Then
                 DeleteRange()
                 If Not IsRegistered Then
-                    ShowMessage("Done. Trial version executes this feature one time only per file.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    ShowMessage("Done. Trial version executes this feature one time only per file.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
                     db.Enabled = False
                 End If
             End If
@@ -429,7 +429,7 @@ Partial Public Class Form1
         ' index or lookup fails, the listed exceptions are swallowed and focus stays where it was.
         Try
             Dim n As Integer = hy()
-            If n > 0 OrElse fi OrElse ᠳᙂ Then
+            If n > 0 OrElse fi OrElse panelEndReached Then
 
                 If e.KeyCode = Keys.Tab Then
 
@@ -442,7 +442,7 @@ Partial Public Class Form1
                         End If
                     End If
 
-                    If (n > 0 AndAlso Not ff) OrElse ᠳᙂ Then
+                    If (n > 0 AndAlso Not ff) OrElse panelEndReached Then
                         xtv.SelectedNode.Focus()
 
                         xtv.SelectedNode.BackColor = Color.LightSkyBlue
@@ -456,17 +456,17 @@ Partial Public Class Form1
 
 
             ' Down, Return and PageDown move focus forward two controls at a time. At the last
-            ' control, or when the panel has 3 controls or fewer, focus stays and ᠳᙂ is set.
+            ' control, or when the panel has 3 controls or fewer, focus stays and panelEndReached is set.
             If n > 0 AndAlso Not fc Then
 
                 If ((e.KeyCode = Keys.Down) OrElse (e.KeyCode = Keys.Return)) OrElse (e.KeyCode = Keys.Next) Then
-                    If ((gbx.Controls.Count <= 3) OrElse ᠳᙂ) OrElse ((n = gbx.Controls.Count - 1) OrElse (e.KeyCode = Keys.Next)) Then
-                        ᠳᙂ = True
+                    If ((gbx.Controls.Count <= 3) OrElse panelEndReached) OrElse ((n = gbx.Controls.Count - 1) OrElse (e.KeyCode = Keys.Next)) Then
+                        panelEndReached = True
                         DirectCast(Me.xtv.Controls(Me.xtv.LastSelectedNodeIndex), RichTextBox).SelectionStart = 0
                         DirectCast(Me.xtv.Controls(Me.xtv.LastSelectedNodeIndex), RichTextBox).SelectionLength = 0
                     ElseIf n <= gbx.Controls.Count - 3 AndAlso Not (e.KeyCode = Keys.Next) Then
                         gbx.Controls((n + 2)).Focus()
-                        ᠳᙂ = False
+                        panelEndReached = False
                     Else
                         gbx.Controls(2).Focus()
                     End If
@@ -504,11 +504,11 @@ Partial Public Class Form1
         ' Values at or beyond the node count are ignored.
         If e.NewValue >= totalNodeCount Then Return
 
-        ' The whole document is on screen: the top node has key ᠨ() and the bottom node is the
+        ' The whole document is on screen: the top node has key GetTopListStart() and the bottom node is the
         ' last topList item. The bar is pinned to its minimum.
         If DirectCast(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey = GetTopListStart() AndAlso DirectCast(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
             vScroll.Value = vScroll.Minimum
-            ᠣᙂ = vScroll.Minimum
+            vScrollPosition = vScroll.Minimum
             Return
         End If
 
@@ -516,17 +516,17 @@ Partial Public Class Form1
 
         If totalNodeCount = 0 Then Return
 
-        vScroll.Maximum = CInt((totalNodeCount \ ᡉᙂ))
+        vScroll.Maximum = CInt((totalNodeCount \ scrollDivisor))
         If e.OldValue <> e.NewValue Then
 
 
             If e.Type = ScrollEventType.LargeDecrement OrElse e.Type = ScrollEventType.SmallDecrement Then
-                ' When LargeChange equals ᠤᙂ, steps page through ᢡ. Otherwise, if fl is set, the
-                ' new value is passed to ᣑ.
-                If vScroll.LargeChange = ᠤᙂ Then
+                ' When LargeChange equals scrollPageSize, steps page through NavigateList. Otherwise, if fl is set, the
+                ' new value is passed to GotoPosition.
+                If vScroll.LargeChange = scrollPageSize Then
 
-                    If ᠪᙂ.Items.Count = 0 Then
-                        ShowMessage("Internal error.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    If shownRowKeys.Items.Count = 0 Then
+                        ShowMessage("Internal error.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                         NavigateList(1, Keys.Next, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
                         ShowNodeDetail(Nothing, Nothing)
                     Else
@@ -535,7 +535,7 @@ Partial Public Class Form1
                             Return
                         End If
 
-                        NavigateList(2, Keys.Prior, CInt(ᠪᙂ.Items(0)))
+                        NavigateList(2, Keys.Prior, CInt(shownRowKeys.Items(0)))
                         ShowNodeDetail(Nothing, Nothing)
                     End If
 
@@ -544,7 +544,7 @@ Partial Public Class Form1
                 End If
 
             ElseIf e.Type = ScrollEventType.LargeIncrement OrElse e.Type = ScrollEventType.SmallIncrement Then
-                If vScroll.LargeChange = ᠤᙂ Then
+                If vScroll.LargeChange = scrollPageSize Then
                     NavigateList(1, Keys.Next, DirectCast(xtv.Controls(GetLastTreeViewIndex()), TalteNexTreeNode).linkedXmlKey)
                     ShowNodeDetail(Nothing, Nothing)
                 ElseIf fl Then
@@ -553,9 +553,9 @@ Partial Public Class Form1
 
             ElseIf e.Type = ScrollEventType.ThumbPosition AndAlso fl Then
 
-                ' The thumb value is mapped through ᢨ; a negative result keeps the raw value.
-                ' (ᢨ, missing: the thumb value times the scroll divisor ᡉᙂ is the node number it stands for.)
-                Dim p As Integer = CInt(Math.Min(CLng(e.NewValue) * ᡉᙂ, CLng(Integer.MaxValue)))
+                ' The thumb value is mapped through ThumbValueToNode; a negative result keeps the raw value.
+                ' (ThumbValueToNode, missing: the thumb value times the scroll divisor scrollDivisor is the node number it stands for.)
+                Dim p As Integer = CInt(Math.Min(CLng(e.NewValue) * scrollDivisor, CLng(Integer.MaxValue)))
                 If p >= 0 Then
                     e.NewValue = p
                 End If
@@ -577,12 +577,12 @@ Partial Public Class Form1
                 End If
             End If
         End If
-        vScroll.Value = ᠣᙂ
+        vScroll.Value = vScrollPosition
     End Sub
 
     Private Sub VerticalScrollBarValueChanged(ByVal sender As Object, ByVal e As EventArgs)
-        ' Any value change other than to 0 snaps back to ᠣᙂ while ᠣᙂ is within the node count.
-        If vScroll.Value > 0 AndAlso vScroll.Value <> ᠣᙂ AndAlso ᠣᙂ <= totalNodeCount Then vScroll.Value = ᠣᙂ
+        ' Any value change other than to 0 snaps back to vScrollPosition while vScrollPosition is within the node count.
+        If vScroll.Value > 0 AndAlso vScroll.Value <> vScrollPosition AndAlso vScrollPosition <= totalNodeCount Then vScroll.Value = vScrollPosition
     End Sub
 #End Region
 
@@ -612,7 +612,7 @@ Partial Public Class Form1
                 ' new file without saving.
                 Dim n As System.Windows.Forms.DialogResult = DialogResult.Abort
                 If DataIsDirty Then
-                    n = MessageBox.Show("The text has changed in " + Form1.xmlfile + ". Save changes?", ᡊᙂ, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
+                    n = MessageBox.Show("The text has changed in " + Form1.xmlfile + ". Save changes?", messageBoxCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                     If n = DialogResult.Yes Then
                         Save_Xml_File(Nothing, Nothing)
                     End If
@@ -621,7 +621,7 @@ Partial Public Class Form1
                 If n = DialogResult.Cancel Then Return
 
                 DataIsDirty = False
-                ᠮᙂ = xmlfile
+                previousXmlFile = xmlfile
                 xmlfile = droppedFile
                 recentDirectory = New FileInfo(xmlfile).DirectoryName
                 OpenFile()
@@ -694,7 +694,7 @@ Partial Public Class Form1
     Private Sub OpenAndStripIllegalClick(ByVal sender As Object, ByVal e As EventArgs)
         If sender IsNot Nothing Then errorTrace = sender.ToString()
 
-        ' The Recent folder is treated like an unset directory: ᠤ() is asked first, and Recent is
+        ' The Recent folder is treated like an unset directory: GetMRU() is asked first, and Recent is
         ' used only if it returns nothing.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = System.Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
             recentDirectory = GetMRU()
@@ -711,7 +711,7 @@ Partial Public Class Form1
         If fd.ShowDialog() = DialogResult.OK Then
             ' The file that is currently loaded cannot be opened again through this command.
             If xmlfile <> String.Empty AndAlso fd.FileName = xmlfile Then
-                ShowMessage("The selected file must be closed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowMessage("The selected file must be closed.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
         Else
@@ -768,9 +768,9 @@ Partial Public Class Form1
         ' carry over.
         indexingCancelled = False
 
-        ᡄᙂ = New IndexDialog()
-        ᡄᙂ.Show()
-        ᡄᙂ.Refresh()
+        indexingDialog = New IndexDialog()
+        indexingDialog.Show()
+        indexingDialog.Refresh()
 
         ' A new worker is created for each open. All handlers are attached before RunWorkerAsync
         ' so no progress or completion event is missed.

@@ -19,7 +19,7 @@ Partial Public Class Form1
         If sender IsNot Nothing Then
             errorTrace = sender.ToString()
         End If
-        ' An unset directory, or one equal to the Recent folder default, is replaced by ᠤ() when
+        ' An unset directory, or one equal to the Recent folder default, is replaced by GetMRU() when
         ' that returns a path.
         If String.IsNullOrEmpty(recentDirectory) OrElse recentDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Recent) Then
             recentDirectory = GetMRU()
@@ -78,9 +78,9 @@ Partial Public Class Form1
         fragmentCounter = 0
         statusStrip1.Items("Filename").Text = New FileInfo(xmlfile).Name
         indexingCancelled = False
-        ᡄᙂ = New IndexDialog()
-        ᡄᙂ.Show()
-        ᡄᙂ.Refresh()
+        indexingDialog = New IndexDialog()
+        indexingDialog.Show()
+        indexingDialog.Refresh()
         ' A new worker is created for each run. DoWork runs hw, and progress and completion come
         ' back through the handlers.
         bw = New BackgroundWorker()

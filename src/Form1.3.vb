@@ -448,7 +448,7 @@ Partial Public Class Form1
 
    Private Sub ShowMessage(ByVal message As String)
       ' The default uses msgBoxTitle, an OK button and an error icon.
-      ShowMessage(message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+      ShowMessage(message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.[Error])
    End Sub
 
    Private Function ShowMessage(ByVal message As String, ByVal title As String, ByVal buttons As MessageBoxButtons, ByVal messageIcon As MessageBoxIcon) As DialogResult

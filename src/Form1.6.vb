@@ -15,15 +15,15 @@ Partial Public Class Form1
     Private eg As Boolean
     Private fe As Form
     Private fi As Boolean
-    Private ᠥᙂ As XmlTextReader
-    Private ᠧᙂ As Boolean
-    Private ᠨᙂ As Boolean
+    Private fragmentReader As XmlTextReader
+    Private atTopListStart As Boolean
+    Private atTopListEnd As Boolean
     Private ᠫᙂ As TreeViewEx
-    Private ᠰᙂ As System.Windows.Forms.ListBox
-    Private ᠱᙂ As Integer
+    Private copyBuffer As System.Windows.Forms.ListBox
+    Private copiedNodeCount As Integer
     Private fd As Integer = -1
-    Private ᠲᙂ As Integer = -1 ' -1 until a copy succeeds, so an early paste does nothing
-    Private Shared ᡊᙂ As String
+    Private copiedNodeKey As Integer = -1 ' -1 until a copy succeeds, so an early paste does nothing
+    Private Shared messageBoxCaption As String
 
 #End Region
 
@@ -53,7 +53,7 @@ Partial Public Class Form1
     End Sub
 
 
-    Private Sub ᠱ(index As Integer)
+    Private Sub ShowDocumentType(index As Integer)
 
         Dim content As String = topList.Items(CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey).ToString()
         ' The item must contain "&v=". Otherwise Substring gets -1 and throws.
@@ -107,30 +107,30 @@ Partial Public Class Form1
 #Region "Insert"
 
     ''' <summary>
-    ''' Copies the selected node and its content into ᠰᙂ and places the plain text on the clipboard.
-    ''' Any failure leaves ᠲᙂ at -1.
+    ''' Copies the selected node and its content into copyBuffer and places the plain text on the clipboard.
+    ''' Any failure leaves copiedNodeKey at -1.
     ''' </summary>
-    Private Sub ᡵ(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub CopySelectedNode(ByVal sender As Object, ByVal e As EventArgs)
 
         If Not Me.xtv.SelectedNode Is Nothing Then
-            ᠲᙂ = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
+            copiedNodeKey = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
             If Me.xtv.SelectedNode Is Nothing _
-                       OrElse getnodeType(ᠲᙂ) = "XmlDeclaration" _
-                       OrElse getnodeType(ᠲᙂ) = "EndElement" Then
+                       OrElse getnodeType(copiedNodeKey) = "XmlDeclaration" _
+                       OrElse getnodeType(copiedNodeKey) = "EndElement" Then
                 Exit Sub ' do not copy this node
             End If
         Else
             Exit Sub
         End If
         ' Segment 0 holds the document element, and the document element is never copied.
-        If Me.xtv.Controls.Count = 0 OrElse (currentSegment = 0 AndAlso ᠲᙂ = docElemTreeNode.linkedXmlKey) Then
-            ShowMessage("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        If Me.xtv.Controls.Count = 0 OrElse (currentSegment = 0 AndAlso copiedNodeKey = docElemTreeNode.linkedXmlKey) Then
+            ShowMessage("Unable to copy selected node", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
 
         errorTrace = "Copy. "
 
-        Dim depth As Integer = getNodeCount(ᠲᙂ)
+        Dim depth As Integer = getNodeCount(copiedNodeKey)
         Dim loadResult As Integer = 0
         Dim buffer As New ListBox
         Dim endIndex As Integer = 0
@@ -138,10 +138,10 @@ Partial Public Class Form1
         Dim itemIndex As Integer = 0
         Dim clipText As New System.Text.StringBuilder
         Try
-            If NodeHasEndTag(ᠲᙂ) = False Then
-                endIndex = ᠲᙂ
+            If NodeHasEndTag(copiedNodeKey) = False Then
+                endIndex = copiedNodeKey
             Else
-                endIndex = congenitor(getNodeCount(ᠲᙂ), ᠲᙂ)
+                endIndex = congenitor(getNodeCount(copiedNodeKey), copiedNodeKey)
             End If
 
             If endIndex < topList.Items.Count Then
@@ -158,12 +158,12 @@ Partial Public Class Form1
                         ' Example: {3,4,5} with currentSegment 3 and the end in 5 passes. {3,5,4}
                         ' fails, because 4 is not at the position after 3.
                         If Not bufferedSegments.Contains(seg) OrElse bufferedSegments.IndexOf(seg) <> prevIndex + 1 Then
-                            ShowMessage("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                            ᠲᙂ = -1
-                            ' Setting ᠲᙂ to -1 makes ᡄ and ᡅ do nothing until a later copy
+                            ShowMessage("Unable to copy selected node because it is too large. ", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            copiedNodeKey = -1
+                            ' Setting copiedNodeKey to -1 makes PasteAfterSelectedNode and PasteReplace do nothing until a later copy
                             ' succeeds. Every failure path repeats this same reset.
-                            If ᠰᙂ IsNot Nothing Then
-                                ᠰᙂ.Items.Clear()
+                            If copyBuffer IsNot Nothing Then
+                                copyBuffer.Items.Clear()
                             End If
                             pasteToolStripButton.BackColor = Color.FloralWhite
                             pasteToolStripButton.ToolTipText = "Paste "
@@ -173,16 +173,16 @@ Partial Public Class Form1
                         prevIndex = bufferedSegments.IndexOf(seg)
                     Next
                 End If
-                Call ᡂ(ᠲᙂ, endIndex)
+                Call CopyBufferedNode(copiedNodeKey, endIndex)
             Else
                 ' The end lies past topList, so copying continues from the tail of topList into
                 ' the next segment. That only lines up when currentSegment is the last buffered
                 ' segment.
                 If currentSegment <> bufferedSegments(bufferedSegments.Count - 1) Then
-                    ShowMessage("Unable to copy selected node  because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    ᠲᙂ = -1
-                    If ᠰᙂ IsNot Nothing Then
-                        ᠰᙂ.Items.Clear()
+                    ShowMessage("Unable to copy selected node  because it is too large.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    copiedNodeKey = -1
+                    If copyBuffer IsNot Nothing Then
+                        copyBuffer.Items.Clear()
                     End If
                     pasteToolStripButton.BackColor = Color.FloralWhite
                     pasteToolStripButton.ToolTipText = "Paste "
@@ -190,14 +190,14 @@ Partial Public Class Form1
                 End If
                 ' this node spans segments
                 'Get the real closing tag segment and item index
-                segment = FindEndTagSegment(getnodeName(ᠲᙂ), GetSegment(ᠲᙂ))
+                segment = FindEndTagSegment(getnodeName(copiedNodeKey), GetSegment(copiedNodeKey))
 
                 ' buffer until we are at this segment
 
                 If segment = -1 Then
-                    ᠲᙂ = -1
-                    If ᠰᙂ IsNot Nothing Then
-                        ᠰᙂ.Items.Clear()
+                    copiedNodeKey = -1
+                    If copyBuffer IsNot Nothing Then
+                        copyBuffer.Items.Clear()
                     End If
                     pasteToolStripButton.BackColor = Color.FloralWhite
                     pasteToolStripButton.ToolTipText = "Paste "
@@ -206,23 +206,23 @@ Partial Public Class Form1
                 ' Only one further segment is read below, so an end more than one segment past the
                 ' last buffered one is refused.
                 If segment > bufferedSegments(bufferedSegments.Count - 1) + 1 Then
-                    ShowMessage("Unable to copy selected node because it is too large.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    ᠲᙂ = -1
-                    If ᠰᙂ IsNot Nothing Then
-                        ᠰᙂ.Items.Clear()
+                    ShowMessage("Unable to copy selected node because it is too large.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    copiedNodeKey = -1
+                    If copyBuffer IsNot Nothing Then
+                        copyBuffer.Items.Clear()
                     End If
                     pasteToolStripButton.BackColor = Color.FloralWhite
                     pasteToolStripButton.ToolTipText = "Paste "
                     Exit Sub
                 End If
-                ᠱᙂ = 0
-                ᠰᙂ = New ListBox
+                copiedNodeCount = 0
+                copyBuffer = New ListBox
                 ' get the closing tag item index
-                itemIndex = ᠲᙂ
+                itemIndex = copiedNodeKey
                 Do While itemIndex < topList.Items.Count
-                    ᠰᙂ.Items.Add(topList.Items(itemIndex))
+                    copyBuffer.Items.Add(topList.Items(itemIndex))
                     If getnodeType(itemIndex) <> "EndElement" Then
-                        ᠱᙂ += 1
+                        copiedNodeCount += 1
                     End If
                     itemIndex += 1
                 Loop
@@ -266,10 +266,10 @@ Partial Public Class Form1
                 End If
 
                 If loadResult <= 0 Then ' something went wrong with loadbuffer
-                    ShowMessage("Unable to copy selected node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    ᠲᙂ = -1
-                    If ᠰᙂ IsNot Nothing Then
-                        ᠰᙂ.Items.Clear()
+                    ShowMessage("Unable to copy selected node", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    copiedNodeKey = -1
+                    If copyBuffer IsNot Nothing Then
+                        copyBuffer.Items.Clear()
                     End If
                     pasteToolStripButton.BackColor = Color.FloralWhite
                     pasteToolStripButton.ToolTipText = "Paste "
@@ -292,10 +292,10 @@ Partial Public Class Form1
 
                 If loadResult >= buffer.Items.Count Then
                     'copy item not found, cant copy
-                    ShowMessage("Unable to copy selected node because it is too large. ", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    ᠲᙂ = -1
-                    If ᠰᙂ IsNot Nothing Then
-                        ᠰᙂ.Items.Clear()
+                    ShowMessage("Unable to copy selected node because it is too large. ", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    copiedNodeKey = -1
+                    If copyBuffer IsNot Nothing Then
+                        copyBuffer.Items.Clear()
                     End If
                     pasteToolStripButton.BackColor = Color.FloralWhite
                     pasteToolStripButton.ToolTipText = "Paste "
@@ -305,9 +305,9 @@ Partial Public Class Form1
                 ' The matching item is included, because the loop stops only after passing
                 ' loadResult.
                 Do Until (itemIndex > loadResult)
-                    ᠰᙂ.Items.Add(buffer.Items(itemIndex))
+                    copyBuffer.Items.Add(buffer.Items(itemIndex))
                     If Not buffer.Items(itemIndex).ToString.Contains("EndElement") Then
-                        ᠱᙂ += 1
+                        copiedNodeCount += 1
                     End If
 
                     itemIndex += 1
@@ -315,21 +315,21 @@ Partial Public Class Form1
 
             End If
             ' If the clipboard is busy, the ExternalException is ignored and the copy still counts
-            ' as done. Pasting works from ᠰᙂ, not from the clipboard. Clipboard calls need an STA
+            ' as done. Pasting works from copyBuffer, not from the clipboard. Clipboard calls need an STA
             ' thread.
             Try
                 Clipboard.Clear()
                 Threading.Thread.Sleep(500)
                 Dim line As String = String.Empty
                 itemIndex = 0
-                Do Until (itemIndex = ᠰᙂ.Items.Count)
-                    line = ᠰᙂ.Items(itemIndex).ToString
+                Do Until (itemIndex = copyBuffer.Items.Count)
+                    line = copyBuffer.Items(itemIndex).ToString
                     ' Only the text before "&v=" is placed on the clipboard. Items without "&v="
                     ' are skipped.
                     If line.Contains("&v=") Then
                         line = line.Substring(0, line.IndexOf("&v="))
                         clipText.Append(line)
-                        ' Only the clipboard text is cut off after 50000 characters. ᠰᙂ still
+                        ' Only the clipboard text is cut off after 50000 characters. copyBuffer still
                         ' holds every copied item for pasting.
                         If clipText.Length > 50000 Then
                             Exit Do ' dont want to use too much memory
@@ -348,16 +348,16 @@ Partial Public Class Form1
             pasteToolStripButton.BackColor = Color.LightSeaGreen
 
         Catch ex As System.IndexOutOfRangeException
-            ᠲᙂ = -1
-            If ᠰᙂ IsNot Nothing Then
-                ᠰᙂ.Items.Clear()
+            copiedNodeKey = -1
+            If copyBuffer IsNot Nothing Then
+                copyBuffer.Items.Clear()
             End If
             pasteToolStripButton.BackColor = Color.FloralWhite
             pasteToolStripButton.ToolTipText = "Paste "
         Catch ex As ArgumentException
-            ᠲᙂ = -1
-            If ᠰᙂ IsNot Nothing Then
-                ᠰᙂ.Items.Clear()
+            copiedNodeKey = -1
+            If copyBuffer IsNot Nothing Then
+                copyBuffer.Items.Clear()
             End If
             pasteToolStripButton.BackColor = Color.FloralWhite
             pasteToolStripButton.ToolTipText = "Paste "
@@ -367,13 +367,13 @@ Partial Public Class Form1
 
 
     ''' <summary>
-    ''' ᠱᙂ counts the copied items that are not EndElement. Example: "&lt;a&gt;", "&lt;b/&gt;",
+    ''' copiedNodeCount counts the copied items that are not EndElement. Example: "&lt;a&gt;", "&lt;b/&gt;",
     ''' "&lt;/a&gt;" is three items with a count of 2.
     ''' </summary>
-    Private Sub ᡂ(ByVal startIndex As Integer, ByVal endIndex As Integer)
+    Private Sub CopyBufferedNode(ByVal startIndex As Integer, ByVal endIndex As Integer)
         'copy a simple, fully buffered node to clipboardspace
-        ᠱᙂ = 0
-        ᠰᙂ = New ListBox
+        copiedNodeCount = 0
+        copyBuffer = New ListBox
 
 
         ' When ᣱ is false the node is a single item, so the range collapses to startIndex.
@@ -383,39 +383,39 @@ Partial Public Class Form1
         Try
             Dim i As Integer = startIndex
             Do While (i <= endIndex) ' not necessarily just 1 node to copy!
-                ' Blank items, such as ones blanked by ᡅ, are not copied.
+                ' Blank items, such as ones blanked by PasteReplace, are not copied.
                 If topList.Items(i).ToString.Trim.Length > 0 Then
 
-                    ᠰᙂ.Items.Add(topList.Items(i))
+                    copyBuffer.Items.Add(topList.Items(i))
                     ' Items end with "&", so the appended text forms "&i&".
                     If (getnodeType(i) = "Element") AndAlso Not HasChildNodes(i) Then
-                        ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) &= "i&"
+                        copyBuffer.Items(copyBuffer.Items.Count - 1) &= "i&"
                     End If
                     If getnodeType(i) <> "EndElement" Then
-                        ᠱᙂ += 1
+                        copiedNodeCount += 1
                     End If
                 End If
                 i += 1
             Loop
         Catch ex As IndexOutOfRangeException
             startIndex = -1
-            If ᠰᙂ IsNot Nothing Then
-                ᠰᙂ.Items.Clear()
+            If copyBuffer IsNot Nothing Then
+                copyBuffer.Items.Clear()
             End If
             pasteToolStripButton.BackColor = Color.FloralWhite
         End Try
         pasteToolStripButton.ToolTipText = "Paste " + getnodeName(startIndex)
     End Sub
     ''' <summary>
-    ''' Stamps the first item of ᠰᙂ with "ets=" and the last with "sts=", both set to
+    ''' Stamps the first item of copyBuffer with "ets=" and the last with "sts=", both set to
     ''' currentSegment, replacing any earlier value.
     ''' </summary>
     Private Sub ᡃ()
-        Dim item As String = ᠰᙂ.Items(0).ToString
+        Dim item As String = copyBuffer.Items(0).ToString
         Dim attr As String = String.Empty
         If Not item.Contains("&ets=") Then
             item &= "ets=" + currentSegment.ToString() + "&"c
-            ᠰᙂ.Items(0) = item
+            copyBuffer.Items(0) = item
         Else
             ' The old stamp is cut out as "ets=N&" and a new one is appended. Example:
             ' "...&ets=3&x=1&" with currentSegment 7 becomes "...&x=1&ets=7&". The appended text
@@ -424,37 +424,37 @@ Partial Public Class Form1
             attr = attr.Substring(0, attr.IndexOf("&"c) + 1)
             item = item.Replace(attr, String.Empty)
             item &= "ets=" + currentSegment.ToString() + "&"c
-            ᠰᙂ.Items(0) = item
+            copyBuffer.Items(0) = item
         End If
         ' With a single item, the item gets both the ets and sts stamps.
-        item = ᠰᙂ.Items(ᠰᙂ.Items.Count - 1).ToString
+        item = copyBuffer.Items(copyBuffer.Items.Count - 1).ToString
         attr = String.Empty
         If Not item.Contains("&sts=") Then
             item &= "sts=" + currentSegment.ToString() + "&"c
-            ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) = item
+            copyBuffer.Items(copyBuffer.Items.Count - 1) = item
         Else
             attr = item.Substring(item.IndexOf("&sts=") + 1)
             attr = attr.Substring(0, attr.IndexOf("&"c) + 1)
             item = item.Replace(attr, String.Empty)
             item &= "sts=" + currentSegment.ToString() + "&"c
-            ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) = item
+            copyBuffer.Items(copyBuffer.Items.Count - 1) = item
         End If
 
     End Sub
 
 
     ''' <summary>
-    ''' Pastes ᠰᙂ as a block after the selected node's end item, re-basing the "&amp;v=" depths to
+    ''' Pastes copyBuffer as a block after the selected node's end item, re-basing the "&amp;v=" depths to
     ''' the selected node's depth.
     ''' </summary>
-    Private Sub ᡄ() ' insert child
+    Private Sub PasteAfterSelectedNode() ' insert child
         If Not Me.xtv.SelectedNode Is Nothing Then
-            ' ᠲᙂ is -1 after a failed copy, so nothing is pasted.
-            If ᠲᙂ >= 0 Then
+            ' copiedNodeKey is -1 after a failed copy, so nothing is pasted.
+            If copiedNodeKey >= 0 Then
 
                 Dim loadResult As Integer = 0
                 Dim nodeKey As Integer = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-                Dim nodeType As String = getnodeType(ᠲᙂ)
+                Dim nodeType As String = getnodeType(copiedNodeKey)
 
                 ' Items up to and including the document element in segment 0 cannot take a pasted
                 ' child.
@@ -481,7 +481,7 @@ Partial Public Class Form1
                 Try
 
 
-                    ' This is a snapshot for ᣰ, so the buffered segment list can be put back if
+                    ' This is a snapshot for rollback, so the buffered segment list can be put back if
                     ' reloading fails.
                     Dim savedSegments(bufferedSegments.Count - 1) As Integer
 
@@ -498,7 +498,7 @@ Partial Public Class Form1
                         ' add a closing tag
                         index = FindEndTagSegment(getnodeName(nodeKey), GetSegment(nodeKey))
                         If index = -1 Then
-                            ShowMessage("Unable to paste.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                            ShowMessage("Unable to paste.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Exit Sub
                         End If
                         ' swapAll is true only for the duration of this write.
@@ -512,7 +512,7 @@ Partial Public Class Form1
                             bufferedSegments.Clear()
                             bufferedSegments.Add(currentSegment)
                             topList.Items.Clear()
-                            ' On a failed load, topList still holds only this placeholder when ᣰ
+                            ' On a failed load, topList still holds only this placeholder when rollback
                             ' is called.
                             topList.Items.Add("xx")
                             errorTrace = "pasteinsert"
@@ -528,7 +528,7 @@ Partial Public Class Form1
 
                             endIndex = congenitor(depth, 0)
                             If endIndex >= topList.Items.Count Then
-                                ShowMessage("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                ShowMessage("Cannot paste this node", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
                                 rollback(savedSegment, savedSegments)  ' put back original buffered segments
                                 Exit Sub
                             End If
@@ -538,7 +538,7 @@ Partial Public Class Form1
                         index = GetSegment(endIndex)
 
                         If bufferedSegments.Contains(index) = False Then
-                            ShowMessage("Cannot paste this node", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            ShowMessage("Cannot paste this node", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Exit Sub
                         End If
                         currentSegment = index
@@ -562,28 +562,28 @@ Partial Public Class Form1
                     ' copied at depth 4 and pasted where depth is 2 gives offset -2, so a child at
                     ' 5 becomes 3. Every item must contain "&v=" followed later by "&e", or
                     ' Substring throws and the catch below rethrows.
-                    Dim valueAttr As String = ᠰᙂ.Items(0).ToString
+                    Dim valueAttr As String = copyBuffer.Items(0).ToString
                     valueAttr = valueAttr.Substring(valueAttr.IndexOf("&v="))
                     valueAttr = valueAttr.Substring(0, valueAttr.IndexOf("&e"))
-                    ᠰᙂ.Items(0) = ᠰᙂ.Items(0).ToString.Replace(valueAttr, "&v=" + depth.ToString())
-                    If ᠰᙂ.Items.Count > 1 Then
-                        ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) = ᠰᙂ.Items(ᠰᙂ.Items.Count - 1).ToString.Replace(valueAttr, "&v=" + depth.ToString())
+                    copyBuffer.Items(0) = copyBuffer.Items(0).ToString.Replace(valueAttr, "&v=" + depth.ToString())
+                    If copyBuffer.Items.Count > 1 Then
+                        copyBuffer.Items(copyBuffer.Items.Count - 1) = copyBuffer.Items(copyBuffer.Items.Count - 1).ToString.Replace(valueAttr, "&v=" + depth.ToString())
                         valueAttr = valueAttr.Substring(valueAttr.IndexOf("="c) + 1)
                         offset = depth - Convert.ToInt32(valueAttr)
                     End If
                     index = 0
-                    Do While (index < ᠰᙂ.Items.Count)
-                        buffer.Items.Add(ᠰᙂ.Items(index))
+                    Do While (index < copyBuffer.Items.Count)
+                        buffer.Items.Add(copyBuffer.Items(index))
                         If index = 0 Then
                             ' set the item index of where the new block starts to finds the closing tag
                             newBlockIndex = buffer.Items.Count - 1
                         End If
                         ' Only the inner items are shifted, and only in the copies placed in
-                        ' buffer. Item 0 and the last item were rewritten in ᠰᙂ itself, so ᠰᙂ now
+                        ' buffer. Item 0 and the last item were rewritten in copyBuffer itself, so copyBuffer now
                         ' holds the new depth on its first and last items but the original depths
                         ' in between.
-                        If index > 0 And index < ᠰᙂ.Items.Count - 1 Then
-                            valueAttr = ᠰᙂ.Items(index).ToString
+                        If index > 0 And index < copyBuffer.Items.Count - 1 Then
+                            valueAttr = copyBuffer.Items(index).ToString
                             valueAttr = valueAttr.Substring(valueAttr.IndexOf("&v="))
                             valueAttr = valueAttr.Substring(0, valueAttr.IndexOf("&e"))
                             Dim valueText As String = valueAttr.Substring(valueAttr.IndexOf("="c) + 1) ' value attribute
@@ -610,32 +610,32 @@ Partial Public Class Form1
                     ' Any failure, whatever its type, surfaces as a plain Exception carrying the
                     ' keys, depth and count. topList may already be cleared at that point.
                     Throw New Exception("PasteOver: " & nodeKey.ToString() & "-" & endIndex.ToString() & " depth=" _
-                                        + depth.ToString() & " count= " & ᠰᙂ.Items.Count.ToString() + Environment.NewLine + ex.Message)
+                                        + depth.ToString() & " count= " & copyBuffer.Items.Count.ToString() + Environment.NewLine + ex.Message)
                 End Try
                 buffer.Items.Clear()
                 buffer = Nothing
                 DataIsDirty = True
 
                 ' Column 4 and totalNodeCount count every pasted item, end tags included.
-                ' xmlNodeCount adds ᠱᙂ instead.
-                Dim nodeTotal As Integer = Convert.ToInt32(storage(currentSegment, 4)) + ᠰᙂ.Items.Count
+                ' xmlNodeCount adds copiedNodeCount instead.
+                Dim nodeTotal As Integer = Convert.ToInt32(storage(currentSegment, 4)) + copyBuffer.Items.Count
                 storage(currentSegment, 4) = nodeTotal.ToString()
                 ' update total node count for file
-                totalNodeCount += ᠰᙂ.Items.Count
-                xmlNodeCount += ᠱᙂ
+                totalNodeCount += copyBuffer.Items.Count
+                xmlNodeCount += copiedNodeCount
 
 
                 ' update chidcount for parent node
-                Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
+                Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), copyBuffer.Items.Count)
                 eg = True ' file changed
                 If Me.xtv.SelectedNode IsNot Nothing Then Me.xtv.SelectedNode.Focus() ' set the current node to focus
-                Call UpdateNodeCount(newBlockIndex, ᠰᙂ.Items.Count)
+                Call UpdateNodeCount(newBlockIndex, copyBuffer.Items.Count)
                 DataIsDirty = True
                 If nodeKey < Form1.docElemTreeNode.linkedXmlKey AndAlso currentSegment = 0 Then
                     Form1.docElemTreeNode.linkedXmlKey += 1
                 End If
 
-                ᠨᙂ = False
+                atTopListEnd = False
                 Call ScrollToNode(newBlockIndex)
 
             End If
@@ -644,10 +644,10 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Replaces the selected node with ᠰᙂ. A single item is blanked, and a larger node is passed to
-    ''' ᡠ before the block is inserted after endIndex.
+    ''' Replaces the selected node with copyBuffer. A single item is blanked, and a larger node is passed to
+    ''' Delete before the block is inserted after endIndex.
     ''' </summary>
-    Private Sub ᡅ(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub PasteReplace(ByVal sender As Object, ByVal e As EventArgs)
 
         If Me.xtv.SelectedNode Is Nothing Then Exit Sub
         Dim nodeKey As Integer = CType(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
@@ -656,8 +656,8 @@ Partial Public Class Form1
         Dim index As Integer = 0
 
         If Not Me.xtv.SelectedNode Is Nothing Then
-            ' Only -1 blocks the paste here. ᡄ requires ᠲᙂ to be zero or more.
-            If ᠲᙂ = -1 Then
+            ' Only -1 blocks the paste here. PasteAfterSelectedNode requires copiedNodeKey to be zero or more.
+            If copiedNodeKey = -1 Then
                 Exit Sub
             End If
             Dim nodeType As String = getnodeType(nodeKey)
@@ -689,7 +689,7 @@ Partial Public Class Form1
                 If endIndex = nodeKey Then ' single tag that appears in topList
 
                     ' The single selected item is blanked rather than removed, so later indexes
-                    ' stay the same. ᡂ skips blank items when copying.
+                    ' stay the same. CopyBufferedNode skips blank items when copying.
                     topList.Items(nodeKey) = String.Empty
                     ' Net change for a single tag is the pasted count minus the one blanked item, in column 4 and the total.
                     nodeTotal = Convert.ToInt32(storage(currentSegment, 4))
@@ -723,7 +723,7 @@ Partial Public Class Form1
                 End If
                 ' update nodecount
                 nodeTotal = Convert.ToInt32(storage(currentSegment, 4))
-                nodeTotal += ᠰᙂ.Items.Count
+                nodeTotal += copyBuffer.Items.Count
                 ' The count is clamped at zero so column 4 never goes negative.
                 If nodeTotal < 0 Then ' this should never happen, because the selected node is already verified as legal
                     nodeTotal = 0
@@ -739,27 +739,27 @@ Partial Public Class Form1
                 Loop
 
                 ' nodeKey is reused here as the index where the pasted block starts. It equals
-                ' endIndex + 1, the same value passed to ᡉ below.
+                ' endIndex + 1, the same value passed to UpdateNodeCount below.
                 nodeKey = buffer.Items.Count ' this retrieves the index for the beginning of the pasted block
 
                 Dim offset As Integer = 0
                 ' Update delta values that change for this insert
-                Dim valueAttr As String = ᠰᙂ.Items(0).ToString
+                Dim valueAttr As String = copyBuffer.Items(0).ToString
                 valueAttr = valueAttr.Substring(valueAttr.IndexOf("&v="))
                 valueAttr = valueAttr.Substring(0, valueAttr.IndexOf("&e"))
-                ᠰᙂ.Items(0) = ᠰᙂ.Items(0).ToString.Replace(valueAttr, "&v=" + depth.ToString())
-                If ᠰᙂ.Items.Count > 1 Then
-                    ᠰᙂ.Items(ᠰᙂ.Items.Count - 1) = ᠰᙂ.Items(ᠰᙂ.Items.Count - 1).ToString.Replace(valueAttr, "&v=" + depth.ToString())
+                copyBuffer.Items(0) = copyBuffer.Items(0).ToString.Replace(valueAttr, "&v=" + depth.ToString())
+                If copyBuffer.Items.Count > 1 Then
+                    copyBuffer.Items(copyBuffer.Items.Count - 1) = copyBuffer.Items(copyBuffer.Items.Count - 1).ToString.Replace(valueAttr, "&v=" + depth.ToString())
                     valueAttr = valueAttr.Substring(valueAttr.IndexOf("="c) + 1)
                     offset = depth - Convert.ToInt32(valueAttr)
                 End If
 
                 ' copy the clipboard lines to buffer
                 index = 0
-                Do Until (index = ᠰᙂ.Items.Count)
-                    buffer.Items.Add(ᠰᙂ.Items(index))
-                    If index > 0 And index < ᠰᙂ.Items.Count - 1 Then
-                        valueAttr = ᠰᙂ.Items(index).ToString
+                Do Until (index = copyBuffer.Items.Count)
+                    buffer.Items.Add(copyBuffer.Items(index))
+                    If index > 0 And index < copyBuffer.Items.Count - 1 Then
+                        valueAttr = copyBuffer.Items(index).ToString
                         valueAttr = valueAttr.Substring(valueAttr.IndexOf("&v="))
                         valueAttr = valueAttr.Substring(0, valueAttr.IndexOf("&e"))
                         Dim valueText As String = valueAttr.Substring(valueAttr.IndexOf("="c) + 1) ' value attribute
@@ -786,24 +786,24 @@ Partial Public Class Form1
 
             Catch ex As Exception ' handles ArgumentOutOfRangeException
                 Throw New Exception("PasteOver: " & nodeKey.ToString() & "-" & endIndex.ToString() & " depth=" _
-                                    + depth.ToString() & " count= " & ᠰᙂ.Items.Count.ToString() + Environment.NewLine + ex.Message)
+                                    + depth.ToString() & " count= " & copyBuffer.Items.Count.ToString() + Environment.NewLine + ex.Message)
             End Try
             buffer.Items.Clear()
             buffer = Nothing
             DataIsDirty = True
             ' update total node count for file
-            totalNodeCount += ᠰᙂ.Items.Count
-            xmlNodeCount += ᠱᙂ
+            totalNodeCount += copyBuffer.Items.Count
+            xmlNodeCount += copiedNodeCount
 
 
-            Call UpdateNodeCount(endIndex + 1, ᠰᙂ.Items.Count) ' moves the select item to the inserted block!
+            Call UpdateNodeCount(endIndex + 1, copyBuffer.Items.Count) ' moves the select item to the inserted block!
             DataIsDirty = True
             ' update chidcount for parent node
-            Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), ᠰᙂ.Items.Count)
+            Call shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(endIndex, currentSegment), copyBuffer.Items.Count)
 
             eg = True ' file changed
             If Me.xtv.SelectedNode IsNot Nothing Then Me.xtv.SelectedNode.Focus()
-            ᠨᙂ = False
+            atTopListEnd = False
             Call ScrollToNode(nodeKey)
 
 
@@ -822,7 +822,7 @@ Partial Public Class Form1
     ''' Appends a new child item one level deeper than the selected node. A self-closing or one-line
     ''' node gets a separate closing item.
     ''' </summary>
-    Private Sub ᡇ(ByVal nodeText As String, ByVal nodeType As String)
+    Private Sub AppendChildNode(ByVal nodeText As String, ByVal nodeType As String)
         Dim closeSegment As Integer = -1
         Dim savedSegments() As Integer = New Integer(bufferedSegments.Count - 1) {}
         bufferedSegments.CopyTo(savedSegments)
@@ -833,7 +833,7 @@ Partial Public Class Form1
         Dim newDepth As Integer = 0
 
         Dim closeTag As String = "</" + getnodeName(nodeKey) + ">"
-        ' The closing tag gets a leading line feed only when nodeKey is below ᢰ().
+        ' The closing tag gets a leading line feed only when nodeKey is below GetTopListEnd().
         If nodeKey < GetTopListEnd() Then
             closeTag = ControlChars.Lf & closeTag
         End If
@@ -849,7 +849,7 @@ Partial Public Class Form1
         Dim isParent As Boolean = NodeHasEndTag(nodeKey)
 
         If isParent = False Then
-            ' If ᢓ returns text or ᢘ is false, the closing tag is removed from the selected line.
+            ' If GetParentText returns text or ᢘ is false, the closing tag is removed from the selected line.
             ' That tag is added back below as its own item after the new child.
             If (String.IsNullOrEmpty(GetParentText(nodeKey)) = False _
                 OrElse OpenElementNodeType(nodeKey) = False) Then
@@ -904,7 +904,7 @@ Partial Public Class Form1
             End If
 
             If closeSegment = -1 Then ' a problem occured with searching for a closing tag so exit
-                ShowMessage("Append failed.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                ShowMessage("Append failed.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End If
             swapAll = True
@@ -998,8 +998,8 @@ Partial Public Class Form1
         fd = insertIndex
 
         Form1.queryKey = insertIndex
-        ᠧᙂ = False
-        ᠨᙂ = False
+        atTopListStart = False
+        atTopListEnd = False
         If segmentCount = 0 AndAlso CType(Me.xtv.TopNode, TalteNexTreeNode).linkedXmlKey < nodeKey _
              AndAlso nodeKey <= CType(Me.xtv.BottomNode, TalteNexTreeNode).linkedXmlKey Then
 
@@ -1008,7 +1008,7 @@ Partial Public Class Form1
             ' adjust the topnode to show the appended 
             Dim previousCount As Integer = Me.topList.Items.Count
             NavigateList(2, Keys.Prior, insertIndex + 1)
-            ' If ᢡ loaded items ahead of the new child, fd is moved by the growth. Example: a
+            ' If NavigateList loaded items ahead of the new child, fd is moved by the growth. Example: a
             ' count going from 500 to 620 moves fd from 11 to 131.
             If Me.topList.Items.Count > previousCount Then
                 fd += (Me.topList.Items.Count - previousCount)
@@ -1028,19 +1028,19 @@ Partial Public Class Form1
         'verifies validity of tag names in buffer
         Dim valid As Boolean = True
         Try
-            ᠥᙂ = New XmlTextReader(text, XmlNodeType.Element, Nothing)
-            ᠥᙂ.Namespaces = False ' DO NOT REMOVE, marks tags as invalid when there is a namespace prefix
-            Do Until ᠥᙂ.EOF
-                ᠥᙂ.Read()
+            fragmentReader = New XmlTextReader(text, XmlNodeType.Element, Nothing)
+            fragmentReader.Namespaces = False ' DO NOT REMOVE, marks tags as invalid when there is a namespace prefix
+            Do Until fragmentReader.EOF
+                fragmentReader.Read()
             Loop
         Catch ex As System.Xml.XmlException
             valid = False
             If Not silent Then
-                MessageBox.Show("Illegal character in tag name", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+                MessageBox.Show("Illegal character in tag name", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
 
         Finally
-            ᠥᙂ.Close()
+            fragmentReader.Close()
         End Try
         Return valid
     End Function

@@ -3,13 +3,13 @@ Partial Public Class Form1
 
 
     Dim isLocationChanged, IsXmlNodeChanged, caretPlacement, ResetTreeStatus As Boolean
-    ' The Insert menu handlers set the mode in ᡂᙂ; this reads the same field.
+    ' The Insert menu handlers set the mode in insertMode; this reads the same field.
     Private Property insertCommentType As Integer
         Get
-            Return ᡂᙂ
+            Return insertMode
         End Get
         Set(ByVal value As Integer)
-            ᡂᙂ = value
+            insertMode = value
         End Set
     End Property
     ' The text-search results (ew in Form1.16); an insert shifts their keys.
@@ -19,7 +19,7 @@ Partial Public Class Form1
         End Get
     End Property
 
-    ' The list index of the last inserted item, -1 when none; ᡇ and InsertNodeMode use it as fd.
+    ' The list index of the last inserted item, -1 when none; AppendChildNode and InsertNodeMode use it as fd.
     Private Property errorRow As Integer
         Get
             Return fd
@@ -220,7 +220,7 @@ Partial Public Class Form1
                     ' tc is taken again right before PerformPendingInsert, so nodes it adds to
                     ' totalNodeCount are counted.
                     tc = totalNodeCount
-                    ᡇ(segmentCheck, "Element")
+                    AppendChildNode(segmentCheck, "Element")
 
                     If errorRow = -1 Then Return
                     UpdateElementTreeNode(XNIndex, currentIndex)
@@ -762,7 +762,7 @@ Partial Public Class Form1
                     ShowMessage("Operation not allowed on this node", "", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Return
                 End If
-                ᡇ(vbLf & "<!---->", "Comment")
+                AppendChildNode(vbLf & "<!---->", "Comment")
                 If errorRow = -1 Then Return
 
                 shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
@@ -837,7 +837,7 @@ Partial Public Class Form1
 
                 tagged = vbLf & "<?" & nodename & " ?>"
 
-                ᡇ(tagged, "ProcessingInstruction")
+                AppendChildNode(tagged, "ProcessingInstruction")
                 If errorRow = -1 Then Return
 
                 shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)
@@ -950,7 +950,7 @@ Partial Public Class Form1
                     Return
                 End If
 
-                ᡇ(vbLf & tagged, "CDATA")
+                AppendChildNode(vbLf & tagged, "CDATA")
                 If errorRow = -1 Then Return
 
                 shift_plusBI_updateStartRowKeyForInsertedElement(xListKey2LinkedXMLKey(errorRow, currentSegment), 1)

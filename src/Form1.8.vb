@@ -16,11 +16,11 @@ Partial Public Class Form1
 	Private ᠵᙂ As Integer
 	Private el As Integer
 	Private fa As ToolStripMenuItem
-	Private ᠢᙂ As Boolean
-	Private ᠤᙂ As Integer
+	Private searchInProgress As Boolean
+	Private scrollPageSize As Integer
 	' The validating reader is openValidator (Form1.vb), which ProcessLoad creates; closing it here
 	' releases the file it read, which a later open of that file needs.
-	Private ReadOnly Property ᠬᙂ As ValidateOpen
+	Private ReadOnly Property LoadValidator As ValidateOpen
 		Get
 			Return openValidator
 		End Get
@@ -37,9 +37,9 @@ Partial Public Class Form1
 	End Property
 	Private eh As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
 	Private ei As Integer = -1 ' -1 = no Delete Range mark (Form1.24); 0 marked row 0
-	Private ᠮᙂ As String
+	Private previousXmlFile As String
 	Private ᡈᙂ As New SortedList(Of Long, Long)
-	Private ᡉᙂ As Integer = 1 ' divisor of the scroll range; left at 0, FinalizeTree divided by zero
+	Private scrollDivisor As Integer = 1 ' divisor of the scroll range; left at 0, FinalizeTree divided by zero
 
 	Private Sub InsertFragment_Click(ByVal sender As Object, ByVal e As EventArgs)
 
@@ -136,11 +136,11 @@ Partial Public Class Form1
 			If getNodeCount(Form1.topList.Items.Count - 1) = 0 Then Form1.topList.Items.RemoveAt(Form1.topList.Items.Count - 1)
 			MergeList(bottomList, 2)
 		Catch ex As System.IndexOutOfRangeException
-			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Catch ex As System.ArgumentOutOfRangeException
-			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Catch ex As System.ArgumentException
-			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		Finally
 			' This runs on success, on the not-well-formed return and after a caught exception, so
 			' each count grows only by newNodeCount.
@@ -153,7 +153,7 @@ Partial Public Class Form1
 			storage(currentSegment, 4) = (Convert.ToInt32(storage(currentSegment, 4)) + newNodeCount).ToString()
 
 			SetMenuState(False)
-			ᠨᙂ = False
+			atTopListEnd = False
 			UpdateBytesArray(currentRowIndex)
 			RenderScreen()
 			If newNodeCount > 0 Then
@@ -167,7 +167,7 @@ Partial Public Class Form1
 
 	Private Sub InsertRoot_Click(ByVal sender As Object, ByVal e As EventArgs)
 		Try
-			ᠮᙂ = xmlfile
+			previousXmlFile = xmlfile
 
 			Dim currentRowIndex As Integer = DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
 			' This is allowed only with segment 0 current and the document element's row selected,
@@ -259,8 +259,8 @@ Partial Public Class Form1
 			Me.Cursor = Cursors.WaitCursor
 			CancelQueryOrXpath()
 			ᠫᙂ.CloseSourceFile()
-			If ᠬᙂ IsNot Nothing Then
-				ᠬᙂ.CloseSourceFile()
+			If LoadValidator IsNot Nothing Then
+				LoadValidator.CloseSourceFile()
 			End If
 
 			Save_Loaded_File(xmlfile)
@@ -268,8 +268,8 @@ Partial Public Class Form1
 			FileClose_Click(Nothing, Nothing)
 			Dim out As DialogResult = MessageBox.Show("File saved OK. Reload it now?", "", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 			If out = Windows.Forms.DialogResult.Yes Then
-				' The path copied to ᠮᙂ at entry is what gets reopened.
-				xmlfile = ᠮᙂ
+				' The path copied to previousXmlFile at entry is what gets reopened.
+				xmlfile = previousXmlFile
 				OpenFile()
 			End If
 		Catch
@@ -328,8 +328,8 @@ Partial Public Class Form1
 		If ᠫᙂ IsNot Nothing Then
 			ᠫᙂ.CloseSourceFile()
 		End If
-		If ᠬᙂ IsNot Nothing Then
-			ᠬᙂ.CloseSourceFile()
+		If LoadValidator IsNot Nothing Then
+			LoadValidator.CloseSourceFile()
 		End If
 		CancelQueryOrXpath()
 		Application.Exit()
@@ -410,7 +410,7 @@ Partial Public Class Form1
 				' This returns before the reset below runs, with topList already cleared and the
 				' last segment as the only buffered one.
 				If elementCount = 0 Then
-					ShowMessage("Unable to delete the root.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+					ShowMessage("Unable to delete the root.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
 					Return 0
 				End If
 
@@ -439,7 +439,7 @@ Partial Public Class Form1
 			End While
 
 		Catch ex As System.IndexOutOfRangeException
-			ShowMessage(ex.Message, ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Error)
+			ShowMessage(ex.Message, messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Error)
 		End Try
 
 		' What is left fits in segment 0. Swap files are deleted, storage is cut to one row
@@ -456,8 +456,8 @@ Partial Public Class Form1
 		storage(0, 4) = Form1.topList.Items.Count.ToString
 		segmentCount = 0
 		currentSegment = 0
-		ᠨᙂ = False
-		ᠧᙂ = False
+		atTopListEnd = False
+		atTopListStart = False
 
 		UpdateBytesArray(0)
 
@@ -614,7 +614,7 @@ Partial Public Class Form1
 			Dim ar As System.Runtime.Remoting.Messaging.AsyncResult = DirectCast(result, System.Runtime.Remoting.Messaging.AsyncResult)
 			Dim Worker As IndexFileDelegate = CType(ar.AsyncDelegate, IndexFileDelegate)
 			pp = Worker.EndInvoke(result)
-			ᠢᙂ = False
+			searchInProgress = False
 		Catch ex As System.Xml.XmlException
 			' The exception is kept so FinalizeTree can pass it to ButtonInvalid_Click.
 			fatalError = True
@@ -685,13 +685,13 @@ Partial Public Class Form1
 					' maximum of 1,666,666,666. At or below that bound the divisor is not
 					' recomputed.
 					If totalNodeCount > 2147483647 Then
-						ᡉᙂ = CInt(totalNodeCount \ 2147483647 + 1)
+						scrollDivisor = CInt(totalNodeCount \ 2147483647 + 1)
 					End If
 					vScroll.Minimum = 0
-					vScroll.Maximum = CInt(totalNodeCount \ ᡉᙂ)
+					vScroll.Maximum = CInt(totalNodeCount \ scrollDivisor)
 					vScroll.SmallChange = xtv.VisibleCount
-					ᠤᙂ = xtv.VisibleCount
-					vScroll.LargeChange = ᠤᙂ
+					scrollPageSize = xtv.VisibleCount
+					vScroll.LargeChange = scrollPageSize
 					vScroll.Visible = True
 
 					statusStrip1.Items("LoadingIndicator").BackColor = Color.LimeGreen
@@ -722,9 +722,9 @@ Partial Public Class Form1
 
 							ElseIf Not IsRegistered Then
 								If IsTrialOver Then
-									ShowMessage("Trial is limited to listing the first " + MAXTRIALERRORS.ToString + " validation errors." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+									ShowMessage("Trial is limited to listing the first " + MAXTRIALERRORS.ToString + " validation errors." + Environment.NewLine + " Select error message then double-click to go to it.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
 								Else
-									ShowMessage("Trial is limited to validating the top " & Convert.ToString(maxTrialValidationFraction * 100) & " % of the file or " + MAXTRIALVALIDATIONERRORS.ToString + " validation errors, whichever is less." + Environment.NewLine + " Select error message then double-click to go to it.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+									ShowMessage("Trial is limited to validating the top " & Convert.ToString(maxTrialValidationFraction * 100) & " % of the file or " + MAXTRIALVALIDATIONERRORS.ToString + " validation errors, whichever is less." + Environment.NewLine + " Select error message then double-click to go to it.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
 								End If
 							End If
 						End If
@@ -807,12 +807,12 @@ Partial Public Class Form1
 			If newTotalCount > 0 Then Form1.topList.Items.RemoveAt(0)
 		End If
 
-		ᠨᙂ = False
-		ᠧᙂ = False
+		atTopListEnd = False
+		atTopListStart = False
 
 		NavigateList(1, Keys.Home, 0)
 
-		ShowMessage(nodeCount.ToString & " nodes deleted.", ᡊᙂ, MessageBoxButtons.OK, MessageBoxIcon.Information)
+		ShowMessage(nodeCount.ToString & " nodes deleted.", messageBoxCaption, MessageBoxButtons.OK, MessageBoxIcon.Information)
 		ShowNodeCountInfo()
 		Return nodeCount
 	End Function
