@@ -868,7 +868,7 @@ Environment.NewLine & Environment.NewLine
     ''' Removes the focused attribute, from its name up to its value, from the buffered entry. It
     ''' then refreshes the node text and saves straight away.
     ''' </summary>
-    Private Sub UpdateAttributeValue()
+    Private Sub DeleteAttribute()
 
         For i As Integer = 0 To gbx.Controls.Count - 1
 

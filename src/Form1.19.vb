@@ -32,7 +32,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
   'This form's file menu and Treeview event procedures.
 
   'Check for unsaved text, then reset.
-  Private Sub New_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub Exit_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     ' errorTrace is overwritten with the sender's text, so an error report shows the last command
     ' run.
@@ -57,10 +57,10 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     ExitApplication()
     DeleteSwapFiles()
 
-  End Sub 'New_Clicked
+  End Sub 'Exit_Clicked
 
-  'Close file control only.
-  Private Sub Close_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  'Copies the selected node.
+  Private Sub Copy_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
@@ -68,9 +68,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If xtv.Controls.Count > 0 Then : CopySelectedNode(Nothing, Nothing)
     End If
 
-  End Sub 'Close_Clicked
+  End Sub 'Copy_Clicked
 
-  Private Sub SelectAll_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub Cut_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     ' Calls made from code pass Nothing as sender and leave errorTrace unchanged.
     If IsNothing(sender) = False AndAlso IsNothing(sender) = False Then
@@ -84,9 +84,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       Delete(False, True, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
     End If
 
-  End Sub 'SelectAll_Clicked
+  End Sub 'Cut_Clicked
 
-  Private Sub SaveAs_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub Paste_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If IsNothing(sender) = False AndAlso IsNothing(sender) = False Then
       errorTrace = sender.ToString
@@ -95,7 +95,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     If xtv.Controls.Count > 0 Then
 
       Try
-        ' pasteOverwrites mirrors the check state of Edit_PasteOption, which RewriteOnSave_Clicked sets, and that state picks
+        ' pasteOverwrites mirrors the check state of Edit_PasteOption, which PasteOption_Clicked sets, and that state picks
         ' the save routine.
         If pasteOverwrites = True Then
           Me.PasteReplace(Nothing, Nothing)
@@ -123,15 +123,15 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     End If
 
-  End Sub 'SaveAs_Clicked
+  End Sub 'Paste_Clicked
 
-  Private Sub RewriteOnSave_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub PasteOption_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
     pasteOverwrites = Edit_PasteOption.Checked
 
-  End Sub 'RewriteOnSave_Clicked
+  End Sub 'PasteOption_Clicked
 
 
 #End Region 'File menu event handlers
@@ -139,29 +139,29 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 #Region " Edit menu event procedures "
 
 #Region " Insert "
-  Private Sub InsertSingleComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCommentAfter_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertComment", 2)
 
-  End Sub 'InsertSingleComment_Clicked
+  End Sub 'InsertCommentAfter_Clicked
 
-  Private Sub InsertBlockComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCommentBefore_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertComment", 1)
 
-  End Sub 'InsertBlockComment_Clicked
+  End Sub 'InsertCommentBefore_Clicked
 
-  Private Sub InsertMultipleComment_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCommentChild_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertComment", 0)
 
-  End Sub 'InsertMultipleComment_Clicked
+  End Sub 'InsertCommentChild_Clicked
 
 #Region " Start Tag / Element """
-  Private Sub InsertOpeningElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertElementAfter_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
@@ -170,9 +170,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     Me.Cursor = Cursors.Default
 
-  End Sub 'InsertOpeningElement_Clicked
+  End Sub 'InsertElementAfter_Clicked
 
-  Private Sub InsertSelfClosingElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertElementBefore_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
@@ -181,9 +181,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     Me.Cursor = Cursors.Default
 
-  End Sub 'InsertSelfClosingElement_Clicked
+  End Sub 'InsertElementBefore_Clicked
 
-  Private Sub InsertClosingElement_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertElementChild_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
@@ -192,62 +192,62 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     Me.Cursor = Cursors.Default
 
-  End Sub 'InsertClosingElement_Clicked
+  End Sub 'InsertElementChild_Clicked
 
-  Private Sub InsertText_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertAttribute_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
     insertCommentType = 4
     InsertCommentToolStripMenuItem_Click(Nothing, Nothing)
 
-  End Sub 'InsertText_Clicked
+  End Sub 'InsertAttribute_Clicked
 
 #End Region 'Start Tag
 
-  Private Sub InsertSingleCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCdataAfter_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertCDATA", 2)
 
-  End Sub 'InsertSingleCDATA_Clicked
+  End Sub 'InsertCdataAfter_Clicked
 
-  Private Sub InsertBlockCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCdataBefore_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertCDATA", 1)
 
-  End Sub 'InsertBlockCDATA_Clicked
+  End Sub 'InsertCdataBefore_Clicked
 
-  Private Sub InsertMultipleCDATA_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertCdataChild_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertCDATA", 0)
 
-  End Sub 'InsertMultipleCDATA_Clicked
+  End Sub 'InsertCdataChild_Clicked
 
-  Private Sub InsertSinglePI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertPIAfter_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertPI", 2)
 
-  End Sub 'InsertSinglePI_Clicked
+  End Sub 'InsertPIAfter_Clicked
 
-  Private Sub InsertBlockPI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertPIBefore_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertPI", 1)
 
-  End Sub 'InsertBlockPI_Clicked
+  End Sub 'InsertPIBefore_Clicked
 
-  Private Sub InsertMultiplePI_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertPIChild_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
     InsertNodeMode("InsertPI", 0)
 
-  End Sub 'InsertMultiplePI_Clicked
+  End Sub 'InsertPIChild_Clicked
 
-  Private Sub InsertEntityRef_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
+  Private Sub InsertXmlDeclaration_Clicked(ByVal sender As Object, ByVal e As System.EventArgs)
 
     If Not IsNothing(sender) Then errorTrace = sender.ToString
 
@@ -256,7 +256,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     Me.Cursor = Cursors.Default
 
-  End Sub 'InsertEntityRef_Clicked
+  End Sub 'InsertXmlDeclaration_Clicked
 
   'Inserts an empty comment, CDATA or processing instruction node in the chosen input mode.
   Private Sub InsertNodeMode(ByVal Status As String, ByVal mode As Integer)
@@ -796,7 +796,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
   End Sub 'ErrorGrid_CurrentCellChanged
 
-  Private Sub ErrorGrid_RowEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+  Private Sub ErrorGrid_CellClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
 
     ' The first cell must not be empty, so the placeholder rows left by Clear do not get a row
     ' count in the header.
@@ -805,7 +805,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
     End If
 
-  End Sub 'ErrorGrid_RowEnter
+  End Sub 'ErrorGrid_CellClick
 
   'Rightmouse error grid menu: Save, clear, copy an error message.
   Private Sub ErrorGridContextMenu_ItemClick(ByVal sender As Object, ByVal e As EventArgs)
@@ -921,8 +921,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey >= 0 Then
           Delete(False, True, DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey)
         End If
-      ' Passing Nothing as sender keeps SaveAs_Clicked from overwriting errorTrace.
-      Case "Paste" : SaveAs_Clicked(Nothing, Nothing)
+      ' Passing Nothing as sender keeps Paste_Clicked from overwriting errorTrace.
+      Case "Paste" : Paste_Clicked(Nothing, Nothing)
       Case "Copy Path" : CopyNodePathToClipboard()
       Case Else
     End Select

@@ -230,7 +230,7 @@ Partial Public Class Form1
 		Me.File_Exit.Size = New System.Drawing.Size(179, 22)
 		Me.File_Exit.Text = "E&xit"
 		Me.File_Exit.ToolTipText = "Close the application"
-		AddHandler Me.File_Exit.Click, AddressOf Me.New_Clicked
+		AddHandler Me.File_Exit.Click, AddressOf Me.Exit_Clicked
 		'
 		'EditMenuItem
 		'
@@ -248,7 +248,7 @@ Partial Public Class Form1
 		Me.Edit_Copy.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Copy.Text = "&Copy"
 		Me.Edit_Copy.ToolTipText = "Copy selected node"
-		AddHandler Me.Edit_Copy.Click, AddressOf Me.Close_Clicked
+		AddHandler Me.Edit_Copy.Click, AddressOf Me.Copy_Clicked
 		'
 		'Edit_Cut
 		'
@@ -257,7 +257,7 @@ Partial Public Class Form1
 		Me.Edit_Cut.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Cut.Text = "Cu&t"
 		Me.Edit_Cut.ToolTipText = "Delete selected node"
-		AddHandler Me.Edit_Cut.Click, AddressOf Me.SelectAll_Clicked
+		AddHandler Me.Edit_Cut.Click, AddressOf Me.Cut_Clicked
 		'
 		'Edit_Paste
 		'
@@ -267,7 +267,7 @@ Partial Public Class Form1
 		Me.Edit_Paste.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_Paste.Text = "&Paste"
 		Me.Edit_Paste.ToolTipText = "Paste the last copied node "
-		AddHandler Me.Edit_Paste.Click, AddressOf Me.SaveAs_Clicked
+		AddHandler Me.Edit_Paste.Click, AddressOf Me.Paste_Clicked
 		'
 		'Edit_PasteOption
 		'
@@ -279,7 +279,7 @@ Partial Public Class Form1
 		Me.Edit_PasteOption.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_PasteOption.Text = "Paste Overwrites"
 		Me.Edit_PasteOption.ToolTipText = "Indicates if paste operation appends to or repaces the selected item"
-		AddHandler Me.Edit_PasteOption.Click, AddressOf Me.RewriteOnSave_Clicked
+		AddHandler Me.Edit_PasteOption.Click, AddressOf Me.PasteOption_Clicked
 		'
 		'Edit_FindText
 		'
@@ -306,7 +306,7 @@ Partial Public Class Form1
 		Me.Edit_DeleteAttribute.Size = New System.Drawing.Size(235, 22)
 		Me.Edit_DeleteAttribute.Text = "&Delete Attribute"
 		Me.Edit_DeleteAttribute.ToolTipText = "Deletes Selected Attribute "
-		AddHandler Me.Edit_DeleteAttribute.Click, AddressOf Me.UpdateAttributeValue
+		AddHandler Me.Edit_DeleteAttribute.Click, AddressOf Me.DeleteAttribute
 		'
 		'Edit_RenameAttribute
 		'
@@ -409,21 +409,21 @@ Partial Public Class Form1
 		Me.Insert_Element_After.Name = "Insert_Element_After"
 		Me.Insert_Element_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_After.Text = "After"
-		AddHandler Me.Insert_Element_After.Click, AddressOf Me.InsertOpeningElement_Clicked
+		AddHandler Me.Insert_Element_After.Click, AddressOf Me.InsertElementAfter_Clicked
 		'
 		'Insert_Element_Before
 		'
 		Me.Insert_Element_Before.Name = "Insert_Element_Before"
 		Me.Insert_Element_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_Before.Text = "Before"
-		AddHandler Me.Insert_Element_Before.Click, AddressOf Me.InsertSelfClosingElement_Clicked
+		AddHandler Me.Insert_Element_Before.Click, AddressOf Me.InsertElementBefore_Clicked
 		'
 		'Insert_Element_Child
 		'
 		Me.Insert_Element_Child.Name = "Insert_Element_Child"
 		Me.Insert_Element_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Element_Child.Text = "Child"
-		AddHandler Me.Insert_Element_Child.Click, AddressOf Me.InsertClosingElement_Clicked
+		AddHandler Me.Insert_Element_Child.Click, AddressOf Me.InsertElementChild_Clicked
 		'
 		'Insert_Attribute
 		'
@@ -431,7 +431,7 @@ Partial Public Class Form1
 		Me.Insert_Attribute.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_Attribute.Text = "Attri&bute"
 		Me.Insert_Attribute.ToolTipText = "Insert an attribute into the selected element"
-		AddHandler Me.Insert_Attribute.Click, AddressOf Me.InsertText_Clicked
+		AddHandler Me.Insert_Attribute.Click, AddressOf Me.InsertAttribute_Clicked
 		'
 		'Insert_Comment
 		'
@@ -445,21 +445,21 @@ Partial Public Class Form1
 		Me.Insert_Comment_After.Name = "Insert_Comment_After"
 		Me.Insert_Comment_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_After.Text = "After"
-		AddHandler Me.Insert_Comment_After.Click, AddressOf Me.InsertSingleComment_Clicked
+		AddHandler Me.Insert_Comment_After.Click, AddressOf Me.InsertCommentAfter_Clicked
 		'
 		'Insert_Comment_Before
 		'
 		Me.Insert_Comment_Before.Name = "Insert_Comment_Before"
 		Me.Insert_Comment_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_Before.Text = "Before"
-		AddHandler Me.Insert_Comment_Before.Click, AddressOf Me.InsertBlockComment_Clicked
+		AddHandler Me.Insert_Comment_Before.Click, AddressOf Me.InsertCommentBefore_Clicked
 		'
 		'Insert_Comment_Child
 		'
 		Me.Insert_Comment_Child.Name = "Insert_Comment_Child"
 		Me.Insert_Comment_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Comment_Child.Text = "Child"
-		AddHandler Me.Insert_Comment_Child.Click, AddressOf Me.InsertMultipleComment_Clicked
+		AddHandler Me.Insert_Comment_Child.Click, AddressOf Me.InsertCommentChild_Clicked
 		'
 		'Insert_Cdata
 		'
@@ -473,21 +473,21 @@ Partial Public Class Form1
 		Me.Insert_Cdata_After.Name = "Insert_Cdata_After"
 		Me.Insert_Cdata_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_After.Text = "After"
-		AddHandler Me.Insert_Cdata_After.Click, AddressOf Me.InsertSingleCDATA_Clicked
+		AddHandler Me.Insert_Cdata_After.Click, AddressOf Me.InsertCdataAfter_Clicked
 		'
 		'Insert_Cdata_Before
 		'
 		Me.Insert_Cdata_Before.Name = "Insert_Cdata_Before"
 		Me.Insert_Cdata_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_Before.Text = "Before"
-		AddHandler Me.Insert_Cdata_Before.Click, AddressOf Me.InsertBlockCDATA_Clicked
+		AddHandler Me.Insert_Cdata_Before.Click, AddressOf Me.InsertCdataBefore_Clicked
 		'
 		'Insert_Cdata_Child
 		'
 		Me.Insert_Cdata_Child.Name = "Insert_Cdata_Child"
 		Me.Insert_Cdata_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_Cdata_Child.Text = "Child"
-		AddHandler Me.Insert_Cdata_Child.Click, AddressOf Me.InsertMultipleCDATA_Clicked
+		AddHandler Me.Insert_Cdata_Child.Click, AddressOf Me.InsertCdataChild_Clicked
 		'
 		'Insert_ProcessingInstruction
 		'
@@ -501,21 +501,21 @@ Partial Public Class Form1
 		Me.Insert_PI_After.Name = "Insert_PI_After"
 		Me.Insert_PI_After.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_After.Text = "After"
-		AddHandler Me.Insert_PI_After.Click, AddressOf Me.InsertSinglePI_Clicked
+		AddHandler Me.Insert_PI_After.Click, AddressOf Me.InsertPIAfter_Clicked
 		'
 		'Insert_PI_Before
 		'
 		Me.Insert_PI_Before.Name = "Insert_PI_Before"
 		Me.Insert_PI_Before.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_Before.Text = "Before"
-		AddHandler Me.Insert_PI_Before.Click, AddressOf Me.InsertBlockPI_Clicked
+		AddHandler Me.Insert_PI_Before.Click, AddressOf Me.InsertPIBefore_Clicked
 		'
 		'Insert_PI_Child
 		'
 		Me.Insert_PI_Child.Name = "Insert_PI_Child"
 		Me.Insert_PI_Child.Size = New System.Drawing.Size(108, 22)
 		Me.Insert_PI_Child.Text = "Child"
-		AddHandler Me.Insert_PI_Child.Click, AddressOf Me.InsertMultiplePI_Clicked
+		AddHandler Me.Insert_PI_Child.Click, AddressOf Me.InsertPIChild_Clicked
 		'
 		'Insert_XmlDeclaration
 		'
@@ -523,7 +523,7 @@ Partial Public Class Form1
 		Me.Insert_XmlDeclaration.Size = New System.Drawing.Size(191, 22)
 		Me.Insert_XmlDeclaration.Text = "XmlDeclaration"
 		Me.Insert_XmlDeclaration.ToolTipText = "Insert or Modify XmlDeclaration"
-		AddHandler Me.Insert_XmlDeclaration.Click, AddressOf Me.InsertEntityRef_Clicked
+		AddHandler Me.Insert_XmlDeclaration.Click, AddressOf Me.InsertXmlDeclaration_Clicked
 		'
 		'Insert_Fragment
 		'
@@ -969,7 +969,7 @@ Partial Public Class Form1
 		Me.cutToolStripButton.Name = "cutToolStripButton"
 		Me.cutToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.cutToolStripButton.Text = "C&ut"
-		AddHandler Me.cutToolStripButton.Click, AddressOf Me.SelectAll_Clicked
+		AddHandler Me.cutToolStripButton.Click, AddressOf Me.Cut_Clicked
 		'
 		'copyToolStripButton
 		'
@@ -979,7 +979,7 @@ Partial Public Class Form1
 		Me.copyToolStripButton.Name = "copyToolStripButton"
 		Me.copyToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.copyToolStripButton.Text = "&Copy"
-		AddHandler Me.copyToolStripButton.Click, AddressOf Me.Close_Clicked
+		AddHandler Me.copyToolStripButton.Click, AddressOf Me.Copy_Clicked
 		'
 		'pasteToolStripButton
 		'
@@ -989,7 +989,7 @@ Partial Public Class Form1
 		Me.pasteToolStripButton.Name = "pasteToolStripButton"
 		Me.pasteToolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.pasteToolStripButton.Text = "&Paste"
-		AddHandler Me.pasteToolStripButton.Click, AddressOf Me.SaveAs_Clicked
+		AddHandler Me.pasteToolStripButton.Click, AddressOf Me.Paste_Clicked
 		'
 		'toolStripSeparator4
 		'
@@ -1059,7 +1059,7 @@ Partial Public Class Form1
 		Me.ExpandtoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.ExpandtoolStripButton.Text = "Expand "
 		Me.ExpandtoolStripButton.ToolTipText = "Full depth expansion except on root"
-		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.SelectNodeCollapseBranch
+		AddHandler Me.ExpandtoolStripButton.Click, AddressOf Me.ExpandBranch_Click
 		'
 		'CollapsetoolStripButton
 		'
@@ -1070,7 +1070,7 @@ Partial Public Class Form1
 		Me.CollapsetoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.CollapsetoolStripButton.Text = "collapse"
 		Me.CollapsetoolStripButton.ToolTipText = "Full depth collapse except on root"
-		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.SelectNullNodeExpandBranch
+		AddHandler Me.CollapsetoolStripButton.Click, AddressOf Me.CollapseBranch_Click
 		'
 		'toolStripSeparator3
 		'
@@ -1086,7 +1086,7 @@ Partial Public Class Form1
 		Me.SaveFragmenttoolStripButton.Name = "SaveFragmenttoolStripButton"
 		Me.SaveFragmenttoolStripButton.Size = New System.Drawing.Size(23, 22)
 		Me.SaveFragmenttoolStripButton.ToolTipText = "Save Selected Fragment to a File"
-		AddHandler Me.SaveFragmenttoolStripButton.Click, AddressOf Me.InsertNodeAfter
+		AddHandler Me.SaveFragmenttoolStripButton.Click, AddressOf Me.SaveFragment_Click
 		'
 		'recentFilesCombo
 		'
@@ -1179,7 +1179,7 @@ Partial Public Class Form1
 		Me.errorGrid.TabIndex = 8
 		Me.errorGrid.TabStop = false
 		AddHandler Me.errorGrid.CellDoubleClick, AddressOf Me.DataGridError_CellEnter
-		AddHandler Me.errorGrid.CellClick, AddressOf Me.ErrorGrid_RowEnter
+		AddHandler Me.errorGrid.CellClick, AddressOf Me.ErrorGrid_CellClick
 		AddHandler Me.errorGrid.KeyDown, AddressOf Me.ErrorGridKeyDown
 		AddHandler Me.errorGrid.Resize, AddressOf Me.errorGrid_Resize
 		AddHandler Me.errorGrid.SelectionChanged, AddressOf Me.ErrorGrid_CurrentCellChanged

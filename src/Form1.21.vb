@@ -449,7 +449,7 @@ IllegalXml:
 
 #Region "Editing nodes"
 
-    Private Sub InsertNodeAfter(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub SaveFragment_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         ' This refuses non-elements, and refuses the document element while the last segment is
         ' shown.
         If getnodeType(DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey) <> "Element" OrElse _
@@ -743,7 +743,7 @@ IllegalXml:
 
 #Region "Expand/Collapse Branches and Nodes"
 
-    Private Sub SelectNullNodeExpandBranch(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub CollapseBranch_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         'special case of operation. Simplified and customized.
         ' Main difference SelectNode does not use and reset the cache which NullNode does 
         If sender IsNot Nothing Then
@@ -793,7 +793,7 @@ IllegalXml:
         Me.Cursor = Cursors.Default
     End Sub
 
-    Private Sub SelectNodeCollapseBranch(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ExpandBranch_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         'special case of operation. Simplified and customized.
         ' Main difference SelectNode does not use and reset the cache which NullNode does 
         If sender IsNot Nothing Then

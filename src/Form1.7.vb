@@ -570,8 +570,8 @@ Partial Public Class Form1
     ''' storage column 4 and the buffered text are updated here; totalNodeCount and error-grid
     ''' tags are not touched.
     ''' </summary>
-    Private Function InsertNodeAfter(ByVal insertedComment As String) As Boolean
-        InsertNodeAfter = True
+    Private Function SaveFragment_Click(ByVal insertedComment As String) As Boolean
+        SaveFragment_Click = True
         If Not IsEditable() Then Return False
 
         Dim currentTreeIndex As Integer = CType(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
@@ -684,7 +684,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' There is no segment lookup: the item goes in at the selected node's index, so the
-    ''' selected item moves down one. The bookkeeping otherwise matches InsertNodeAfter.
+    ''' selected item moves down one. The bookkeeping otherwise matches SaveFragment_Click.
     ''' </summary>
     Private Function InsertNodeBefore(ByVal insertedComment As String) As Boolean
         InsertNodeBefore = True
@@ -741,7 +741,7 @@ Partial Public Class Form1
                 tagged = "<!---->"
 
                 insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=Comment&t=false&a=false&"
-                If InsertNodeAfter(insertedValue) = False Then Return
+                If SaveFragment_Click(insertedValue) = False Then Return
 
             Case 1 'insert before
                 ' Nothing may go before the declaration, nor at the item prologEndTag returns
@@ -806,7 +806,7 @@ Partial Public Class Form1
                 tagged = "<?" & nodename & " ?>"
 
                 insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, XNlevel) & tagged & "&v=" & XNlevel.ToString & "&e=false&nodetype=ProcessingInstruction&t=false&a=false&"
-                If InsertNodeAfter(insertedValue) = False Then Return
+                If SaveFragment_Click(insertedValue) = False Then Return
 
             Case 1
                 If NodeType = "XmlDeclaration" Then
@@ -933,7 +933,7 @@ Partial Public Class Form1
                 End If
 
                 insertedValue = If(InsertNewline, vbLf, "") & GetNodeSpaceIndent(XNIndex, valueLevel) & tagged & "&v=" & valueLevel.ToString & "&e=false&nodetype=CDATA&t=false&a=false&"
-                If InsertNodeAfter(insertedValue) = False Then Return
+                If SaveFragment_Click(insertedValue) = False Then Return
 
             Case 1 'insert before
                 If XNlevel = 0 OrElse NodeType = "EndElement" Then
