@@ -26,7 +26,7 @@ Partial Public Class Form1
     Private currentVisibleNode As TalteNexTreeNode
     Private processingState As Integer
     Private CurrentXpathNoIndex As XPathNoIndex
-    Private jsonDirectory As String
+    Private openedXmlFile As String
     Private maxNodeTextLength As Integer
     Private nodeCharWidth As Integer
     ' The nodes per scroll bar unit, one value with scrollDivisor (Form1.8 FinalizeTree); at least 1, as the
@@ -464,14 +464,14 @@ Partial Public Class Form1
             End Using
 
             DeleteXmlFileSwapFiles()
-            If Me.xtv.Controls.Count > 0 AndAlso String.IsNullOrEmpty(jsonDirectory) = False Then
+            If Me.xtv.Controls.Count > 0 AndAlso String.IsNullOrEmpty(openedXmlFile) = False Then
                 DeleteSwapFilesFromStorage()
             End If
             Dim stubFile As String = xmlfile & ".stb"
             Dim response As DialogResult = System.Windows.Forms.DialogResult.Yes
             ' When the same file is validated again, the stub is deleted only if segments were
             ' written for it.
-            If IsValidateOnOpen AndAlso Me.jsonDirectory = xmlfile AndAlso _
+            If IsValidateOnOpen AndAlso Me.openedXmlFile = xmlfile AndAlso _
                 validateNodeCount > 0 Then
                 'for validate on open, no segments can be written until the
                 'current source is completely read if last document was the same as this one.
@@ -585,7 +585,7 @@ Partial Public Class Form1
 
             DataIsDirty = False
             ' Opening a different file drops the schema unless validate-on-open is set.
-            If Me.jsonDirectory <> xmlfile AndAlso Not String.IsNullOrEmpty(Me.jsonDirectory) AndAlso Not IsValidateOnOpen Then
+            If Me.openedXmlFile <> xmlfile AndAlso Not String.IsNullOrEmpty(Me.openedXmlFile) AndAlso Not IsValidateOnOpen Then
                 xsdfile = ""
                 schemaSet = Nothing
                 Me.statusStrip1.Items("Schemaname").Text = ""
@@ -593,7 +593,7 @@ Partial Public Class Form1
             End If
             ' Remembered so that the next open can tell a reopen of the same file, and closes this
             ' file's sources first.
-            Me.jsonDirectory = xmlfile
+            Me.openedXmlFile = xmlfile
             OpenState = TalteNexOpenState.openXml
             Me.parser = Me.xtv
             Me.processingState = 2
