@@ -16,12 +16,12 @@ Partial Public Class Form1
     ''' </summary>
     Private singleTextReader As XmlTextReader
     Private indexRef As Integer
-    ' The source reader is ᠫᙂ (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
+    ' The source reader is sourceTreeReader (Form1.6; Form1.8's FinalizeTree renews it). Before a file has been
     ' read the tree stands in: its CloseSourceFile has nothing to close, and any TreeViewEx loads
     ' a segment from the stream it is given.
     Private ReadOnly Property validateNavigator As TreeViewEx
         Get
-            Return If(ᠫᙂ, xtv)
+            Return If(sourceTreeReader, xtv)
         End Get
     End Property
     ' The validating reader is LoadValidator (Form1.8), closed with the source reader before the file is

@@ -58,8 +58,8 @@ Partial Public Class Form1
         topList = New ListBox()
         xtv.Controls.Clear()
         ' The old tree view releases its source file before it is replaced.
-        If ᠫᙂ IsNot Nothing Then ᠫᙂ.CloseSourceFile()
-        ᠫᙂ = New TreeViewEx()
+        If sourceTreeReader IsNot Nothing Then sourceTreeReader.CloseSourceFile()
+        sourceTreeReader = New TreeViewEx()
         sourceRead = False
         currentSegment = 0
         segmentCount = 0

@@ -205,7 +205,7 @@ Partial Public Class Form1
         End Try
 
         Dim scrolled As Integer = index
-        scrolled = ᣮ(index)
+        scrolled = VisibleAncestorKey(index)
 
         ScrollToNode(scrolled)
 
@@ -354,7 +354,7 @@ Partial Public Class Form1
         End Try
 
         Dim scrolled As Integer = index
-        scrolled = ᣮ(index)
+        scrolled = VisibleAncestorKey(index)
 
         ScrollToNode(scrolled)
 
@@ -404,7 +404,7 @@ Partial Public Class Form1
     ''' is expanded, otherwise the outermost collapsed ancestor. Ancestors are found by walking
     ''' back to the nearest item one level up, so only the buffered items are searched.
     ''' </summary>
-    Private Function ᣮ(ByVal key As Integer) As Integer
+    Private Function VisibleAncestorKey(ByVal key As Integer) As Integer
         Dim target As Integer = key
         Dim level As Integer = getNodeCount(key)
         Dim ancestor As Integer = key

@@ -922,7 +922,7 @@ Partial Public Class Form1
             Dim str As String = "<root><" & strResponse & "/></root>"
 
             ' call readXmlString to parse the xml string
-            If Not ᡈ(str, False) Then
+            If Not IsValidFragment(str, False) Then
                 Exit Sub
             End If
             Dim tnode As TalteNexTreeNode = Nothing

@@ -335,7 +335,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     newName = newName.Trim()
     ' As for Rename Attribute, the name must parse inside a small test document, e.g.
     ' "<root><item/></root>".
-    If Not ᡈ("<root><" & newName & "/></root>", False) Then Return
+    If Not IsValidFragment("<root><" & newName & "/></root>", False) Then Return
 
     Try
       ' The markup is the part of the entry before "&v="; the fields after it are kept as they are.
@@ -481,7 +481,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
     ' early.
     queryState = QueryStatus.INITIAL
     If searchInProgress = True Then Return
-    If ᡃᙂ <> 2 Then Return
+    If loadState <> 2 Then Return
 
     Me.Cursor = Cursors.WaitCursor
 

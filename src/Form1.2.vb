@@ -1291,7 +1291,7 @@ Partial Public Class Form1
 		Me.textBox2.Text = ""
 		Me.textBox2.Visible = false
 		AddHandler Me.textBox2.KeyDown, AddressOf Me.xTextBox_KeyDown
-		AddHandler Me.textBox2.DoubleClick, AddressOf Me.ᠲ
+		AddHandler Me.textBox2.DoubleClick, AddressOf Me.ExpandTextBox
 		AddHandler Me.textBox2.Leave, AddressOf Me.Editor_Leave
 		AddHandler Me.textBox2.KeyUp, AddressOf Me.Editor_KeyUp
 		AddHandler Me.textBox2.Click, AddressOf Me.textBox2_Click

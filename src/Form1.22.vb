@@ -17,7 +17,7 @@ Partial Public Class Form1
 
     Dim renamedNodeRow As TalteNexTreeNode
 
-    Dim ᡇᙂ As Integer
+    Dim spaceWidth As Integer
 
     Private Shared eb As String
     Private Shared ec As Integer
@@ -48,7 +48,7 @@ Partial Public Class Form1
         If searchInProgress Then
             Return
         End If
-        If ᡃᙂ <> 2 Then
+        If loadState <> 2 Then
             Return
         End If
         If Not IsRegistered Then
@@ -145,7 +145,7 @@ Partial Public Class Form1
             End If
             errorTrace = "LoadTempList "
             Using stream As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
-                count = ᠫᙂ.LoadBufferFromSource(enc, stream, list, startPosition, endPosition, startLine, endLine)
+                count = sourceTreeReader.LoadBufferFromSource(enc, stream, list, startPosition, endPosition, startLine, endLine)
                 stream.Close()
                 stream.Dispose()
             End Using
@@ -227,7 +227,7 @@ Partial Public Class Form1
                     ' The new name is accepted only if it parses as an element name inside a small
                     ' test document, e.g. "<root><key/></root>".
                     Dim testXml As String = "<root><" & newName & "/></root>"
-                    If Not ᡈ(testXml, False) Then
+                    If Not IsValidFragment(testXml, False) Then
                         Exit Do
                     End If
                     Dim listIndex As Integer = DirectCast(gbx.Tag, Integer)
@@ -270,7 +270,7 @@ Partial Public Class Form1
                     Dim newAttributeText As String = newName.Trim() & attributeText.Substring(attributeText.IndexOf(oldName) + oldName.Length)
                     line = line.Replace(attributeText, newAttributeText)
                     topList.Items(listIndex) = line
-                    ' If ShortenXml returns an empty string, the node text falls back to the plain ᤄ
+                    ' If ShortenXml returns an empty string, the node text falls back to the plain getnodeValue
                     ' result.
                     Dim nodeText As String = getnodeValue(listIndex)
                     nodeText = ShortenXml(nodeText, listIndex)
@@ -423,7 +423,7 @@ Partial Public Class Form1
         lastVisibleCount = xtv.VisibleCount
         vScroll.Maximum = 0
         hScroll.Maximum = 10
-        ᡇᙂ = GetSpaceWidth()
+        spaceWidth = GetSpaceWidth()
         textSearchXmlNodes.Text = True
         TalteNexTreeNodeFont = New Font("Courier New", fontSize, FontStyle.Regular)
     End Sub
@@ -502,7 +502,7 @@ Partial Public Class Form1
             If DataIsDirty AndAlso sourceRead Then
                 Dim result As DialogResult = MessageBox.Show("The text has changed in " & xmlfile & ". Save changes?", messageBoxCaption, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question)
                 If result = DialogResult.Yes Then
-                    ' Saving goes through ᡩ when the tree is visible, otherwise through ᤚ.
+                    ' Saving goes through Save_Xml_File whether or not the tree is visible.
                     If xtv.Visible Then
                         Save_Xml_File(Nothing, Nothing)
                     Else
@@ -743,7 +743,7 @@ Partial Public Class Form1
             xtv.SelectedNode.BackColor = Color.Yellow
             Return
         End If
-        If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+        If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = rangeEndSegment Then
             xtv.SelectedNode.BackColor = Color.Yellow
             Return
         End If
@@ -757,7 +757,7 @@ Partial Public Class Form1
         DirectCast(sender, Control).Focus()
         If DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = eh AndAlso currentSegment = ej Then
             xtv.SelectedNode.BackColor = Color.Yellow
-        ElseIf DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+        ElseIf DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = ei AndAlso currentSegment = rangeEndSegment Then
             xtv.SelectedNode.BackColor = Color.Yellow
         Else
             xtv.SelectedNode.BackColor = Color.White

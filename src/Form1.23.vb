@@ -148,7 +148,7 @@ exitProc:
         Me.gbx.Controls(Me.gbx.Controls.Count - 1).Focus()
         xtv.SelectedNode.BackColor = Color.LightSkyBlue
         'revision 2006-01-10
-        ᠲ()
+        ExpandTextBox()
         xtv.SelectedNode.Focus()
         e.Handled = True
 
@@ -536,7 +536,7 @@ exitProc:
   Private Sub xTextBox_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
     'set shift key flag to false if either enter or up or down occurred
     If e.KeyCode = Keys.F2 Then
-      ᠲ()
+      ExpandTextBox()
       Exit Sub
     End If
     If enterKeyDown Then
@@ -774,14 +774,14 @@ exitProc:
   End Function
 
   ''' <summary>
-  ''' Colours the Delete Range begin and end marks (eh in segment ej, ei in segment ᠵᙂ) yellow
+  ''' Colours the Delete Range begin and end marks (eh in segment ej, ei in segment rangeEndSegment) yellow
   ''' among the rows shown, and returns rows that are no longer marks to white.
   ''' </summary>
   Private Sub bookMarkColor()
     For Each ctl As Control In xtv.Controls
       Dim node As TalteNexTreeNode = TryCast(ctl, TalteNexTreeNode)
       If node Is Nothing OrElse node.linkedXmlKey < 0 Then Continue For
-      If (node.linkedXmlKey = eh AndAlso currentSegment = ej) OrElse (node.linkedXmlKey = ei AndAlso currentSegment = ᠵᙂ) Then
+      If (node.linkedXmlKey = eh AndAlso currentSegment = ej) OrElse (node.linkedXmlKey = ei AndAlso currentSegment = rangeEndSegment) Then
         node.BackColor = Color.Yellow
       ElseIf node.BackColor = Color.Yellow Then
         node.BackColor = Color.White

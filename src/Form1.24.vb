@@ -238,7 +238,7 @@ Partial Public Class Form1
         End If
 
         ei = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-        ᠵᙂ = currentSegment
+        rangeEndSegment = currentSegment
         ' ek becomes e.g. "<a>" + NewLine + "End:" + NewLine + "</b>". It is the text shown in the
         ' delete confirmation.
         ek = ek + "End:" + Environment.NewLine + DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text
@@ -262,7 +262,7 @@ Partial Public Class Form1
 
         eh = -1
 
-        If ei >= 0 AndAlso ᠵᙂ = currentSegment Then
+        If ei >= 0 AndAlso rangeEndSegment = currentSegment Then
             Dim m As Integer = GetTreeViewIndexForLinkedNode(ei)
             If m >= 0 Then
                 If DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = m Then
@@ -351,7 +351,7 @@ Partial Public Class Form1
             End If
 
             ei = DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey
-            ᠵᙂ = currentSegment
+            rangeEndSegment = currentSegment
             ek = ek + "End:" + Environment.NewLine + DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).Text
             DirectCast(Me.xtv.SelectedNode, TalteNexTreeNode).BackColor = Color.Yellow
         End If
@@ -642,7 +642,7 @@ Partial Public Class Form1
         If e.NewValue = e.OldValue Then Return
 
         For Each childControl As Control In xtv.Controls
-            ' At position 0 the indentation is restored: 11 px plus 7 px per unit returned by ᤃ.
+            ' At position 0 the indentation is restored: 11 px plus 7 px per unit returned by getNodeCount.
             ' E.g. 3 gives xtv.Left + 32. At any other position, every child is shifted left by the
             ' scroll value and indentation is not applied.
             If e.NewValue = 0 Then

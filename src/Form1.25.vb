@@ -159,8 +159,8 @@ Partial Public Class Form1
             storage = documentStorage
             segmentCount = documentSegmentCount
             enc = documentEncoding
-            ' xmlfile is cleared whenever ᡃᙂ is 0, including for a file picked in this method.
-            If ᡃᙂ = 0 Then
+            ' xmlfile is cleared whenever loadState is 0, including for a file picked in this method.
+            If loadState = 0 Then
                 xmlfile = String.Empty
             End If
             Me.Cursor = Cursors.Default

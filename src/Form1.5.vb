@@ -543,7 +543,7 @@ Partial Public Class Form1
         ' highlight pair. The color is not reset here when they don't match.
         If xmlKey = eh AndAlso currentSegment = ej Then
             xtv.SelectedNode.BackColor = Color.Yellow
-        ElseIf xmlKey = ei AndAlso currentSegment = ᠵᙂ Then
+        ElseIf xmlKey = ei AndAlso currentSegment = rangeEndSegment Then
             xtv.SelectedNode.BackColor = Color.Yellow
         End If
 

@@ -18,7 +18,7 @@ Partial Public Class Form1
     Private fragmentReader As XmlTextReader
     Private atTopListStart As Boolean
     Private atTopListEnd As Boolean
-    Private ᠫᙂ As TreeViewEx
+    Private sourceTreeReader As TreeViewEx
     Private copyBuffer As System.Windows.Forms.ListBox
     Private copiedNodeCount As Integer
     Private fd As Integer = -1
@@ -31,7 +31,7 @@ Partial Public Class Form1
 
 #Region "Edit"
 
-    Private Sub ᠰ(index As Integer)
+    Private Sub PlaceCaretAfterIndent(index As Integer)
         ' The caret is placed after the leading whitespace. Example: vbLf & "  <a>" puts
         ' SelectionStart at 3. The control must be a RichTextBox, or the cast throws.
         If gbx.Controls(index).Text.StartsWith(vbLf) Then
@@ -69,7 +69,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub ᠲ()
+    Private Sub ExpandTextBox()
         Dim box As RichTextBox = Nothing
         Dim content As String = String.Empty
         For i As Integer = 0 To gbx.Controls.Count - 1
@@ -254,7 +254,7 @@ Partial Public Class Form1
                     Form1.errorTrace = "Copy "
                     Using stream As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
 
-                        loadResult = ᠫᙂ.LoadBufferFromSource(Form1.enc, stream, buffer, fromPos, toPos, lineStart, lineEnd)
+                        loadResult = sourceTreeReader.LoadBufferFromSource(Form1.enc, stream, buffer, fromPos, toPos, lineStart, lineEnd)
                         stream.Close()
                         stream.Dispose()
                     End Using
@@ -376,7 +376,7 @@ Partial Public Class Form1
         copyBuffer = New ListBox
 
 
-        ' When ᣱ is false the node is a single item, so the range collapses to startIndex.
+        ' When NodeHasEndTag is false the node is a single item, so the range collapses to startIndex.
         If NodeHasEndTag(startIndex) = False Then ' not a parent tag
             endIndex = startIndex
         End If
@@ -410,7 +410,7 @@ Partial Public Class Form1
     ''' Stamps the first item of copyBuffer with "ets=" and the last with "sts=", both set to
     ''' currentSegment, replacing any earlier value.
     ''' </summary>
-    Private Sub ᡃ()
+    Private Sub StampCopyBufferSegment()
         Dim item As String = copyBuffer.Items(0).ToString
         Dim attr As String = String.Empty
         If Not item.Contains("&ets=") Then
@@ -544,7 +544,7 @@ Partial Public Class Form1
                         currentSegment = index
                     End If
                     If nodeType = "Element" Then
-                        ᡃ()
+                        StampCopyBufferSegment()
                     End If
                     index = 0
                     buffer = New ListBox
@@ -719,7 +719,7 @@ Partial Public Class Form1
                 End If
 
                 If nodeType = "Element" Then
-                    ᡃ()
+                    StampCopyBufferSegment()
                 End If
                 ' update nodecount
                 nodeTotal = Convert.ToInt32(storage(currentSegment, 4))
@@ -849,7 +849,7 @@ Partial Public Class Form1
         Dim isParent As Boolean = NodeHasEndTag(nodeKey)
 
         If isParent = False Then
-            ' If GetParentText returns text or ᢘ is false, the closing tag is removed from the selected line.
+            ' If GetParentText returns text or OpenElementNodeType is false, the closing tag is removed from the selected line.
             ' That tag is added back below as its own item after the new child.
             If (String.IsNullOrEmpty(GetParentText(nodeKey)) = False _
                 OrElse OpenElementNodeType(nodeKey) = False) Then
@@ -1024,7 +1024,7 @@ Partial Public Class Form1
     ''' returns False and shows the same message unless silent. Other exception types propagate
     ''' after the reader is closed.
     ''' </summary>
-    Private Function ᡈ(ByVal text As String, ByVal silent As Boolean) As Boolean
+    Private Function IsValidFragment(ByVal text As String, ByVal silent As Boolean) As Boolean
         'verifies validity of tag names in buffer
         Dim valid As Boolean = True
         Try

@@ -216,7 +216,7 @@ Partial Public Class Form1
                     rootedString = "<root>" & segmentCheck & "</root>"
                     ' The name is checked inside a throwaway root element. A False result
                     ' cancels before anything is inserted.
-                    If ᡈ(rootedString, False) = False Then Return
+                    If IsValidFragment(rootedString, False) = False Then Return
                     ' tc is taken again right before PerformPendingInsert, so nodes it adds to
                     ' totalNodeCount are counted.
                     tc = totalNodeCount
@@ -251,7 +251,7 @@ Partial Public Class Form1
                     insertedText = If(InsertNewline, vbLf, "") & preInserted & "<" & nodename & "/>&v=" & XNlevel.ToString & "&e=true&nodetype=Element&t=false&a=false&&i&"
 
                     rootedString = "<root><" & nodename & "/></root>"
-                    If ᡈ(rootedString, False) = False Then Return
+                    If IsValidFragment(rootedString, False) = False Then Return
 
                     Dim savedIndex As Integer = currentSegment
 
@@ -362,7 +362,7 @@ Partial Public Class Form1
 
                     If nodename = "" Then Exit Select
                     rootedString = "<root><" & nodename & "/></root>"
-                    If ᡈ(rootedString, False) = False Then Return
+                    If IsValidFragment(rootedString, False) = False Then Return
 
                     preInserted = GetNodeSpaceIndent(XNIndex, XNlevel)
                     insertedText = If(InsertNewline, vbLf, "") & preInserted & "<" & nodename & "/>&v=" & XNlevel.ToString & "&e=true&nodetype=Element&t=false&a=false&&i&"
@@ -413,7 +413,7 @@ Partial Public Class Form1
                         End If
                     Else
                         rootedString = "<root><" & buffAttName & "/></root>"
-                        If ᡈ(rootedString, False) = False Then Return
+                        If IsValidFragment(rootedString, False) = False Then Return
                     End If
 
                     Dim attInsertedText As String = String.Empty
@@ -801,7 +801,7 @@ Partial Public Class Form1
 
                 ' The target is checked as an element name inside a throwaway root.
                 rootedString = "<root><" & nodename & "/></root>"
-                If ᡈ(rootedString, False) = False Then Return
+                If IsValidFragment(rootedString, False) = False Then Return
 
                 tagged = "<?" & nodename & " ?>"
 
@@ -817,7 +817,7 @@ Partial Public Class Form1
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
-                If ᡈ(rootedString, False) = False Then Return
+                If IsValidFragment(rootedString, False) = False Then Return
 
                 tagged = "<?" & nodename & " ?>"
 
@@ -833,7 +833,7 @@ Partial Public Class Form1
                 If String.IsNullOrEmpty(nodename) Then Return
 
                 rootedString = "<root><" & nodename & "/></root>"
-                If ᡈ(rootedString, False) = False Then Return
+                If IsValidFragment(rootedString, False) = False Then Return
 
                 tagged = vbLf & "<?" & nodename & " ?>"
 

@@ -13,7 +13,7 @@ Partial Public Class Form1
 #End Region
 
 	Private ej As Integer
-	Private ᠵᙂ As Integer
+	Private rangeEndSegment As Integer
 	Private el As Integer
 	Private fa As ToolStripMenuItem
 	Private searchInProgress As Boolean
@@ -27,7 +27,7 @@ Partial Public Class Form1
 	End Property
 	' Load state: 0 none, 1 new document held in the list only, 2 file read from disk. The same
 	' state is processingState (Form1.11), which OpenFile sets to 2, so both names share it.
-	Private Property ᡃᙂ As Integer
+	Private Property loadState As Integer
 		Get
 			Return processingState
 		End Get
@@ -100,7 +100,7 @@ Partial Public Class Form1
 				' The fragment is parsed into MiddleList with the selected row's nest level as the
 				' level offset. A return of 0 means it did not parse, and the shared list has not
 				' been touched yet.
-				newNodeCount = ᠫᙂ.LoadBufferFromSource(enc, sr, MiddleList, 0, 0, 0, currentColumnIndex)
+				newNodeCount = sourceTreeReader.LoadBufferFromSource(enc, sr, MiddleList, 0, 0, 0, currentColumnIndex)
 				sr.Close()
 				sr.Dispose()
 			End Using
@@ -191,7 +191,7 @@ Partial Public Class Form1
 			' Wrapping the name as an empty element in a dummy root makes isXml refuse a name that
 			' does not give well-formed XML.
 			x = "<root><" + repsonse + "/></root>"
-			If Not ᡈ(x, False) Then
+			If Not IsValidFragment(x, False) Then
 				Exit Sub
 			End If
 
@@ -258,7 +258,7 @@ Partial Public Class Form1
 			' was opened.
 			Me.Cursor = Cursors.WaitCursor
 			CancelQueryOrXpath()
-			ᠫᙂ.CloseSourceFile()
+			sourceTreeReader.CloseSourceFile()
 			If LoadValidator IsNot Nothing Then
 				LoadValidator.CloseSourceFile()
 			End If
@@ -325,8 +325,8 @@ Partial Public Class Form1
 	Private Function ExitApplication() As Boolean
 		DataIsDirty = False
 		DeleteSwapFiles()
-		If ᠫᙂ IsNot Nothing Then
-			ᠫᙂ.CloseSourceFile()
+		If sourceTreeReader IsNot Nothing Then
+			sourceTreeReader.CloseSourceFile()
 		End If
 		If LoadValidator IsNot Nothing Then
 			LoadValidator.CloseSourceFile()
@@ -396,7 +396,7 @@ Partial Public Class Form1
 					Dim bufferLevelOffset As Integer = Convert.ToInt32(storage(thissegment, 3))
 					errorTrace = "DeleteRoot "
 					Using sr As New FileStream(xmlfile, FileMode.Open, FileAccess.Read)
-						elementCount = ᠫᙂ.LoadBufferFromSource(enc, sr, Form1.topList, len, startpos, startNodeIndex, bufferLevelOffset)
+						elementCount = sourceTreeReader.LoadBufferFromSource(enc, sr, Form1.topList, len, startpos, startNodeIndex, bufferLevelOffset)
 						sr.Close()
 						sr.Dispose()
 					End Using
@@ -562,7 +562,7 @@ Partial Public Class Form1
 		statusStrip1.Items("LoadingIndicator").BackColor = Color.FloralWhite
 		statusStrip1.Items("LoadingIndicator").Text = "  "
 		statusStrip1.Items("Deleted").Text = String.Empty
-		ᡃᙂ = 0
+		loadState = 0
 
 		Me.PerformLayout()
 
@@ -647,20 +647,20 @@ Partial Public Class Form1
 			Me.FormBorderStyle = Windows.Forms.FormBorderStyle.Sizable
 			If fatalError Then
 				fatalError = False
-				ᠫᙂ.CloseSourceFile()
-				ᠫᙂ.Dispose()
-				ᠫᙂ = New TreeViewEx
+				sourceTreeReader.CloseSourceFile()
+				sourceTreeReader.Dispose()
+				sourceTreeReader = New TreeViewEx
 				If fatalXmlException IsNot Nothing Then
 					LoadErrorInGrid(fatalXmlException)
 				End If
 			Else
 				Schema_Validate.Enabled = True
 				ReadOnlySegments()
-				If ᡃᙂ <> 0 Then
+				If loadState <> 0 Then
 					SetMenuState(False)
 					Edit_Cut.Enabled = True
 				End If
-				ᠫᙂ.Dispose()
+				sourceTreeReader.Dispose()
 
 				If killAsync Then
 					errorGrid.Rows(0).Cells(0).Value = ""
@@ -699,7 +699,7 @@ Partial Public Class Form1
 					If DirectCast(errorGrid.Rows(0).Cells(0).Value, String) = "Reading..." Then
 						errorGrid.Rows(0).Cells(0).Value = "XML is well-formed"
 					End If
-					ᠫᙂ = New TreeViewEx(xmlfile)
+					sourceTreeReader = New TreeViewEx(xmlfile)
 
 					If IsValidateOnOpen Then
 						errorGrid.Rows.Clear()
@@ -744,14 +744,14 @@ Partial Public Class Form1
 	End Sub
 
 	''' <summary>
-	''' Returns the number of deleted nodes. The loop's only exit is being in segment ᠵᙂ with
+	''' Returns the number of deleted nodes. The loop's only exit is being in segment rangeEndSegment with
 	''' prevRowIndex past ei.
 	''' </summary>
 	Private Function DeleteRange() As Long 'return num deleted nodes
 		Dim nodeCount As Long = 0
 		Dim prevRowIndex As Integer = eh
 		Dim newTotalCount As Integer = 0
-		If ej < ᠵᙂ Then nodeCount += FlushSegments(ej, ᠵᙂ)
+		If ej < rangeEndSegment Then nodeCount += FlushSegments(ej, rangeEndSegment)
 		'delete from beginning of node to candidate parent startelement
 		' FlushSegments empties topList when it blanks segments, so segment ej is then read again too.
 		If currentSegment <> ej OrElse Form1.topList.Items.Count = 0 Then
@@ -772,15 +772,15 @@ Partial Public Class Form1
 			prevRowIndex = Math.Max(lastOpenDeletedNode, prevRowIndex)
 
 			prevRowIndex = prevRowIndex + 1 'advance to the next row below the end node
-			If currentSegment = ᠵᙂ AndAlso prevRowIndex > ei Then Exit While 'done
+			If currentSegment = rangeEndSegment AndAlso prevRowIndex > ei Then Exit While 'done
 
 			' Near the end of the list, when the range spans segments, all swap files are written
-			' and segment ᠵᙂ is loaded, restarting at row 0.
+			' and segment rangeEndSegment is loaded, restarting at row 0.
 			If prevRowIndex >= Form1.topList.Items.Count - 1 Then
-				If ej < ᠵᙂ Then
+				If ej < rangeEndSegment Then
 					swapAll = True
 					WriteSegmentSwapFiles(2, Form1.topList)
-					currentSegment = ᠵᙂ
+					currentSegment = rangeEndSegment
 					bufferedSegments.Clear()
 					bufferedSegments.Add(currentSegment)
 					Form1.topList.Items.Clear()

@@ -346,10 +346,10 @@ Partial Public Class Form1
 		Dim rCount As Long = 0
 		Dim fileName As String = xmlfile & ".stb"
 		' readWrite is the same reader that FinalizeTree closes and renews once the load is done.
-		If ᠫᙂ Is Nothing Then ᠫᙂ = New TreeViewEx
-		readWrite = ᠫᙂ
+		If sourceTreeReader Is Nothing Then sourceTreeReader = New TreeViewEx
+		readWrite = sourceTreeReader
 		' Row width follows the measured character width of the tree font.
-		If ᡇᙂ > 0 Then charLen = ᡇᙂ
+		If spaceWidth > 0 Then charLen = spaceWidth
 		' Rows are placed from the top of the tree for each load.
 		textBoxCount = 0
 		' A stub file next to the XML, with the ".stb" suffix, lets the node list and segment
