@@ -143,9 +143,10 @@ Partial Public Class Form1
                     ' The edited text is always taken from the panel's third control.
                     newText = gbx.Controls(2).Text
                     oldText = nodeData
-                    nodeString = nodeString.Replace(oldText, newText)
+                    ' Only the text in front of "&v=" is replaced; the entry's fields stay as they are.
+                    nodeString = newText & nodeString.Substring(nodeString.IndexOf("&v="))
                     topList.Items(nodeIndex) = nodeString
-                    nodeData = nodeData.Replace(oldText, newText)
+                    nodeData = newText
                     ' The stored entry keeps the raw text; only the tree line gets the escaped
                     ' form.
                     newText = ᡆ(nodeIndex, newText)
@@ -210,7 +211,7 @@ Partial Public Class Form1
                         nodeString = nodeString.Replace("<!--", "<!--" & newText)
                         nodeData = nodeData.Replace("<!--", "<!--" & newText)
                     Else
-                        nodeString = nodeString.Replace(oldText, newText)
+                        nodeString = nodeString.Replace("<!--" & oldText & "-->", "<!--" & newText & "-->")
                         nodeData = nodeData.Replace(oldText, newText)
                     End If
                     ' Line breaks become spaces only in the single-line tree text. The stored

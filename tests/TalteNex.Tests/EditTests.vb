@@ -96,6 +96,15 @@ Public Class EditTests
         Assert.Contains("@ lang", captions)
         Assert.Equal(1, Count("<book id=""b9"" lang=""en"">&"))
         Assert.Equal(0, Count("id=""b1"""))
+        ' A text node of its own whose text also stands in the row's fields: only the text changes.
+        Open(Sub(h)
+                 SelectRow(h, "e")
+                 Dim box As RichTextBox = h.Main.gbx.Controls.OfType(Of RichTextBox)().First(Function(c) String.Equals(c.Tag, "Text"))
+                 box.Focus()
+                 box.Text = "x"
+                 SelectRow(h, "<a")
+             End Sub, "<r><a/>e</r>")
+        Assert.Equal(1, Count("x&v=1&e=true&nodetype=Text&"))
     End Sub
 
     <Fact>
