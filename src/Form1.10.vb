@@ -485,7 +485,7 @@ Partial Public Class Form1
             enc = sourceEncoding
             Throw
         End Try
-        ' An encoding none of the writers handles leaves no output; the file is then left as it is.
+        ' A write that left no output leaves the file as it is.
         If Not System.IO.File.Exists(tempFileName) Then
             enc = sourceEncoding
             Throw New IOException("Unable to save in encoding " & outputEncoding.BodyName & ".")
@@ -881,8 +881,7 @@ Partial Public Class Form1
     Private Sub combineOneSwapFileIntoTempFile(ByVal curSwapFile As String, ByVal writeFileName As String,
                                                ByVal segment As Integer)
 
-        ' Only UTF-8, UTF-16 and ISO-8859-1 are written; for any other encoding nothing is
-        ' appended to the output.
+        ' UTF-8 and UTF-16 get their own writers; any other encoding is written as it is.
         If enc.BodyName = "utf-8" Then
             ' UTF-8 is written with a byte order mark and appended to the output.
             Using writer As New StreamWriter(writeFileName, True, New UTF8Encoding(True, False))
@@ -897,8 +896,8 @@ Partial Public Class Form1
                 CombineOneSwapFile2(curSwapFile, writeFileName, writer, segment)
                 writer.Close()
             End Using
-        ElseIf enc.BodyName = "iso-8859-1" Then
-            Using writer As New StreamWriter(writeFileName, True, Encoding.GetEncoding("iso-8859-1"))
+        Else
+            Using writer As New StreamWriter(writeFileName, True, enc)
                 CombineOneSwapFile2(curSwapFile, writeFileName, writer, segment)
                 writer.Close()
             End Using
@@ -951,9 +950,9 @@ Partial Public Class Form1
                         If (line.IndexOf("&v=") >= 0) Then
                             line = line.Substring(0, line.IndexOf("&v="))
                         End If
-                        ' Stored "\N" becomes a line feed; line ending 0 turns line feeds into
-                        ' CrLf, 2 removes them, any other value keeps them.
-                        line = line.Replace("\N", vbLf)
+                        ' Stored "\N" becomes a line feed and "\B" a backslash; line ending 0
+                        ' turns line feeds into CrLf, 2 removes them, any other value keeps them.
+                        line = line.Replace("\N", vbLf).Replace("\B", "\")
                         If (linendings = 0) Then
                             line = line.Replace(vbLf, ControlChars.CrLf)
                         ElseIf (linendings = 2) Then
@@ -1013,8 +1012,8 @@ Partial Public Class Form1
                 CombineContentOfListboxToFile2(writer, listboxPreview, curSegment)
                 writer.Close()
             End Using
-        ElseIf (enc.BodyName = "iso-8859-1") Then
-            Using writer As New StreamWriter(full_pathname, True, System.Text.Encoding.GetEncoding("iso-8859-1"))
+        Else
+            Using writer As New StreamWriter(full_pathname, True, enc)
                 CombineContentOfListboxToFile2(writer, listboxPreview, curSegment)
                 writer.Flush()
                 writer.Close()

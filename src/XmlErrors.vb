@@ -1098,7 +1098,7 @@ Partial Public Class XmlErrors
                 sw = New StreamReader(swapFile, Form1.enc)
             ElseIf (Form1.enc.BodyName = "utf-16" OrElse Form1.enc.BodyName.ToUpper().StartsWith("UNICODE")) Then
                 sw = New StreamReader(swapFile, Form1.enc)
-            ElseIf (Form1.enc.BodyName = "iso-8859-1") Then
+            Else
                 sw = New StreamReader(swapFile, Form1.enc)
             End If
             Using sw
@@ -1106,7 +1106,7 @@ Partial Public Class XmlErrors
                 ' "\R\N" is replaced before "\N". In the other order, the \N inside each \R\N
                 ' would be turned into a line feed first and leave a stray \R.
                 LinesText = LinesText.Replace("\R\N", Environment.NewLine)
-                LinesText = LinesText.Replace("\N", vbLf)
+                LinesText = LinesText.Replace("\N", vbLf).Replace("\B", "\")
                 sw.Close()
             End Using
         Catch ioex As System.IO.IOException
@@ -1153,8 +1153,9 @@ Partial Public Class XmlErrors
         Else
             WriteData = txtError.Text
         End If
-        ' Line feeds are stored as the two characters \N. ReadTextFromSwapFile reverses this.
-        WriteData = WriteData.Replace(vbLf, "\N")
+        ' Line feeds are stored as the two characters \N, and a backslash as \B.
+        ' ReadTextFromSwapFile reverses this.
+        WriteData = WriteData.Replace("\", "\B").Replace(vbLf, "\N")
         Try
             If (Form1.enc.BodyName = "utf-8") Then
                 ' Writers open in append mode. WriteDirtyLinesToSwapFiles deletes the old file
@@ -1162,8 +1163,8 @@ Partial Public Class XmlErrors
                 sw = New StreamWriter(swapFile, True, New UTF8Encoding(True))
             ElseIf (Form1.enc.BodyName = "utf-16" OrElse Form1.enc.BodyName.ToUpper().StartsWith("UNICODE")) Then
                 sw = New StreamWriter(swapFile, True, New UnicodeEncoding(False, True))
-            ElseIf (Form1.enc.BodyName = "iso-8859-1") Then
-                sw = New StreamWriter(swapFile, True, System.Text.Encoding.GetEncoding("iso-8859-1"))
+            Else
+                sw = New StreamWriter(swapFile, True, Form1.enc)
             End If
             Using sw
                 ' The trial comment goes only into segment 0, only when not registered, and only

@@ -270,6 +270,21 @@ Public Class EditTests
                  h.Main.Edit_Xmldeclaration.PerformClick()
              End Sub)
         Assert.Equal(1, Count("standalone=""yes"""))
+        ' An encoding typed into the dialog, none of the listed ones, is the one the document is saved in.
+        Dim file As String = Nothing
+        Open(Sub(h)
+                 SelectRow(h, "<?xml")
+                 h.Answer(Function(f)
+                              If f.Text <> "XML Declaration" Then Return False
+                              UiHarness.AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = "US-ASCII"
+                              Return UiHarness.ClickButton(f, "OK")
+                          End Function)
+                 h.Main.Edit_Xmldeclaration.PerformClick()
+                 file = Form1.xmlfile
+                 h.Main.File_Save.PerformClick()
+             End Sub)
+        Assert.Contains("encoding=""US-ASCII""?>", IO.File.ReadAllText(file))
+        Assert.Contains("<title>Second</title>", IO.File.ReadAllText(file))
     End Sub
 
     <Fact>
