@@ -47,8 +47,8 @@ Partial Public Class Form1
             Exit Sub
         End Try
 
-        ' Only little-endian UTF-16 gets shift 2. In that case only the first byte of each
-        ' two-byte unit is examined.
+        ' Only little-endian UTF-16 gets shift 2. In that case each two-byte unit is judged as one
+        ' character and copied whole.
         If enc.EncodingName.ToLower = "unicode" Then 'utf-16 is this: Encoding.Unicode  
             shift = 2
         End If
@@ -119,7 +119,7 @@ Partial Public Class Form1
                         End If
                     End If
                     While pos < bufferLen 'process the buffer
-                        byt = byteBuffer(pos)
+                        byt = If(shift = 1, byteBuffer(pos), byteBuffer(pos) + byteBuffer(pos + 1) * 256)
                         'build string buffer of the current tag
                         If byt = &H3C Then
                             ' A '<' starts a new tag buffer unless the buffer is inside CDATA, so
@@ -188,10 +188,12 @@ Partial Public Class Form1
                                 pos += (bytesToSkip * shift) - shift
                             Else
                                 outBuffer(bufferOutlen) = byteBuffer(pos)
+                                If shift = 2 Then outBuffer(bufferOutlen + 1) = byteBuffer(pos + 1)
                                 bufferOutlen += shift
                             End If
                         Else
                             outBuffer(bufferOutlen) = byteBuffer(pos)
+                            If shift = 2 Then outBuffer(bufferOutlen + 1) = byteBuffer(pos + 1)
                             bufferOutlen += shift
                         End If
                         pos += shift
@@ -206,7 +208,7 @@ Partial Public Class Form1
         streamIn.Close()
         streamIn.Dispose()
 
-        bw.ReportProgress(CInt(totalFileLen) \ 1000) '100% in KB
+        bw.ReportProgress(CInt(totalFileLen \ 1000)) '100% in KB
         ' If nothing was replaced or the run was cancelled, the original file is left untouched
         ' and the temporary copy is deleted.
         If replaced = True AndAlso indexingCancelled = False Then
@@ -233,8 +235,8 @@ Partial Public Class Form1
             Return 0 'char is legal, send it unchanged.
         End If
 
-        ' Callers pass a single byte value (0 to 255), so only bytes 0-8, 11, 12 and 14-31 are
-        ' reported. The result is the count of characters to skip.
+        ' Callers pass a byte, or for UTF-16 a whole two-byte unit. The result is the count of
+        ' characters to skip.
         Return 1
 
     End Function

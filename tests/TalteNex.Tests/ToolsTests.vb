@@ -323,6 +323,22 @@ Public Class ToolsTests
         Assert.StartsWith("Done. 3 Items found", said.Single())
         ' the open document is still the one the program saves to
         Assert.Equal(file, current)
+        ' In UTF-16 a character is judged and copied whole: the low byte of Ё (U+0401) is no control character.
+        file = UiHarness.TempXml(Books)
+        Dim wide As String = Beside(file, "wide.xml", "")
+        IO.File.WriteAllText(wide, "<r>Ёж" & ChrW(1) & "</r>", Text.Encoding.Unicode)
+        said.Clear()
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, wide)
+                h.Answer(Function(f) TypeOf f Is StripIllegalDialog AndAlso UiHarness.ClickButton(f, "OK"))
+                Reply(h, "Done.", "OK", said)
+                h.Main.Tools_RemoveIllegalChars.PerformClick()
+                h.WaitFor(Function() said.Count > 0)
+            End Sub)
+        Assert.Equal("<r>Ёж</r>", IO.File.ReadAllText(wide, Text.Encoding.Unicode))
+        Assert.StartsWith("Done. 1 Items found", said.Single())
     End Sub
 
     <Fact>
