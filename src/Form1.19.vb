@@ -491,7 +491,7 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
       If findAll = False Then
 
         'Not searching past eof.
-        If currentSegment = segmentCount AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
+        If currentSegment = segmentCount AndAlso xtv.SelectedNode IsNot Nothing AndAlso DirectCast(xtv.SelectedNode, TalteNexTreeNode).linkedXmlKey = topList.Items.Count - 1 Then
           MessageBox.Show("Cannot search past end of file.") : Me.Cursor = Cursors.Default : Return
         ElseIf IsNothing(textQuery) = False AndAlso textQuery.IsEOF = True AndAlso errorGrid.Rows.Count > 1 Then
           MessageBox.Show(textSearchString & " not found.")
@@ -641,9 +641,9 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
         fileList.Append(Environment.NewLine & schemaFile)
       End Using
       fileIndex += 1
-      ' The schema whose target namespace equals the reader's NamespaceURI becomes the current
-      ' xsdfile.
-      If schema.TargetNamespace = reader.NamespaceURI Then
+      ' The schema whose target namespace equals the root element's namespace becomes the
+      ' current xsdfile.
+      If schema.TargetNamespace = rootNodeNamespace Then
         xsdfile = schemaFile
       End If
     Next schema
@@ -788,7 +788,8 @@ Partial Public Class Form1 : Inherits System.Windows.Forms.Form
 
   Private Sub ErrorGrid_CurrentCellChanged(ByVal sender As Object, ByVal e As EventArgs)
 
-    If validateNodeCount > 0 AndAlso findAll = False Then
+    ' A cleared grid has no current cell.
+    If validateNodeCount > 0 AndAlso findAll = False AndAlso errorGrid.CurrentCell IsNot Nothing Then
       ' The header shows a 1-based position. For row index 2 of 12 rows it reads "Messages (3 /
       ' 12)".
       errorGrid.Columns(0).HeaderText = "Messages (" & (CStr((errorGrid.CurrentCell.RowIndex + 1)) & " / " & Convert.ToString(errorGrid.Rows.Count)) & ")"
