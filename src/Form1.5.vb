@@ -287,9 +287,11 @@ Partial Public Class Form1
                                     ' After a repair the method ends here. The Finally still runs,
                                     ' but the highlight and the reset at the end are skipped.
                                     Return
-                                Catch
-
-
+                                Catch fixError As Exception
+                                    ' Markup that is still not well-formed is refused, and the
+                                    ' panel is not built from it.
+                                    ShowMessage(fixError.Message, messageCaption, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                                    Return
                                 End Try
                             Else
                                 Return
