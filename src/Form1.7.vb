@@ -56,11 +56,11 @@ Partial Public Class Form1
                 nodeTag = CumNodeCount(currentSegment) + nodeTag - 1
             ElseIf bufferedSegments.Count > 1 Then
                 ct = BufferSegmentIndex(currentSegment)
-                ' With several segments buffered, the passed nodeTag is replaced. The number
-                ' of topList items past BufferSegmentIndex(currentSegment) is added to
-                ' CumNodeCount(currentSegment) instead.
-                nodeTag = topList.Items.Count - ct
-                nodeTag = CumNodeCount(currentSegment) + nodeTag
+                ' With several segments buffered, the list index is first made relative to the
+                ' start of the current segment, BufferSegmentIndex(currentSegment), and then
+                ' converted as for one segment.
+                nodeTag = nodeTag - ct
+                nodeTag = CumNodeCount(currentSegment) + nodeTag - 1
             End If
 
             Dim ni As Long
@@ -900,9 +900,9 @@ Partial Public Class Form1
         NavigateList(1, Keys.Home, 0)
 
         ' With one buffered segment, nodeTag 0 becomes CumNodeCount(currentSegment) - 1, so
-        ' every tagged row from the segment start onward shifts by one. This also runs when a
-        ' declaration is replaced.
-        UpdateNodeCount(0, 1)
+        ' every tagged row from the segment start onward shifts by one. A declaration replaced
+        ' in place adds no node.
+        If NodeType <> "XmlDeclaration" Then UpdateNodeCount(0, 1)
         Tree_Enter(xtv, EventArgs.Empty)
 
         ShowNodeDetail(Nothing, Nothing)

@@ -202,7 +202,7 @@ Public Class ToolsTests
         UiHarness.CleanHome()
         Dim file As String = UiHarness.TempXml(Books)
         Dim xsd As String = Beside(file, "books.xsd", BooksXsd)
-        Dim said As New List(Of String), errors As New List(Of String), node As String = Nothing
+        Dim said As New List(Of String), errors As New List(Of String), node As String = Nothing, again As String = Nothing
         Run(file,
             Sub(h)
                 h.WaitFor(Function() Opened(h))
@@ -213,11 +213,23 @@ Public Class ToolsTests
                 h.Main.errorGrid.CurrentCell = h.Main.errorGrid.Rows(0).Cells(0)
                 Invoke(h.Main, "DataGridError_CellEnter", h.Main.errorGrid, New DataGridViewCellEventArgs(0, 0))
                 node = h.Main.xtv.SelectedNode.Text
+                ' The declaration edited in place adds no node: the row still goes to the same one.
+                h.Answer(Function(f)
+                             If Not TypeOf f Is InBox Then Return False
+                             UiHarness.AllControls(f).OfType(Of TextBox)().First().Text = "1"
+                             Return UiHarness.ClickButton(f, "OK")
+                         End Function)
+                h.Main.Edit_GoToNode.PerformClick()
+                h.Answer(Function(f) TypeOf f Is Xmldeclaration AndAlso UiHarness.ClickButton(f, "OK"))
+                h.Main.Edit_Xmldeclaration.PerformClick()
+                Invoke(h.Main, "DataGridError_CellEnter", h.Main.errorGrid, New DataGridViewCellEventArgs(0, 0))
+                again = h.Main.xtv.SelectedNode.Text
             End Sub)
         Assert.Equal(1, errors.Count)
         Assert.Contains("'price' element is invalid", errors(0))
         Assert.Contains("1 Validation Errors", said.Single())
         Assert.Contains("<price>abc</price>", node)
+        Assert.Contains("<price>abc</price>", again)
     End Sub
 
     <Fact>
