@@ -222,15 +222,17 @@ Partial Public Class Form1
         End If
 
         ' When an end mark is replaced, ek is rebuilt from the begin node's text so the old "End:"
-        ' part is dropped.
+        ' part is dropped; a begin node that is not on screen keeps the text stored with its mark.
         If ei >= 0 Then
             Dim n As Integer = GetTreeViewIndexForLinkedNode(ei)
             If n >= 0 Then
                 xtv.Controls(n).BackColor = Color.White
             End If
 
-            If eh >= 0 Then
+            If eh >= 0 AndAlso GetTreeViewIndexForLinkedNode(eh) >= 0 Then
                 ek = xtv.Controls(GetTreeViewIndexForLinkedNode(eh)).Text + Environment.NewLine
+            ElseIf eh >= 0 Then
+                ek = ek.Split(New String() {"End:" + Environment.NewLine}, StringSplitOptions.None)(0)
             Else
                 ek = String.Empty
 

@@ -409,6 +409,30 @@ Public Class ToolsTests
         Assert.Contains("</library>", left(10))
         Assert.DoesNotContain(shown, Function(t) t.Contains("Second"))
         Assert.Contains(shown, Function(t) t.Contains("First"))
+        ' An end mark set again once the begin node has scrolled out of view keeps the begin node's text.
+        Dim many As New Text.StringBuilder("<r>")
+        For i As Integer = 0 To 99
+            many.Append(vbLf & "<a>" & i.ToString() & "</a>")
+        Next
+        file = UiHarness.TempXml(many.ToString() & vbLf & "</r>")
+        said.Clear()
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                SelectRow(h, 1)
+                h.Main.Tools_DeleteRange_Begin.PerformClick()
+                h.Answer(Function(f)
+                             If Not TypeOf f Is InBox Then Return False
+                             UiHarness.AllControls(f).OfType(Of TextBox)().First().Text = "96"
+                             Return UiHarness.ClickButton(f, "OK")
+                         End Function)
+                h.Main.Edit_GoToNode.PerformClick()
+                h.Main.Tools_DeleteRange_End.PerformClick()
+                h.Main.Tools_DeleteRange_End.PerformClick()
+                Reply(h, "Confirm delete range", "Cancel", said)
+                h.Main.Tools_DeleteRange_Delete.PerformClick()
+            End Sub)
+        Assert.EndsWith("Begin: " & vbLf & "<a>0</a>" & vbLf & vbLf & "End:" & vbLf & "<a>94</a>" & vbLf, said.Single().Replace(vbCrLf, vbLf))
     End Sub
 
     <Fact>
