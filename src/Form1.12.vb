@@ -1012,6 +1012,7 @@ Environment.NewLine & Environment.NewLine
             If _dialog IsNot Nothing Then _dialog.CloseSourceFile()
             DeleteSwapFiles()
             Application.Exit()
+            Return countOfLines
         End Try
 
         Using sw As StreamWriter = SwWriter
@@ -1026,9 +1027,10 @@ Environment.NewLine & Environment.NewLine
 
                 If Not String.IsNullOrEmpty(lst.Items.Item(i)) Then
 
-                    ' Line feeds become the literal "\N" so each entry stays on one line. Carriage
-                    ' returns are written unchanged.
-                    If value.Contains(Chr(10)) Then value = value.Replace(Chr(10), "\N")
+                    ' Line feeds become the literal "\N" so each entry stays on one line, and a
+                    ' backslash becomes "\B" so the text's own "\N" is kept. Carriage returns are
+                    ' written unchanged.
+                    value = value.Replace("\", "\B").Replace(Chr(10), "\N")
 
                 End If
 

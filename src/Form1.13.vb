@@ -85,11 +85,11 @@ Partial Public Class Form1
                         For k = startIndex To startIndex + segCount - 1
                             dataLine = localList.Items(k).ToString
                             If Not String.IsNullOrEmpty(DirectCast(localList.Items(k), String)) AndAlso _
-                                dataLine.Contains(ControlChars.Lf) Then
+                                (dataLine.Contains(ControlChars.Lf) OrElse dataLine.Contains("\")) Then
                                 ' Line feeds inside an item become "\N" so each item stays on one
-                                ' line of the swap file. ReloadSegmentSwapFile turns them back
-                                ' into line feeds.
-                                dataLine = dataLine.Replace(ControlChars.Lf, "\N")
+                                ' line of the swap file, and a backslash becomes "\B" so the
+                                ' text's own "\N" is kept. ReloadSegmentSwapFile turns them back.
+                                dataLine = dataLine.Replace("\", "\B").Replace(ControlChars.Lf, "\N")
                             End If
                             sw.WriteLine(dataLine)
                             nIndex += 1
@@ -152,8 +152,8 @@ Partial Public Class Form1
                         For k = startIndex To listKey - 1
                             dataLine = localList.Items(k).ToString
                             If Not String.IsNullOrEmpty(DirectCast(localList.Items(k), String)) AndAlso _
-                                dataLine.Contains(ControlChars.Lf) Then
-                                dataLine = dataLine.Replace(ControlChars.Lf, "\N")
+                                (dataLine.Contains(ControlChars.Lf) OrElse dataLine.Contains("\")) Then
+                                dataLine = dataLine.Replace("\", "\B").Replace(ControlChars.Lf, "\N")
                             End If
                             sw.WriteLine(dataLine)
                             nIndex += 1
@@ -242,8 +242,8 @@ Partial Public Class Form1
                 If dataLine Is Nothing Then
                     Exit Do
                 End If
-                If dataLine.Contains("\N") Then
-                    dataLine = dataLine.Replace("\N", vbLf)
+                If dataLine.Contains("\") Then
+                    dataLine = dataLine.Replace("\N", vbLf).Replace("\B", "\")
                 End If
                 localList.Items.Add(dataLine)
             Loop
@@ -832,7 +832,8 @@ Partial Public Class Form1
                 sb.Append("XPathExpr= " & XPathExpr & Environment.NewLine)
                 sb.Append("nodeCounter= " & keyCount.ToString & Environment.NewLine)
                 sb.Append("dataCount= " & dataCount.ToString & Environment.NewLine)
-
+                ' The state goes into the trace that an error report carries.
+                errorTrace &= sb.ToString()
             End If
 
         End Try
