@@ -81,11 +81,12 @@ Partial Public Class Form1
         Catch ex As XmlException
         Catch ex As Exception
         End Try
-        reader.Close()
-        sourceReader.Close()
-        sourceReader.Dispose()
-        sourceStream.Close()
-        sourceStream.Dispose()
+        ' A failure before the reader or a stream was made leaves it Nothing.
+        If reader IsNot Nothing Then reader.Close()
+        If sourceReader IsNot Nothing Then sourceReader.Close()
+        If sourceReader IsNot Nothing Then sourceReader.Dispose()
+        If sourceStream IsNot Nothing Then sourceStream.Close()
+        If sourceStream IsNot Nothing Then sourceStream.Dispose()
         If found Then
             seg = getSegment(endPosition)
             Return seg
