@@ -598,7 +598,7 @@ Partial Public Class Form1
                 Dim lastSegmentSearched As Integer = currentSegment - 1 ' want to preserve the last segment before i_tvIndex is found
                 x = lastSegmentSearched
                 ' search current buffer
-                Do While x > 0
+                Do While x >= 0
                     ' write current items list
                     If DataIsDirty Then
                         swapAll = True
