@@ -145,7 +145,9 @@ Partial Public Class Form1
 							bufferedSegments.Clear()
 							bufferedSegments.Add(currentSegment)
 							' The "xx" placeholder holds index 0 while the segment loads and is
-							' removed only when LoadSegment returns a positive result.
+							' removed only when LoadSegment returns a positive result. FlushSegments
+							' leaves the list as it was when no whole segment lies in between.
+							topList.Items.Clear()
 							topList.Items.Add("xx")
 							errorTrace = "delete "
 							controlLoc = FetchData(currentSegment, currentSegment, 1)
