@@ -583,8 +583,11 @@ Partial Public Class Form1
     End Sub
 
     Private Sub VerticalScrollBarValueChanged(ByVal sender As Object, ByVal e As EventArgs)
-        ' Any value change other than to 0 snaps back to vScrollPosition while vScrollPosition is within the node count.
-        If vScroll.Value > 0 AndAlso vScroll.Value <> vScrollPosition AndAlso vScrollPosition <= totalNodeCount Then vScroll.Value = vScrollPosition
+        ' Any value change other than to 0 snaps back to vScrollPosition while vScrollPosition is within the node count
+        ' and a value the bar keeps: once a delete has shrunk the bar, a higher one is moved down again, and the
+        ' snap back would never end.
+        If vScroll.Value > 0 AndAlso vScroll.Value <> vScrollPosition AndAlso vScrollPosition <= totalNodeCount AndAlso
+            vScrollPosition <= vScroll.Maximum - vScroll.LargeChange + 1 Then vScroll.Value = vScrollPosition
     End Sub
 #End Region
 

@@ -429,10 +429,16 @@ Public Class ToolsTests
                 h.Main.Edit_GoToNode.PerformClick()
                 h.Main.Tools_DeleteRange_End.PerformClick()
                 h.Main.Tools_DeleteRange_End.PerformClick()
-                Reply(h, "Confirm delete range", "Cancel", said)
+                Reply(h, "Confirm delete range", "OK", said)
+                Reply(h, "nodes deleted", "OK", said)
+                Reply(h, "Trial version executes this feature one time", "OK", said)
                 h.Main.Tools_DeleteRange_Delete.PerformClick()
+                left = Rows()
             End Sub)
-        Assert.EndsWith("Begin: " & vbLf & "<a>0</a>" & vbLf & vbLf & "End:" & vbLf & "<a>94</a>" & vbLf, said.Single().Replace(vbCrLf, vbLf))
+        Assert.EndsWith("Begin: " & vbLf & "<a>0</a>" & vbLf & vbLf & "End:" & vbLf & "<a>94</a>" & vbLf, said(0).Replace(vbCrLf, vbLf))
+        ' and the scroll bar, shrunk by the delete, settles
+        Assert.Equal("95 nodes deleted.", said(1))
+        Assert.Contains("<a>95</a>", left(96))
     End Sub
 
     <Fact>
