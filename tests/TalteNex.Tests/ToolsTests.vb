@@ -112,6 +112,35 @@ Public Class ToolsTests
         h.Answer(Function(f) FileDialogForm(f) AndAlso UiHarness.ChooseFile(f, path))
     End Sub
 
+    ''' <summary>Edit > Go to tree node, answered with <paramref name="number"/>.</summary>
+    Private Shared Sub GoToNode(h As UiHarness, number As String)
+        h.Answer(Function(f)
+                     If Not TypeOf f Is InBox Then Return False
+                     UiHarness.AllControls(f).OfType(Of TextBox)().First().Text = number
+                     Return UiHarness.ClickButton(f, "OK")
+                 End Function)
+        h.Main.Edit_GoToNode.PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Tools > Remove Illegal XML Characters on <paramref name="target"/> while <paramref name="file"/>
+    ''' is open; returns the file open afterwards.
+    ''' </summary>
+    Private Shared Function Strip(file As String, target As String, said As List(Of String)) As String
+        Dim current As String = Nothing
+        Run(file,
+            Sub(h)
+                h.WaitFor(Function() Opened(h))
+                Choose(h, target)
+                h.Answer(Function(f) TypeOf f Is StripIllegalDialog AndAlso UiHarness.ClickButton(f, "OK"))
+                Reply(h, "Done.", "OK", said)
+                h.Main.Tools_RemoveIllegalChars.PerformClick()
+                h.WaitFor(Function() said.Count > 0)
+                current = Form1.xmlfile
+            End Sub)
+        Return current
+    End Function
+
     ' Steps on a dialog that open a message box of their own: run from the dialog's message loop, not
     ' from inside the harness's answering timer (Mono fires no timer tick while its last one runs, so a
     ' message box opened there would never be answered).
@@ -214,12 +243,7 @@ Public Class ToolsTests
                 Invoke(h.Main, "DataGridError_CellEnter", h.Main.errorGrid, New DataGridViewCellEventArgs(0, 0))
                 node = h.Main.xtv.SelectedNode.Text
                 ' The declaration edited in place adds no node: the row still goes to the same one.
-                h.Answer(Function(f)
-                             If Not TypeOf f Is InBox Then Return False
-                             UiHarness.AllControls(f).OfType(Of TextBox)().First().Text = "1"
-                             Return UiHarness.ClickButton(f, "OK")
-                         End Function)
-                h.Main.Edit_GoToNode.PerformClick()
+                GoToNode(h, "1")
                 h.Answer(Function(f) TypeOf f Is Xmldeclaration AndAlso UiHarness.ClickButton(f, "OK"))
                 h.Main.Edit_Xmldeclaration.PerformClick()
                 Invoke(h.Main, "DataGridError_CellEnter", h.Main.errorGrid, New DataGridViewCellEventArgs(0, 0))
@@ -320,17 +344,8 @@ Public Class ToolsTests
         UiHarness.CleanHome()
         Dim file As String = UiHarness.TempXml(Books)
         Dim other As String = Beside(file, "illegal.xml", "<?xml version=""1.0""?>" & vbLf & "<r><a>bad" & ChrW(1) & "char</a><b>ref&#x1;here &#2; ok &#65;</b></r>")
-        Dim said As New List(Of String), current As String = Nothing
-        Run(file,
-            Sub(h)
-                h.WaitFor(Function() Opened(h))
-                Choose(h, other)
-                h.Answer(Function(f) TypeOf f Is StripIllegalDialog AndAlso UiHarness.ClickButton(f, "OK"))
-                Reply(h, "Done.", "OK", said)
-                h.Main.Tools_RemoveIllegalChars.PerformClick()
-                h.WaitFor(Function() said.Count > 0)
-                current = Form1.xmlfile
-            End Sub)
+        Dim said As New List(Of String)
+        Dim current As String = Strip(file, other, said)
         Assert.Equal("<?xml version=""1.0""?>" & vbLf & "<r><a>badchar</a><b>refhere  ok &#65;</b></r>", IO.File.ReadAllText(other))
         Assert.StartsWith("Done. 3 Items found", said.Single())
         ' the open document is still the one the program saves to
@@ -340,15 +355,7 @@ Public Class ToolsTests
         Dim wide As String = Beside(file, "wide.xml", "")
         IO.File.WriteAllText(wide, "<r>Ёж" & ChrW(1) & "</r>", Text.Encoding.Unicode)
         said.Clear()
-        Run(file,
-            Sub(h)
-                h.WaitFor(Function() Opened(h))
-                Choose(h, wide)
-                h.Answer(Function(f) TypeOf f Is StripIllegalDialog AndAlso UiHarness.ClickButton(f, "OK"))
-                Reply(h, "Done.", "OK", said)
-                h.Main.Tools_RemoveIllegalChars.PerformClick()
-                h.WaitFor(Function() said.Count > 0)
-            End Sub)
+        Strip(file, wide, said)
         Assert.Equal("<r>Ёж</r>", IO.File.ReadAllText(wide, Text.Encoding.Unicode))
         Assert.StartsWith("Done. 1 Items found", said.Single())
     End Sub
@@ -421,12 +428,7 @@ Public Class ToolsTests
                 h.WaitFor(Function() Opened(h))
                 SelectRow(h, 1)
                 h.Main.Tools_DeleteRange_Begin.PerformClick()
-                h.Answer(Function(f)
-                             If Not TypeOf f Is InBox Then Return False
-                             UiHarness.AllControls(f).OfType(Of TextBox)().First().Text = "96"
-                             Return UiHarness.ClickButton(f, "OK")
-                         End Function)
-                h.Main.Edit_GoToNode.PerformClick()
+                GoToNode(h, "96")
                 h.Main.Tools_DeleteRange_End.PerformClick()
                 h.Main.Tools_DeleteRange_End.PerformClick()
                 Reply(h, "Confirm delete range", "OK", said)
